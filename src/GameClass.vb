@@ -42,3 +42,34 @@ Public Class GameClassSmall
 	End Sub
 
 End Class
+
+''' <summary>
+''' The game: its data, the interface state, the helpers and engines, the main form, and the
+''' fonts, colours and sprite ids that the windows draw with.
+''' </summary>
+Public Class GameClass
+    Public AppPath As String = AppDomain.CurrentDomain.BaseDirectory
+    Public Data As DataClass
+    Public EditObj As EditClass
+    Public HandyFunctionsObj As HandyFunctionsclass
+    Public FormRef As Form1
+    Public ScreenWidth As Integer = 1920
+    Public ScreenHeight As Integer = 1080
+    Public RealScreenWidth As Integer = 1920
+    Public RealScreenHeight As Integer = 1080
+    Public ModOpeningSoundtrack As String = "opening.wav"
+
+    ' Fonts
+    Public introfont1b As Font = New Font(FontFamily.GenericSansSerif, 36, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public introfont2b As Font = New Font(FontFamily.GenericSansSerif, 54, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public introfont3 As Font = New Font(FontFamily.GenericSerif, 96, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont3 As Font = New Font(FontFamily.GenericSansSerif, 16, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont4 As Font = New Font(FontFamily.GenericSansSerif, 14, FontStyle.Regular, GraphicsUnit.Pixel)
+
+    Public Sub New()
+        TGame = Me
+        EditObj = New EditClass(AppPath & "editobj.txt")
+        HandyFunctionsObj = New HandyFunctionsclass(Me)
+        Data = New DataClass(25, 25, False)
+    End Sub
+End Class

@@ -1,0 +1,113 @@
+''' <summary>
+''' The main window. It holds the current screen, paints it, and hands it the mouse, the keys, the
+''' typed text and a timer tick.
+''' </summary>
+Public Class Form1
+    Inherits Form
+
+    Public Game As GameClass
+    Public Screeny As ScreenClass
+    Public StoredScreeny As ScreenClass
+    Public LastMouseX, LastMouseY As Integer
+    Public WithEvents Timer1 As New Timer
+    Private superImposeTitle As String = ""
+    Private superImposeText As String = ""
+
+    Public Sub New()
+        Text = "WindowsApplication1"
+        FormBorderStyle = FormBorderStyle.None
+        StartPosition = FormStartPosition.Manual
+        Bounds = Screen.PrimaryScreen.Bounds
+        DoubleBuffered = True
+        KeyPreview = True
+        Game = New GameClass()
+        Game.FormRef = Me
+        Game.ScreenWidth = Bounds.Width
+        Game.ScreenHeight = Bounds.Height
+        Game.RealScreenWidth = Bounds.Width
+        Game.RealScreenHeight = Bounds.Height
+        SetScreen(If(Game.EditObj.ShowIntro, 22, 12))
+        Timer1.Interval = 20
+        Timer1.Start()
+    End Sub
+
+    ''' <summary>Switches to screen nr: 11 the play screen (4 after a game was loaded), 12 the start menu, 22 the intro.</summary>
+    Public Sub SetScreen(ByVal nr As Integer)
+        Game.EditObj.TipTitle = ""
+        Game.EditObj.TipText = ""
+        Select Case nr
+            Case 11, 4
+                Screeny = New PlayScreenClass(Game, Me)
+            Case 12
+                Screeny = New StartMenuScreenClass(Game, Me)
+            Case 22
+                Screeny = New CinematicsScreenClass(Game, Me)
+        End Select
+        Invalidate()
+    End Sub
+
+    Private Sub Follow(ByVal sret As ScreenReturnClass)
+        If IsNothing(sret) Then Exit Sub
+        If sret.NewScreen > -1 Then
+            SetScreen(sret.NewScreen)
+        ElseIf sret.flag Then
+            Invalidate()
+        End If
+    End Sub
+
+    Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
+    End Sub
+
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        If IsNothing(Screeny) Then Exit Sub
+        e.Graphics.DrawImageUnscaled(Screeny.Paint(), 0, 0)
+        If superImposeTitle.Length > 0 Then
+            Dim g As Graphics = e.Graphics
+            Dim s As String = superImposeTitle & vbCrLf & superImposeText
+            Dim siz As SizeF = g.MeasureString(s, Game.MarcFont3)
+            Dim x As Integer = (Game.ScreenWidth - siz.Width) / 2
+            Dim y As Integer = (Game.ScreenHeight - siz.Height) / 2
+            g.FillRectangle(New SolidBrush(Color.FromArgb(220, 0, 0, 0)), x - 20, y - 20, siz.Width + 40, siz.Height + 40)
+            g.DrawString(s, Game.MarcFont3, Brushes.White, x, y)
+        End If
+    End Sub
+
+    ''' <summary>Shows a "please wait" overlay at once; an empty title removes it.</summary>
+    Public Sub SuperImposeMessage(ByVal title As String, ByVal text As String)
+        superImposeTitle = title
+        superImposeText = text
+        Refresh()
+    End Sub
+
+    ''' <summary>The program's working set in KB.</summary>
+    Public Function GetMemorySize() As Integer
+        Return CInt(Process.GetCurrentProcess().WorkingSet64 \ 1024)
+    End Function
+
+    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
+        If Not IsNothing(Screeny) Then Follow(Screeny.HandleTimer())
+    End Sub
+
+    Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        If IsNothing(Screeny) Then Exit Sub
+        Follow(Screeny.HandleMouseClick(e.X, e.Y, If(e.Button = MouseButtons.Right, 2, 1)))
+    End Sub
+
+    Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
+        LastMouseX = e.X
+        LastMouseY = e.Y
+        If Not IsNothing(Screeny) Then Follow(Screeny.HandleMouseMove(e.X, e.Y))
+    End Sub
+
+    Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
+        If Not IsNothing(Screeny) Then Follow(Screeny.HandleKeyPress(e.KeyCode))
+    End Sub
+
+    Protected Overrides Sub OnKeyUp(ByVal e As KeyEventArgs)
+        If Not IsNothing(Screeny) Then Follow(Screeny.HandleKeyUp(e.KeyCode))
+    End Sub
+
+    Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)
+        If Not Char.IsControl(e.KeyChar) Then Game.EditObj.TextInputString &= e.KeyChar
+    End Sub
+End Class
