@@ -49,6 +49,7 @@ End Class
 ''' </summary>
 Public Class GameClass
     Public AppPath As String = AppDomain.CurrentDomain.BaseDirectory
+    Public AppPath_SAVEGAMES As String = AppDomain.CurrentDomain.BaseDirectory & "savedgames/"
     Public Data As DataClass
     Public EditObj As EditClass
     Public HandyFunctionsObj As HandyFunctionsclass
@@ -59,17 +60,238 @@ Public Class GameClass
     Public RealScreenHeight As Integer = 1080
     Public ModOpeningSoundtrack As String = "opening.wav"
 
-    ' Fonts
+    ' Engines and helpers
+    Public ProcessingObj As ProcessingClass
+    Public EventRelatedObj As EventRelatedClass
+    Public CustomBitmapObj As CustomBitmapClass
+    Public DC2AIObj As DC2AIClass
+    Public NewAIObj As NewAIClass
+    Public TempCombat As CombatClass
+    Public pbem3 As Pbem3Class
+
+    ' Map view: the top-left hex shown and the selected hex (-1 for none)
+    Public CornerX As Integer
+    Public CornerY As Integer
+    Public SelectX As Integer = -1
+    Public SelectY As Integer = -1
+
+    ' Computer player and delegation state
+    Public AIRunning As Boolean
+    Public AIThreadRunning As Boolean
+    Public delegateAreaSelected As Integer = -1
+    Public delegateHigherHQ As Integer
+    Public delegateOverruleX As Integer = -1
+    Public delegateOverruleY As Integer = -1
+    Public delegatePaintMode As Integer = -1
+    Public delegateRunning As Boolean
+    Public delegateRunRequest As Boolean
+    Public delegateWait As Boolean
+
+    ' Switches
+    Public IsWin10 As Boolean = Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 10
+    Public AllowHeightMap As Boolean = True
+    Public EmpireStyle As Boolean
+    Public SuperAdminRights As Boolean
+    ' The feedback page behind the "User Poll" button is only a placeholder address, so the button stays hidden.
+    Public blockTesterPoll As Boolean = True
+
+    ' Fonts. FontCol.Families(1) is the counter font of CustomBitmapClass.
+    Public FontCol As Text.FontCollection
     Public introfont1b As Font = New Font(FontFamily.GenericSansSerif, 36, FontStyle.Bold, GraphicsUnit.Pixel)
     Public introfont2b As Font = New Font(FontFamily.GenericSansSerif, 54, FontStyle.Bold, GraphicsUnit.Pixel)
     Public introfont3 As Font = New Font(FontFamily.GenericSerif, 96, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public introFont1 As Font = New Font(FontFamily.GenericSansSerif, 24, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public introFont2 As Font = New Font(FontFamily.GenericSansSerif, 32, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont1 As Font = New Font(FontFamily.GenericSansSerif, 20, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont2 As Font = New Font(FontFamily.GenericSansSerif, 18, FontStyle.Bold, GraphicsUnit.Pixel)
     Public MarcFont3 As Font = New Font(FontFamily.GenericSansSerif, 16, FontStyle.Bold, GraphicsUnit.Pixel)
     Public MarcFont4 As Font = New Font(FontFamily.GenericSansSerif, 14, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont5 As Font = New Font(FontFamily.GenericSansSerif, 13, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont6 As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont7 As Font = New Font(FontFamily.GenericSansSerif, 24, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont8 As Font = New Font(FontFamily.GenericSansSerif, 11, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont8b As Font = New Font(FontFamily.GenericSansSerif, 11, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont11 As Font = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont11b As Font = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont12 As Font = New Font(FontFamily.GenericSansSerif, 9, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont13 As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public MarcFont15 As Font = New Font(FontFamily.GenericSansSerif, 28, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public MarcFont16 As Font = New Font(FontFamily.GenericSansSerif, 15, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public marcFont18 As Font = New Font(FontFamily.GenericSansSerif, 40, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont1 As Font = New Font(FontFamily.GenericSansSerif, 28, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont2 As Font = New Font(FontFamily.GenericSansSerif, 24, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont3 As Font = New Font(FontFamily.GenericSansSerif, 20, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont4 As Font = New Font(FontFamily.GenericSansSerif, 13, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public BradatroFont5 As Font = New Font(FontFamily.GenericSansSerif, 13, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont6 As Font = New Font(FontFamily.GenericSansSerif, 16, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont7 As Font = New Font(FontFamily.GenericSansSerif, 18, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont8 As Font = New Font(FontFamily.GenericSansSerif, 11, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public BradatroFont8b As Font = New Font(FontFamily.GenericSansSerif, 11, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont8c As Font = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont9 As Font = New Font(FontFamily.GenericSansSerif, 36, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont10 As Font = New Font(FontFamily.GenericSansSerif, 9, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public BradatroFont11 As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public BradatroFont11b As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont12 As Font = New Font(FontFamily.GenericSansSerif, 15, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont13 As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public BradatroFont16 As Font = New Font(FontFamily.GenericSansSerif, 14, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public bradatroFont17 As Font = New Font(FontFamily.GenericSansSerif, 22, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public PridaniaFont1 As Font = New Font(FontFamily.GenericSansSerif, 18, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public PridaniaFont2 As Font = New Font(FontFamily.GenericSansSerif, 14, FontStyle.Bold, GraphicsUnit.Pixel)
+    Public PridaniaFont3 As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Regular, GraphicsUnit.Pixel)
+    Public VicFont6 As Font = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold, GraphicsUnit.Pixel)
+
+    ' Colours
+    Public BradatroCol1 As Color = Color.FromArgb(255, 240, 230, 205)
+    Public BradatroCol2 As Color = Color.FromArgb(255, 205, 185, 145)
+    Public BradatroCol3 As Color = Color.FromArgb(255, 165, 145, 105)
+    Public BradatroCol4 As Color = Color.FromArgb(255, 105, 95, 75)
+    Public MarcCol1 As Color = Color.FromArgb(255, 255, 255, 255)
+    Public MarcCol2 As Color = Color.FromArgb(255, 200, 200, 200)
+    Public MarcCol3 As Color = Color.FromArgb(255, 140, 140, 140)
+    Public MarcCol4 As Color = Color.FromArgb(255, 230, 200, 120)
+    Public VicColor1 As Color = Color.FromArgb(255, 215, 205, 175)
+    Public VicColor1Shade As Color = Color.FromArgb(255, 40, 35, 25)
+    Public PridaniaColor2 As Color = Color.FromArgb(255, 230, 210, 160)
+    Public PridaniaColor2Shade As Color = Color.FromArgb(255, 30, 25, 15)
+
+    ' Sprite ids (BitmapStore), given when the sprites are loaded
+    Public ACTIONFRAME As Integer
+    Public BACKGROUND1BRADATRO As Integer
+    Public COMBATART1 As Integer
+    Public COMBATART2 As Integer
+    Public COMBATICONS As Integer
+    Public DC4COUNTER As Integer
+    Public DC4_ARROW1 As Integer
+    Public DC4_DEFMODE As Integer
+    Public DC4_FIREMODE As Integer
+    Public DC4_GRIDBAR As Integer
+    Public DC4_ICONHIGHLIGHT As Integer
+    Public DC4_ICONS As Integer
+    Public DC4_SMALLBARHORIZ As Integer
+    Public DC4_TOPRIGHT As Integer
+    Public DC4_TOPTAB As Integer
+    Public DEFAULTCOUNTER As Integer
+    Public DEFAULTCOUNTERBIG As Integer
+    Public DEFAULTCOUNTERSMALL As Integer
+    Public HEIGHTMAP_BEACH As Integer
+    Public HEIGHTMAP_LINE1 As Integer
+    Public HEIGHTMAP_LINE2 As Integer
+    Public HEIGHTMAP_LINE3 As Integer
+    Public HEIGHTMAP_SHADOW1 As Integer
+    Public HEIGHTMAP_SHADOW2 As Integer
+    Public HEIGHTMAP_SHADOW3 As Integer
+    Public HEIGHTMAP_TRANS_LINE As Integer
+    Public HEIGHTMAP_TRANS_SHADOW As Integer
+    Public HEXICONS As Integer
+    Public ICONAP1 As Integer
+    Public ICONEN1 As Integer
+    Public ICONEP As Integer
+    Public ICONEX1 As Integer
+    Public ICONEX1_VARIED As Integer
+    Public ICONFLAG As Integer
+    Public ICONHQPOW As Integer
+    Public ICONIN1 As Integer
+    Public ICONMO1 As Integer
+    Public ICONRD1 As Integer
+    Public ICONSTR As Integer
+    Public ICONSU1 As Integer
+    Public ICONSUP2 As Integer
+    Public ICONSUPATT As Integer
+    Public ICONSUPDEF As Integer
+    Public ICONVIGOR As Integer
+    Public MARCBOTBAR As Integer
+    Public MARCCARD1A As Integer
+    Public MARCCARD1B As Integer
+    Public MARCCARD1C As Integer
+    Public MARCCARD2A As Integer
+    Public MARCCARD2B As Integer
+    Public MARCCARD2C As Integer
+    Public MARCCARD3A As Integer
+    Public MARCCARD3B As Integer
+    Public MARCCARD3C As Integer
+    Public MARCCARD4A As Integer
+    Public MARCCARD4B As Integer
+    Public MARCCARD4C As Integer
+    Public MARCCARD5A As Integer
+    Public MARCCARD5B As Integer
+    Public MARCCARD5C As Integer
+    Public MARCCARD6A As Integer
+    Public MARCCARD6B As Integer
+    Public MARCCARD6C As Integer
+    Public MARCLARGETAB As Integer
+    Public MARCOPTSLOTS As Integer
+    Public MARCSCOPE As Integer
+    Public MARCTAB As Integer
+    Public MARCTABBUTTON As Integer
+    Public MINICARD As Integer
+    Public MINICARDBIG As Integer
+    Public SUPPLIESSYMBOL As Integer
+    Public TRAFFIC1 As Integer
+    Public TRAFFIC2 As Integer
+    Public TRAFFIC3 As Integer
+    Public TRAFFIC4 As Integer
+    Public WARNINGTRIANGLE As Integer
+    Public WHITEHEX As Integer
+    ''' <summary>Sprite ids of the NATO symbols, by NATO number.</summary>
+    Public NATO() As Integer = New Integer(-1) {}
+
+    ' Action card frames by colour scheme 0..4, drawn as pictures rather than through BitmapStore ids
+    Public CARD1 As Bitmap
+    Public CARD2 As Bitmap
+    Public CARD3 As Bitmap
+    Public CARD4 As Bitmap
+    Public CARD5 As Bitmap
+
+    ' The 64-tile height-map sheets: SPRITE64(n1..n6) gives the tile for the pattern of the six
+    ' neighbours (each 0 or 1); SHEETX/SHEETY give that tile's column and row (8 by 8).
+    Public SPRITE64(1, 1, 1, 1, 1, 1) As Integer
+    Public SHEETX(63) As Integer
+    Public SHEETY(63) As Integer
 
     Public Sub New()
         TGame = Me
+        FontCol = MakeFontCollection()
+        For n1 As Integer = 0 To 1
+            For n2 As Integer = 0 To 1
+                For n3 As Integer = 0 To 1
+                    For n4 As Integer = 0 To 1
+                        For n5 As Integer = 0 To 1
+                            For n6 As Integer = 0 To 1
+                                SPRITE64(n1, n2, n3, n4, n5, n6) = n1 + 2 * n2 + 4 * n3 + 8 * n4 + 16 * n5 + 32 * n6
+                            Next
+                        Next
+                    Next
+                Next
+            Next
+        Next
+        For i As Integer = 0 To 63
+            SHEETX(i) = i Mod 8
+            SHEETY(i) = i \ 8
+        Next
         EditObj = New EditClass(AppPath & "editobj.txt")
         HandyFunctionsObj = New HandyFunctionsclass(Me)
+        ProcessingObj = New ProcessingClass(Me)
+        EventRelatedObj = New EventRelatedClass(Me)
         Data = New DataClass(25, 25, False)
+        CustomBitmapObj = New CustomBitmapClass(Me)
+        DC2AIObj = New DC2AIClass(Me)
     End Sub
+
+    ''' <summary>The fonts in the program's fonts folder when it holds at least two, else the installed fonts.</summary>
+    Private Function MakeFontCollection() As Text.FontCollection
+        Dim pfc As New Text.PrivateFontCollection()
+        Dim folder As String = AppPath & "fonts"
+        If IO.Directory.Exists(folder) Then
+            Dim files As New List(Of String)(IO.Directory.GetFiles(folder))
+            files.Sort(StringComparer.OrdinalIgnoreCase)
+            For Each f As String In files
+                Dim ext As String = IO.Path.GetExtension(f).ToLowerInvariant()
+                If ext = ".ttf" Or ext = ".otf" Then pfc.AddFontFile(f)
+            Next
+        End If
+        If pfc.Families.Length >= 2 Then Return pfc
+        pfc.Dispose()
+        Return New Text.InstalledFontCollection()
+    End Function
 End Class

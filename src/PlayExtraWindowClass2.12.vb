@@ -3,7 +3,6 @@ Option Explicit On
 Imports VB = Microsoft.VisualBasic
 Partial Public Class PlayExtraWindowClass2
 	Inherits WindowClass
-    Private w As Integer
 
     Public Sub DrawLocInfo(ByVal g As System.Drawing.Graphics)
         ' When rule 701 is set and left/right-click mode is on, the 1280 layout replaces this one.

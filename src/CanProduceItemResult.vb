@@ -1,0 +1,4 @@
+''' <summary>The answer of HandyFunctionsclass.CanProduceItem.</summary>
+Public Class CanProduceItemResult
+    Public result As Boolean
+End Class
