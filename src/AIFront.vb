@@ -108,21 +108,88 @@ Public Class AIFront
         Return False
     End Function
 
-    ''' <summary>Average map hex of the front (zoneID -1) or of a defensive zone.</summary>
+    ''' <summary>Average map hex of the front's hexes in ai.frontMatrix (zoneID -1; Coords when it has none) or of a defensive zone's hexes in ai.VAR_MATRIX_ZONES; onmap False when there are none.</summary>
     Public Function GetAverageFrontCoordinate(ByVal zoneID As Integer) As Coordinate
-        Throw New NotImplementedException() ' issue 9: average hex of a front or defensive zone
+        Dim ai As DC2AIClass = DrawMod.TGame.DC2AIObj
+        Dim map As MapClass = ai.game.Data.MapObj(0)
+        Dim c As New Coordinate
+        Dim sumX, sumY, count As Integer
+        Dim m As AIMatrix = If(zoneID = -1, ai.frontMatrix, ai.VAR_MATRIX_ZONES)
+        Dim v As Integer = If(zoneID = -1, FrontID, zoneID)
+        If Not m Is Nothing Then
+            For x As Integer = 0 To map.MapWidth
+                For y As Integer = 0 To map.MapHeight
+                    If m.Value(x, y) = v Then
+                        sumX += x
+                        sumY += y
+                        count += 1
+                    End If
+                Next
+            Next
+        End If
+        If count = 0 And zoneID = -1 Then
+            For i As Integer = 0 To coordCount
+                sumX += Coords(i).x
+                sumY += Coords(i).y
+                count += 1
+            Next
+        End If
+        If count = 0 Then Return c
+        c.x = CInt(sumX / count)
+        c.y = CInt(sumY / count)
+        c.onmap = True
+        Return c
     End Function
 
-    ''' <summary>The fronts bordering this one; Id is the FrontID.</summary>
+    ''' <summary>The fronts whose hexes in ai.frontMatrix border this front's; Id is the FrontID, Weight the number of bordering sides.</summary>
     Public Function GetNeighbourFrontList() As SimpleList
-        Throw New NotImplementedException() ' issue 9: fronts bordering a front
+        Dim ai As DC2AIClass = DrawMod.TGame.DC2AIObj
+        Dim map As MapClass = ai.game.Data.MapObj(0)
+        Dim list As New SimpleList
+        For x As Integer = 0 To map.MapWidth
+            For y As Integer = 0 To map.MapHeight
+                If ai.frontMatrix.Value(x, y) <> FrontID Then Continue For
+                For d As Integer = 0 To 5
+                    Dim n As Coordinate = AIMatrix.MapNeighbour(ai, x, y, d)
+                    If Not n.onmap Then Continue For
+                    Dim id As Integer = ai.frontMatrix.Value(n.x, n.y)
+                    If id > 0 And id <> FrontID Then list.AddWeight(id, 1)
+                Next
+            Next
+        Next
+        Return list
     End Function
 
-    Public Function GetPowerUnderFront(ByVal tflag As Boolean) As Integer
-        Throw New NotImplementedException() ' issue 9: own power under a front
+    ''' <summary>Summed power of the AI regime's units on this front's hexes in ai.frontMatrix: TempUnitPowerAbs with absolute, else TempUnitPower.</summary>
+    Public Function GetPowerUnderFront(ByVal absolute As Boolean) As Integer
+        Dim ai As DC2AIClass = DrawMod.TGame.DC2AIObj
+        Dim data As DataClass = ai.game.Data
+        Dim sum As Integer = 0
+        For u As Integer = 0 To data.UnitCounter
+            Dim unit As UnitClass = data.UnitObj(u)
+            If unit.X < 0 OrElse unit.Regime <> ai.GetGameDataTurn() Then Continue For
+            If ai.frontMatrix.Value(unit.X, unit.Y) <> FrontID Then Continue For
+            sum += If(absolute, unit.TempUnitPowerAbs, unit.TempUnitPower)
+        Next
+        Return sum
     End Function
 
+    ''' <summary>True when a hex of this front borders a land hex of the AI's side that belongs to no front (front id 0).</summary>
     Public Function HasFriendlyZeroBorder() As Boolean
-        Throw New NotImplementedException() ' issue 9: front borders own hexes of no front
+        Dim ai As DC2AIClass = DrawMod.TGame.DC2AIObj
+        Dim map As MapClass = ai.game.Data.MapObj(0)
+        Dim own As Integer = ai.GetRegime(ai.GetGameDataTurn())
+        For x As Integer = 0 To map.MapWidth
+            For y As Integer = 0 To map.MapHeight
+                If ai.frontMatrix.Value(x, y) <> FrontID Then Continue For
+                For d As Integer = 0 To 5
+                    Dim n As Coordinate = AIMatrix.MapNeighbour(ai, x, y, d)
+                    If Not n.onmap OrElse ai.frontMatrix.Value(n.x, n.y) <> 0 Then Continue For
+                    Dim h As HexClass = map.HexObj(n.x, n.y)
+                    If h.Regime > -1 AndAlso Not ai.game.Data.LandscapeTypeObj(h.LandscapeType).IsSea AndAlso ai.GetRegime(h.Regime) = own Then Return True
+                Next
+            Next
+        Next
+        Return False
     End Function
 End Class

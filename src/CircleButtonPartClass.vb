@@ -1,8 +1,8 @@
 ''' <summary>
-''' A round mode button of the bottom bar: the sprite's tsourcerect drawn into a circle of the
-''' size of tdestrect in tcolor (tcolorhigh when highlighted). For a move-type button the sprite
-''' is a move-type logo and the troop type, people, unit and maximum weight are given; other
-''' buttons pass -1 for these. Painting is issue 5's; until then the part is blank.
+''' A round mode button of the bottom bar: a circle of the size of tdestrect filled in tcolor with
+''' a rim in tcolorhigh, and the sprite's tsourcerect in its middle. For a move-type button the
+''' sprite is a move-type logo and the troop type, people, unit and maximum weight are given;
+''' other buttons pass -1 for these.
 ''' </summary>
 Public Class CircleButtonPartClass
     Inherits SubPartClass
@@ -36,4 +36,18 @@ Public Class CircleButtonPartClass
         MaxWeight = tmaxweight
         MakeOwnBitmap(tdestrect.Width, tdestrect.Height)
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(BackBitmap, BackX, BackY)
+        g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+        Dim w As Integer = DestRect.Width
+        Dim h As Integer = DestRect.Height
+        DrawMod.DrawFilledCircle(g, 1, 1, w - 3, h - 3, ButtonColor.R, ButtonColor.G, ButtonColor.B, ButtonColor.A)
+        DrawMod.DrawCircle(g, 1, 1, w - 3, h - 3, ButtonColorHigh.R, ButtonColorHigh.G, ButtonColorHigh.B, ButtonColorHigh.A, 2)
+        Dim sw As Integer = Math.Min(SourceRect.Width, w - 6)
+        Dim sh As Integer = Math.Min(SourceRect.Height, h - 6)
+        DrawMod.DrawSimplePart2(g, BitmapStore.GetBitmap(SpriteID), SourceRect, New Rectangle((w - sw) \ 2, (h - sh) \ 2, sw, sh))
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

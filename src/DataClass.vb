@@ -165,6 +165,8 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
     ''' <summary>Writes the whole game to path.</summary>
     Public Sub serialize(ByVal path As String)
+        Dim folder As String = IO.Path.GetDirectoryName(path)
+        If folder <> "" Then Directory.CreateDirectory(folder)
         Using fs As New FileStream(path, FileMode.Create, FileAccess.Write)
             Dim bf As New BinaryFormatter
             bf.Serialize(fs, Me)
@@ -175,7 +177,10 @@ Imports System.Runtime.Serialization.Formatters.Binary
     Public Shared Function deserialize(ByVal path As String) As DataClass
         Using fs As New FileStream(path, FileMode.Open, FileAccess.Read)
             Dim bf As New BinaryFormatter
-            Return CType(bf.Deserialize(fs), DataClass)
+            Dim data As DataClass = CType(bf.Deserialize(fs), DataClass)
+            ' Sprite ids belong to this run of the program, so they are given anew.
+            SampleGame.SetPictures(data)
+            Return data
         End Using
     End Function
 
@@ -203,9 +208,45 @@ Imports System.Runtime.Serialization.Formatters.Binary
         Return -1
     End Function
 
-    ''' <summary>Builds dynamicGfxId and dynamicGfxCache from the figurine string list.</summary>
+    ''' <summary>
+    ''' Builds dynamicGfxId and dynamicGfxCache from the figurine string list (RuleVar 728, a list
+    ''' index), whose columns 0, 6, 7 and 8 are the figurine id, art, hex and snow.
+    ''' </summary>
     Public Sub CheckDynamicGfxCache()
-        Throw New NotImplementedException() ' issue 5: figurine drawing
+        Dim rn As Integer = CInt(RuleVar(728))
+        Dim maxId, maxHex, maxArt, maxSnow, row As Integer
+        maxSnow = 4
+        For i As Integer = 0 To PeopleCounter
+            maxArt = Math.Max(maxArt, PeopleObj(i).artCode)
+        Next
+        If rn > -1 And rn <= StringListCounter Then
+            For row = 0 To StringListObj(rn).Length
+                maxId = Math.Max(maxId, CInt(Val(StringListObj(rn).Data(row, 0))))
+                maxArt = Math.Max(maxArt, CInt(Val(StringListObj(rn).Data(row, 6))))
+                maxHex = Math.Max(maxHex, CInt(Val(StringListObj(rn).Data(row, 7))))
+                maxSnow = Math.Max(maxSnow, CInt(Val(StringListObj(rn).Data(row, 8))))
+            Next
+        End If
+        ReDim dynamicGfxId(maxId)
+        ReDim dynamicGfxCache(maxHex, maxArt, maxSnow)
+        For i As Integer = 0 To maxId
+            dynamicGfxId(i) = -1
+        Next
+        For h As Integer = 0 To maxHex
+            For a As Integer = 0 To maxArt
+                For n As Integer = 0 To maxSnow
+                    dynamicGfxCache(h, a, n) = -1
+                Next
+            Next
+        Next
+        If rn > -1 And rn <= StringListCounter Then
+            ' The first row of an id or of a hex/art/snow combination is the one used.
+            For row = StringListObj(rn).Length To 0 Step -1
+                dynamicGfxId(CInt(Val(StringListObj(rn).Data(row, 0)))) = row
+                dynamicGfxCache(CInt(Val(StringListObj(rn).Data(row, 7))), CInt(Val(StringListObj(rn).Data(row, 6))), CInt(Val(StringListObj(rn).Data(row, 8)))) = row
+            Next
+        End If
+        dynamicGfxCacheSet = True
     End Sub
 
     ''' <summary>Appends a regime and sizes every per-regime array to the new count.</summary>

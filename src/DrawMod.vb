@@ -77,49 +77,109 @@ Public Module DrawMod
         End If
     End Sub
 
+    ''' <summary>Draws bmp at (x, y) in grey, its brightness scaled by factor.</summary>
     Public Sub DrawGray2(ByRef g As Graphics, ByRef bmp As Bitmap, ByVal x As Integer, ByVal y As Integer, ByVal factor As Single)
-        Throw New NotImplementedException() ' issue 5: grey picture (meaning of factor open)
+        Dim lr As Single = 0.3F * factor
+        Dim lg As Single = 0.59F * factor
+        Dim lb As Single = 0.11F * factor
+        Dim cm As New ColorMatrix(New Single()() {
+            New Single() {lr, lr, lr, 0, 0},
+            New Single() {lg, lg, lg, 0, 0},
+            New Single() {lb, lb, lb, 0, 0},
+            New Single() {0, 0, 0, 1, 0},
+            New Single() {0, 0, 0, 0, 1}})
+        Using ia As New ImageAttributes
+            ia.SetColorMatrix(cm)
+            g.DrawImage(bmp, New Rectangle(x, y, bmp.Width, bmp.Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel, ia)
+        End Using
     End Sub
 
+    ''' <summary>
+    ''' Draws a troop picture (sideways sprite or symbol) of sub-formation type sfType into (x, y, w2, h2),
+    ''' or (x, y, w, h) when w2 is -1. The art code of the people would choose a variant of the art;
+    ''' with no art of its own the picture is drawn as it is.
+    ''' </summary>
     Public Sub DrawWithArtCode(ByRef g As Graphics, ByRef bmp As Bitmap, ByVal w As Integer, ByVal h As Integer, ByVal sfType As Integer, ByVal people As Integer, ByVal x As Integer, ByVal y As Integer, ByVal w2 As Integer, ByVal h2 As Integer, ByVal unr As Integer)
-        Throw New NotImplementedException() ' issue 5: troop picture by art code
+        If w2 = -1 Then w2 = w
+        If h2 = -1 Then h2 = h
+        g.DrawImage(bmp, x, y, w2, h2)
     End Sub
 
+    ''' <summary>The commander's portrait of historical unit hisUnit in (x, y, w, h); a plain panel when it has none.</summary>
     Public Sub DrawOfficer(ByRef g As Graphics, ByVal hisUnit As Integer, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer)
-        Throw New NotImplementedException() ' issue 5: officer portrait
+        DrawBlock(g, x, y, w, h, 40, 40, 40, 255)
+        If hisUnit > -1 AndAlso TGame.Data.HistoricalUnitObj(hisUnit).CommanderSpriteID > -1 Then
+            DrawScaled(g, BitmapStore.GetBitmap(TGame.Data.HistoricalUnitObj(hisUnit).CommanderSpriteID, 0), x, y, w, h, True)
+        End If
+        DrawRectangle(g, x, y, w - 1, h - 1, 0, 0, 0, 255)
     End Sub
 
     ' ---------------------------------------------------------------- frames and backgrounds
 
+    ''' <summary>A two-tone outline around (x, y, w, h); the caller fills the inside.</summary>
     Public Sub DrawFrame(ByRef ownBitmap As Bitmap, ByRef backBitmap As Bitmap, ByRef g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer, Optional ByVal data1 As Integer = -1, Optional ByVal data2 As Integer = -1)
-        Throw New NotImplementedException() ' issue 5: window frame
+        DrawRectangle(g, x, y, w - 1, h - 1, 20, 15, 10, 255)
+        DrawRectangle(g, x + 1, y + 1, w - 3, h - 3, 150, 135, 105, 255)
     End Sub
 
+    ''' <summary>The panel of a message window: a dark filled box with a light border.</summary>
     Public Sub DrawMessFrame(ByRef ownBitmap As Bitmap, ByRef g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer, Optional ByVal data1 As Integer = -1)
-        Throw New NotImplementedException() ' issue 5: message window frame
+        DrawBlock(g, x, y, w, h, 35, 35, 40, 255)
+        DrawRectangle(g, x, y, w - 1, h - 1, 0, 0, 0, 255)
+        DrawRectangle(g, x + 2, y + 2, w - 5, h - 5, 160, 160, 170, 255)
     End Sub
 
-    Public Sub DrawDc4TroopFrame(ByRef ownBitmap As Bitmap, ByRef backBitmap As Bitmap, ByRef g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer, ByVal x2 As Integer, ByVal w2 As Integer)
-        Throw New NotImplementedException() ' issue 5: troop frame
+    ''' <summary>The frame of one troop panel (x, y, w, h) with its name tab (tabW x tabH) at the top left.</summary>
+    Public Sub DrawDc4TroopFrame(ByRef ownBitmap As Bitmap, ByRef backBitmap As Bitmap, ByRef g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer, ByVal tabW As Integer, ByVal tabH As Integer)
+        DrawRectangle(g, x, y, w - 1, h - 1, 90, 90, 90, 255)
+        DrawBlock(g, x, y, tabW, tabH, 0, 0, 0, 170)
+        DrawRectangle(g, x, y, tabW - 1, tabH - 1, 90, 90, 90, 255)
     End Sub
 
+    ''' <summary>A plain brown panel standing in for the leather background.</summary>
     Public Sub DrawLeather(ByRef g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer)
-        Throw New NotImplementedException() ' issue 5: leather background
+        DrawBlock(g, x, y, w, h, 95, 70, 45, 255)
+        DrawRectangle(g, x, y, w - 1, h - 1, 45, 30, 20, 255)
     End Sub
 
-    ''' <summary>Draws the background of a tab and returns its close area.</summary>
+    ''' <summary>
+    ''' Draws the background of a full-window tab (w x h) with its title in a header strip, and returns
+    ''' the close area at the header's right.
+    ''' </summary>
     Public Function DrawBackTab(ByRef g As Graphics, ByVal w As Integer, ByVal h As Integer, ByVal title As String, ByVal data1 As Integer) As Rectangle
-        Throw New NotImplementedException() ' issue 5: tab background
+        DrawBlock(g, 0, 0, w, h, 30, 30, 30, 255)
+        DrawBlock(g, 0, 0, w, 40, 55, 50, 45, 255)
+        DrawRectangle(g, 0, 0, w - 1, h - 1, 0, 0, 0, 255)
+        DrawTextColouredMarc(g, title, TGame.MarcFont2, 15, 10, Color.White)
+        Dim r As New Rectangle(w - 40, 5, 30, 30)
+        DrawRectangle(g, r.X, r.Y, r.Width - 1, r.Height - 1, 200, 200, 200, 255)
+        drawLine(g, r.X + 8, r.Y + 8, r.Right - 9, r.Bottom - 9, Color.White, 2)
+        drawLine(g, r.Right - 9, r.Y + 8, r.X + 8, r.Bottom - 9, Color.White, 2)
+        Return r
     End Function
 
-    ''' <summary>The place of a view's tab in the top bar.</summary>
+    ''' <summary>
+    ''' The place of a view's tab in the top bar: 80 x 75 tabs 78 px apart from ScreenWidth - 882, in the
+    ''' order ResourceWindowClass2.DrawTabs draws them (8, 1, 2, 3, 4, 5, 6); view 7 is the mini-map
+    ''' button after them. Other views have no tab (an empty rectangle).
+    ''' </summary>
     Public Function GetRectForTab(ByVal view As Integer, ByVal flag As Boolean) As Rectangle
-        Throw New NotImplementedException() ' issue 5: top bar tab layout
+        Dim slot As Integer
+        If view = 8 Then
+            slot = 0
+        ElseIf view >= 1 And view <= 6 Then
+            slot = view
+        ElseIf view = 7 Then
+            Return New Rectangle(CInt(Math.Max(TGame.ScreenWidth / 2 + 158 + 300, TGame.ScreenWidth - GetWidthForMiniMap())), 0, 80, 75)
+        Else
+            Return New Rectangle(0, 0, 0, 0)
+        End If
+        Return New Rectangle(TGame.ScreenWidth - 882 + 78 * slot, 0, 80, 75)
     End Function
 
-    ''' <summary>The width the mini map takes at the right of the top bar.</summary>
+    ''' <summary>The width the mini map takes at the right of the top bar: the space right of the last view tab.</summary>
     Public Function GetWidthForMiniMap() As Integer
-        Throw New NotImplementedException() ' issue 5: top bar layout
+        Return 882 - 7 * 78
     End Function
 
     ' ---------------------------------------------------------------- shapes
@@ -313,11 +373,15 @@ Public Module DrawMod
         PlainText(g, s, tfont, x, y, c)
     End Sub
 
+    ''' <summary>Black text running downwards, its top left at (x, y).</summary>
     Public Sub DrawTextVert(ByRef g As Graphics, ByVal s As String, ByVal tfont As Font, ByVal x As Integer, ByVal y As Integer)
-        Throw New NotImplementedException() ' issue 5: vertical text (colour and direction open)
+        Using br As New SolidBrush(Color.Black), sf As New StringFormat(StringFormatFlags.DirectionVertical)
+            g.DrawString(s, tfont, br, x, y, sf)
+        End Using
     End Sub
 
+    ''' <summary>Black text running downwards, its top left at (x, y).</summary>
     Public Sub DrawTextVertEasier(ByRef g As Graphics, ByVal s As String, ByVal tfont As Font, ByVal x As Integer, ByVal y As Integer)
-        Throw New NotImplementedException() ' issue 5: vertical text (colour and direction open)
+        DrawTextVert(g, s, tfont, x, y)
     End Sub
 End Module

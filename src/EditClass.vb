@@ -32,7 +32,7 @@ Public Class EditClass
     Public quickInterceptCombat As Boolean
     Public useLeftRightClickMode As Boolean
     Public dontShowAImoves As Boolean
-    Public AutoSave As Boolean
+    Public AutoSave As Boolean = True
     Public Screenshoton As Boolean
 
     ' Typed text, taken by the window that has focus on the next tick

@@ -108,6 +108,7 @@ Public Class Form1
     End Sub
 
     Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)
-        If Not Char.IsControl(e.KeyChar) Then Game.EditObj.TextInputString &= e.KeyChar
+        ' A backspace goes along as Chr(8); the input box takes off a character for it.
+        If Not Char.IsControl(e.KeyChar) Or e.KeyChar = Chr(8) Then Game.EditObj.TextInputString &= e.KeyChar
     End Sub
 End Class

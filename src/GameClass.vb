@@ -252,6 +252,7 @@ Public Class GameClass
     Public Sub New()
         TGame = Me
         FontCol = MakeFontCollection()
+        LoadSprites()
         For n1 As Integer = 0 To 1
             For n2 As Integer = 0 To 1
                 For n3 As Integer = 0 To 1
@@ -277,6 +278,118 @@ Public Class GameClass
         CustomBitmapObj = New CustomBitmapClass(Me)
         DC2AIObj = New DC2AIClass(Me)
     End Sub
+
+    ''' <summary>
+    ''' Registers the program's own sprites. The files are looked for under graphics/systemgraphics;
+    ''' a missing one is a blank placeholder of the size given here (the normal size, sprite size 0).
+    ''' </summary>
+    Private Sub LoadSprites()
+        ACTIONFRAME = Sprite("actionframe", 266, 200)
+        BACKGROUND1BRADATRO = Sprite("background1bradatro", 1024, 768, Color.FromArgb(255, 40, 40, 40))
+        COMBATART1 = Sprite("combatart1", 286, 110)
+        COMBATART2 = Sprite("combatart2", 650, 95)
+        ' One row of 32 px cells, one per preview code.
+        COMBATICONS = Sprite("combaticons", 32 * 40, 32)
+        ' 38 px counter frames at x 0 and 38, then 8 px meter cells from x 76 (big: 76 px frames, 17 px cells from x 153).
+        DC4COUNTER = Sprite("dc4counter", 152, 80)
+        DC4_ARROW1 = Sprite("dc4_arrow1", 54, 39)
+        ' Icon cells of 34 x 36 down the left, at y 47, 93 and 139.
+        DC4_DEFMODE = Sprite("dc4_defmode", 36, 176)
+        DC4_FIREMODE = Sprite("dc4_firemode", 36, 176)
+        ' 42 px cells in a row at y 87.
+        DC4_GRIDBAR = Sprite("dc4_gridbar", 130, 130)
+        DC4_ICONHIGHLIGHT = Sprite("dc4_iconhighlight", 42, 64)
+        ' 42 x 32 cells by icon slot; the second row is the highlighted one.
+        DC4_ICONS = Sprite("dc4_icons", 42 * 12, 64)
+        DC4_SMALLBARHORIZ = Sprite("dc4_smallbarhoriz", 256, 32)
+        DC4_TOPRIGHT = Sprite("dc4_topright", 72, 60)
+        DC4_TOPTAB = Sprite("dc4_toptab", 200, 75)
+        ' Blank counters are white, so that the colour tints of the counter routines show.
+        DEFAULTCOUNTER = Sprite("defaultcounter", 38, 38, Color.White)
+        DEFAULTCOUNTERBIG = Sprite("defaultcounterbig", 76, 76, Color.White)
+        DEFAULTCOUNTERSMALL = Sprite("defaultcountersmall", 18, 18, Color.White)
+        ' Height-map sheets: 8 columns and 12 rows of 64 x 48 hex cells.
+        HEIGHTMAP_BEACH = Sprite("heightmap_beach", 512, 576)
+        HEIGHTMAP_LINE1 = Sprite("heightmap_line1", 512, 576)
+        HEIGHTMAP_LINE2 = Sprite("heightmap_line2", 512, 576)
+        HEIGHTMAP_LINE3 = Sprite("heightmap_line3", 512, 576)
+        HEIGHTMAP_SHADOW1 = Sprite("heightmap_shadow1", 512, 576)
+        HEIGHTMAP_SHADOW2 = Sprite("heightmap_shadow2", 512, 576)
+        HEIGHTMAP_SHADOW3 = Sprite("heightmap_shadow3", 512, 576)
+        HEIGHTMAP_TRANS_LINE = Sprite("heightmap_trans_line", 512, 576)
+        HEIGHTMAP_TRANS_SHADOW = Sprite("heightmap_trans_shadow", 512, 576)
+        ' Used big: one row of 36 x 36 tiles 0 to 14.
+        HEXICONS = Sprite("hexicons", 18 * 15, 18)
+        ICONAP1 = Sprite("iconap1", 32, 44)
+        ICONEN1 = Sprite("iconen1", 32, 44)
+        ICONEP = Sprite("iconep", 32, 44)
+        ICONEX1 = Sprite("iconex1", 32, 44)
+        ' One 32 x 44 frame per experience band.
+        ICONEX1_VARIED = Sprite("iconex1_varied", 32 * 10, 44)
+        ICONFLAG = Sprite("iconflag", 32, 44)
+        ICONHQPOW = Sprite("iconhqpow", 32, 44)
+        ICONIN1 = Sprite("iconin1", 32, 44)
+        ICONMO1 = Sprite("iconmo1", 32, 44)
+        ICONRD1 = Sprite("iconrd1", 32, 44)
+        ICONSTR = Sprite("iconstr", 32, 44)
+        ICONSU1 = Sprite("iconsu1", 32, 44)
+        ICONSUP2 = Sprite("iconsup2", 32, 44)
+        ICONSUPATT = Sprite("iconsupatt", 32, 44)
+        ICONSUPDEF = Sprite("iconsupdef", 32, 44)
+        ICONVIGOR = Sprite("iconvigor", 32, 44)
+        MARCBOTBAR = Sprite("marcbotbar", 1920, 150, Color.FromArgb(255, 40, 40, 40))
+        ' Action card frames by colour scheme: A large 190 x 266, B medium 105 x 147, C small 33 x 46.
+        ' Plain dark cards, since the card text is white.
+        MARCCARD1A = Sprite("marccard1a", 190, 266, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD2A = Sprite("marccard2a", 190, 266, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD3A = Sprite("marccard3a", 190, 266, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD4A = Sprite("marccard4a", 190, 266, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD5A = Sprite("marccard5a", 190, 266, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD6A = Sprite("marccard6a", 190, 266, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD1B = Sprite("marccard1b", 105, 147, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD2B = Sprite("marccard2b", 105, 147, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD3B = Sprite("marccard3b", 105, 147, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD4B = Sprite("marccard4b", 105, 147, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD5B = Sprite("marccard5b", 105, 147, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD6B = Sprite("marccard6b", 105, 147, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD1C = Sprite("marccard1c", 33, 46, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD2C = Sprite("marccard2c", 33, 46, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD3C = Sprite("marccard3c", 33, 46, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD4C = Sprite("marccard4c", 33, 46, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD5C = Sprite("marccard5c", 33, 46, Color.FromArgb(255, 55, 50, 45))
+        MARCCARD6C = Sprite("marccard6c", 33, 46, Color.FromArgb(255, 55, 50, 45))
+        MARCLARGETAB = Sprite("marclargetab", 170, 40)
+        ' 25 x 25 slot cells in a row.
+        MARCOPTSLOTS = Sprite("marcoptslots", 130, 25)
+        MARCSCOPE = Sprite("marcscope", 300, 75)
+        ' Tab pieces: left edge, middle from x 10, right edge at x 170; rows from y 20.
+        MARCTAB = Sprite("marctab", 186, 95)
+        MARCTABBUTTON = Sprite("marctabbutton", 78, 33)
+        MINICARD = Sprite("minicard", 8, 10)
+        MINICARDBIG = Sprite("minicardbig", 16, 20)
+        SUPPLIESSYMBOL = Sprite("suppliessymbol", 38, 38)
+        ' Used big: 32 x 24.
+        TRAFFIC1 = Sprite("traffic1", 16, 12)
+        TRAFFIC2 = Sprite("traffic2", 16, 12)
+        TRAFFIC3 = Sprite("traffic3", 16, 12)
+        TRAFFIC4 = Sprite("traffic4", 16, 12)
+        WARNINGTRIANGLE = Sprite("warningtriangle", 20, 18)
+        WHITEHEX = Sprite("whitehex", 64, 48)
+        ReDim NATO(99)
+        For i As Integer = 0 To 99
+            NATO(i) = Sprite("nato" & i.ToString, 38, 19)
+        Next
+        ' Classic card faces: plain light cards under black text.
+        CARD1 = BitmapStore.GetBitmap(Sprite("card1", 300, 450, Color.FromArgb(255, 225, 215, 190)), 0)
+        CARD2 = BitmapStore.GetBitmap(Sprite("card2", 300, 450, Color.FromArgb(255, 225, 215, 190)), 0)
+        CARD3 = BitmapStore.GetBitmap(Sprite("card3", 300, 450, Color.FromArgb(255, 225, 215, 190)), 0)
+        CARD4 = BitmapStore.GetBitmap(Sprite("card4", 300, 450, Color.FromArgb(255, 225, 215, 190)), 0)
+        CARD5 = BitmapStore.GetBitmap(Sprite("card5", 300, 450, Color.FromArgb(255, 225, 215, 190)), 0)
+    End Sub
+
+    Private Function Sprite(ByVal name As String, ByVal w As Integer, ByVal h As Integer, Optional ByVal fill As Color = Nothing) As Integer
+        Return BitmapStore.AddFile(AppPath & "graphics/systemgraphics/" & name & ".png", w, h, True, fill)
+    End Function
 
     ''' <summary>The fonts in the program's fonts folder when it holds at least two, else the installed fonts.</summary>
     Private Function MakeFontCollection() As Text.FontCollection

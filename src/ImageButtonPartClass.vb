@@ -1,6 +1,5 @@
 ''' <summary>
-''' A button showing a sprite (tspriteid), twidth by theight. Painting is issue 5's; until then the
-''' part is blank.
+''' A button showing a sprite (tspriteid) scaled to twidth by theight.
 ''' </summary>
 Public Class ImageButtonPartClass
     Inherits SubPartClass
@@ -21,4 +20,12 @@ Public Class ImageButtonPartClass
         Flag6 = tflag6
         MakeOwnBitmap(twidth, theight)
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(Nothing, 0, 0)
+        Dim bmp As Bitmap = BitmapStore.GetBitmap(SpriteID)
+        DrawMod.DrawScaled(g, bmp, 0, 0, Width, Height, True)
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

@@ -1,7 +1,6 @@
 ''' <summary>
 ''' A one-line text input. The window feeds typed text through Refresh and reads it with GetText;
 ''' Descript = "select" marks the input that has the focus. With Masked the text is shown hidden.
-''' Painting is issue 5's; until then the part is blank.
 ''' </summary>
 Public Class InputTextClass3
     Inherits SubPartClass
@@ -41,10 +40,42 @@ Public Class InputTextClass3
         Return OwnText
     End Function
 
-    ''' <summary>Adds typed text to the end of the input.</summary>
+    ''' <summary>Adds typed text to the end of the input; a backspace (Chr 8, as Form1 passes it on) takes off the last character.</summary>
     Public Overrides Sub Refresh(ByVal ttext As String)
         If IsNothing(ttext) Then Exit Sub
-        OwnText &= ttext
+        For Each ch As Char In ttext
+            If ch = Chr(8) Then
+                If OwnText.Length > 0 Then OwnText = OwnText.Substring(0, OwnText.Length - 1)
+            Else
+                OwnText &= ch
+            End If
+        Next
+    End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(Nothing, 0, 0)
+        Dim selected As Boolean = Descript = "select"
+        DrawMod.DrawBlock(g, 0, 0, Width, Height, 20, 20, 25, 230)
+        If selected Then
+            DrawMod.DrawRectangle(g, 0, 0, Width - 1, Height - 1, 230, 200, 110, 255, 2)
+        Else
+            DrawMod.DrawRectangle(g, 0, 0, Width - 1, Height - 1, 150, 150, 150, 255)
+        End If
+        Dim f As Font = UseFont(OwnFont)
+        Dim s As String = If(Masked, New String("*"c, OwnText.Length), OwnText)
+        If selected Then s &= "|"
+        Dim siz As SizeF = g.MeasureString(s, f)
+        ' A text longer than the box shows its end.
+        Dim x As Integer = CInt(Math.Min(6, Width - 6 - siz.Width))
+        g.SetClip(New Rectangle(2, 2, Width - 4, Height - 4))
+        DrawMod.DrawTextColoured(g, s, f, x, CInt((Height - siz.Height) / 2), Color.White)
+        g.Dispose()
+        Return OwnBitmap
+    End Function
+
+    ''' <summary>An input has no tip; Descript only marks the focus.</summary>
+    Public Overrides Sub HandleToolTip(ByVal x As Integer, ByVal y As Integer)
+        DrawMod.TGame.EditObj.TipButton = True
     End Sub
 
     ''' <summary>Removes line breaks and cuts the text to MaxLength characters.</summary>

@@ -69,15 +69,29 @@
         ReDim ActionCard(0)
     End Sub
 
+    ''' <summary>Builds TempCounter and TempCounterHigh: the blank counter in the regime's colour, and a lighter one.</summary>
     Public Sub DoTempCounter()
-        Throw New NotImplementedException() ' issue 5: counter drawing
+        TempCounter = TintedCounter(DrawMod.TGame.DEFAULTCOUNTER, 0)
+        TempCounterHigh = TintedCounter(DrawMod.TGame.DEFAULTCOUNTER, 40)
     End Sub
 
     Public Sub DoTempCounterBig()
-        Throw New NotImplementedException() ' issue 5: counter drawing
+        TempCounterBig = TintedCounter(DrawMod.TGame.DEFAULTCOUNTERBIG, 0)
+        TempCounterBigHigh = TintedCounter(DrawMod.TGame.DEFAULTCOUNTERBIG, 40)
     End Sub
 
     Public Sub DoTempCounterSmall()
-        Throw New NotImplementedException() ' issue 5: counter drawing
+        TempCountersmall = TintedCounter(DrawMod.TGame.DEFAULTCOUNTERSMALL, 0)
+        TempCountersmallHigh = TintedCounter(DrawMod.TGame.DEFAULTCOUNTERSMALL, 40)
     End Sub
+
+    Private Function TintedCounter(ByVal sprite As Integer, ByVal lighten As Integer) As Bitmap
+        Dim src As Bitmap = BitmapStore.GetBitmap(sprite, 0)
+        Dim bmp As New Bitmap(src.Width, src.Height, Imaging.PixelFormat.Format32bppPArgb)
+        bmp.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            DrawMod.Draw(g, src, 0, 0, Math.Min(255, Red + lighten) / 255.0F - 1, Math.Min(255, Green + lighten) / 255.0F - 1, Math.Min(255, Blue + lighten) / 255.0F - 1, 1)
+        End Using
+        Return bmp
+    End Function
 End Class

@@ -34,6 +34,10 @@
     Public Unique As Boolean
     Public UsePeopleGraphics As Integer
     Public MoveWAV As String = ""
+    ' Attack value against each target unit group, in direct and in ranged (artillery) fire, and defence value against each attacker unit group.
+    Public AttackPower() As Integer
+    Public AttackArt() As Integer
+    Public DefensePower() As Integer
     ' Combat factors per landscape type.
     Public CombatModAtt() As Single
     Public CombatModDef() As Single
@@ -68,6 +72,9 @@
     Public ExtraSymbolColBigFileName2() As String
 
     Public Sub New()
+        ReDim AttackPower(99)
+        ReDim AttackArt(99)
+        ReDim DefensePower(99)
         ReDim CombatModAtt(99)
         For i As Integer = 0 To CombatModAtt.GetUpperBound(0)
             CombatModAtt(i) = 1

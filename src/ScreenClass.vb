@@ -67,6 +67,10 @@ Public Class ScreenClass
     Public Overridable Sub OpenPopup(ByVal nr As Integer)
         Dim win As WindowClass = Nothing
         Select Case nr
+            Case 10, 42 ' the question; 42 is the play-by-e-mail public message, shown in the same window
+                win = New FlexMessageWindowClass(Game)
+            Case 22 ' the attack preparation
+                win = New CombatSelectWindowClass(Game)
             Case Else
                 Exit Sub
         End Select

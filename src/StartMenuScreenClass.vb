@@ -7,7 +7,28 @@ Public Class StartMenuScreenClass
 
     Public Sub New(ByRef tGame As GameClass, ByVal tformref As Form1)
         MyBase.New(tGame, -1, tformref)
-        Dim win As New StartMenuWindowClass(tGame)
-        AddWindow(win, (tGame.ScreenWidth - win.OwnBitmap.Width) \ 2, (tGame.ScreenHeight - win.OwnBitmap.Height) \ 2, 12)
+        AddMenu()
     End Sub
+
+    Private Sub AddMenu()
+        Dim win As New StartMenuWindowClass(Game)
+        AddWindow(win, (Game.ScreenWidth - win.OwnBitmap.Width) \ 2, (Game.ScreenHeight - win.OwnBitmap.Height) \ 2, 12)
+    End Sub
+
+    ''' <summary>View 92 is the play-by-e-mail window, centred in place of the menu.</summary>
+    Public Overrides Function MakeView(ByVal nr As Integer) As Boolean
+        Select Case nr
+            Case 92
+                If WindowPresent(GetType(PbemInitializeWindowClass)) Then Return True
+                RemoveWindow(12)
+                Dim win As New PbemInitializeWindowClass(Game)
+                AddWindow(win, (Game.ScreenWidth - win.OwnBitmap.Width) \ 2, (Game.ScreenHeight - win.OwnBitmap.Height) \ 2, 92)
+                Return True
+            Case 91
+                ' The play-by-e-mail screen is not in the first commit: the menu comes back in its place.
+                If WindowCounter = -1 Then AddMenu()
+                Return False
+        End Select
+        Return False
+    End Function
 End Class

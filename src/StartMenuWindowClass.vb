@@ -38,7 +38,7 @@ Public Class StartMenuWindowClass
         Dim retval As New WindowReturnClass
         Select Case entry
             Case NewGame
-                game.Data = New DataClass(25, 25, False)
+                game.Data = SampleGame.MakeSampleGame(game)
                 retval.AddCommand(3, 11)
             Case LoadGame
                 Dim dlg As New OpenFileDialog

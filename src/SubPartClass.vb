@@ -7,6 +7,8 @@
 Public Class SubPartClass
     Public OwnBitmap As Bitmap
     Public Descript As String = ""
+    ' Set by a part whose look a click changed (a list scrolled); the window then repaints it.
+    Public Changed As Boolean
 
     ''' <summary>Makes the part's own bitmap of the given size (at least 1x1).</summary>
     Protected Sub MakeOwnBitmap(ByVal twidth As Integer, ByVal theight As Integer)
@@ -16,6 +18,52 @@ Public Class SubPartClass
 
     Public Overridable Function Paint() As Bitmap
         Return OwnBitmap
+    End Function
+
+    Private BackCopy As Bitmap
+
+    ''' <summary>Starts a paint: clears OwnBitmap and lays on it the part of tback that lies under the
+    ''' part (its place in tback is tbackx,tbacky). The first paint keeps a copy of that part, so a
+    ''' repaint does not pick up the part's own earlier look from the window's bitmap.</summary>
+    Protected Function StartPaint(ByVal tback As Bitmap, ByVal tbackx As Integer, ByVal tbacky As Integer) As Graphics
+        If IsNothing(BackCopy) And Not IsNothing(tback) Then
+            BackCopy = New Bitmap(OwnBitmap.Width, OwnBitmap.Height, Imaging.PixelFormat.Format32bppPArgb)
+            BackCopy.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+            Dim gb As Graphics = Graphics.FromImage(BackCopy)
+            gb.DrawImage(tback, New Rectangle(-tbackx, -tbacky, tback.Width, tback.Height))
+            gb.Dispose()
+        End If
+        Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+        g.Clear(Color.Transparent)
+        If Not IsNothing(BackCopy) Then g.DrawImage(BackCopy, 0, 0)
+        g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
+        Return g
+    End Function
+
+    ''' <summary>The font to draw with: tfont, or the game's plain font when none was given.</summary>
+    Protected Shared Function UseFont(ByVal tfont As Font) As Font
+        If Not IsNothing(tfont) Then Return tfont
+        Return DrawMod.TGame.MarcFont4
+    End Function
+
+    ''' <summary>Breaks ttext into lines no wider than twidth; line breaks in the text are kept.</summary>
+    Public Shared Function WrapText(ByVal g As Graphics, ByVal ttext As String, ByVal tfont As Font, ByVal twidth As Integer) As String()
+        Dim lines As New List(Of String)
+        If IsNothing(ttext) Then ttext = ""
+        For Each para As String In ttext.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(vbLf)
+            Dim line As String = ""
+            For Each word As String In para.Split(" "c)
+                Dim test As String = If(line.Length = 0, word, line & " " & word)
+                If line.Length > 0 And g.MeasureString(test, tfont).Width > twidth Then
+                    lines.Add(line)
+                    line = word
+                Else
+                    line = test
+                End If
+            Next
+            lines.Add(line)
+        Next
+        Return lines.ToArray()
     End Function
 
     ''' <summary>Returns the id of what was hit inside the part, -1 for nothing.</summary>

@@ -1,7 +1,7 @@
 ''' <summary>
-''' A block of wrapped text, drawn over the part of tbackbitmap at tbackx,tbacky. HeightUsed is the
-''' height the wrapped text takes. Laying out and painting the text is issue 5's; until then the
-''' part is blank and HeightUsed 0.
+''' A block of wrapped text in TextColor, each line centred when Flag15 is set, drawn over the part
+''' of tbackbitmap at tbackx,tbacky. The text is laid out when the part is made, so HeightUsed (the
+''' height the wrapped lines take) can be read before Paint.
 ''' </summary>
 Public Class TextAreaClass
     Inherits SubPartClass
@@ -26,6 +26,7 @@ Public Class TextAreaClass
     Public Value16 As Integer
     Public Flag17 As Boolean
     Public HeightUsed As Integer
+    Private TextLines() As String
 
     Public Sub New(ByVal tgame As GameClass, ByVal twidth As Integer, ByVal tlines As Integer, ByVal tfont As Font, ByVal ttext5 As String, ByVal tflag6 As Boolean, ByVal ttext As String, ByVal tcolor As Color, ByVal tvalue9 As Integer, ByVal tlinestep As Integer, ByVal tbackbitmap As Bitmap, ByVal tbackx As Integer, ByVal tbacky As Integer, Optional ByVal tflag14 As Boolean = False, Optional ByVal tflag15 As Boolean = False, Optional ByVal tvalue16 As Integer = 0, Optional ByVal tflag17 As Boolean = False)
         game = tgame
@@ -46,5 +47,21 @@ Public Class TextAreaClass
         Value16 = tvalue16
         Flag17 = tflag17
         MakeOwnBitmap(twidth, (tlines + 1) * tlinestep)
+        Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+        TextLines = WrapText(g, OwnText, UseFont(OwnFont), twidth)
+        g.Dispose()
+        HeightUsed = TextLines.Length * tlinestep
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(BackBitmap, BackX, BackY)
+        Dim f As Font = UseFont(OwnFont)
+        For i As Integer = 0 To TextLines.Length - 1
+            Dim x As Integer = 0
+            If Flag15 Then x = CInt((Width - g.MeasureString(TextLines(i), f).Width) / 2)
+            DrawMod.DrawTextColoured(g, TextLines(i), f, x, i * LineStep, TextColor)
+        Next
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

@@ -1,7 +1,6 @@
 ''' <summary>
-''' A block of wrapped text of tlines lines of tlineheight pixels, drawn over the part of
+''' A block of wrapped white text of tlines lines of tlineheight pixels, drawn over the part of
 ''' tbackbitmap at tbackx,tbacky; the part is twidth wide and (tlines + 1) * tlineheight high.
-''' Painting is issue 5's; until then the part is blank.
 ''' </summary>
 Public Class TextAreaClass2
     Inherits SubPartClass
@@ -58,4 +57,15 @@ Public Class TextAreaClass2
         Flag23 = tflag23
         MakeOwnBitmap(twidth, (tlines + 1) * tlineheight)
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(BackBitmap, BackX, BackY)
+        Dim f As Font = UseFont(OwnFont)
+        Dim textLines() As String = WrapText(g, OwnText, f, Width)
+        For i As Integer = 0 To Math.Min(textLines.Length - 1, Lines)
+            DrawMod.DrawTextColoured(g, textLines(i), f, 0, i * LineHeight, Color.White)
+        Next
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

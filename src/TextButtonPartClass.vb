@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A text button. The window tests clicks on it by its sub-part id. FlexMessageWindowClass passes
-''' 11 arguments, PbemInitializeWindowClass 13, the other windows 21.
-''' Painting the button into OwnBitmap is issue 5's; until then it is blank.
+''' 11 arguments, PbemInitializeWindowClass 13, the other windows 21. An inactive button is greyed;
+''' ExitStyle marks the button that ends the dialog (ATTACK, EXIT) in red.
 ''' </summary>
 Public Class TextButtonPartClass
     Inherits SubPartClass
@@ -52,4 +52,30 @@ Public Class TextButtonPartClass
         Text21 = ttext21
         MakeOwnBitmap(twidth, theight)
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(BackBitmap, BackX, BackY)
+        If Inactive Then
+            DrawMod.DrawBlockGradient(g, 0, 0, Width, Height, Color.FromArgb(255, 70, 70, 70), Color.FromArgb(255, 45, 45, 45))
+        ElseIf ExitStyle Then
+            DrawMod.DrawBlockGradient(g, 0, 0, Width, Height, Color.FromArgb(255, 150, 60, 45), Color.FromArgb(255, 90, 30, 20))
+        Else
+            DrawMod.DrawBlockGradient(g, 0, 0, Width, Height, Color.FromArgb(255, 95, 100, 115), Color.FromArgb(255, 45, 50, 65))
+        End If
+        DrawMod.DrawRectangle(g, 0, 0, Width - 1, Height - 1, 210, 210, 200, 255)
+        Dim c As Color = If(Inactive, Color.FromArgb(255, 140, 140, 140), Color.White)
+        Dim f As Font = UseFont(OwnFont)
+        Dim siz As SizeF = g.MeasureString(ButtonText, f)
+        If Line2Text.Length > 0 Then
+            Dim f2 As Font = UseFont(Line2Font)
+            Dim siz2 As SizeF = g.MeasureString(Line2Text, f2)
+            Dim ty As Integer = CInt((Height - siz.Height - siz2.Height) / 2)
+            DrawMod.DrawTextColouredMarc(g, ButtonText, f, CInt((Width - siz.Width) / 2), ty, c)
+            DrawMod.DrawTextColouredMarc(g, Line2Text, f2, CInt((Width - siz2.Width) / 2), ty + CInt(siz.Height), c)
+        Else
+            DrawMod.DrawTextColouredMarc(g, ButtonText, f, CInt((Width - siz.Width) / 2), CInt((Height - siz.Height) / 2), c)
+        End If
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

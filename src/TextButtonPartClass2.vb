@@ -1,6 +1,6 @@
 ''' <summary>
-''' A tab (style 1, vertical) or a button (style 2) of the bottom bar.
-''' Painting it into OwnBitmap is issue 5's; until then it is blank.
+''' A tab (style 1, its text upright along the tab) or a button (style 2) of the bottom bar.
+''' Inactive greys it; Active marks the chosen one.
 ''' </summary>
 Public Class TextButtonPartClass2
     Inherits SubPartClass
@@ -32,4 +32,30 @@ Public Class TextButtonPartClass2
         OwnFont = tfont
         MakeOwnBitmap(twidth, theight)
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(BackBitmap, BackX, BackY)
+        If Active Then
+            DrawMod.DrawBlockGradient(g, 0, 0, Width, Height, Color.FromArgb(255, 150, 130, 70), Color.FromArgb(255, 95, 80, 40))
+        ElseIf Inactive Then
+            DrawMod.DrawBlockGradient(g, 0, 0, Width, Height, Color.FromArgb(255, 60, 60, 60), Color.FromArgb(255, 40, 40, 40))
+        Else
+            DrawMod.DrawBlockGradient(g, 0, 0, Width, Height, Color.FromArgb(255, 95, 100, 115), Color.FromArgb(255, 45, 50, 65))
+        End If
+        DrawMod.DrawRectangle(g, 0, 0, Width - 1, Height - 1, 210, 210, 200, 255)
+        Dim c As Color = If(Inactive And Not Active, Color.FromArgb(255, 150, 150, 150), Color.White)
+        Dim f As Font = UseFont(OwnFont)
+        Dim siz As SizeF = g.MeasureString(ButtonText, f)
+        If Style = 1 Then
+            ' Read from bottom to top, centred on the tab.
+            g.TranslateTransform(CSng((Width - siz.Height) / 2), CSng((Height + siz.Width) / 2))
+            g.RotateTransform(-90)
+            DrawMod.DrawTextColouredMarc(g, ButtonText, f, 0, 0, c)
+            g.ResetTransform()
+        Else
+            DrawMod.DrawTextColouredMarc(g, ButtonText, f, CInt((Width - siz.Width) / 2), CInt((Height - siz.Height) / 2), c)
+        End If
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

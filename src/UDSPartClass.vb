@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A panel built from the scripted interface text (EditObj.UDSbottomText), twidth by theight,
-''' drawn over the part of tbackbitmap at tbackx,tbacky. Click returns the event id of the element
-''' hit. Rendering and the hit test are issue 5's; until then the part is blank.
+''' drawn over the part of tbackbitmap at tbackx,tbacky, in the element markup that DynamicArea
+''' reads. Click returns the id of the element hit (the event the window then runs), -1 for none.
 ''' </summary>
 Public Class UDSPartClass
     Inherits SubPartClass
@@ -38,7 +38,14 @@ Public Class UDSPartClass
         MakeOwnBitmap(twidth, theight)
     End Sub
 
+    Public Overrides Function Paint() As Bitmap
+        Dim g As Graphics = StartPaint(BackBitmap, BackX, BackY)
+        DynamicArea.DrawMarkup(g, UDSText, Width, Height)
+        g.Dispose()
+        Return OwnBitmap
+    End Function
+
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        Throw New NotImplementedException() ' issue 5: UDS panel hit test
+        Return DynamicArea.ElementIdAt(UDSText, x, y)
     End Function
 End Class

@@ -11,8 +11,13 @@ Public Class WindowClass
     Public Style As Integer
     Public Background As Integer
     Public mapframe As Boolean
+    ' Set by the bars; GDI+ is the one drawing path, so it changes nothing here.
     Public NewGfx As Boolean
+    ' Set by the bars; the screen copies every window whole, so it changes nothing here.
     Public BlockBlit As Boolean
+    ' The window beneath this one and the part of it this window covers. The screen draws the
+    ' windows in order with their transparency, so the lower window shows through the parts a
+    ' window leaves clear, and a click the window does not take goes on down to it.
     Public LowerWindow As WindowClass
     Public LowerRect As Rectangle
     Public MouseInThisWindow As Boolean
@@ -43,7 +48,7 @@ Public Class WindowClass
         NewBackGroundAndClearAll(twidth, theight, tbackground)
     End Sub
 
-    ''' <summary>A new OwnBitmap with the background (a sprite id, -1 for none); all sub-parts are removed.</summary>
+    ''' <summary>A new OwnBitmap with the background (a sprite id, -1 for a clear one); all sub-parts are removed.</summary>
     Public Sub NewBackGroundAndClearAll(ByVal twidth As Integer, ByVal theight As Integer, Optional ByVal tbackground As Integer = -1)
         Background = tbackground
         If Not IsNothing(OwnBitmap) Then OwnBitmap.Dispose()
@@ -53,7 +58,7 @@ Public Class WindowClass
         If tbackground > -1 Then
             g.DrawImage(BitmapStore.GetBitmap(tbackground), New Rectangle(0, 0, twidth, theight))
         Else
-            g.Clear(Color.FromArgb(255, 40, 40, 40))
+            g.Clear(Color.Transparent)
         End If
         g.Dispose()
         SubPartCounter = -1
@@ -133,11 +138,12 @@ Public Class WindowClass
         g.Dispose()
     End Sub
 
-    ''' <summary>Repaints the parts that asked for it and returns the window's bitmap.</summary>
+    ''' <summary>Repaints the parts that asked for it (SubPartFlag, or the part's own Changed) and returns the window's bitmap.</summary>
     Public Overridable Function Paint() As Bitmap
         For i As Integer = 0 To SubPartCounter
-            If SubPartFlag(i) Then
+            If SubPartFlag(i) Or SubPartList(i).Changed Then
                 SubPartFlag(i) = False
+                SubPartList(i).Changed = False
                 PaintCurrentBitmap(SubPartID(i))
             End If
         Next
@@ -170,25 +176,29 @@ Public Class WindowClass
     Public Overridable Sub PopUpRefresh()
     End Sub
 
-    ''' <summary>Fills EditObj.TipTitle and TipText from the mouse region or part under x,y.</summary>
+    ''' <summary>Fills EditObj.TipTitle, TipText and TipButton from what lies under x,y: the parts
+    ''' first (a part's own tip, else its Descript), then the first mouse region. TipButton marks a
+    ''' tip of something that can be clicked.</summary>
     Public Overridable Sub HandleToolTip(ByVal x As Integer, ByVal y As Integer)
-        For i As Integer = MouseCounter To 0 Step -1
-            If x > MouseRect(i).X And x < MouseRect(i).X + MouseRect(i).Width And y > MouseRect(i).Y And y < MouseRect(i).Y + MouseRect(i).Height Then
-                If MouseTitle(i).Length > 0 Or MouseText(i).Length > 0 Then
-                    game.EditObj.TipButton = False
-                    game.EditObj.TipTitle = MouseTitle(i)
-                    game.EditObj.TipText = MouseText(i)
+        For i As Integer = 0 To SubPartCounter
+            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
+                game.EditObj.TipButton = False
+                SubPartList(i).DescriptInfo(x - SubPartX(i), y - SubPartY(i))
+                SubPartList(i).HandleToolTip(x - SubPartX(i), y - SubPartY(i))
+                If game.EditObj.TipButton Then Exit Sub
+                If SubPartList(i).Descript.Length > 0 Then
+                    game.EditObj.TipButton = True
+                    game.EditObj.TipTitle = ""
+                    game.EditObj.TipText = SubPartList(i).Descript
                     Exit Sub
                 End If
             End If
         Next
-        For i As Integer = SubPartCounter To 0 Step -1
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                SubPartList(i).HandleToolTip(x - SubPartX(i), y - SubPartY(i))
-                If game.EditObj.TipText.Length = 0 And SubPartList(i).Descript.Length > 0 Then
-                    game.EditObj.TipButton = True
-                    game.EditObj.TipText = SubPartList(i).Descript
-                End If
+        For i As Integer = 0 To MouseCounter
+            If x > MouseRect(i).X And x < MouseRect(i).X + MouseRect(i).Width And y > MouseRect(i).Y And y < MouseRect(i).Y + MouseRect(i).Height Then
+                game.EditObj.TipButton = MouseData(i) > 0
+                game.EditObj.TipTitle = MouseTitle(i)
+                game.EditObj.TipText = MouseText(i)
                 Exit Sub
             End If
         Next
