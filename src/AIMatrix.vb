@@ -584,7 +584,7 @@
     ''' </summary>
     Public Function AverageAndDivideValuesForSameRegime(ByVal range As Integer, ByVal owner As AIMatrix, ByVal focusOnly As Boolean, ByVal side As Integer, ByVal divisor As Integer, ByVal minVP As Integer, ByVal passes As Integer, ByVal withEmpty As Boolean, ByVal focusX As Integer, ByVal focusY As Integer, ByVal tunused As Boolean) As AIMatrix
         Dim focus(Width, Height) As Boolean
-        If focusOnly And focusX > -1 And focusY > -1 Then
+        If focusOnly And focusX > -1 And focusY > -1 And focusX <= Width And focusY <= Height Then
             Dim near As New AIMatrix(ai, Width, Height, Top, Left)
             near.Value(focusX, focusY) = 1
             near.ExpandAndAddValueForAnyRegime(range, False, 9999, False)

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Carries out orders: movement, transfers, bridges, march mode and action cards.
 ''' </summary>
-Public Class ProcessingClass
+Partial Public Class ProcessingClass
     Private game As GameClass
 
     Public Sub New(ByVal tGame As GameClass)
@@ -39,16 +39,9 @@ Public Class ProcessingClass
         PlayCardPreEvent(game.Data.Turn, slot)
     End Sub
 
-    Public Sub PlayCardPreEvent(ByVal regime As Integer, ByVal slot As Integer)
-        Throw New NotImplementedException() ' issue 10: PlayCardPreEvent
-    End Sub
-
     ''' <summary>Plays the card in slot of the current regime's hand.</summary>
     Public Sub PlayCard(ByVal slot As Integer)
         PlayCard(game.Data.Turn, slot, False)
     End Sub
 
-    Public Sub PlayCard(ByVal regime As Integer, ByVal slot As Integer, ByVal flag As Boolean)
-        Throw New NotImplementedException() ' issue 10: PlayCard
-    End Sub
 End Class

@@ -12,8 +12,11 @@
         ReDim MovePenalty(99)
     End Sub
 
-    ''' <summary>Drawn height of this river on a side of hex x, y.</summary>
+    ''' <summary>Drawn height of this river on side 0..5 of hex x, y (map 0): the lower of its two banks.</summary>
     Public Function GetRiverHeight(ByVal game As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal side As Integer) As Integer
-        Throw New NotImplementedException() ' issue 5: hex height drawing
+        Dim h As Integer = game.Data.MapObj(0).HexObj(x, y).HeightLevel
+        Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(x, y, 0, side + 1)
+        If c.onmap Then h = Math.Min(h, game.Data.MapObj(0).HexObj(c.x, c.y).HeightLevel)
+        Return h
     End Function
 End Class

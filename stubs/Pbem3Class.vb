@@ -52,10 +52,10 @@ Public Class Pbem3Class
 
     Public Sub New(ByVal tgame As GameClass)
         game = tgame
+        ' One line, no subject: the message popup has room for three lines above its button.
         Dim msg As New Pbem3ServerMessageClass
         msg.MessageID = 1
-        msg.Subject = "No play-by-e-mail server"
-        msg.MessageText = "This copy has no play-by-e-mail server. The stand-in on " & ServerAddress & " answers in its place and accepts no serial number, so logins and registrations are refused."
+        msg.MessageText = "This copy has no play-by-e-mail server; its stand-in refuses every serial."
         ServerPublicMessages.Add(msg)
     End Sub
 

@@ -19,19 +19,35 @@ Public Class ScreenTests
     End Class
 
     <Fact>
-    Public Sub PopupCloseCommandClosesPopupAndCallsDelegate()
+    Public Sub QuestionPopupOpensOnCommandAndItsAnswerClosesItCallingTheDelegate()
         Dim game As New GameClass()
         Dim screen As New ScreenClass(game, -1, Nothing)
+        screen.AddWindow(New CommandWindow(game, 5, 14), 0, 0, 1)
+        game.EditObj.QuestionText = "Apply this order to the units below?"
+        game.EditObj.AnswerCount = 2
+        game.EditObj.AnswerText(1) = "Yes"
+        game.EditObj.AnswerText(2) = "No"
+        game.EditObj.PopupValue = 10
         Dim called As Integer = 0
-        screen.PopupWindow = New CommandWindow(game, 6, 0)
         game.EditObj.MyDelegate = Sub() called += 1
 
-        Dim ret As ScreenReturnClass = screen.HandleMouseClick(screen.PopupX + 10, screen.PopupY + 10, 1)
-
+        screen.HandleMouseClick(10, 10, 1)
+        Assert.IsType(Of FlexMessageWindowClass)(screen.PopupWindow)
+        ' A click beside the answer buttons leaves the question open.
+        screen.HandleMouseClick(screen.PopupX + 20, screen.PopupY + 118, 1)
+        Assert.NotNull(screen.PopupWindow)
+        ' The second button (325 to 425, 100 to 136 in the popup) answers 2.
+        screen.HandleMouseClick(screen.PopupX + 375, screen.PopupY + 118, 1)
         Assert.Null(screen.PopupWindow)
+        Assert.Equal(2, game.EditObj.AnswerChosen)
         Assert.Equal(1, called)
         Assert.Null(game.EditObj.MyDelegate)
-        Assert.Equal(-1, ret.NewScreen)
+
+        ' Space answers 1.
+        screen.HandleMouseClick(10, 10, 1)
+        screen.HandleKeyPress(32)
+        Assert.Null(screen.PopupWindow)
+        Assert.Equal(1, game.EditObj.AnswerChosen)
     End Sub
 
     <Fact>
