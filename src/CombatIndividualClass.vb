@@ -22,4 +22,6 @@ Public Class CombatIndividualClass
     Public IXp As Integer
     Public IMor As Integer
     Public IEntrench As Integer
+    ' Last round it stood at the front (within its side's stack limit), 0 = never
+    Public IFront As Integer
 End Class

@@ -17,4 +17,9 @@ Public Class CombatUnitClass
     Public UpartialAttack As Boolean
     Public UDefIntercept As Boolean
     Public USupportInterceptFire As Boolean
+    ' River type on the target's side that the attacking unit crosses, -1 none
+    Public URiver As Integer = -1
+    ' Hex a defender falls back to; -1 when it has none
+    Public URetreatX As Integer = -1
+    Public URetreatY As Integer = -1
 End Class

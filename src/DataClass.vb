@@ -299,4 +299,38 @@ Imports System.Runtime.Serialization.Formatters.Binary
             End If
         Next
     End Sub
+
+    ''' <summary>Removes unit nr from UnitObj and from its hex; unit numbers above nr, in the hexes and in the units, move down by one.</summary>
+    Public Sub RemoveUnit(ByVal nr As Integer)
+        Dim u As UnitClass = UnitObj(nr)
+        If u.X > -1 Then MapObj(u.Map).HexObj(u.X, u.Y).RemoveUnitList(nr)
+        For i As Integer = nr To UnitCounter - 1
+            UnitObj(i) = UnitObj(i + 1)
+        Next
+        UnitCounter -= 1
+        ReDim Preserve UnitObj(Math.Max(0, UnitCounter))
+        For m As Integer = 0 To MapCounter
+            For x As Integer = 0 To MapObj(m).MapWidth
+                For y As Integer = 0 To MapObj(m).MapHeight
+                    Dim h As HexClass = MapObj(m).HexObj(x, y)
+                    For i As Integer = 0 To h.UnitCounter
+                        If h.UnitList(i) > nr Then h.UnitList(i) -= 1
+                    Next
+                Next
+            Next
+        Next
+        For i As Integer = 0 To UnitCounter
+            With UnitObj(i)
+                .HQ = If(.HQ = nr, -1, If(.HQ > nr, .HQ - 1, .HQ))
+                .OnBoard = If(.OnBoard = nr, -1, If(.OnBoard > nr, .OnBoard - 1, .OnBoard))
+                .attachedTo = If(.attachedTo = nr, -1, If(.attachedTo > nr, .attachedTo - 1, .attachedTo))
+                For j As Integer = 0 To .PassengerCounter
+                    If .PassengerList(j) > nr Then .PassengerList(j) -= 1
+                Next
+                For j As Integer = 0 To .TransportCounter
+                    If .TransportList(j) > nr Then .TransportList(j) -= 1
+                Next
+            End With
+        Next
+    End Sub
 End Class

@@ -153,6 +153,15 @@ Public Class ResourceWindowClass2
         DoRefresh()
     End Sub
 
+    ''' <summary>A confirmed end of turn (EndingTurn, or End Turn at the delegation question) goes on to DoEndTurnStuff.</summary>
+    Public Overrides Function handleTimer() As WindowReturnClass
+        If EndingTurn Or launchEndTurn Then
+            EndingTurn = False
+            Return DoEndTurnStuff()
+        End If
+        Return New WindowReturnClass
+    End Function
+
     ''' <summary>
     ''' Height 75 is both the base window height and h; the width follows the screen.
     ''' </summary>

@@ -8,32 +8,52 @@ Public Class EventRelatedClass
         game = tGame
     End Sub
 
-    ''' <summary>Id of string list number id of the named library.</summary>
+    ''' <summary>Id of string list number id of the named library. The data keeps string lists
+    ''' without a library, so a list's number is its own ID: id when such a list exists, else -1.</summary>
     Public Function CheckStringlistID(ByVal libName As String, ByVal id As Integer, ByVal flag1 As Integer, ByVal flag2 As Integer) As Integer
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
+        For i As Integer = 0 To game.Data.StringListCounter
+            If game.Data.StringListObj(i).ID = id Then Return id
+        Next
+        Return -1
     End Function
 
-    ''' <summary>Value of a regime's library variable.</summary>
+    ''' <summary>Value of a regime's library variable, "" when the library has no such variable.
+    ''' The data keeps one value per library variable, the same for every regime.</summary>
     Public Function CheckLibVarRegime(ByVal regime As Integer, ByVal libName As String, ByVal varName As String, ByVal flag As Integer) As String
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
+        Dim i As Integer = game.Data.FindLibVar(varName, libName)
+        If i = -1 Then Return ""
+        Return game.Data.LibVarObj(i).value.ToString
     End Function
 
-    ''' <summary>Kills counted for the regime (victory score).</summary>
+    ''' <summary>Kills counted for the regime (victory score): the enemy power points it killed on
+    ''' every hex (HexObj.PowerPointsKilled).</summary>
     Public Function CheckRegimeKills(ByVal regime As Integer, ByVal flag1 As Integer, ByVal flag2 As Integer, ByVal flag3 As Integer) As Integer
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
+        Dim kills As Integer = 0
+        If regime < 0 Then Return 0
+        For m As Integer = 0 To game.Data.MapCounter
+            For x As Integer = 0 To game.Data.MapObj(m).MapWidth
+                For y As Integer = 0 To game.Data.MapObj(m).MapHeight
+                    If regime <= game.Data.MapObj(m).HexObj(x, y).PowerPointsKilled.GetUpperBound(0) Then kills += game.Data.MapObj(m).HexObj(x, y).PowerPointsKilled(regime)
+                Next
+            Next
+        Next
+        Return kills
     End Function
 
+    ''' <summary>Value of a key that the last UDS event set; only event scripts set keys, and the
+    ''' data holds none, so this is defaultValue.</summary>
     Public Function CheckUDSKey(ByVal key As String, ByVal defaultValue As String, ByVal flag1 As Integer, ByVal flag2 As Integer) As String
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
+        Return defaultValue
     End Function
 
-    ''' <summary>Runs the events of the given moment (5 = end of turn).</summary>
+    ''' <summary>Runs the scenario events of the given moment (5 = end of turn). The data holds no
+    ''' event scripts (the first commit has none), so there is none to run.</summary>
     Public Sub DoCheckEvents(ByVal moment As Integer)
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
     End Sub
 
+    ''' <summary>Runs scenario event eventId. The data holds no event scripts (the first commit has
+    ''' none), so no event has this id and nothing runs.</summary>
     Public Sub DoCheckSpecificEvent(ByVal eventId As Integer, ByVal v1 As Integer, ByVal v2 As Integer, ByVal unr As Integer, ByVal v4 As Integer, ByVal v5 As Integer, ByVal v6 As Integer, ByVal v7 As Integer, ByVal v8 As Integer, Optional ByVal flag As Boolean = False)
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
     End Sub
 
     ''' <summary>Effective cold level for the unit.</summary>

@@ -31,12 +31,20 @@ Public Class Form1
         Timer1.Start()
     End Sub
 
-    ''' <summary>Switches to screen nr: 11 the play screen (4 after a game was loaded), 12 the start menu, 22 the intro.</summary>
+    ''' <summary>Switches to screen nr: 11 the play screen (4 after a game was loaded), 12 the start menu, 13 the turn handed to the next regime, 22 the intro.</summary>
     Public Sub SetScreen(ByVal nr As Integer)
         Game.EditObj.TipTitle = ""
         Game.EditObj.TipText = ""
         Select Case nr
             Case 11, 4
+                Screeny = New PlayScreenClass(Game, Me)
+            Case 13
+                ' A regime played by the computer then plays its turn on the timer, a step a tick.
+                Call New TurnClass(Game).NextRegime()
+                If Game.Data.RegimeObj(Game.Data.Turn).AI Then
+                    Game.DC2AIObj.StartTurn()
+                    Game.AIRunning = True
+                End If
                 Screeny = New PlayScreenClass(Game, Me)
             Case 12
                 Screeny = New StartMenuScreenClass(Game, Me)
@@ -85,6 +93,21 @@ Public Class Form1
     End Function
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
+        If Game.AIRunning Then
+            ' One step of the computer's turn, then the map and the top bar show it; at its end
+            ' the turn goes on to the next regime.
+            If Game.DC2AIObj.DoStep() Then
+                Dim tret As New WindowReturnClass
+                tret.AddCommand(4, 67)
+                tret.AddCommand(4, 12)
+                Screeny.DoCommands(tret)
+                Invalidate()
+            Else
+                Game.AIRunning = False
+                SetScreen(13)
+            End If
+            Exit Sub
+        End If
         If Not IsNothing(Screeny) Then Follow(Screeny.HandleTimer())
     End Sub
 

@@ -24,6 +24,12 @@ Public Class MapPartClass
         Flag1 = tflag1
         ZoomLevel = tzoomlevel
         Flag2 = tflag2
+        ' The map window reads TempValue on every hover (CheckMovePath); a game just started or
+        ' loaded has none of its size yet.
+        Dim tv() As MapMatrix2 = game.EditObj.TempValue
+        If IsNothing(tv) OrElse tv.GetUpperBound(0) <> game.Data.MapCounter OrElse IsNothing(tv(0)) OrElse tv(0).Width <> game.Data.MapObj(0).MapWidth OrElse tv(0).Height <> game.Data.MapObj(0).MapHeight Then
+            game.HandyFunctionsObj.RedimTempValue(9999)
+        End If
         MakeOwnBitmap(twidth, theight)
     End Sub
 

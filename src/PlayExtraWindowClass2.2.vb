@@ -71,15 +71,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawSimple(g, bmp, x, y)
             x += 256
         End While
-        If game.EditObj.HideUnit <> 0 Then
-            If game.EditObj.UnitSelected > -1 Then
-                DrawUnitInfo1280(g, game.EditObj.UnitSelected)
-            End If
-
-            If game.EditObj.UnitSelected > -1 Then
-                TroopTab1280(g)
-            End If
-        End If
+        DrawViewPanel1280(g)
         g.Dispose()
     End Sub
 

@@ -79,14 +79,14 @@ Partial Public Class PlayExtraWindowClass2
     Dim calledFromPopup As Boolean = False
 
     ''' <summary>
-    ''' Builds a strip as wide as the screen and 150 pixels high, drawn on the MARCBOTBAR
-    ''' background, then draws its contents at once.
+    ''' Builds a strip as wide as the screen and 225 pixels high (its panels and tab strips reach
+    ''' down to y 224), drawn on the MARCBOTBAR background, then draws its contents at once.
     ''' </summary>
     Public Sub New(ByRef tGame As GameClass, Optional ByVal screenbitmap As Bitmap = Nothing, Optional ByVal sx As Integer = -1, Optional ByVal sy As Integer = -1, Optional tCalledFromPopup As Boolean = False)
-        MyBase.New(tGame, tGame.ScreenWidth, 150, -1, tGame.MARCBOTBAR, False, 0, True, "", True, Nothing, -1, -1, False)
+        MyBase.New(tGame, tGame.ScreenWidth, 225, -1, tGame.MARCBOTBAR, False, 0, True, "", True, Nothing, -1, -1, False)
 
         w = tGame.ScreenWidth
-        h = 150
+        h = 225
 
         BlockBlit = True
         calledFromPopup = tCalledFromPopup

@@ -9,7 +9,7 @@ Public Class PlayScreenClass
     Inherits ScreenClass
 
     Public Const TopHeight As Integer = 75
-    Public Const BottomHeight As Integer = 150
+    Public Const BottomHeight As Integer = 225
     Public Const SideWidth As Integer = 320
 
     Public MapWindow As MapWindowClass2
@@ -25,6 +25,10 @@ Public Class PlayScreenClass
         AddWindow(New RightSideBar(tGame, sideRect.Height, MapWindow, sideRect), sideRect.X, sideRect.Y, 68)
         Dim topRect As New Rectangle(0, 0, sw, TopHeight)
         AddWindow(New ResourceWindowClass2(tGame, MapWindow, topRect), 0, 0, 12)
+        ' In round 0 the map is the editor: its pencil bar stands left of the sidebar.
+        If tGame.Data.Round = 0 Then
+            AddWindow(New EditorPencilWindowClass(tGame), sw - SideWidth - EditorPencilWindowClass.BarWidth, TopHeight, 98)
+        End If
     End Sub
 
     ''' <summary>Opens view nr in slot 9 over the map, between the bars and left of the sidebar.
@@ -37,6 +41,11 @@ Public Class PlayScreenClass
                 AddWindow(New TabCardsWindowClass2(Game, MapWindow, r, r), r.X, r.Y, 9)
                 Return True
         End Select
+        ' The other views stay closed, and the top bar (slot 12) shows their tab closed again.
+        Game.EditObj.SetViewMode2 = 0
+        For i As Integer = 0 To WindowCounter
+            If WindowSlot(i) = 12 Then WindowList(i).DoRefresh()
+        Next
         Return False
     End Function
 End Class

@@ -37,6 +37,12 @@ Partial Public Class RightSideBar
             DrawMod.DrawTextColouredMarc(g, "No hex selected", game.MarcFont3, 10, y, Color.White)
             y += 40
         End If
+        ' The map's hover text (move cost and the like): this panel is slot 68, which the map
+        ' window refreshes when the text changes.
+        If Len(game.EditObj.CurrentDescript) > 0 Then
+            DrawMod.DrawTextColouredConsoleMultiline(g, game.EditObj.CurrentDescript, game.MarcFont4, 10, y, game.MarcCol4, 300, 36)
+            y += 38
+        End If
         g.Dispose()
 
         If game.EditObj.rightSideBarMode = 4 AndAlso d.RuleVar(709) > 0 AndAlso d.Turn > -1 AndAlso Not IsNothing(d.RegimeObj(d.Turn).sandAI) Then

@@ -69,6 +69,8 @@ Public Class ScreenClass
         Select Case nr
             Case 10, 42 ' the question; 42 is the play-by-e-mail public message, shown in the same window
                 win = New FlexMessageWindowClass(Game)
+            Case 7 ' the battle window over the running game.TempCombat
+                win = New CombatResultWindowClass2(Game, 768)
             Case 22 ' the attack preparation
                 win = New CombatSelectWindowClass(Game)
             Case Else
@@ -192,14 +194,18 @@ Public Class ScreenClass
         Return New ScreenReturnClass
     End Function
 
-    ''' <summary>Every window gets the tick; the popup last.</summary>
+    ''' <summary>Every window gets the tick, or only the popup while one is open.</summary>
     Public Overridable Function HandleTimer() As ScreenReturnClass
         Dim sret As New ScreenReturnClass
         Dim wins As New List(Of WindowClass)
-        For i As Integer = 0 To WindowCounter
-            wins.Add(WindowList(i))
-        Next
-        If Not IsNothing(PopupWindow) Then wins.Add(PopupWindow)
+        ' While a popup is open only it gets the tick: the windows below wait for its answer.
+        If Not IsNothing(PopupWindow) Then
+            wins.Add(PopupWindow)
+        Else
+            For i As Integer = 0 To WindowCounter
+                wins.Add(WindowList(i))
+            Next
+        End If
         For Each win As WindowClass In wins
             Dim r As ScreenReturnClass = DoCommands(win.handleTimer())
             If r.NewScreen > -1 Then sret.NewScreen = r.NewScreen

@@ -8,13 +8,16 @@ Public Class StartMenuWindowClass
     Public Const LoadGame As Integer = 2
     Public Const Pbem As Integer = 3
     Public Const Quit As Integer = 4
-    Private ReadOnly EntryText() As String = {"", "New game", "Load game", "Play by e-mail", "Quit"}
+    Public Const Editor As Integer = 5
+    Private ReadOnly EntryText() As String = {"", "New game", "Load game", "Play by e-mail", "Quit", "Editor"}
 
     Public Sub New(ByRef tGame As GameClass)
-        MyBase.New(tGame, 400, 330, 8, -1)
+        ' The editor entry stands above the others, and the window grows as much below them, so
+        ' that the other entries keep their places on the screen.
+        MyBase.New(tGame, 400, 480, 8, -1)
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
-        For i As Integer = 1 To 4
-            Dim r As New Rectangle(50, 30 + (i - 1) * 75, 300, 50)
+        For i As Integer = 1 To 5
+            Dim r As New Rectangle(50, 30 + (i Mod 5) * 75, 300, 50)
             DrawBlock(g, r.X, r.Y, r.Width, r.Height, 90, 80, 60, 255)
             Dim siz As SizeF = g.MeasureString(EntryText(i), game.MarcFont3)
             g.DrawString(EntryText(i), game.MarcFont3, Brushes.White, r.X + (r.Width - siz.Width) / 2, r.Y + (r.Height - siz.Height) / 2)
@@ -52,6 +55,11 @@ Public Class StartMenuWindowClass
                 retval.AddCommand(2, 92)
             Case Quit
                 game.FormRef.Close()
+            Case Editor
+                ' Round 0 makes the play screen the scenario editor.
+                game.Data = SampleGame.MakeSampleGame(game)
+                game.Data.Round = 0
+                retval.AddCommand(3, 11)
         End Select
         retval.SetFlag(True)
         Return retval
