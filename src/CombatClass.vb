@@ -218,7 +218,7 @@ Public Class CombatClass
                 ci.ISFType = sf.Type
                 ci.IRdn = sf.Rdn
                 ci.IXp = sf.Xp
-                ' The data holds no morale; IMor stays 0.
+                ci.IMor = sf.Mor
                 ci.IEntrench = sf.CurrentEntrench
                 If Not seen OrElse rand.Next(100) < hiddenPerc Then ci.IvisibleFromRound = 1000
                 ICounter += 1

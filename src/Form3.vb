@@ -38,6 +38,8 @@ Public Class Form3
         End Select
         MakeControls()
         ShowDialog(formref)
+        ' The main window takes the keys again (without a window manager X leaves them nowhere).
+        formref.Activate()
     End Sub
 
     Private Sub MakeControls()

@@ -454,6 +454,21 @@ Partial Public Class HandyFunctionsclass
         Dim starts As New CoordList
         starts.AddCoord(x, y, map)
         Spread(map, starts, budget, Function(fx, fy, tx, ty) UnitStepCost(unr, fx, fy, tx, ty, map), Function(tx, ty) Not VisibleEnemyUnitsInHex(tx, ty, map, regime), cost, game.EditObj.TempCameFrom(map))
+        ' For the hover text: TempValue2 the cost of hexes beyond reach, TempValueSpecial 1 where
+        ' only the lack of fuel stops the unit, TempValueSpecial2 the fuel cost (none in these rules).
+        RedimTempValue2(9999)
+        RedimTempValueSpecial(0)
+        RedimTempValueSpecial2(0)
+        ' No hex has a text of its own (TempString) in these rules.
+        ReDim game.EditObj.TempString(game.Data.MapCounter)
+        Spread(map, starts, 9998, Function(fx, fy, tx, ty) UnitStepCost(unr, fx, fy, tx, ty, map), Function(tx, ty) Not VisibleEnemyUnitsInHex(tx, ty, map, regime), game.EditObj.TempValue2(map), New MapMatrix2Coordinate(cost.Width, cost.Height))
+        If Not CanUnitMoveFreeCheck(unr, False) Then
+            For tx As Integer = 0 To cost.Width
+                For ty As Integer = 0 To cost.Height
+                    If game.EditObj.TempValue2(map).Value(tx, ty) > 0 And game.EditObj.TempValue2(map).Value(tx, ty) <= GetLowestAp(unr) + extraAP Then game.EditObj.TempValueSpecial(map).Value(tx, ty) = 1
+                Next
+            Next
+        End If
         Dim m As MapClass = d.MapObj(map)
         For ex As Integer = 0 To m.MapWidth
             For ey As Integer = 0 To m.MapHeight

@@ -641,23 +641,24 @@ Partial Public Class HandyFunctionsclass
     End Function
 
     Public Function GetAverageMor(ByVal unr As Integer) As Integer
-        Throw New NotImplementedException() ' issue 4: unit queries (SFClass has no morale field)
+        Return AverageOfSF(unr, Function(sf As SFClass) sf.Mor)
     End Function
 
     Public Function GetAverageBaseMor(ByVal unr As Integer) As Integer
-        Throw New NotImplementedException() ' issue 4: unit queries (SFClass has no morale field)
+        Return AverageOfSF(unr, Function(sf As SFClass) sf.BaseMor)
     End Function
 
     Public Function GetAverageVigor(ByVal unr As Integer) As Integer
-        Throw New NotImplementedException() ' issue 4: unit queries (SFClass has no vigor field)
+        Return AverageOfSF(unr, Function(sf As SFClass) sf.Vigor)
     End Function
 
     Public Function GetAverageEntrench(ByVal unr As Integer) As Integer
         Return AverageOfSF(unr, Function(sf As SFClass) sf.CurrentEntrench)
     End Function
 
+    ''' <summary>The entrenchment a move would lose: the data keeps no automatically given level, so all of it.</summary>
     Public Function GetAverageEntrenchAboveAuto(ByVal unr As Integer, ByVal flag As Integer) As Integer
-        Throw New NotImplementedException() ' issue 4: unit queries (no data gives the automatic entrenchment level)
+        Return GetAverageEntrench(unr)
     End Function
 
     Public Function GetAverageOffensiveMod(ByVal unr As Integer, ByVal rounds As Integer, ByVal artillery As Boolean) As Integer

@@ -82,7 +82,7 @@ Partial Public Class RightSideBar
 
                         game.EditObj.TempCoordList = New CoordList
                         ' Map-window unit handling runs only when RuleVar(701) is above zero.
-                        ' Otherwise the selection change is just flagged.
+                        ' Otherwise the map, this panel and the unit panel are redrawn.
                         If game.Data.RuleVar(701) > 0 Then
                             retval4 = formref.Screeny.GetWindow(GetType(MapWindowClass2))
 
@@ -104,6 +104,9 @@ Partial Public Class RightSideBar
                             End If
                         End If
 
+                        dostuff()
+                        retval.AddCommand(4, 67)
+                        retval.AddCommand(4, 69)
                         retval.SetFlag(True)
                         Return retval
                     End If

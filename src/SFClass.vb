@@ -8,6 +8,10 @@
     Public Ap As Integer
     Public Rdn As Integer
     Public Xp As Integer
+    ' Morale now and the morale it recovers to, and vigor, in percent.
+    Public Mor As Integer
+    Public BaseMor As Integer
+    Public Vigor As Integer
     Public EP As Integer
     Public CurrentEntrench As Integer
     Public OffMod As Integer

@@ -581,6 +581,9 @@ Public Module SampleGame
         sf.Ap = 100
         sf.Rdn = 100
         sf.Xp = 20
+        sf.Mor = 80
+        sf.BaseMor = 80
+        sf.Vigor = 100
         sf.EP = d.SFTypeObj(sfType).EP
         d.SFObj(d.SFCounter) = sf
         u.AddSF(d.SFCounter)
