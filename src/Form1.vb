@@ -31,12 +31,12 @@ Public Class Form1
         Timer1.Start()
     End Sub
 
-    ''' <summary>Switches to screen nr: 11 the play screen (4 after a game was loaded), 12 the start menu, 13 the turn handed to the next regime, 22 the intro.</summary>
+    ''' <summary>Switches to screen nr: 11 the play screen (4 after a game was loaded, 16 in history mode), 12 the start menu, 13 the turn handed to the next regime, 22 the intro.</summary>
     Public Sub SetScreen(ByVal nr As Integer)
         Game.EditObj.TipTitle = ""
         Game.EditObj.TipText = ""
         Select Case nr
-            Case 11, 4
+            Case 11, 4, 16
                 Screeny = New PlayScreenClass(Game, Me)
             Case 13
                 ' A regime played by the computer then plays its turn on the timer, a step a tick.

@@ -93,6 +93,8 @@ Public Module SampleGame
         d.RuleVar(839) = 1 ' battles in popup 7
         d.RuleVar(899) = 50
         d.RuleVar(905) = 2 ' card category rows
+        d.RuleVar(708) = 1 ' victory slot in the top bar
+        d.RuleVar(461) = 1 ' supply tab of the bottom bar
 
         d.TempString(MoveFoot) = "Foot"
         d.TempString(MoveWheeled) = "Wheeled"
@@ -106,8 +108,8 @@ Public Module SampleGame
         d.TempString(400 + GroupEngineer) = "Engineers"
         d.TempString(400 + GroupAir) = "Air"
         d.TempString(400 + GroupNaval) = "Naval"
-        d.TempString(704) = "Orders"
-        d.TempString(705) = "Officer"
+        d.TempString(705) = "Orders"
+        d.TempString(706) = "Officer"
 
         AddLibVar(d, "VictoryRegimeA", "VR Basic Lib", 0)
         AddLibVar(d, "VictoryRegimeB", "VR Basic Lib", 1)
@@ -476,10 +478,10 @@ Public Module SampleGame
     End Sub
 
     Private Sub SetCards(ByVal d As DataClass)
-        AddCard(d, "Rally", "A unit regains its readiness.", 0, 10, True)
-        AddCard(d, "Air reconnaissance", "Reveals the enemy around a hex.", 0, 5, False)
-        AddCard(d, "Artillery barrage", "The HQ's guns fire on an enemy unit.", 1, -1, True)
-        AddCard(d, "Forced march", "A unit gets extra action points.", 1, 5, True)
+        AddCard(d, "Rally", "A unit regains its readiness.", 1, 10, True)
+        AddCard(d, "Air reconnaissance", "Reveals the enemy around a hex.", 1, 5, False)
+        AddCard(d, "Artillery barrage", "The HQ's guns fire on an enemy unit.", 2, -1, True)
+        AddCard(d, "Forced march", "A unit gets extra action points.", 2, 5, True)
         For r As Integer = 0 To 1
             d.RegimeObj(r).ActionCardCounter = 1
             ReDim d.RegimeObj(r).ActionCard(1)

@@ -1,0 +1,100 @@
+Public Class BarsAndCardsTests
+    Private Shared Function Sample() As GameClass
+        Dim game As New GameClass()
+        SampleGame.MakeSampleGame(game)
+        ' The windows read FormRef; a form that was never shown stands in for the main window.
+        game.FormRef = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Form1)), Form1)
+        Return game
+    End Function
+
+    Private Shared Function TitleOf(ByVal win As WindowClass, ByVal part As String) As String
+        For i As Integer = 0 To win.MouseCounter
+            If win.MouseTitle(i).Contains(part) Then Return win.MouseTitle(i)
+        Next
+        Return ""
+    End Function
+
+    Private Shared Function ClickMouse(ByVal win As WindowClass, ByVal data As Integer) As WindowReturnClass
+        For i As Integer = 0 To win.MouseCounter
+            If win.MouseData(i) = data Then Return win.HandleMouseClick(win.MouseRect(i).X + 5, win.MouseRect(i).Y + 5, 1)
+        Next
+        Throw New Xunit.Sdk.XunitException("no mouse area " & data)
+    End Function
+
+    Private Shared Sub ClickPartAt(ByVal win As WindowClass, ByVal x As Integer, ByVal y As Integer)
+        For i As Integer = 0 To win.SubPartCounter
+            If win.SubPartX(i) = x And win.SubPartY(i) = y Then
+                win.HandleMouseClick(x + 5, y + 5, 1)
+                Exit Sub
+            End If
+        Next
+        Throw New Xunit.Sdk.XunitException("no sub-part at " & x & "," & y)
+    End Sub
+
+    <Fact>
+    Public Sub VictorySlotShowsTheBandOfTheScoreOnEachSide()
+        Dim game As GameClass = Sample()
+        game.Data.RuleVar(708) = 1
+        Dim lower As WindowClass = Nothing
+        Dim r As New Rectangle(0, 0, game.ScreenWidth, 75)
+        ' Westland holds 15 of the 30 VP: between the minor thresholds (20 and 12).
+        Assert.StartsWith("Draw", TitleOf(New ResourceWindowClass2(game, lower, r), "Draw"))
+        ' 100 more power points killed, divided by 10, add 10 VP for Westland.
+        game.Data.MapObj(0).HexObj(9, 4).PowerPointsKilled(0) = 100
+        Assert.StartsWith("Westland Major Victory", TitleOf(New ResourceWindowClass2(game, lower, r), "Victory"))
+        game.Data.MapObj(0).HexObj(10, 4).PowerPointsKilled(1) = 200
+        Assert.StartsWith("Eastmark Major Victory", TitleOf(New ResourceWindowClass2(game, lower, r), "Victory"))
+    End Sub
+
+    <Fact>
+    Public Sub PlayingACardPaysItsPPAndACardWithTooLittlePPIsRefused()
+        Dim game As GameClass = Sample()
+        Dim lower As WindowClass = Nothing
+        Dim r As New Rectangle(0, 75, 1600, 780)
+        ' The card view clones the map matrices that the map window allocates.
+        game.HandyFunctionsObj.RedimTempValue(9999)
+        game.HandyFunctionsObj.RedimTempValue2(9999)
+        game.HandyFunctionsObj.RedimTempValueSpecial(0)
+        game.HandyFunctionsObj.RedimTempValueSpecial2(0)
+        game.HandyFunctionsObj.RedimTempCameFrom()
+        game.HandyFunctionsObj.RedimTempAttack(True)
+        ' Without category rows the view lists every card of the hand.
+        game.Data.RuleVar(905) = 0
+        Dim cards As New TabCardsWindowClass2(game, lower, r, r)
+        ' Hand slot 1 holds Air reconnaissance (5 PP).
+        ClickMouse(cards, 101)
+        Dim play As Integer = cards.SubPartCounter
+        cards.HandleMouseClick(cards.SubPartX(play) + 5, cards.SubPartY(play) + 5, 1)
+        Assert.Equal(45, game.Data.RegimeObj(0).ResPts)
+        Assert.Equal(0, game.Data.RegimeObj(0).ActionCardCounter)
+        ' Rally (10 PP) with 3 PP: the button is shown disabled and the card stays in hand.
+        game.Data.RegimeObj(0).ResPts = 3
+        cards.PopUpRefresh()
+        ClickMouse(cards, 100)
+        play = cards.SubPartCounter
+        cards.HandleMouseClick(cards.SubPartX(play) + 5, cards.SubPartY(play) + 5, 1)
+        Assert.Equal(3, game.Data.RegimeObj(0).ResPts)
+        Assert.Equal(0, game.Data.RegimeObj(0).ActionCardCounter)
+        game.ProcessingObj.PlayCard(0, 0, False)
+        Assert.Equal(0, game.Data.RegimeObj(0).ActionCard(0))
+    End Sub
+
+    <Fact>
+    Public Sub BottomBarTabsShowTheirPanels()
+        Dim game As GameClass = Sample()
+        game.Data.RuleVar(461) = 1
+        ' The supply base Depot West, with no unit on its hex.
+        game.SelectX = 6
+        game.SelectY = 5
+        Dim bar As New PlayExtraWindowClass2(game)
+        Assert.Equal("", TitleOf(bar, "SUPPLY POINTS"))
+        ClickPartAt(bar, 1, 74)
+        Assert.Equal(101, game.EditObj.SetViewModeExtraNr)
+        Assert.Equal("SUPPLY POINTS", TitleOf(bar, "SUPPLY POINTS"))
+        ' The Hex tab at the foot of the strip; the hex panel's Fire tab then shows its fire list.
+        ClickPartAt(bar, 1, 149)
+        Assert.Equal("", TitleOf(bar, "SUPPLY POINTS"))
+        ClickPartAt(bar, game.ScreenWidth - 50, 106)
+        ClickPartAt(bar, 450, 29)
+    End Sub
+End Class
