@@ -10,8 +10,6 @@ Public Class Form1
     Public StoredScreeny As ScreenClass
     Public LastMouseX, LastMouseY As Integer
     Public WithEvents Timer1 As New Timer
-    Private superImposeTitle As String = ""
-    Private superImposeText As String = ""
 
     Public Sub New()
         Text = "WindowsApplication1"
@@ -26,6 +24,8 @@ Public Class Form1
         Game.ScreenHeight = Bounds.Height
         Game.RealScreenWidth = Bounds.Width
         Game.RealScreenHeight = Bounds.Height
+        LastMouseX = Bounds.Width \ 2
+        LastMouseY = Bounds.Height \ 2
         SetScreen(If(Game.EditObj.ShowIntro, 22, 12))
         Timer1.Interval = 20
         Timer1.Start()
@@ -69,22 +69,18 @@ Public Class Form1
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         If IsNothing(Screeny) Then Exit Sub
         e.Graphics.DrawImageUnscaled(Screeny.Paint(), 0, 0)
-        If superImposeTitle.Length > 0 Then
-            Dim g As Graphics = e.Graphics
-            Dim s As String = superImposeTitle & vbCrLf & superImposeText
+    End Sub
+
+    ''' <summary>Shows a "please wait" message over the screen at once; the next repaint covers it.</summary>
+    Public Sub SuperImposeMessage(ByVal title As String, ByVal text As String)
+        Using g As Graphics = CreateGraphics()
+            Dim s As String = title & vbCrLf & text
             Dim siz As SizeF = g.MeasureString(s, Game.MarcFont3)
             Dim x As Integer = (Game.ScreenWidth - siz.Width) / 2
             Dim y As Integer = (Game.ScreenHeight - siz.Height) / 2
             g.FillRectangle(New SolidBrush(Color.FromArgb(220, 0, 0, 0)), x - 20, y - 20, siz.Width + 40, siz.Height + 40)
             g.DrawString(s, Game.MarcFont3, Brushes.White, x, y)
-        End If
-    End Sub
-
-    ''' <summary>Shows a "please wait" overlay at once; an empty title removes it.</summary>
-    Public Sub SuperImposeMessage(ByVal title As String, ByVal text As String)
-        superImposeTitle = title
-        superImposeText = text
-        Refresh()
+        End Using
     End Sub
 
     ''' <summary>The program's working set in KB.</summary>
@@ -107,6 +103,16 @@ Public Class Form1
                 SetScreen(13)
             End If
             Exit Sub
+        End If
+        ' The mouse at the screen's edge asks the map to scroll (1 up, 2 right, 3 down, 4 left).
+        If LastMouseY <= 1 Then
+            Game.EditObj.ScrollDir = 1
+        ElseIf LastMouseX >= Game.ScreenWidth - 2 Then
+            Game.EditObj.ScrollDir = 2
+        ElseIf LastMouseY >= Game.ScreenHeight - 2 Then
+            Game.EditObj.ScrollDir = 3
+        ElseIf LastMouseX <= 1 Then
+            Game.EditObj.ScrollDir = 4
         End If
         If Not IsNothing(Screeny) Then Follow(Screeny.HandleTimer())
     End Sub

@@ -38,8 +38,7 @@ Public Class Form3
         End Select
         MakeControls()
         ShowDialog(formref)
-        ' The main window takes the keys again (without a window manager X leaves them nowhere).
-        formref.Activate()
+        formref.Focus()
     End Sub
 
     Private Sub MakeControls()

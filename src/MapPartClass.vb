@@ -147,14 +147,25 @@ Public Class MapPartClass
         Dim rh As Integer = RowHeight(zoom)
         game.CustomBitmapObj.DrawHex(x, y, map, False, False, False, g, bx, by, 0, zoom, False, False, False, Nothing, False)
 
-        ' Move cost or range in TempValue while an order is previewed (9999 = out of reach).
+        ' TempValue (9999 = out of reach): an order preview writes the move cost of the hexes in
+        ' reach and repaints only those and the enemy hexes it can attack (TempAttack), so the cost
+        ' is written and the targets framed; the air and artillery range layers repaint the whole
+        ' map, so what lies out of range is darkened.
         Dim preview As Boolean = e.OrderType > 0 Or (game.Data.RuleVar(701) > 0 And e.useLeftRightClickMode And e.udsUnitOrderMode > 0 And e.UnitSelected > -1)
-        If preview AndAlso Not IsNothing(e.TempValue) AndAlso e.TempValue.GetUpperBound(0) >= map AndAlso Not IsNothing(e.TempValue(map)) AndAlso x <= e.TempValue(map).Width AndAlso y <= e.TempValue(map).Height Then
+        Dim rangeLayer As Boolean = e.OrderType = 0 And e.udsUnitOrderMode = 0 And (e.ShowAirRange Or e.ShowArtRange) And e.UnitSelected > -1
+        If (preview Or rangeLayer) AndAlso Not IsNothing(e.TempValue) AndAlso e.TempValue.GetUpperBound(0) >= map AndAlso Not IsNothing(e.TempValue(map)) AndAlso x <= e.TempValue(map).Width AndAlso y <= e.TempValue(map).Height Then
             Dim v As Integer = e.TempValue(map).Value(x, y)
-            If v >= 9999 Then
+            If v < 9999 Then
+                If preview And zoom >= 0 Then DrawMod.DrawTextColouredMarc(g, v.ToString, game.MarcFont8b, bx + hw \ 2 - 8, by + rh - 14, Color.White)
+            ElseIf rangeLayer Then
                 FillHex(g, bx, by, hw, rh, Color.FromArgb(110, 0, 0, 0))
-            ElseIf zoom >= 0 Then
-                DrawMod.DrawTextColouredMarc(g, v.ToString, game.MarcFont8b, bx + hw \ 2 - 8, by + rh - 14, Color.White)
+            ElseIf Not IsNothing(e.TempAttack) AndAlso e.TempAttack.GetUpperBound(0) >= map AndAlso Not IsNothing(e.TempAttack(map)) AndAlso x <= e.TempAttack(map).Width AndAlso y <= e.TempAttack(map).Height Then
+                For s As Integer = 0 To 5
+                    If e.TempAttack(map).Value(x, y, s) Then
+                        OutlineHex(g, bx, by, hw, rh, Color.FromArgb(255, 230, 40, 30), 3)
+                        Exit For
+                    End If
+                Next
             End If
         End If
         If e.ShowLISRange AndAlso Not IsNothing(e.TempValue4) AndAlso e.TempValue4.GetUpperBound(0) >= map AndAlso Not IsNothing(e.TempValue4(map)) AndAlso x <= e.TempValue4(map).Width AndAlso y <= e.TempValue4(map).Height AndAlso e.TempValue4(map).Value(x, y) > 0 Then

@@ -184,6 +184,7 @@ Public Module SampleGame
         d.LocTypeObj(LocAirfield).AutoRecoverPts = 10
         d.SmallPicCounter = 0
         d.SmallPicName(0) = "supplybase.png"
+        d.TempString(1011) = "0" ' small picture of artillery troops
 
         ' Troops: name, group, move type, power points per item, men per item, stack points per item, weight.
         AddSFType(d, "Rifle infantry", GroupInfantry, MoveFoot, 2, 100, 1, 1)
