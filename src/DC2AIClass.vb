@@ -3,7 +3,7 @@
 ''' front planners (AITheater, AIWorld) read while it plans a regime's turn.
 ''' Matrices are map sized and indexed in map coordinates unless said otherwise.
 ''' </summary>
-Public Class DC2AIClass
+Partial Public Class DC2AIClass
     Public game As GameClass
     ' Map 0 of game.Data; set again when the AI starts a run, since loading replaces Data.
     Public map As MapClass

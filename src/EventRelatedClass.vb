@@ -56,13 +56,27 @@ Public Class EventRelatedClass
     Public Sub DoCheckSpecificEvent(ByVal eventId As Integer, ByVal v1 As Integer, ByVal v2 As Integer, ByVal unr As Integer, ByVal v4 As Integer, ByVal v5 As Integer, ByVal v6 As Integer, ByVal v7 As Integer, ByVal v8 As Integer, Optional ByVal flag As Boolean = False)
     End Sub
 
-    ''' <summary>Effective cold level for the unit.</summary>
+    ''' <summary>Effective cold level for the unit (rule 4 of the weather library, the only one asked
+    ''' for): the "Snow" of its hex in hundreds, lowered by its winter preparedness in percent
+    ''' (historical variable 4502).</summary>
     Public Function ExecHardcodedDC_VRWeatherLibrary_RulePercentage(ByVal unr As Integer, ByVal flag As Integer, ByVal rule As Integer) As Single
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
+        Return ColdLevel(unr) * (100 - WinterPercent(unr)) / 100.0F
     End Function
 
     ''' <summary>Winter tooltip text for the unit.</summary>
     Public Function ExecHardcodedDC_VRWeatherLibrary_Info(ByVal unr As Integer, ByVal mode As Integer) As String
-        Throw New NotImplementedException() ' issue 10: EventRelatedClass
+        Return "Cold level " & ColdLevel(unr).ToString & " in this hex, lowered by " & WinterPercent(unr).ToString & "% winter preparedness to " & CInt(ExecHardcodedDC_VRWeatherLibrary_RulePercentage(unr, -1, 4)).ToString & "."
+    End Function
+
+    Private Function ColdLevel(ByVal unr As Integer) As Integer
+        Dim snow As Integer = game.Data.FindLibVar("Snow", "VR Weather Library")
+        Dim u As UnitClass = game.Data.UnitObj(unr)
+        If snow = -1 Or u.X < 0 Then Return 0
+        Return game.Data.MapObj(u.Map).HexObj(u.X, u.Y).GetHexLibVarValue(snow) \ 100
+    End Function
+
+    Private Function WinterPercent(ByVal unr As Integer) As Integer
+        If game.Data.UnitObj(unr).Historical < 0 Then Return 0
+        Return Math.Max(0, Math.Min(100, game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).GiveHisVarValue(4502)))
     End Function
 End Class

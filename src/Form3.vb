@@ -38,6 +38,7 @@ Public Class Form3
         End Select
         MakeControls()
         ShowDialog(formref)
+        ' Under Mono the keys would stay with the closed dialog.
         formref.Focus()
     End Sub
 

@@ -32,6 +32,7 @@ Public Class TurnClass
     Public Sub StartRegimeTurn()
         Dim data As DataClass = game.Data
         Dim turn As Integer = data.Turn
+        If Not IsNothing(data.RegimeObj(turn).sandAI) Then data.RegimeObj(turn).sandAI.didRun = False
         For u As Integer = 0 To data.UnitCounter
             Dim unit As UnitClass = data.UnitObj(u)
             If unit.Regime <> turn Then Continue For
