@@ -163,7 +163,6 @@ Partial Public Class DC2AIClass
     ' each iteration that moved something.
     Private stepQueue As New List(Of Integer)
     Private stepIteration As New Dictionary(Of Integer, Integer)
-    Private passLists As New Dictionary(Of Integer, PassHexList)
     ' Distance of each own land hex to the front line, in hexes (9999 = none).
     Private frontDistance As AIMatrix
     ' Orders carried out this turn.
@@ -180,7 +179,6 @@ Partial Public Class DC2AIClass
         ComparePlans()
         stepQueue.Clear()
         stepIteration.Clear()
-        passLists.Clear()
         OrdersDone = 0
         ' Air, navy and engineers first, then the ground fronts, reserves and strategic moves.
         For Each kind As Integer In New Integer() {5, 7, 10, 13, 1, 2, 4}
@@ -287,6 +285,8 @@ Partial Public Class DC2AIClass
             unit.TempTopUnitAbsolute = False
             unit.TempJustArrivedFromReserve = False
             unit.TempProtector = False
+            ' No unit lacks items of its own in these rules.
+            unit.TempLisItemPercentage = 100
         Next
     End Sub
 
@@ -702,11 +702,6 @@ Partial Public Class DC2AIClass
     ' Playing the fronts
     ' ---------------------------------------------------------------------------------------
 
-    Private Function FrontPassList(ByVal frontID As Integer) As PassHexList
-        If Not passLists.ContainsKey(frontID) Then passLists(frontID) = New PassHexList
-        Return passLists(frontID)
-    End Function
-
     ''' <summary>
     ''' One iteration of a ground front: each planner that fits the stance tries a plan on a copy
     ''' of the theater, the plan is applied and scored, and the best one is carried out. True when
@@ -717,7 +712,9 @@ Partial Public Class DC2AIClass
         SetUnitFigures()
         Dim th As New AITheater(Me, front, frontList)
         th.Initialize(iteration)
-        Dim passList As PassHexList = FrontPassList(front.FrontID)
+        ' The pass lists last one iteration: the next one plans on a fresh theater of the
+        ' changed map, where a hex that had no unit to spare may have one.
+        Dim passList As New PassHexList
         Dim tempPassList As New PassHexList
         Dim best As AITheater = Nothing
         Dim kinds As New List(Of Integer)
@@ -735,7 +732,14 @@ Partial Public Class DC2AIClass
             Dim isAttack As Boolean = False
             Select Case kind
                 Case 1
-                    c.SetAttackMove(passList, tempPassList, tryPassList, 0)
+                    ' SetAttackMove leaves a target it found no attackers for unmarked: mark it
+                    ' and try the next best, a few times.
+                    For t As Integer = 1 To 6
+                        If t > 1 Then c = th.Clone
+                        c.SetAttackMove(passList, tempPassList, tryPassList, 0)
+                        If c.MoveList.Counter > -1 Or c.triedX = -1 Then Exit For
+                        tempPassList.AddCoord(c.triedX, c.triedY, 1)
+                    Next
                     isAttack = True
                 Case 2
                     c.SetDefendMove(passList, tempPassList, tryPassList, 0, True)
@@ -1066,7 +1070,7 @@ Partial Public Class DC2AIClass
         Return m
     End Function
 
-    ''' <summary>Own power that can reach each hex this turn: the TempUnitPower of every front unit whose move cost to the hex is within its AP.</summary>
+    ''' <summary>Own power that can reach each hex this turn: the TempUnitPower of every front unit whose move or attack cost to the hex is within its AP.</summary>
     Public Function SetTroopReach(ByVal theater As AITheater) As AIMatrix
         Dim m As New AIMatrix(Me, theater.Width, theater.Height, theater.Top, theater.Left)
         If theater.MoveCostMove Is Nothing Then Return m
@@ -1076,7 +1080,11 @@ Partial Public Class DC2AIClass
             Dim ap As Integer = game.HandyFunctionsObj.GetLowestAp(unr, False)
             For x As Integer = 0 To m.Width
                 For y As Integer = 0 To m.Height
-                    If theater.MoveCostMove(i).Value(x, y) <= ap Then m.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
+                    Dim c As Integer = theater.MoveCostMove(i).Value(x, y)
+                    For d As Integer = 0 To 5
+                        If Not theater.MoveCostAttack(i, d) Is Nothing Then c = Math.Min(c, theater.MoveCostAttack(i, d).Value(x, y))
+                    Next
+                    If c <= ap Then m.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
                 Next
             Next
         Next

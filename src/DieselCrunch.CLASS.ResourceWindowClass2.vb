@@ -153,13 +153,40 @@ Public Class ResourceWindowClass2
         DoRefresh()
     End Sub
 
-    ''' <summary>A confirmed end of turn (EndingTurn, or End Turn at the delegation question) goes on to DoEndTurnStuff.</summary>
+    ''' <summary>
+    ''' A confirmed end of turn (EndingTurn, or End Turn at the delegation question) goes on to
+    ''' DoEndTurnStuff. Run Del. starts the delegated run as the sidebar's RUN does; while it runs
+    ''' a delegated unit moves every delegateStepTimeStep ms and the bar shows its strip.
+    ''' </summary>
     Public Overrides Function handleTimer() As WindowReturnClass
         If EndingTurn Or launchEndTurn Then
             EndingTurn = False
             Return DoEndTurnStuff()
         End If
-        Return New WindowReturnClass
+        Dim r As New WindowReturnClass
+        If launchDelegate Then
+            launchDelegate = False
+            game.Data.RegimeObj(game.Data.Turn).sandAI.PrepareExecuteDelegate(True)
+            game.delegateRunRequest = True
+            game.EditObj.rightSideBarMode = 0
+            r.AddCommand(4, 68)
+        End If
+        If game.delegateRunRequest Then
+            If Not game.delegateRunning Then
+                game.delegateRunning = True
+                delegateStepTimeStep = 200
+            End If
+            delegateTimerTick += 1
+            If (Date.Now - delegateLastTimeStamp).TotalMilliseconds >= delegateStepTimeStep Then
+                delegateLastTimeStamp = Date.Now
+                Dim s As WindowReturnClass = game.DC2AIObj.DelegateStep()
+                For i As Integer = 0 To s.Counter
+                    r.AddCommand(s.CommandType(i), s.CommandData(i))
+                Next
+            End If
+            r.AddCommand(4, 12)
+        End If
+        Return r
     End Function
 
     ''' <summary>

@@ -143,8 +143,23 @@ Partial Public Class HandyFunctionsclass
 
     ''' <summary>Move prediction for the computer player: fills TempValue(0), TempCameFrom(0) and TempAttack(0).</summary>
     Public Sub MakeMovePrediction3(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal f1 As Boolean, ByVal f2 As Boolean, ByVal f3 As Boolean, ByVal f4 As Boolean, ByVal attackMode As Boolean, ByVal extraAP As Integer, ByVal f6 As Boolean, ByVal f7 As Boolean, ByVal f8 As Boolean, ByVal f9 As Boolean, ByVal f10 As Boolean, ByVal f11 As Boolean, ByVal f12 As Boolean, ByVal i1 As Integer, ByVal i2 As Integer, ByVal extra1 As Object, ByVal maxCost As Integer, ByVal extra2 As Object, ByVal theater As AITheater)
-        ' extra1 and extra2: every caller passes Nothing. The same prediction as the player's.
-        PredictUnit(unr, x, y, map, attackMode, extraAP)
+        ' extra1 and extra2: every caller passes Nothing. The player's prediction, except that a
+        ' plain move keeps off hexes of hostile regimes (the planners send a unit into one only as
+        ' an attack), and in attackMode an empty hostile hex is open to attack (taken by moving in)
+        ' from each side it is reached from.
+        PredictUnit(unr, x, y, map, attackMode, extraAP, Not attackMode)
+        If Not attackMode Or unr < 0 Then Exit Sub
+        Dim regime As Integer = game.Data.UnitObj(unr).Regime
+        Dim cost As MapMatrix2 = game.EditObj.TempValue(map)
+        For ex As Integer = 0 To cost.Width
+            For ey As Integer = 0 To cost.Height
+                If Not IsHostileNotSelf(regime, game.Data.MapObj(map).HexObj(ex, ey).Regime) OrElse VisibleEnemyUnitsInHex(ex, ey, map, regime) Then Continue For
+                For dir As Integer = 1 To 6
+                    Dim c As Coordinate = HexNeighbour(ex, ey, map, dir)
+                    If c.onmap AndAlso cost.Value(c.x, c.y) < 9999 AndAlso UnitStepCost(unr, c.x, c.y, ex, ey, map) < 9999 Then game.EditObj.TempAttack(map).Value(ex, ey, dir - 1) = True
+                Next
+            Next
+        Next
     End Sub
 
     ''' <summary>AP cost of one step: .x = AP, .data2 = percent of power arriving.</summary>
@@ -439,9 +454,10 @@ Partial Public Class HandyFunctionsclass
     ''' <summary>
     ''' The unit's prediction from (x, y) within its lowest AP plus extraAP: TempValue, TempCameFrom
     ''' and TempAttack (the sides a visible enemy hex can be attacked from). Hexes with visible
-    ''' enemies are not entered; in attackMode they get the cost of attacking them.
+    ''' enemies are not entered (with ownSideOnly, no hex of a hostile regime is); in attackMode
+    ''' they get the cost of attacking them.
     ''' </summary>
-    Private Function PredictUnit(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal attackMode As Boolean, ByVal extraAP As Integer) As CoordList
+    Private Function PredictUnit(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal attackMode As Boolean, ByVal extraAP As Integer, Optional ByVal ownSideOnly As Boolean = False) As CoordList
         Dim d As DataClass = game.Data
         RedimTempValue(9999)
         RedimTempCameFrom()
@@ -453,7 +469,7 @@ Partial Public Class HandyFunctionsclass
         Dim cost As MapMatrix2 = game.EditObj.TempValue(map)
         Dim starts As New CoordList
         starts.AddCoord(x, y, map)
-        Spread(map, starts, budget, Function(fx, fy, tx, ty) UnitStepCost(unr, fx, fy, tx, ty, map), Function(tx, ty) Not VisibleEnemyUnitsInHex(tx, ty, map, regime), cost, game.EditObj.TempCameFrom(map))
+        Spread(map, starts, budget, Function(fx, fy, tx, ty) UnitStepCost(unr, fx, fy, tx, ty, map), Function(tx, ty) Not VisibleEnemyUnitsInHex(tx, ty, map, regime) And Not (ownSideOnly AndAlso IsHostileNotSelf(regime, d.MapObj(map).HexObj(tx, ty).Regime)), cost, game.EditObj.TempCameFrom(map))
         ' For the hover text: TempValue2 the cost of hexes beyond reach, TempValueSpecial 1 where
         ' only the lack of fuel stops the unit, TempValueSpecial2 the fuel cost (none in these rules).
         RedimTempValue2(9999)

@@ -147,6 +147,14 @@ Public Class MapPartClass
         Dim rh As Integer = RowHeight(zoom)
         game.CustomBitmapObj.DrawHex(x, y, map, False, False, False, g, bx, by, 0, zoom, False, False, False, Nothing, False)
 
+        ' In the delegation panel (sidebar mode 4) a hex of an area takes the area's colour, the
+        ' selected area's more strongly.
+        If e.rightSideBarMode = 4 AndAlso map = 0 AndAlso game.Data.RuleVar(709) > 0 AndAlso game.Data.Turn > -1 AndAlso Not IsNothing(game.Data.RegimeObj(game.Data.Turn).sandAI) Then
+            Dim ss As SandStateClass = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
+            Dim a As SandAreaClass = ss.FindArea(ss.sandAreaMatrix.Value(x, y))
+            If Not IsNothing(a) Then FillHex(g, bx, by, hw, rh, Color.FromArgb(If(a.id = game.delegateAreaSelected, 120, 70), a.red, a.green, a.blue))
+        End If
+
         ' TempValue (9999 = out of reach): an order preview writes the move cost of the hexes in
         ' reach and repaints only those and the enemy hexes it can attack (TempAttack), so the cost
         ' is written and the targets framed; the air and artillery range layers repaint the whole

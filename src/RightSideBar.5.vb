@@ -12,6 +12,15 @@ Partial Public Class RightSideBar
     ''' opens and closes with its expandN button.
     ''' </summary>
     Public Sub dostuff()
+        ' The DELEGATION header carries the id of a section the other panel does not draw, forced
+        ' closed: the handler opens that section and records it in lastOpened, which switches the
+        ' panel (section 11, the areas, into mode 4; section 1, the units in the hex, back to 0).
+        Dim mode As Integer = game.EditObj.rightSideBarMode
+        If lastOpened = 11 And mode = 0 Then game.EditObj.rightSideBarMode = 4
+        If lastOpened = 1 And mode = 4 Then game.EditObj.rightSideBarMode = 0
+        lastOpened = -1
+        ' The map below shows or drops the areas' colours.
+        If game.EditObj.rightSideBarMode <> mode AndAlso Not IsNothing(LowerWindow) Then LowerWindow.DoRefresh()
         NewBackGroundAndClearAll(w, h, -1)
         ClearMouse()
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
@@ -45,9 +54,15 @@ Partial Public Class RightSideBar
         End If
         g.Dispose()
 
-        If game.EditObj.rightSideBarMode = 4 AndAlso d.RuleVar(709) > 0 AndAlso d.Turn > -1 AndAlso Not IsNothing(d.RegimeObj(d.Turn).sandAI) Then
-            DelegationPanel(y)
-            Return
+        If d.RuleVar(709) > 0 AndAlso d.Turn > -1 Then
+            If game.EditObj.rightSideBarMode = 4 Then
+                game.EditObj.Dc4_RightWindow_Expand1 = False
+                expand1id = Header(y, "DELEGATION", True)
+                DelegationPanel(y)
+                Return
+            End If
+            game.EditObj.Dc4_RightWindow_Expand11 = False
+            expand11id = Header(y, "DELEGATION", False)
         End If
 
         ' Units in the selected hex.
@@ -168,7 +183,9 @@ Partial Public Class RightSideBar
 
     ''' <summary>The delegation panel (sidebar mode 4): areas (501), objectives (701) and the area buttons.</summary>
     Private Sub DelegationPanel(ByVal y As Integer)
-        Dim ss As SandStateClass = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
+        ' Without a delegation yet, only what makes one is offered.
+        Dim ss As SandStateClass = Nothing
+        If Not IsNothing(game.Data.RegimeObj(game.Data.Turn).sandAI) Then ss = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
         Dim area As SandAreaClass = Nothing
         If Not IsNothing(ss) Then area = ss.FindArea(game.delegateAreaSelected)
         Dim g As Graphics
@@ -228,15 +245,19 @@ Partial Public Class RightSideBar
                 unitRemove = FlowButton("REMOVE UNIT", "Take the selected unit out of the area.")
             End If
             higherHq = FlowButton("HIGHER HQ " & game.delegateHigherHQ, "Include higher HQs in the delegation.")
-            paint1 = FlowButton("PAINT OFF", "Right clicks on the map do not paint.")
-            paint2 = FlowButton("PAINT 1", "A right click paints one hex.")
-            paint3 = FlowButton("PAINT 7", "A right click paints a hex and its ring.")
-            paint4 = FlowButton("PAINT 19", "A right click paints two rings.")
+            If Not IsNothing(ss) Then
+                paint1 = FlowButton("PAINT OFF", "Right clicks on the map do not paint.")
+                paint2 = FlowButton("PAINT 1", "A right click paints one hex.")
+                paint3 = FlowButton("PAINT 7", "A right click paints a hex and its ring.")
+                paint4 = FlowButton("PAINT 19", "A right click paints two rings.")
+            End If
             delegateAuto = FlowButton("AUTO", "Set up all areas by themselves.")
             delegateAutoPartial = FlowButton("AUTO PART", "Set up areas for the selected unit.")
-            reDel = FlowButton("RE-DELEGATE", "Set up the areas again.")
-            clear = FlowButton("CLEAR", "Clear the delegation.")
-            run = FlowButton("RUN", "Carry out the delegation.")
+            If Not IsNothing(ss) Then
+                reDel = FlowButton("RE-DELEGATE", "Set up the areas again.")
+                clear = FlowButton("CLEAR", "Clear the delegation.")
+                run = FlowButton("RUN", "Carry out the delegation.")
+            End If
             EndFlow()
         End If
     End Sub

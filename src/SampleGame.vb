@@ -314,6 +314,11 @@ Public Module SampleGame
         t.Name = name
         t.UnitGroup = group
         t.ReinforcementType = group
+        If group > d.ReinfCounter Then
+            d.ReinfCounter = group
+            ReDim Preserve d.ReinfName(group), d.ReinfRatio(group)
+        End If
+        If IsNothing(d.ReinfName(group)) OrElse d.ReinfName(group) = "" Then d.ReinfName(group) = name
         t.MoveType = moveType
         t.PowerPts = power
         t.Ratio = ratio
@@ -568,6 +573,12 @@ Public Module SampleGame
         u.Name = name
         u.HQ = hq
         u.IsHQ = hisType >= 5
+        If u.IsHQ Then
+            ' An HQ's colour marks its delegation area.
+            u.Red = 80 + (d.UnitCounter * 70) Mod 176
+            u.Green = 80 + (d.UnitCounter * 130) Mod 176
+            u.Blue = 80 + (d.UnitCounter * 50) Mod 176
+        End If
         u.Historical = d.HistoricalUnitCounter
         u.AIid = d.UnitCounter
         u.Supply = 100

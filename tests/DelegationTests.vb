@@ -206,4 +206,37 @@ Public Class DelegationTests
         Assert.Equal({-1, 1}, {game.Data.UnitObj(1).sandAItargetX, u.sandAISubfront})
         Assert.Equal(a.id, sand.subFrontState.FindArea(1).subFrontForId)
     End Sub
+
+    <Fact>
+    Public Sub ARunMovesADelegatedUnitTowardItsObjectiveAndNoOtherUnit()
+        Dim game As GameClass = NewGame()
+        game.FormRef = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Form1)), Form1)
+        ' One area holding the 2nd Infantry Division (unit 3 at 9,11) with the objective 9,5.
+        Dim sand As New SandAIClass(False)
+        game.Data.RegimeObj(0).sandAI = sand
+        Dim a As New SandAreaClass
+        a.id = 2
+        a.stance = 21
+        a.AddUnit(game.Data.HistoricalUnitObj(game.Data.UnitObj(3).Historical).ID, game.Data.UnitObj(3).HistoricalSubPart)
+        a.AddObjective(9, 5)
+        sand.sandState.AddArea(a)
+        sand.ReSetup(True)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        game.FormRef.Screeny = screen
+        Dim before() As Integer = game.Data.UnitObj.Select(Function(u) u.X * 100 + u.Y).ToArray()
+
+        ' RUN in the sidebar; the top bar's timer then carries the run out, a unit a step.
+        Click(CType(screen.GetWindow(GetType(RightSideBar)), RightSideBar), "RUN")
+        Dim t As Date = Date.Now
+        Do While game.delegateRunRequest And (Date.Now - t).TotalSeconds < 10
+            screen.HandleTimer()
+            Threading.Thread.Sleep(20)
+        Loop
+        Assert.Equal({False, False, True}, {game.delegateRunning, game.DC2AIObj.doingDelegationAI, sand.didRun})
+        Dim u3 As UnitClass = game.Data.UnitObj(3)
+        Assert.InRange(game.HandyFunctionsObj.Distance(u3.X, u3.Y, 0, 9, 5, 0), 0, 5)
+        For i As Integer = 0 To game.Data.UnitCounter
+            If i <> 3 Then Assert.Equal(before(i), game.Data.UnitObj(i).X * 100 + game.Data.UnitObj(i).Y)
+        Next
+    End Sub
 End Class
