@@ -1,0 +1,63 @@
+Public Class ComputerPlayerTests
+    ''' <summary>The sample game with the turn handed to Eastmark (regime 1, the computer), its units readied.</summary>
+    Private Function ComputerToMove() As GameClass
+        Dim game As New GameClass()
+        SampleGame.MakeSampleGame(game)
+        game.Data.Turn = 1
+        Call New TurnClass(game).StartRegimeTurn()
+        Return game
+    End Function
+
+    ''' <summary>Summed distance of Eastmark's land combat units to Westport (3, 3), Westland's city.</summary>
+    Private Function DistanceToEnemy(ByVal game As GameClass) As Integer
+        Dim d As DataClass = game.Data
+        Dim sum As Integer = 0
+        For u As Integer = 0 To d.UnitCounter
+            If d.UnitObj(u).Regime <> 1 Or d.UnitObj(u).IsHQ Or Not game.HandyFunctionsObj.HasUnitlandSF(u) Then Continue For
+            sum += game.HandyFunctionsObj.Distance(d.UnitObj(u).X, d.UnitObj(u).Y, 0, 3, 3, 0)
+        Next
+        Return sum
+    End Function
+
+    <Fact>
+    Public Sub ComputerTurnMovesTowardTheEnemyAndOnlyOntoLegalHexes()
+        Dim game As GameClass = ComputerToMove()
+        Dim d As DataClass = game.Data
+        Dim westland As Func(Of Integer) = Function() d.MapObj(0).HexObj.Cast(Of HexClass)().Count(Function(h) h.Regime = 0)
+        Dim before As Integer = DistanceToEnemy(game)
+        Dim held As Integer = westland()
+        game.DC2AIObj.DoTurn()
+        Assert.True(DistanceToEnemy(game) < before)
+        ' It takes Westland's hexes.
+        Assert.True(westland() < held)
+        For u As Integer = 0 To d.UnitCounter
+            Dim unit As UnitClass = d.UnitObj(u)
+            If unit.X < 0 Then Continue For
+            Dim h As HexClass = d.MapObj(0).HexObj(unit.X, unit.Y)
+            ' On the hex it names, never a land unit at sea, never in a full hex, never beside an
+            ' enemy unit in one hex.
+            Assert.Contains(u, h.UnitList.Take(h.UnitCounter + 1))
+            Assert.True(h.UnitCounter <= 15)
+            If game.HandyFunctionsObj.HasUnitlandSF(u) Then Assert.False(d.LandscapeTypeObj(h.LandscapeType).IsSea)
+            For i As Integer = 0 To h.UnitCounter
+                Assert.Equal(unit.Regime, d.UnitObj(h.UnitList(i)).Regime)
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub WorldScoresTakingAnEnemyTownAboveGivingUpAnOwnTown()
+        Dim game As GameClass = ComputerToMove()
+        Dim ai As DC2AIClass = game.DC2AIObj
+        ai.StartTurn()
+        Dim world As New AIWorld(ai, ai.frontList)
+        ' Millbrook (7, 9) is Westland's town, Redford (12, 9) Eastmark's; both are worth 5 VP.
+        Dim take As AIWorld = world.Clone()
+        take.frontList = ai.frontList
+        take.owner.Value(7, 9) = 1
+        Dim giveUp As AIWorld = world.Clone()
+        giveUp.frontList = ai.frontList
+        giveUp.owner.Value(12, 9) = 2
+        Assert.True(take.GetScore("", False, ai.frontList, True) > giveUp.GetScore("", False, ai.frontList, True))
+    End Sub
+End Class
