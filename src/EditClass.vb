@@ -8,7 +8,7 @@ Imports System.IO
 Public Class EditClass
     Public Delegate Sub AfterPopUpRefresh()
 
-    Private Shared ReadOnly SettingNames() As String = {"ShowIntro", "IntroSoundOn", "SoundOn", "Volume", "Volume2", "PbemUserName", "PbemPassword", "PbemSerial",
+    Private Shared ReadOnly SettingNames() As String = {"ShowIntro", "IntroSoundOn", "SoundOn", "Volume", "Volume2", "PbemUserName", "PbemPassword", "PbemSerial", "PbemServer",
         "Zoom", "CounterAlpha", "PrefMinimalistCounter", "HexRasterOn", "CombatTextual", "CombatNumbers", "AutoCombat", "CombatSim", "quickInterceptCombat",
         "useLeftRightClickMode", "dontShowAImoves", "AutoSave", "Screenshoton"}
 
@@ -21,6 +21,8 @@ Public Class EditClass
     Public PbemUserName As String = ""
     Public PbemPassword As String = ""
     Public PbemSerial As String = ""
+    ' The play-by-e-mail server's address; the stand-in only checks it is a host name.
+    Public PbemServer As String = "localhost"
     Public Zoom As Integer ' -1, 0 or 1
     Public CounterAlpha As Integer = 255
     Public PrefMinimalistCounter As Boolean

@@ -39,7 +39,7 @@ Public Class Pbem3Class
 
     ' The stand-in's own data: the server address (a setting that points at this machine), the
     ' messages and the minimum version it hands out. It holds no accounts and no running games.
-    Public ServerAddress As String = "localhost"
+    Public ServerAddress As String
     Public ServerPublicMessages As List(Of Pbem3ServerMessageClass) = New List(Of Pbem3ServerMessageClass)
     Public ServerPrivateMessages As List(Of Pbem3ServerMessageClass) = New List(Of Pbem3ServerMessageClass)
     Public ServerMinimumGameVersion As Decimal = 1D
@@ -52,6 +52,7 @@ Public Class Pbem3Class
 
     Public Sub New(ByVal tgame As GameClass)
         game = tgame
+        ServerAddress = game.EditObj.PbemServer
         ' One line, no subject: the message popup has room for three lines above its button.
         Dim msg As New Pbem3ServerMessageClass
         msg.MessageID = 1
