@@ -32,7 +32,7 @@ Public Class EditClass
     Public AutoCombat As Boolean
     Public CombatSim As Boolean
     Public quickInterceptCombat As Boolean
-    Public useLeftRightClickMode As Boolean
+    Public useLeftRightClickMode As Boolean = True
     Public dontShowAImoves As Boolean
     Public AutoSave As Boolean = True
     Public Screenshoton As Boolean
@@ -95,7 +95,9 @@ Public Class EditClass
     Public AreaX As Integer = -1
     Public AreaY As Integer = -1
     Public AreaMap As Integer = -1
-    Public udsUnitOrderMode As Integer
+    ' The order a left click on a unit previews (1 move, 48 group move, 11 artillery, 0 none). The
+    ' scenario's order panel scripts that switch it are not held, so units start in move mode.
+    Public udsUnitOrderMode As Integer = 1
     Public udsOrderPossible As Boolean
     Public udsReturnFromPopup As Boolean
     Public DoCardSlot As Integer = -1

@@ -18,6 +18,8 @@ Partial Public Class RightSideBar
         Dim mode As Integer = game.EditObj.rightSideBarMode
         If lastOpened = 11 And mode = 0 Then game.EditObj.rightSideBarMode = 4
         If lastOpened = 1 And mode = 4 Then game.EditObj.rightSideBarMode = 0
+        ' The areas take the map's clicks while the delegation panel is open; units get their move orders back after.
+        If game.EditObj.rightSideBarMode <> mode Then game.EditObj.udsUnitOrderMode = If(game.EditObj.rightSideBarMode = 4, 0, 1)
         lastOpened = -1
         ' The map below shows or drops the areas' colours.
         If game.EditObj.rightSideBarMode <> mode AndAlso Not IsNothing(LowerWindow) Then LowerWindow.DoRefresh()

@@ -94,6 +94,7 @@ Public Module SampleGame
         d.RuleVar(899) = 50
         d.RuleVar(905) = 2 ' card category rows
         d.RuleVar(708) = 1 ' victory slot in the top bar
+        d.RuleVar(701) = 1 ' orders by left click (preview) and right click (carry out)
         d.RuleVar(461) = 1 ' supply tab of the bottom bar
 
         d.TempString(MoveFoot) = "Foot"

@@ -59,6 +59,8 @@ Public Class StartMenuWindowClass
                 ' Round 0 makes the play screen the scenario editor.
                 game.Data = SampleGame.MakeSampleGame(game)
                 game.Data.Round = 0
+                ' The pencils take the map's clicks, not unit orders.
+                game.EditObj.udsUnitOrderMode = 0
                 retval.AddCommand(3, 11)
         End Select
         retval.SetFlag(True)

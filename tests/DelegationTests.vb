@@ -6,7 +6,9 @@ Public Class DelegationTests
     Private Function NewGame() As GameClass
         Dim game As New GameClass()
         SampleGame.MakeSampleGame(game)
+        ' The delegation panel is open, and with it the map's clicks go to the areas.
         game.EditObj.rightSideBarMode = 4
+        game.EditObj.udsUnitOrderMode = 0
         game.EditObj.delegateMode = 1
         game.EditObj.Dc4_RightWindow_Expand11 = True
         game.EditObj.Dc4_RightWindow_Expand12 = True
