@@ -18,6 +18,9 @@ Public Class PlayScreenClass
         MyBase.New(tGame, -1, tformref)
         Dim sw As Integer = tGame.ScreenWidth
         Dim sh As Integer = tGame.ScreenHeight
+        ' Units get their move orders back (see EditClass.udsUnitOrderMode), except in the editor,
+        ' in history mode and while the delegation panel takes the map's clicks.
+        If tGame.Data.Round > 0 And tGame.EditObj.OrderType <> 26 Then tGame.EditObj.udsUnitOrderMode = If(tGame.EditObj.rightSideBarMode = 4, 0, 1)
         MapWindow = New MapWindowClass2(tGame, BottomHeight, 0)
         AddWindow(MapWindow, 0, 0, 67)
         AddWindow(New PlayExtraWindowClass2(tGame), 0, sh - BottomHeight, 69)
