@@ -6,13 +6,14 @@ Public Class EditorPencilWindowClass
     Inherits WindowClass
 
     Public Const BarWidth As Integer = 220
-    Public Const BarHeight As Integer = 470
-    ' Mouse data of the buttons: 100 + pencil type, the mode, and the value arrows.
+    Public Const BarHeight As Integer = 504
+    ' Mouse data of the buttons: 100 + pencil type, the mode, the value arrows and the editor move.
     Public Const ModeButton As Integer = 200
     Public Const Data1Down As Integer = 301
     Public Const Data1Up As Integer = 302
     Public Const Data2Down As Integer = 401
     Public Const Data2Up As Integer = 402
+    Public Const MoveButton As Integer = 500
 
     Private ReadOnly PencilNr() As Integer = {0, 1, 10, 9, 11, 2, 5, 6, 3, 4}
     Private ReadOnly PencilText() As String = {"Select", "Landscape", "Special", "Area code", "Hex variable", "Road", "River", "Bridge", "Regime", "Location"}
@@ -50,6 +51,8 @@ Public Class EditorPencilWindowClass
         If game.EditObj.PencilType = 2 Or game.EditObj.PencilType = 5 Or game.EditObj.PencilType = 6 Then
             g.DrawString("Right click the first hex, then click its neighbour.", game.MarcFont8, Brushes.White, New RectangleF(10, y + 32, 200, 40))
         End If
+        ' The map window moves OrderUnit to the next clicked hex (OrderType 1 in round 0).
+        DrawButton(g, New Rectangle(10, BarHeight - 34, 200, 24), "Move unit", MoveButton, False)
         g.Dispose()
     End Sub
 
@@ -130,6 +133,7 @@ Public Class EditorPencilWindowClass
             If x > MouseRect(i).X And x < MouseRect(i).Right And y > MouseRect(i).Y And y < MouseRect(i).Bottom Then
                 Dim data As Integer = MouseData(i)
                 If data >= 100 And data < 200 Then
+                    game.EditObj.OrderType = 0
                     game.EditObj.PencilType = data - 100
                     game.EditObj.PencilData1 = 0
                     game.EditObj.PencilData2 = 0
@@ -144,6 +148,10 @@ Public Class EditorPencilWindowClass
                     game.EditObj.PencilData2 = Math.Max(If(game.EditObj.PencilType = 1 Or game.EditObj.PencilType = 10, -1, Integer.MinValue), game.EditObj.PencilData2 - 1)
                 ElseIf data = Data2Up Then
                     game.EditObj.PencilData2 += 1
+                ElseIf data = MoveButton And game.EditObj.UnitSelected > -1 Then
+                    game.EditObj.PencilType = 0
+                    game.EditObj.OrderType = 1
+                    game.EditObj.OrderUnit = game.EditObj.UnitSelected
                 End If
                 DrawBar()
                 retval.SetFlag(True)

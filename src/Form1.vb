@@ -118,6 +118,8 @@ Public Class Form1
     End Sub
 
     Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        ' Under Mono the keys stay with a closed InputBox or MsgBox until the window takes the focus back.
+        Focus()
         If IsNothing(Screeny) Then Exit Sub
         Follow(Screeny.HandleMouseClick(e.X, e.Y, If(e.Button = MouseButtons.Right, 2, 1)))
     End Sub

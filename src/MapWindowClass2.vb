@@ -3659,7 +3659,7 @@ Public Class MapWindowClass2
         Dim s As String
 
         If (game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).Regime = -1) Then
-            s = Val(InputBox("Give People # for town...", "Decisive Campaigns : East"))
+            s = InputBox("Give People # for town...", "Decisive Campaigns : East")
             If (s = "") Then
                 Return -1
             End If

@@ -102,4 +102,22 @@ Public Class EditorTests
         ClickHex(win, 15, 8)
         Assert.Equal(-1, m.HexObj(15, 8).Regime)
     End Sub
+
+    <Fact>
+    Public Sub MoveUnitButtonLetsTheNextMapClickPlaceTheSelectedUnit()
+        Dim win As MapWindowClass2 = Nothing, bar As EditorPencilWindowClass = Nothing
+        Dim game As GameClass = NewEditor(win, bar)
+        Dim m As MapClass = game.Data.MapObj(0)
+        ClickHex(win, 9, 4)
+        Dim u As Integer = game.EditObj.UnitSelected
+        Assert.True(u > -1)
+        bar.HandleMouseClick(100, EditorPencilWindowClass.BarHeight - 22, 1)
+        ClickHex(win, 8, 8)
+        Assert.Equal(8, game.Data.UnitObj(u).X)
+        Assert.Equal(8, game.Data.UnitObj(u).Y)
+        Assert.Equal(u, m.HexObj(8, 8).UnitList(m.HexObj(8, 8).UnitCounter))
+        Assert.Equal(-1, m.HexObj(9, 4).UnitCounter)
+        Assert.Equal(u, game.EditObj.UnitSelected)
+        Assert.Equal(0, game.EditObj.OrderType)
+    End Sub
 End Class
