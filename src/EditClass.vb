@@ -189,20 +189,20 @@ Public Class EditClass
     Public layerLisTotal As Boolean
 
     ' Per-map working matrices, indexed by map; allocated by the RedimTemp... helpers
-    Public TempValue() As MapMatrix2
-    Public TempValue2() As MapMatrix2
-    Public TempValue3() As MapMatrix2
-    Public TempValue4() As MapMatrix2
-    Public TempValueSpecial() As MapMatrix2
-    Public TempValueSpecial2() As MapMatrix2
-    Public TempSup() As MapMatrix2
-    Public TempLos() As MapMatrix2
-    Public TempObstruct() As MapMatrix2
+    Public TempValue() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempValue2() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempValue3() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempValue4() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempValueSpecial() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempValueSpecial2() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempSup() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempLos() As MapMatrix2 = New MapMatrix2(0) {}
+    Public TempObstruct() As MapMatrix2 = New MapMatrix2(0) {}
     Public HisOwner() As MapMatrix2
-    Public TempString() As MapMatrix2String
-    Public TempAttack() As MapMatrix2Plus6
-    Public TempCameFrom() As MapMatrix2Coordinate
-    Public TempSupCameFrom() As MapMatrix2Coordinate
+    Public TempString() As MapMatrix2String = New MapMatrix2String(0) {}
+    Public TempAttack() As MapMatrix2Plus6 = New MapMatrix2Plus6(0) {}
+    Public TempCameFrom() As MapMatrix2Coordinate = New MapMatrix2Coordinate(0) {}
+    Public TempSupCameFrom() As MapMatrix2Coordinate = New MapMatrix2Coordinate(0) {}
     ' Copies of TempLos(0) and TempObstruct(0) for the air range layer
     Public airRangeTempLos As MapMatrix2
     Public airRangeMaxObstruct As MapMatrix2
