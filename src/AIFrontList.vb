@@ -14,15 +14,6 @@ Public Class AIFrontList
         Front(Counter) = tfront
     End Sub
 
-    Public Sub RemoveFront(ByVal nr As Integer)
-        If nr < 0 Or nr > Counter Then Exit Sub
-        For i As Integer = nr To Counter - 1
-            Front(i) = Front(i + 1)
-        Next
-        Front(Counter) = Nothing
-        Counter -= 1
-    End Sub
-
     ''' <summary>The front with this FrontID, or Nothing.</summary>
     Public Function FindFront(ByVal tFrontID As Integer) As AIFront
         Dim nr As Integer = GetFrontNr(tFrontID)

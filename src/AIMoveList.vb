@@ -18,15 +18,6 @@ Public Class AIMoveList
         Move(Counter) = tmove
     End Sub
 
-    Public Sub RemoveMove(ByVal nr As Integer)
-        If nr < 0 Or nr > Counter Then Exit Sub
-        For i As Integer = nr To Counter - 1
-            Move(i) = Move(i + 1)
-        Next
-        Move(Counter) = Nothing
-        Counter -= 1
-    End Sub
-
     ''' <summary>A copy with copies of the moves.</summary>
     Public Function Clone() As AIMoveList
         Dim t As New AIMoveList

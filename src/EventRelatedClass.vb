@@ -11,10 +11,8 @@ Public Class EventRelatedClass
     ''' <summary>Id of string list number id of the named library. The data keeps string lists
     ''' without a library, so a list's number is its own ID: id when such a list exists, else -1.</summary>
     Public Function CheckStringlistID(ByVal libName As String, ByVal id As Integer, ByVal flag1 As Integer, ByVal flag2 As Integer) As Integer
-        For i As Integer = 0 To game.Data.StringListCounter
-            If game.Data.StringListObj(i).ID = id Then Return id
-        Next
-        Return -1
+        If game.HandyFunctionsObj.GetStringListByID(id) = -1 Then Return -1
+        Return id
     End Function
 
     ''' <summary>Value of a regime's library variable, "" when the library has no such variable.

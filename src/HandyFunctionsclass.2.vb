@@ -542,37 +542,10 @@ Partial Public Class HandyFunctionsclass
         u.AddSF(sf)
     End Sub
 
-    ''' <summary>Takes a unit out of the game; higher unit numbers move down one, and what pointed at them follows.</summary>
+    ''' <summary>Takes a unit out of the game (Data.RemoveUnit); the interface's unit numbers follow.</summary>
     Private Sub RemoveUnit(ByVal unr As Integer)
-        Dim d As DataClass = game.Data
-        If d.UnitObj(unr).X > -1 Then d.MapObj(d.UnitObj(unr).Map).HexObj(d.UnitObj(unr).X, d.UnitObj(unr).Y).RemoveUnitList(unr)
-        For i As Integer = unr To d.UnitCounter - 1
-            d.UnitObj(i) = d.UnitObj(i + 1)
-        Next
-        d.UnitCounter -= 1
+        game.Data.RemoveUnit(unr)
         Dim fix As Func(Of Integer, Integer) = Function(n As Integer) If(n = unr, -1, If(n > unr, n - 1, n))
-        For i As Integer = 0 To d.UnitCounter
-            Dim u As UnitClass = d.UnitObj(i)
-            u.HQ = fix(u.HQ)
-            u.OnBoard = fix(u.OnBoard)
-            u.attachedTo = fix(u.attachedTo)
-            For j As Integer = 0 To u.PassengerCounter
-                u.PassengerList(j) = fix(u.PassengerList(j))
-            Next
-            For j As Integer = 0 To u.TransportCounter
-                u.TransportList(j) = fix(u.TransportList(j))
-            Next
-        Next
-        For m As Integer = 0 To d.MapCounter
-            For x As Integer = 0 To d.MapObj(m).MapWidth
-                For y As Integer = 0 To d.MapObj(m).MapHeight
-                    Dim hex As HexClass = d.MapObj(m).HexObj(x, y)
-                    For j As Integer = 0 To hex.UnitCounter
-                        hex.UnitList(j) = fix(hex.UnitList(j))
-                    Next
-                Next
-            Next
-        Next
         game.EditObj.UnitSelected = fix(game.EditObj.UnitSelected)
         game.EditObj.OrderUnit = fix(game.EditObj.OrderUnit)
         game.EditObj.OldUnit = fix(game.EditObj.OldUnit)
