@@ -594,22 +594,19 @@ Partial Public Class HandyFunctionsclass
         Return area.Value(x, y) = u.sandAIGroup
     End Function
 
-    ''' <summary>Up to 8 sub formations to draw: Id = SF, Data1 = column, Data2 = draw flag, Data3 = kind, Data4 = qty.</summary>
+    ''' <summary>The sub formations to draw: Id = SF, Data1 = column, Data2 = draw flag, Data3 = kind, Data4 = qty.</summary>
     Public Function Get8Subformations(ByVal unr As Integer, ByVal flag1 As Integer, ByVal split As Boolean) As SimpleList
-        ' One column per sub formation; split shows up to 8 figures of it in its column, the
-        ' quantity shared out over them. Data3: 0 land, 1 naval, 2 air.
+        ' One entry per sub formation, the first of each column flagged to be drawn. Split gives
+        ' each its own column, over several pages if need be; merged shares 8 columns among them.
+        ' Data3: 0 land, 1 naval, 2 air.
         Dim list As New SimpleList
         Dim u As UnitClass = game.Data.UnitObj(unr)
         For s As Integer = 0 To u.SFCount
             Dim sf As SFClass = game.Data.SFObj(u.SFList(s))
-            Dim kind As Integer = game.Data.SFTypeObj(sf.Type).Theater
-            Dim n As Integer = 1
-            If split Then n = Math.Max(1, Math.Min(8, sf.Qty))
-            For i As Integer = 0 To n - 1
-                Dim qty As Integer = sf.Qty \ n
-                If i = 0 Then qty += sf.Qty Mod n
-                list.Add(u.SFList(s), 0, s, If(i = 0, 1, 0), kind, qty, 0, False)
-            Next
+            Dim column As Integer = s
+            If Not split And u.SFCount >= 8 Then column = s * 8 \ (u.SFCount + 1)
+            Dim first As Integer = If(list.Counter < 0 OrElse list.Data1(list.Counter) < column, 1, 0)
+            list.Add(u.SFList(s), 0, column, first, game.Data.SFTypeObj(sf.Type).Theater, sf.Qty, 0, False)
         Next
         Return list
     End Function

@@ -97,4 +97,36 @@ Public Class BarsAndCardsTests
         ClickPartAt(bar, game.ScreenWidth - 50, 106)
         ClickPartAt(bar, 450, 29)
     End Sub
+    Private Shared Function TroopBar(ByRef game As GameClass) As PlayExtraWindowClass2
+        game = Sample()
+        ' 1st Infantry Division (12 rifle sub formations of ratio 100) on its hex.
+        game.SelectX = 9
+        game.SelectY = 4
+        game.EditObj.UnitSelected = 2
+        Return New PlayExtraWindowClass2(game)
+    End Function
+
+    <Fact>
+    Public Sub ComTabWithoutAnAttackShowsTheTroops()
+        Dim game As GameClass = Nothing
+        Dim bar As PlayExtraWindowClass2 = TroopBar(game)
+        Assert.Equal(-1, game.EditObj.TargetX)
+        ClickPartAt(bar, game.ScreenWidth - 50, 112)
+        Assert.Equal(2, game.EditObj.SetViewMode)
+        Assert.Equal("Rifle infantry", TitleOf(bar, "Rifle"))
+    End Sub
+
+    <Fact>
+    Public Sub TroopTilesCountEachTroopTypeOnceInBothModes()
+        Dim game As GameClass = Nothing
+        Dim bar As PlayExtraWindowClass2 = TroopBar(game)
+        For Each mode As Boolean In {False, True}
+            Assert.Equal(mode, game.EditObj.SubformationListMode)
+            Dim i As Integer = Array.IndexOf(bar.MouseTitle, "Rifle infantry")
+            Assert.StartsWith("•1200x Rifle infantry (", bar.MouseText(i))
+            Assert.DoesNotContain("•1200x Rifle infantry", bar.MouseText(i).Substring(5))
+            ' The troops tab a second time switches between merged and split.
+            ClickPartAt(bar, game.ScreenWidth - 50, 2)
+        Next
+    End Sub
 End Class
