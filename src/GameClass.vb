@@ -271,6 +271,8 @@ Public Class GameClass
             SHEETY(i) = i \ 8
         Next
         EditObj = New EditClass(AppPath & "editobj.txt")
+        ' The map's Delete key writes its logs into logs/ beside the program.
+        IO.Directory.CreateDirectory(AppPath & "logs")
         HandyFunctionsObj = New HandyFunctionsclass(Me)
         ProcessingObj = New ProcessingClass(Me)
         EventRelatedObj = New EventRelatedClass(Me)

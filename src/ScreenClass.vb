@@ -95,8 +95,9 @@ Public Class ScreenClass
                     MakeView(value)
                 Case 3 ' switch to screen n: 11 play, 12 start menu, 13 next regime, 4 game loaded, 5 old combat, 16 history, 22 intro
                     sret.NewScreen = value
-                Case 4 ' refresh the window in slot n; the delegation codes 2 and 3 mean the sidebar (68), 44 and 66 the map (67)
-                    If value = 2 Or value = 3 Then value = 68
+                Case 4, 7 ' refresh the window in slot n; (7,12), with every view change, the top bar. The delegation codes 2 and 3
+                    ' and the old layout's 18 mean the sidebar (68), 44 and 66 the map (67)
+                    If value = 2 Or value = 3 Or value = 18 Then value = 68
                     If value = 44 Or value = 66 Then value = 67
                     For j As Integer = 0 To WindowCounter
                         If WindowSlot(j) = value Then WindowList(j).DoRefresh()
@@ -108,7 +109,6 @@ Public Class ScreenClass
                     Dim tdelegate As EditClass.AfterPopUpRefresh = Game.EditObj.MyDelegate
                     Game.EditObj.MyDelegate = Nothing
                     If Not IsNothing(tdelegate) Then tdelegate.Invoke()
-                Case 7 ' (7,12) comes with every view change; the repaint below covers it
             End Select
             sret.flag = True
         Next

@@ -33,6 +33,12 @@ Public Class TurnClass
         Dim data As DataClass = game.Data
         Dim turn As Integer = data.Turn
         If Not IsNothing(data.RegimeObj(turn).sandAI) Then data.RegimeObj(turn).sandAI.didRun = False
+        ' The turn starts with nothing selected and no order preview left from the regime before.
+        game.SelectX = -1
+        game.SelectY = -1
+        game.EditObj.UnitSelected = -1
+        game.EditObj.OrderType = 0
+        game.EditObj.CurrentDescript = ""
         For u As Integer = 0 To data.UnitCounter
             Dim unit As UnitClass = data.UnitObj(u)
             If unit.Regime <> turn Then Continue For

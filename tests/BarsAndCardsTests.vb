@@ -31,6 +31,21 @@ Public Class BarsAndCardsTests
         Throw New Xunit.Sdk.XunitException("no sub-part at " & x & "," & y)
     End Sub
 
+    Private Shared Function CardView(ByVal game As GameClass) As TabCardsWindowClass2
+        Dim lower As WindowClass = Nothing
+        Dim r As New Rectangle(0, 75, 1600, 780)
+        ' The card view clones the map matrices that the map window allocates.
+        game.HandyFunctionsObj.RedimTempValue(9999)
+        game.HandyFunctionsObj.RedimTempValue2(9999)
+        game.HandyFunctionsObj.RedimTempValueSpecial(0)
+        game.HandyFunctionsObj.RedimTempValueSpecial2(0)
+        game.HandyFunctionsObj.RedimTempCameFrom()
+        game.HandyFunctionsObj.RedimTempAttack(True)
+        ' Without category rows the view lists every card of the hand.
+        game.Data.RuleVar(905) = 0
+        Return New TabCardsWindowClass2(game, lower, r, r)
+    End Function
+
     <Fact>
     Public Sub VictorySlotShowsTheBandOfTheScoreOnEachSide()
         Dim game As GameClass = Sample()
@@ -49,18 +64,7 @@ Public Class BarsAndCardsTests
     <Fact>
     Public Sub PlayingACardPaysItsPPAndACardWithTooLittlePPIsRefused()
         Dim game As GameClass = Sample()
-        Dim lower As WindowClass = Nothing
-        Dim r As New Rectangle(0, 75, 1600, 780)
-        ' The card view clones the map matrices that the map window allocates.
-        game.HandyFunctionsObj.RedimTempValue(9999)
-        game.HandyFunctionsObj.RedimTempValue2(9999)
-        game.HandyFunctionsObj.RedimTempValueSpecial(0)
-        game.HandyFunctionsObj.RedimTempValueSpecial2(0)
-        game.HandyFunctionsObj.RedimTempCameFrom()
-        game.HandyFunctionsObj.RedimTempAttack(True)
-        ' Without category rows the view lists every card of the hand.
-        game.Data.RuleVar(905) = 0
-        Dim cards As New TabCardsWindowClass2(game, lower, r, r)
+        Dim cards As TabCardsWindowClass2 = CardView(game)
         ' Hand slot 1 holds Air reconnaissance (5 PP).
         ClickMouse(cards, 101)
         Dim play As Integer = cards.SubPartCounter
@@ -128,5 +132,26 @@ Public Class BarsAndCardsTests
             ' The troops tab a second time switches between merged and split.
             ClickPartAt(bar, game.ScreenWidth - 50, 2)
         Next
+    End Sub
+    <Fact>
+    Public Sub ClosingTheCardViewRedrawsTheTopBar()
+        Dim game As GameClass = Sample()
+        ' Only Air reconnaissance in hand.
+        game.Data.RegimeObj(0).ActionCard(0) = game.Data.RegimeObj(0).ActionCard(1)
+        game.Data.RegimeObj(0).ActionCardCounter = 0
+        game.EditObj.SetViewMode2 = 5
+        Dim screen As New ScreenClass(game, -1, Nothing)
+        Dim lower As WindowClass = Nothing
+        Dim top As New ResourceWindowClass2(game, lower, New Rectangle(0, 0, game.ScreenWidth, 75))
+        Dim cards As TabCardsWindowClass2 = CardView(game)
+        screen.AddWindow(top, 0, 0, 12)
+        screen.AddWindow(cards, 0, 75, 9)
+        ClickMouse(cards, 100)
+        cards.HandleMouseClick(cards.SubPartX(cards.SubPartCounter) + 5, cards.SubPartY(cards.SubPartCounter) + 5, 1)
+        Assert.Equal(-1, game.Data.RegimeObj(0).ActionCardCounter)
+        screen.DoCommands(ClickMouse(cards, 999))
+        Assert.False(screen.WindowPresent(GetType(TabCardsWindowClass2)))
+        Dim i As Integer = Array.IndexOf(top.MouseTitle, "CARDS")
+        Assert.Equal("No regime cards available", top.MouseText(i))
     End Sub
 End Class

@@ -138,4 +138,23 @@ Public Class MapTests
         Assert.Equal(1, game.EditObj.AnswerChosen)
         Assert.Equal({75, 75, 75, 75}, {game.Data.UnitObj(hq).SODefendPercent, game.Data.UnitObj(direct).SODefendPercent, game.Data.UnitObj(subHq).SODefendPercent, game.Data.UnitObj(below).SODefendPercent})
     End Sub
+    <Fact>
+    Public Sub DeleteKeyWritesTheGraphicsLogsAfterTheMemoryMessage()
+        ' The program makes logs/ itself.
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory & "logs"
+        If IO.Directory.Exists(folder) Then IO.Directory.Delete(folder, True)
+        Dim game As GameClass = NewGame()
+        game.Data.Name = "MapTests"
+        game.FormRef = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Form1)), Form1)
+        game.FormRef.Screeny = New ScreenClass(game, -1, Nothing)
+        Dim logs As String = game.AppPath & "logs/MapTests_"
+        ' The user's OK: the memory message is closed from within its own loop.
+        Using ok As New Windows.Forms.Timer With {.Interval = 300}
+            AddHandler ok.Tick, Sub() Windows.Forms.Application.OpenForms(0).Close()
+            ok.Start()
+            Call New MapWindowClass2(game, 0, 200).HandleKeyPress(Windows.Forms.Keys.Delete)
+        End Using
+        Assert.True(IO.File.Exists(logs & "missingsystemgraphics.txt"))
+        Assert.True(IO.File.Exists(logs & "presentscenariographics.txt"))
+    End Sub
 End Class
