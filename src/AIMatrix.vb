@@ -571,6 +571,9 @@
                     ring = nextRing
                 Next
                 t.Value(x, y) = CInt(sum / count)
+                ' A hex that holds troops is not rounded to empty: the planners read the averaged
+                ' troops beside allTroops, which still holds them.
+                If Value(x, y) > 0 And t.Value(x, y) < 1 Then t.Value(x, y) = 1
             Next
         Next
         Return t

@@ -235,7 +235,7 @@ Partial Public Class DC2AIClass
         VAR_HEX_STACK_REGULAR = Math.Max(1, CInt(data.RuleVar(30)))
         VAR_FRONTLINE_DEPTH = 2
         VAR_FRONTLINE_MAX_LENGTH = 20
-        VAR_POWERPERENEMYHEX = 10
+        VAR_POWERPERENEMYHEX = 10 * PLANNER_POWER_SCALE
         VAR_MODIFY_MINIMUM_ATTACK = 0
         VAR_MODIFY_OWN_STRENGTH_PERCEPTION = 1
         ReDim VAR_SUPPLY_ACTIVE(Math.Max(0, data.RegimeCounter), 3)
@@ -260,6 +260,10 @@ Partial Public Class DC2AIClass
         CustomCalls.SetExtraTempVariables()
     End Sub
 
+    ' The planners count a hex's troops in hundreds (the RuleVar(476) bands, their worked
+    ' examples); power points count a unit in tens, so they get them times this.
+    Public Const PLANNER_POWER_SCALE As Integer = 10
+
     ''' <summary>The power and category of every unit on the map, read by the planners.</summary>
     Public Sub SetUnitFigures()
         Dim data As DataClass = game.Data
@@ -267,7 +271,7 @@ Partial Public Class DC2AIClass
             Dim unit As UnitClass = data.UnitObj(u)
             unit.tempCoords = New CoordList
             If unit.X < 0 Then Continue For
-            Dim power As Integer = game.HandyFunctionsObj.GetPowerPtsAbsolute(u, False, True)
+            Dim power As Integer = PLANNER_POWER_SCALE * game.HandyFunctionsObj.GetPowerPtsAbsolute(u, False, True)
             unit.TempUnitPowerAbs = power
             unit.TempUnitPowerWithoutMatrixAbs = power
             unit.TempUnitPower = CInt(power * CustomCalls.GetUnitPowerModifier(u))

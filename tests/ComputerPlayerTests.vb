@@ -60,4 +60,32 @@ Public Class ComputerPlayerTests
         giveUp.owner.Value(12, 9) = 2
         Assert.True(take.GetScore("", False, ai.frontList, True) > giveUp.GetScore("", False, ai.frontList, True))
     End Sub
+
+    <Fact>
+    Public Sub ComputerTurnIsPlayedAfterADelegatedRun()
+        Dim game As New GameClass()
+        SampleGame.MakeSampleGame(game)
+        game.FormRef = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Form1)), Form1)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        game.FormRef.Screeny = screen
+        ' AUTO (the I Corps area) as the sidebar runs it, then RUN, carried out by the timer.
+        Dim sand As New SandAIClass(False)
+        game.Data.RegimeObj(0).sandAI = sand
+        sand.AutoSetup(5, False, -1)
+        sand.ReSetup(True)
+        sand.PrepareExecuteDelegate(False)
+        sand.PrepareExecuteDelegate(True)
+        game.delegateRunRequest = True
+        Dim t As Date = Date.Now
+        Do While game.delegateRunRequest And (Date.Now - t).TotalSeconds < 20
+            screen.HandleTimer()
+            Threading.Thread.Sleep(20)
+        Loop
+        ' The 2nd Infantry Division has left 9,11 for the objective.
+        Assert.True(sand.didRun And game.Data.UnitObj(3).Y <> 11)
+        Assert.Equal(1, New TurnClass(game).NextRegime())
+        Dim before As Integer = DistanceToEnemy(game)
+        game.DC2AIObj.DoTurn()
+        Assert.True(DistanceToEnemy(game) < before)
+    End Sub
 End Class
