@@ -588,8 +588,8 @@ Partial Public Class AITheater
                         tempInt = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).RiverType(int2 - 1)
                         If tempInt > -1 And checkPerc >= 0 And ai.VAR_DC5_ALGO_ALLOWED = 1 Then
                             helphex = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(bestX), bestY + Top, 0, int2)
-                            If helphex.onmap = True And helphex.x <= Owner.Width And helphex.y <= Owner.Height Then
-                                If Owner.Value(helphex.x - Left, helphex.y - Top) = 1 Then
+                            If helphex.onmap = True AndAlso GetMatrixX(helphex.x) >= 0 AndAlso helphex.y - Top >= 0 AndAlso GetMatrixX(helphex.x) <= Owner.Width AndAlso helphex.y - Top <= Owner.Height Then
+                                If Owner.Value(GetMatrixX(helphex.x), helphex.y - Top) = 1 Then
 
                                     If ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).RoadType(int2 - 1) > -1 Then
                                         If ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).Bridge(int2 - 1) = True Then
@@ -680,9 +680,9 @@ Partial Public Class AITheater
                                             tempInt = (tempInt * 0.5) + (tempInt * 0.5 / enemyUnitDistance.Value(int2, target))
                                         End If
 
-                                        tempInt /= (ai.game.HandyFunctionsObj.GetAverageRdn(int1) / 100)
-                                        tempInt /= (ai.game.HandyFunctionsObj.GetAverageRdn(int1) / 100)
-                                        tempInt /= (ai.game.Data.UnitObj(int1).SupplyConsume / 100)
+                                        tempInt /= (Math.Max(1, ai.game.HandyFunctionsObj.GetAverageRdn(int1)) / 100)
+                                        tempInt /= (Math.Max(1, ai.game.HandyFunctionsObj.GetAverageRdn(int1)) / 100)
+                                        tempInt /= (Math.Max(1, ai.game.Data.UnitObj(int1).SupplyConsume) / 100)
                                         tempInt = (tempInt * 0.1) + (tempInt * 0.9 / ((100 + GetAverageOffensiveMod2(int1)) / 100))
 
                                         helphex = ai.game.HandyFunctionsObj.HexNeighbour(bestX, bestY, 0, counter3 + 1)
@@ -760,8 +760,8 @@ Partial Public Class AITheater
                                             unitIsArtillery = 0
                                             If attackerList.counter = 0 Then unitIsArtillery = -6
                                             If attackerList.counter = 1 Then unitIsArtillery = -10
-                                            If attackerList.counter = -2 Then unitIsArtillery = -15
-                                            If attackerList.counter <= -3 Then unitIsArtillery = -20
+                                            If attackerList.counter = 2 Then unitIsArtillery = -15
+                                            If attackerList.counter >= 3 Then unitIsArtillery = -20
                                             If concentricWith > tempsingle3 Then unitIsArtillery -= 10
                                             If concentricWith > tempsingle3 + 0.4 Then unitIsArtillery -= 10
 
@@ -907,7 +907,7 @@ Partial Public Class AITheater
                                                         End If
                                                     End If
 
-                                                    unitIsArtillery = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).HeightLevel - ai.game.Data.MapObj(0).HexObj(MoveFromAttack(counter, counter3).Value(bestX, bestY).x, MoveFromAttack(counter, counter3).Value(bestX, bestY).y).HeightLevel
+                                                    unitIsArtillery = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).HeightLevel - ai.game.Data.MapObj(0).HexObj(GetRealX(MoveFromAttack(counter, counter3).Value(bestX, bestY).x), MoveFromAttack(counter, counter3).Value(bestX, bestY).y + Top).HeightLevel
                                                     v1 = 1
                                                     If unitIsArtillery > 0 Then
                                                         v1 = 1 - (unitIsArtillery * ai.game.Data.RuleVar(424) / 100)
@@ -937,6 +937,7 @@ Partial Public Class AITheater
                     Next counter
                     If bTemp < 9999 Then
                         tempInt3 = tempInt2
+                        helphex = MoveFromAttack(tempInt1, tempInt4).Value(bestX, bestY)
                         attackerList.add(tempInt3, tempInt1, tempInt4, -1)
 
                         tempVar = ai.game.HandyFunctionsObj.GetLowestAp(tempInt3, False)
@@ -949,7 +950,7 @@ Partial Public Class AITheater
 
                         int2 = GetMatrixX(ai.game.Data.UnitObj(tempInt3).X)
                         target = ai.game.Data.UnitObj(tempInt3).Y - Top
-                        If GetMatrixX(helphex.x) <> int2 OrElse helphex.y + Top <> target Then
+                        If helphex.x <> int2 OrElse helphex.y <> target Then
                             ai.game.Data.UnitObj(tempInt3).TempX = GetRealX(MoveFromAttack(tempInt1, tempInt4).Value(bestX, bestY).x)
                             ai.game.Data.UnitObj(tempInt3).TempY = MoveFromAttack(tempInt1, tempInt4).Value(bestX, bestY).y + Top
                             tempTable(int2, target) = tempTable(int2, target) + ai.game.Data.UnitObj(tempInt3).TempUnitPower
@@ -1414,6 +1415,7 @@ Partial Public Class AITheater
 
                     If map.HexObj(GetRealX(bestX), bestY + Top).UnitCounter > -1 Then
                         For counter = 0 To attackerList.counter 'preadjusting unit locations
+                            If checkPerc >= 50 Then Exit For
                             int1 = attackerList.unr(counter)
                             tempInt1 = attackerList.data(counter)
                             tempInt4 = attackerList.data2(counter)
@@ -1728,7 +1730,7 @@ Partial Public Class AITheater
 
                 If FrontAreaForAttack.Value(bestX, bestY) = front.FrontID And enemyUnitsInFrontArea > 0 Then
                     tempSingle2 = (front.units.counter + 1) / enemyUnitsInFrontArea
-                    If front.strengthModifier < 100 Then tempSingle2 = tempSingle2 * 100 / (front.strengthModifier)
+                    If front.strengthModifier < 100 AndAlso front.strengthModifier > 0 Then tempSingle2 = tempSingle2 * 100 / (front.strengthModifier)
                     If tempSingle2 >= 5 Then
                         Score = Score * Math.Sqrt(tempSingle2)
                     End If
