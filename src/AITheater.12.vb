@@ -375,14 +375,14 @@ Partial Public Class AITheater
                     Dim neighbor As Coordinate
                     neighbor = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(x), y + Top, 0, j + 1)
                     If neighbor.onmap And neighbor.x >= 0 And neighbor.y >= 0 Then 'Is onmap
-                        If neighbor.x <= Width And neighbor.y <= Height Then
-                            If enemyUnitDistance.Value(x, y) >= 0 And enemyUnitDistance.Value(neighbor.x, neighbor.y) >= 0 Then
-                                If neighbor.y - Top > 0 And neighbor.x - Left > 0 Then
+                        If GetMatrixX(neighbor.x) <= Width And neighbor.y - Top <= Height Then
+                            If neighbor.y - Top > 0 And neighbor.x - Left > 0 Then
+                                If enemyUnitDistance.Value(x, y) >= 0 And enemyUnitDistance.Value(GetMatrixX(neighbor.x), neighbor.y - Top) >= 0 Then
                                     ' The river counts as a defence when the hex is farther from
                                     ' the enemy than the hex across it. It also counts when the
                                     ' hex is a close backup hex and the hex across is far from any
                                     ' backup.
-                                    If enemyUnitDistance.Value(x, y) > enemyUnitDistance.Value(neighbor.x, neighbor.y) Or (retreatBackup.Value(x, y) = 25 And retreatBackup.Value(neighbor.x, neighbor.y) >= 999) Then
+                                    If enemyUnitDistance.Value(x, y) > enemyUnitDistance.Value(GetMatrixX(neighbor.x), neighbor.y - Top) Or (retreatBackup.Value(x, y) = 25 And retreatBackup.Value(GetMatrixX(neighbor.x), neighbor.y - Top) >= 999) Then
                                         i += CInt(ai.game.Data.RiverTypeObj(ai.map.HexObj(GetRealX(x), y + Top).RiverType(j)).TempDefenseBonus / 1.5)
                                     Else
                                         If enemyUnitDistance.Value(x, y) < enemyUnitDistance.Value(GetMatrixX(neighbor.x), neighbor.y - Top) Then
@@ -558,18 +558,20 @@ Partial Public Class AITheater
             For i = 0 To u
                 If j = 0 Then predict = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(i))
                 If j = 1 Then predict = ai.game.HandyFunctionsObj.GetUnitByAIid(front.artUnits.AIid(i))
-                x = GetMatrixX(ai.game.Data.UnitObj(predict).X)
-                y = ai.game.Data.UnitObj(predict).Y - Top
-                If (Owner.Value(x, y) = 1 Or Owner.Value(x, y) = 3) And FrontArea.Value(x, y) = front.FrontID Then
-                    ' Hex crowding is the troop strength times (units on hex + 1), so a hex with
-                    ' more units ranks higher even at equal strength.
-                    tr = troopsstrength.Value(x, y) * (ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).UnitCounter + 1)
-                    ' Hexes already in any of the three pass lists with tag 3 were tried before
-                    ' and are skipped.
-                    If tr > max And Not passList.Exists(x, y, 3) And Not tempPassList.Exists(x, y, 3) And Not tryPassList.Exists(x, y, 3) Then
-                        max = tr
-                        lowestX = x
-                        lowestY = y
+                If predict <> -1 Then
+                    x = GetMatrixX(ai.game.Data.UnitObj(predict).X)
+                    y = ai.game.Data.UnitObj(predict).Y - Top
+                    If (Owner.Value(x, y) = 1 Or Owner.Value(x, y) = 3) And FrontArea.Value(x, y) = front.FrontID Then
+                        ' Hex crowding is the troop strength times (units on hex + 1), so a hex with
+                        ' more units ranks higher even at equal strength.
+                        tr = troopsstrength.Value(x, y) * (ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).UnitCounter + 1)
+                        ' Hexes already in any of the three pass lists with tag 3 were tried before
+                        ' and are skipped.
+                        If tr > max And Not passList.Exists(x, y, 3) And Not tempPassList.Exists(x, y, 3) And Not tryPassList.Exists(x, y, 3) Then
+                            max = tr
+                            lowestX = x
+                            lowestY = y
+                        End If
                     End If
                 End If
             Next i
