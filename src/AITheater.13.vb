@@ -344,7 +344,7 @@ Partial Public Class AITheater
                 If tempUnit > -1 Then
                     ' The smallest value over all units becomes the expansion range. Example:
                     ' distance 6 gives 6 * 1.5 + 8 = 17.
-                    tempCost = CInt(DrawMod.TGame.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y, 0, centerX, centerY, 0, 9999) * 1.5) + 8
+                    tempCost = CInt(DrawMod.TGame.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y, 0, GetRealX(centerX), centerY + Top, 0, 9999) * 1.5) + 8
                     If tempCost < rangeToEnemy Then rangeToEnemy = tempCost
                 End If
             Next loopB
@@ -468,7 +468,7 @@ Partial Public Class AITheater
             For loopB = 0 To front.artUnits.counter
                 tempUnit = ai.game.HandyFunctionsObj.GetUnitByAIid(front.artUnits.AIid(loopB))
                 If tempUnit > -1 Then
-                    tempCost = CInt(DrawMod.TGame.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y, 0, centerX, centerY, 0, 9999) * 1.5) + 8
+                    tempCost = CInt(DrawMod.TGame.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y, 0, GetRealX(centerX), centerY + Top, 0, 9999) * 1.5) + 8
                     If tempCost < rangeToEnemy Then rangeToEnemy = tempCost
                 End If
             Next loopB
@@ -481,7 +481,7 @@ Partial Public Class AITheater
                 tempUnit = ai.game.HandyFunctionsObj.GetUnitByAIid(front.artUnits.AIid(loopB))
                 If tempUnit > -1 Then
                     If front.TargetFrontID > 0 And tempNeed.Value(GetMatrixX(ai.game.Data.UnitObj(tempUnit).X), ai.game.Data.UnitObj(tempUnit).Y - Top) = 0 Then
-                    ElseIf front.FrontType <> 2 And ai.frontMatrix.Value(GetMatrixX(ai.game.Data.UnitObj(tempUnit).X), ai.game.Data.UnitObj(tempUnit).Y - Top) = front.FrontID Then
+                    ElseIf front.FrontType <> 2 And ai.frontMatrix.Value(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y) = front.FrontID Then
 
                     Else
                         'OK, now we found the closest unit and recalculated the move matrix around it. So we now can handle the rest
@@ -834,6 +834,7 @@ Partial Public Class AITheater
                 bestX = 99999
                 bestY = -1
                 tempBool = False
+                Dozer = False
                 If front.coordCount > -1 Then
                     If front.Coords(0).x = ai.game.Data.UnitObj(tempUnit).X Then
                         If front.Coords(0).y = ai.game.Data.UnitObj(tempUnit).Y Then
