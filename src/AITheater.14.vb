@@ -40,6 +40,8 @@ If ai.game.Data.UnitObj(unr).DidMove = False And ai.game.Data.UnitObj(unr).DidAt
 
 bestValue = 99999
 bestI = -1
+bestIsDangerous = False
+pathShortened = False
 
 For x = 0 To Width
 For y = 0 To Height
@@ -285,7 +287,7 @@ End If
 End If
 Next
 
-If (ai.game.Data.UnitObj(unr).X <> bestI) Or (ai.game.Data.UnitObj(unr).Y <> bestY) Then
+If (ai.game.Data.UnitObj(unr).X <> GetRealX(bestI)) Or (ai.game.Data.UnitObj(unr).Y <> bestY + Top) Then
 bestC1.onmap = True
 bestC1.x = bestI
 bestC1.y = bestY
@@ -302,7 +304,7 @@ Else
 
 ' Within enemy distance 1 to 2, or on a hex not held by the current regime, it steps back further.
 ' It does so only while the previous hex has a lower enemyUnitDistance value.
-If bestIsDangerous = True And (enemyUnitDistance.Value(bestC1.x, bestC1.y) > 0 And enemyUnitDistance.Value(bestC1.x, bestC1.y) <= 2 Or ai.game.HandyFunctionsObj.GetRegime(map.HexObj(bestC1.x, bestC1.y).Regime) <> ai.GetGameDataTurn) Then
+If bestIsDangerous = True And (enemyUnitDistance.Value(bestC1.x, bestC1.y) > 0 And enemyUnitDistance.Value(bestC1.x, bestC1.y) <= 2 Or ai.game.HandyFunctionsObj.GetRegime(map.HexObj(GetRealX(bestC1.x), bestC1.y + Top).Regime) <> ai.GetGameDataTurn) Then
 Dim c2 As Coordinate = MoveFromMove(i).Value(bestC1.x, bestC1.y)
 If c2.onmap = True Then
 If enemyUnitDistance.Value(c2.x, c2.y) >= enemyUnitDistance.Value(bestC1.x, bestC1.y) Then
@@ -361,7 +363,7 @@ End If
 End If
 ' Last resort: front hexes cost 0 and are expanded as a supply route. The reachable hex with the
 ' lowest route cost wins.
-If bestI = -1 Then
+If bestI = -1 And ai.game.Data.UnitObj(unr).DidMove = False And ai.game.Data.UnitObj(unr).DidAttack = False Then
 
 Dim costMatrix As New AIMatrix(ai, Width, Height, Top, Left)
 costMatrix.SetAllValuesTo(9999)
@@ -460,7 +462,7 @@ Next
 
 If bestI > -1 Then
 ' No move is queued when the unit already stands on the chosen hex.
-If (ai.game.Data.UnitObj(z).X = bestI) And (ai.game.Data.UnitObj(z).Y = bestY) Then
+If (ai.game.Data.UnitObj(z).X = GetRealX(bestI)) And (ai.game.Data.UnitObj(z).Y = bestY + Top) Then
 Else
 bestC1.onmap = True
 bestC1.x = bestI
@@ -665,7 +667,7 @@ Dim move As AIMove
 Dim madeBlockade(Width, Height) As Integer
 Dim bestC1 As Coordinate
 If bestx > -1 Then
-If (ai.game.Data.UnitObj(unr).X = bestx) And (ai.game.Data.UnitObj(unr).Y = besty) Then
+If (ai.game.Data.UnitObj(unr).X = GetRealX(bestx)) And (ai.game.Data.UnitObj(unr).Y = besty + Top) Then
 Else
 bestC1.onmap = True
 bestC1.x = bestx
@@ -776,7 +778,7 @@ move.AttackOn.onmap = False
 End If
 MoveList.AddMove(move)
 
-bestC1 = MoveFromAttack(i, x).Value(move.AttackOn.x, move.AttackOn.y)
+bestC1 = MoveFromAttack(i, x).Value(front.targetX, front.targetY)
 If bestC1.onmap = True Then
 move.MoveTo.x = bestC1.x
 move.MoveTo.y = bestC1.y
