@@ -140,17 +140,17 @@ Partial Public Class AITheater
                                         If stack > maxStack * 3 Then
                                             reallowscore = -9999999
                                         ElseIf stack > maxStack * 2 Then
-                                            reallowscore -= CInt(Abs(reallowscore) * 2)
+                                            reallowscore += CInt(Abs(reallowscore) * 2)
                                         ElseIf stack > maxStack * 1.4 Then
-                                            reallowscore -= CInt(Abs(reallowscore) / 2)
+                                            reallowscore += CInt(Abs(reallowscore) / 2)
                                         ElseIf stack > maxStack * 1 Then
-                                            reallowscore -= CInt(Abs(reallowscore) / 5)
+                                            reallowscore += CInt(Abs(reallowscore) / 5)
                                         End If
                                     End If
                                     ' Scores of -99999 and below fail this test. That drops hexes
                                     ' held by a regime that is not actually at war, and hexes
                                     ' stacked over three times the rule limit.
-                                    If reallowscore > -99999 Then
+                                    If reallowscore > -99999 AndAlso (reallowscore < lowScore Or threadNumber > 0) Then
                                         lowScore = reallowscore
                                         lowX = x
                                         lowY = y
