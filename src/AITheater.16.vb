@@ -133,13 +133,13 @@ Partial Public Class AITheater
                         ' bridge caps at 100. Levels 8 and up cap at 0.
                         If ai.VAR_CONSISTENT_OPPORTUNITY AndAlso enemyUnitDistance.Value(hexX, hexY) < artRange Then
                             cityCap = 99999
-                            If ai.game.Data.MapObj(0).HexObj(hexX, hexY).Location > -1 AndAlso ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(hexX, hexY).Location).Type).cityLevel > 0 Then
-                                cityCap = 200 - ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(hexX, hexY).Location).Type).cityLevel * 25
+                            If ai.game.Data.MapObj(0).HexObj(hexX + Left, hexY + Top).Location > -1 AndAlso ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(hexX + Left, hexY + Top).Location).Type).cityLevel > 0 Then
+                                cityCap = 200 - ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(hexX + Left, hexY + Top).Location).Type).cityLevel * 25
                             End If
-                            If ai.game.HandyFunctionsObj.HexRoadCount(hexX, hexY, 0) >= 4 Then
+                            If ai.game.HandyFunctionsObj.HexRoadCount(hexX + Left, hexY + Top, 0) >= 4 Then
                                 cityCap = Math.Min(200, cityCap)
                             End If
-                            If ai.game.HandyFunctionsObj.HasHexBridge(hexX, hexY, 0) Then
+                            If ai.game.HandyFunctionsObj.HasHexBridge(hexX + Left, hexY + Top, 0) Then
                                 cityCap = Math.Min(100, cityCap)
                             End If
                             If cityCap < 0 Then
@@ -340,13 +340,13 @@ Partial Public Class AITheater
 
                                 If ai.VAR_CONSISTENT_OPPORTUNITY AndAlso enemyUnitDistance.Value(unitX, unitY) < range Then
                                     cityCapUnit = 99999
-                                    If ai.game.Data.MapObj(0).HexObj(unitX, unitY).Location > -1 AndAlso ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(unitX, unitY).Location).Type).cityLevel > 0 Then
-                                        cityCapUnit = 200 - ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(unitX, unitY).Location).Type).cityLevel * 25
+                                    If ai.game.Data.MapObj(0).HexObj(unitX + Left, unitY + Top).Location > -1 AndAlso ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(unitX + Left, unitY + Top).Location).Type).cityLevel > 0 Then
+                                        cityCapUnit = 200 - ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(unitX + Left, unitY + Top).Location).Type).cityLevel * 25
                                     End If
-                                    If ai.game.HandyFunctionsObj.HexRoadCount(unitX, unitY, 0) >= 4 Then
+                                    If ai.game.HandyFunctionsObj.HexRoadCount(unitX + Left, unitY + Top, 0) >= 4 Then
                                         cityCapUnit = Math.Min(200, cityCapUnit)
                                     End If
-                                    If ai.game.HandyFunctionsObj.HasHexBridge(unitX, unitY, 0) Then
+                                    If ai.game.HandyFunctionsObj.HasHexBridge(unitX + Left, unitY + Top, 0) Then
                                         cityCapUnit = Math.Min(100, cityCapUnit)
                                     End If
                                     If cityCapUnit < 0 Then
@@ -356,13 +356,13 @@ Partial Public Class AITheater
                                 End If
                                 If ai.VAR_CONSISTENT_OPPORTUNITY AndAlso enemyUnitDistance.Value(bestX, bestY) < range Then
                                     cityCapTarget = 99999
-                                    If ai.game.Data.MapObj(0).HexObj(bestX, bestY).Location > -1 AndAlso ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(bestX, bestY).Location).Type).cityLevel > 0 Then
-                                        cityCapTarget = 200 - ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(bestX, bestY).Location).Type).cityLevel * 25
+                                    If ai.game.Data.MapObj(0).HexObj(bestX + Left, bestY + Top).Location > -1 AndAlso ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(bestX + Left, bestY + Top).Location).Type).cityLevel > 0 Then
+                                        cityCapTarget = 200 - ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(bestX + Left, bestY + Top).Location).Type).cityLevel * 25
                                     End If
-                                    If ai.game.HandyFunctionsObj.HexRoadCount(bestX, bestY, 0) >= 4 Then
+                                    If ai.game.HandyFunctionsObj.HexRoadCount(bestX + Left, bestY + Top, 0) >= 4 Then
                                         cityCapTarget = Math.Min(200, cityCapTarget)
                                     End If
-                                    If ai.game.HandyFunctionsObj.HasHexBridge(bestX, bestY, 0) Then
+                                    If ai.game.HandyFunctionsObj.HasHexBridge(bestX + Left, bestY + Top, 0) Then
                                         cityCapTarget = Math.Min(100, cityCapTarget)
                                     End If
                                     If cityCapTarget < 0 Then
