@@ -176,7 +176,7 @@ Partial Public Class AITheater
                                             End If
                                         End If
 
-                                        If blockAlreadyMoved = False And excludeUnitAiidFound = True Then
+                                        If (blockAlreadyMoved = False Or ai.game.Data.UnitObj(tempUnitOnHex).DidMove = False) And excludeUnitAiidFound = True Then
 
                                             ' And binds tighter than Or, so a unit on an Owner 1
                                             ' hex qualifies even with TempProtector set. The
