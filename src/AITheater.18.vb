@@ -79,7 +79,7 @@ Partial Public Class AITheater
                     tothpts += cf1
                 End If
 
-                relSup += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfFuelAttack * cf1 ' modifier if we run out of supply
+                relSup += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfSupplyAttack * cf1 ' modifier if we run out of supply
                 sfreq += cf1
 
             Next

@@ -27,6 +27,7 @@
     Public FuelForAttackDef As Integer
     Public OutOfFuelAttack As Single
     Public OutOfFuelDefense As Single
+    Public OutOfSupplyAttack As Single
     Public OutOfSupplyDefense As Single
     Public TempAvgCombatMatrixAtt As Single
     Public TempAvgCombatMatrixDef As Single
