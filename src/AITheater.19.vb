@@ -2148,7 +2148,7 @@ Partial Public Class AITheater
                         Else
                             unitRatioFactor = 3
                         End If
-                        If front.strengthModifier < 100 Then unitRatioFactor = unitRatioFactor * 100 / front.strengthModifier
+                        If front.strengthModifier < 100 And front.strengthModifier > 0 Then unitRatioFactor = unitRatioFactor * 100 / front.strengthModifier
                         scoreAtackBonus *= unitRatioFactor
                         If front.AverageStrength >= 4.66 Then
                             scoreAtackBonus *= 3
@@ -2270,7 +2270,7 @@ Partial Public Class AITheater
                             tempInt4 = 0
                             tempInt5 = 0
                             For k = 1 To 6
-                                nb = ai.game.HandyFunctionsObj.HexNeighbour(posX + Left, posY + Top, 0, k)
+                                nb = ai.game.HandyFunctionsObj.HexNeighbour(posX, posY, 0, k)
                                 If nb.onmap Then
                                     If ai.game.Data.MapObj(0).HexObj(nb.x, nb.y).Regime <> ai.game.Data.Turn Then
                                         If ai.game.Data.MapObj(0).HexObj(nb.x, nb.y).UnitCounter > -1 Then
@@ -2702,7 +2702,7 @@ Partial Public Class AITheater
                                 Log = Log & "*MoveIntoLessRetreatProne: " & (tempInt - tempInt2 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 initialPower += tempInt - tempInt2 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
 
-                            ElseIf tempInt = tempInt2 And tempInt = 25 And ai.game.Data.MapObj(0).HexObj(fromX, fromY).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(tX, tY).UnitCounter = -1 Then
+                            ElseIf tempInt = tempInt2 And tempInt = 25 And ai.game.Data.MapObj(0).HexObj(GetRealX(fromX), fromY + Top).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(GetRealX(tX), tY + Top).UnitCounter = -1 Then
                                 Log = Log & "*MoveFrom25to25: " & (75 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 initialPower += 75 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
 
@@ -2774,7 +2774,7 @@ Partial Public Class AITheater
 
                             If Owner.Value(tX, tY) <> 1 Then
                                 tempInt3 = CInt(Math.Ceiling(tempInt3 / 6))
-                            ElseIf transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                            ElseIf transformedSupply.Value(tX, tY) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
                                 tempInt3 = CInt(Math.Ceiling(tempInt3 / 25))
                             End If
 
