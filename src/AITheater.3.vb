@@ -606,7 +606,7 @@ Partial Public Class AITheater
         ' Ten is added before averaging over the unit count, then the fourth root is taken, with a
         ' floor of 3. Example: five units with 400 power give 410 / 5 = 82, and the fourth root of
         ' 82 rounds to 3.
-        totalstrength = CInt((totalstrength + 10) / total)
+        If total > 0 Then totalstrength = CInt((totalstrength + 10) / total)
         totalstrength = CInt(System.Math.Sqrt(System.Math.Sqrt(totalstrength)))
         If 3 > totalstrength Then totalstrength = 3
         spreadMatrixEnemy = New AIMatrix(ai, Width, Height, Top, Left)
