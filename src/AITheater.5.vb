@@ -47,8 +47,8 @@ Partial Public Class AITheater
                                                     ' HexNeighbour directions run 1 to 6, while river
                                                     ' and bridge sides are indexed 0 to 5. A bridged
                                                     ' river side is worth 40 and an unbridged one 18.
-                                                    If ai.game.Data.MapObj(0).HexObj(x, y).RiverType(ss - 1) > -1 Then
-                                                        If ai.game.Data.MapObj(0).HexObj(x, y).Bridge(ss - 1) = True Then
+                                                    If ai.game.Data.MapObj(0).HexObj(getrealx(x), y + Top).RiverType(ss - 1) > -1 Then
+                                                        If ai.game.Data.MapObj(0).HexObj(getrealx(x), y + Top).Bridge(ss - 1) = True Then
                                                             c += 40
                                                         Else
                                                             c += 18
@@ -304,8 +304,8 @@ Partial Public Class AITheater
                                     ' with a bridge gives (4 + 12 + 30) * 10 = 460 before the
                                     ' Advance blend.
                                     c = 0
-                                    If ai.map.HexObj(x, y).VP > 0 Then c += 4
-                                    If ai.map.HexObj(x, y).VP > 0 Then c += 6 * ai.map.HexObj(x, y).VP
+                                    If ai.map.HexObj(getrealx(x), y + Top).VP > 0 Then c += 4
+                                    If ai.map.HexObj(getrealx(x), y + Top).VP > 0 Then c += 6 * ai.map.HexObj(getrealx(x), y + Top).VP
                                     If ai.game.HandyFunctionsObj.HasHexBridge(getrealx(x), y + Top, 0) = True Then
                                         c += 30
                                     End If
@@ -333,8 +333,8 @@ Partial Public Class AITheater
                                     ' Offensive: 2 + 4 per VP plus 20 for a bridge. Other stances
                                     ' add nothing from this branch.
                                     c = 0
-                                    If ai.map.HexObj(x, y).VP > 0 Then c += 2
-                                    If ai.map.HexObj(x, y).VP > 0 Then c += 4 * ai.map.HexObj(x, y).VP
+                                    If ai.map.HexObj(getrealx(x), y + Top).VP > 0 Then c += 2
+                                    If ai.map.HexObj(getrealx(x), y + Top).VP > 0 Then c += 4 * ai.map.HexObj(getrealx(x), y + Top).VP
                                     If ai.game.HandyFunctionsObj.HasHexBridge(getrealx(x), y + Top, 0) = True Then
                                         c += 20
                                     End If
