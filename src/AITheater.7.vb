@@ -244,7 +244,7 @@ Partial Public Class AITheater
                             If Neigh1.onmap And Neigh1.x <= Width And Neigh1.y <= Height Then
                                 If tOwner.Value(Neigh1.x, Neigh1.y) = 2 Then
                                     NeighList.data(i) = 1
-                                    If ai.game.HandyFunctionsObj.HasHexRoad(Neigh1.x, Neigh1.y, 0) Then RiverFound = True
+                                    If ai.game.HandyFunctionsObj.HasHexRoad(Neigh1.x + Left, Neigh1.y + Top, 0) Then RiverFound = True
                                 End If
                             End If
                         Next
