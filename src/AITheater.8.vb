@@ -123,7 +123,7 @@ Partial Public Class AITheater
                             End If
                         Next
                         For iu = 0 To front.orgUnits.counter
-                            If DrawMod.TGame.Data.UnitObj(front.orgUnits.unr(iu)).SFCount > -1 Then
+                            If front.orgUnits.unr(iu) > -1 AndAlso DrawMod.TGame.Data.UnitObj(front.orgUnits.unr(iu)).SFCount > -1 Then
                                 sfno = DrawMod.TGame.Data.UnitObj(front.orgUnits.unr(iu)).SFList(0)
                                 If sfno > -1 Then
                                     If DrawMod.TGame.Data.SFObj(sfno).Ap = prevAiNoMove.remember_unitOrg_FirstSFAp(iu) Then
@@ -205,7 +205,7 @@ Partial Public Class AITheater
             ReDim remember_unitOrg_FirstSFAp(1)
         End If
         For iu = 0 To front.orgUnits.counter
-            If DrawMod.TGame.Data.UnitObj(front.orgUnits.unr(iu)).SFCount > -1 Then
+            If front.orgUnits.unr(iu) > -1 AndAlso DrawMod.TGame.Data.UnitObj(front.orgUnits.unr(iu)).SFCount > -1 Then
                 sfno = DrawMod.TGame.Data.UnitObj(front.orgUnits.unr(iu)).SFList(0)
                 If sfno > -1 Then
                     remember_unitOrg_FirstSFAp(iu) = DrawMod.TGame.Data.SFObj(sfno).Ap
