@@ -44,7 +44,7 @@ Partial Public Class AITheater
         ReDim EnemyUnitId(999)
         For u = 0 To Me.Width
             For v = 0 To Me.Height
-                ux = u + Left
+                ux = GetRealX(u)
                 uy = v + Top
                 If Owner.Value(u, v) = 2 Then
                     For c = 0 To ai.game.Data.MapObj(0).HexObj(ux, uy).UnitCounter
@@ -53,7 +53,7 @@ Partial Public Class AITheater
                         ' 4. This happens only for stance 3 fronts with an average strength of at
                         ' least 4.2.
                         If front.Stance = 3 And front.AverageStrength >= 4.2 Then
-                            If Me.FrontArea.Value(ai.game.Data.UnitObj(d).X - Me.Left, ai.game.Data.UnitObj(d).Y - Me.Top) = front.FrontID Then
+                            If Me.FrontArea.Value(GetMatrixX(ai.game.Data.UnitObj(d).X), ai.game.Data.UnitObj(d).Y - Me.Top) = front.FrontID Then
                                 If ai.friendlyDistance.Value(ai.game.Data.UnitObj(d).X, ai.game.Data.UnitObj(d).Y) > 0 Then
                                     If ai.friendlyDistance.Value(ai.game.Data.UnitObj(d).X, ai.game.Data.UnitObj(d).Y) < 5 Then
                                         enemyUnitsInFrontArea = enemyUnitsInFrontArea + 1
@@ -762,7 +762,7 @@ Partial Public Class AITheater
 
         ' The VP triple applies only where troopsstrength is zero.
         If troopsstrength.Value(x, y) = 0 Then
-            If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP > 0 Or ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(x + Left, y + Top) > 0 Then     'make one for VP
+            If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP > 0 Or ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(GetRealX(x), y + Top) > 0 Then     'make one for VP
                 u = u * 3
             End If
         End If
