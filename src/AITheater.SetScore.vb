@@ -1780,27 +1780,28 @@ Partial Public Class AITheater
                         If temp = 0 Then
                             ' Each unit's term is computed from val2 as already changed by
                             ' earlier units, so the terms compound in list order. The divisor
-                            ' is the fourth root of the last index. Example: counter 8 and
-                            ' val2 400 give 1000 / 1.68 = 595 for an exact match.
-                            val2 += CInt(Math.Abs((100 + val2) * 2) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            ' is the fourth root of the last index, taken as at least 1.
+                            ' Example: counter 8 and val2 400 give 1000 / 1.68 = 595 for an
+                            ' exact match.
+                            val2 += CInt(Math.Abs((100 + val2) * 2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If temp = 1 Then
-                            val2 += CInt(Math.Abs((100 + val2) * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            val2 += CInt(Math.Abs((100 + val2) * 0.5) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If temp = -1 Then
-                            val2 += CInt(Math.Abs((100 + val2) * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            val2 += CInt(Math.Abs((100 + val2) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If temp >= 2 Then
-                            val2 += CInt(Math.Abs((100 + val2) * 0.2) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            val2 += CInt(Math.Abs((100 + val2) * 0.2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If temp = -2 Then
-                            val2 -= CInt(Math.Abs((100 + val2) * 0.05) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            val2 -= CInt(Math.Abs((100 + val2) * 0.05) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If temp = -3 Then
-                            val2 -= CInt(Math.Abs((100 + val2) * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            val2 -= CInt(Math.Abs((100 + val2) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If temp <= -4 Then
-                            val2 -= CInt(Math.Abs((100 + val2) * 0.25) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            val2 -= CInt(Math.Abs((100 + val2) * 0.25) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
 
                         retParameter = retParameter & " ,DeltaRetreatHex: +" & temp.ToString
@@ -2217,8 +2218,8 @@ Partial Public Class AITheater
                         ' 25 + CInt(500 / 1.73) = 314.
                         temp = ai.game.HandyFunctionsObj.GetHexStackPts(GetRealX(realX2), realY2 + Top, 0) + ai.game.HandyFunctionsObj.GetUnitStackPts(unitNr)
                         If temp > ai.VAR_HEX_STACK_REGULAR Then
-                            retParameter = retParameter & "*OverStack: -" & (25 + CInt(Math.Abs(val2 * (temp / ai.VAR_HEX_STACK_REGULAR - 1)) / Math.Sqrt(front.units.counter))).ToString
-                            val2 -= 25 + CInt(Math.Abs(val2 * (temp / ai.VAR_HEX_STACK_REGULAR - 1)) / Math.Sqrt(front.units.counter))
+                            retParameter = retParameter & "*OverStack: -" & (25 + CInt(Math.Abs(val2 * (temp / ai.VAR_HEX_STACK_REGULAR - 1)) / Math.Sqrt(Math.Max(1, front.units.counter)))).ToString
+                            val2 -= 25 + CInt(Math.Abs(val2 * (temp / ai.VAR_HEX_STACK_REGULAR - 1)) / Math.Sqrt(Math.Max(1, front.units.counter)))
                         End If
                     End If
 
@@ -2267,7 +2268,7 @@ Partial Public Class AITheater
                             ElseIf temp > temp2 Then
                                 retParameter = retParameter & "*MoveIntoLessRetreatProne: " & (temp - temp2 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 val2 += temp - temp2 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
-                            ElseIf temp = temp2 And temp = 25 And ai.game.Data.MapObj(0).HexObj(origX, origY).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(realX2, realY2).UnitCounter = -1 Then
+                            ElseIf temp = temp2 And temp = 25 And ai.game.Data.MapObj(0).HexObj(GetRealX(origX), origY + Top).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(GetRealX(realX2), realY2 + Top).UnitCounter = -1 Then
                                 retParameter = retParameter & "*MoveFrom25to25: " & (75 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 val2 += 75 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                             End If
@@ -2375,8 +2376,8 @@ Partial Public Class AITheater
                             temp4 = 0
                             temp5 = 0
                             For udr = 1 To 6
-                                loc = ai.game.HandyFunctionsObj.HexNeighbour(origX, origY, 0, udr)
-                                loc2 = ai.game.HandyFunctionsObj.HexNeighbour(realX2, realY2, 0, udr)
+                                loc = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(origX), origY + Top, 0, udr)
+                                loc2 = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(realX2), realY2 + Top, 0, udr)
                                 If loc.onmap = True Then
                                     If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).Regime <> ai.game.Data.Turn Then
                                         If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).UnitCounter > -1 Then
