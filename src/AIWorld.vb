@@ -161,7 +161,7 @@ Public Class AIWorld
 
                 If owner.Value(x, y) = 2 Then
                     tnum = troops.Value(x, y)
-                    If ai.VAR_STRATEGIC_WEAKNESS_AT_BOTTLENECK = True And tnum > 0 Then
+                    If ai.VAR_STRATEGIC_WEAKNESS_AT_BOTTLENECK = True And tnum > 0 And enemySum > 0 Then
                         ' Enemy hexes well above the mean boost are strengthened: a difference of
                         ' at least 3, 5, 7 or 9 times the mean gives ×1.25, 1.5, 1.75 or 2. For
                         ' example, mean 10 and boost 60 give a difference of 50 and ×1.5.
@@ -183,18 +183,18 @@ Public Class AIWorld
             Next
         Next
 
-        ' For a partial window, hexes within 3 of the map edge are weakened, and the factors
-        ' multiply where rows meet: x = 0 with y = 1 gives /4, then /2, so /8.
+        ' For a partial window, hexes within 3 of the window's border are weakened, and the factors
+        ' multiply where rows meet: x = limX with y = limY + 1 gives /4, then /2, so /8.
         If Not (limX = 0 And limX2 = tai.map.MapWidth And limY = 0 And limY2 = tai.map.MapHeight) Then
             For x = limX To limX2
                 For y = limY To limY2
-                    If x = 0 Or y = 0 Or x = ai.map.MapWidth Or y = ai.map.MapHeight Then
+                    If x = limX Or y = limY Or x = limX2 Or y = limY2 Then
                         troops.Value(x, y) = CInt(troops.Value(x, y) / 4)
                     End If
-                    If x = 1 Or y = 1 Or x = ai.map.MapWidth - 1 Or y = ai.map.MapHeight - 1 Then
+                    If x = limX + 1 Or y = limY + 1 Or x = limX2 - 1 Or y = limY2 - 1 Then
                         troops.Value(x, y) = CInt(troops.Value(x, y) / 2)
                     End If
-                    If x = 2 Or y = 2 Or x = ai.map.MapWidth - 2 Or y = ai.map.MapHeight - 2 Then
+                    If x = limX + 2 Or y = limY + 2 Or x = limX2 - 2 Or y = limY2 - 2 Then
                         troops.Value(x, y) = CInt(troops.Value(x, y) / 1.5)
                     End If
                 Next
@@ -1572,13 +1572,13 @@ Public Class AIWorld
 
                 'hvis kun max 10% af tempOrigAutomatonPower er tilbage i fuldskala, så er den udelukket fra supply-scoren.
                 If minPossibleFrontLineLeft > .tempOrigAutomatonPower * 0.1 Then
-                    ' For example, a last value of 40 %, one earlier iteration and 50 % now give
-                    ' (40 × 2 + 50) / 2 = 65.
-                    .StatAvgPercentageOutOfSupply = CInt(((.StatLastPercentageOutOfSupply * (.StatIterationCount + 1)) + outPercentage) / (.StatIterationCount + 1))
+                    ' For example, an average of 40 % over two earlier iterations and 50 % now give
+                    ' (40 × 2 + 50) / 3 = 43.
+                    .StatAvgPercentageOutOfSupply = CInt(((.StatAvgPercentageOutOfSupply * .StatIterationCount) + outPercentage) / (.StatIterationCount + 1))
                     .StatLastPercentageOutOfSupply = outPercentage
                     .StatIterationCount += 1
                 ElseIf minPossibleFrontLineLeft < 1 Then
-                    .StatAvgPercentageOutOfSupply = CInt(((100 * (.StatIterationCount + 1)) + outPercentage) / (.StatIterationCount + 1))
+                    .StatAvgPercentageOutOfSupply = CInt(((.StatAvgPercentageOutOfSupply * .StatIterationCount) + 100) / (.StatIterationCount + 1))
                     .StatLastPercentageOutOfSupply = 100
                     .StatIterationCount += 1
                 End If
@@ -1857,7 +1857,7 @@ Public Class AIWorld
             Next
 
 
-            CellularAutomatonSpreadOut(front, 5, False, 99)
+            CellularAutomatonSpreadOut(Nothing, 5, False, 99)
         End If
 
     End Sub
@@ -1878,6 +1878,7 @@ Public Class AIWorld
         Dim bnx As Integer
         Dim bny As Integer
         Dim attr As Boolean
+        Dim roadBoth As Boolean
         Dim attforce As Integer
         Dim bestforce As Integer
         Dim allowed As Boolean
@@ -1939,13 +1940,14 @@ Public Class AIWorld
                                                         ' attr is set when a road runs across this side in
                                                         ' both directions. ct2 is the opposite side; for
                                                         ' example, side 4 gives 7 - 6 = 1.
+                                                        roadBoth = False
                                                         If TGame.Data.MapObj(0).HexObj(x, y).RoadType(ct3) > -1 Then
                                                             ct2 = ct3 + 3
 
                                                             If ct2 > 5 Then ct2 = ct2 - 6
 
                                                             If TGame.Data.MapObj(0).HexObj(co.x, co.y).RoadType(ct2) > -1 Then
-                                                                attr = True
+                                                                roadBoth = True
                                                             End If
                                                         End If
 
@@ -1969,6 +1971,7 @@ Public Class AIWorld
 
                                                             hnx = co.x
                                                             hny = co.y
+                                                            attr = roadBoth
 
                                                             bnx = attforce
                                                             ' bestforce leaves out the front's OffensiveModifier
@@ -2253,7 +2256,7 @@ Public Class AIWorld
                                                             attpower *= 2
                                                         End If
 
-                                                        attpower += vp.Value(x, y) * Math.Max(3, vp.Value(x, y))
+                                                        attpower += vp.Value(co.x, co.y) * Math.Max(3, vp.Value(co.x, co.y))
 
                                                         If attpower > bestforce Then
                                                             hnx = co.x
@@ -3311,7 +3314,7 @@ Public Class AIWorld
 
                                     If ai.map.MapLoop Then
                                         If nx < 0 Then
-                                            nx = ai.map.MapWidth + 1 - nx
+                                            nx = ai.map.MapWidth + 1 + nx
                                         End If
                                         If nx > ai.map.MapWidth Then
                                             nx = nx - (ai.map.MapWidth + 1)
@@ -3485,7 +3488,7 @@ Public Class AIWorld
 
                                     If ai.map.MapLoop Then
                                         If nx < 0 Then
-                                            nx = ai.map.MapWidth + 1 - nx
+                                            nx = ai.map.MapWidth + 1 + nx
                                         End If
                                         If nx > ai.map.MapWidth Then
                                             nx = nx - (ai.map.MapWidth + 1)
@@ -4144,7 +4147,7 @@ Public Class AIWorld
 
                                 If ai.map.MapLoop Then
                                     If nx < 0 Then
-                                        nx = ai.map.MapWidth + 1 - nx
+                                        nx = ai.map.MapWidth + 1 + nx
                                     End If
                                     If nx > ai.map.MapWidth Then
                                         nx = nx - (ai.map.MapWidth + 1)
@@ -4750,7 +4753,7 @@ Public Class AIWorld
 
                                 If ai.map.MapLoop Then
                                     If tx < 0 Then
-                                        tx = ai.map.MapWidth + 1 - tx
+                                        tx = ai.map.MapWidth + 1 + tx
                                     End If
                                     If tx > ai.map.MapWidth Then
                                         tx = tx - (ai.map.MapWidth + 1)
