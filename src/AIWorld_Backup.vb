@@ -209,7 +209,7 @@ Public Class AIWorld_Backup
                     Dim modifiedValue As Integer = troops.Value(cx, cy)
 
                     'increase enemy power where the enemy is strongly boosted
-                    If ai.VAR_STRATEGIC_WEAKNESS_AT_BOTTLENECK = True And modifiedValue > 0 Then
+                    If ai.VAR_STRATEGIC_WEAKNESS_AT_BOTTLENECK = True And modifiedValue > 0 And AverageFrontModifier > 0 Then
                         ' The boost is measured as its excess over the average. With an average of
                         ' 10, a boost of 50 gives 40, which reaches the 3x tier (30) but not 5x
                         ' (50), so troops get x1.25. A boost below the average gives x0.75.
@@ -261,17 +261,17 @@ Public Class AIWorld_Backup
 
         'if limited, lower the troops at the borders of the area
         If Not (limX = 0 And limX2 = tai.map.MapWidth And limY = 0 And limY2 = tai.map.MapHeight) Then
-            ' Runs only for a limited area. The tests use the map edges, and each matching test
-            ' divides again, so a hex with cx = 0 and cy = 1 keeps 1/4 then 1/2, i.e. 1/8.
+            ' Runs only for a limited area. The tests use the area's borders, and each matching test
+            ' divides again, so a hex with cx = limX and cy = limY + 1 keeps 1/4 then 1/2, i.e. 1/8.
             For cx = limX To limX2
                 For cy = limY To limY2
-                    If cx = 0 Or cy = 0 Or cx = ai.map.MapWidth Or cy = ai.map.MapHeight Then
+                    If cx = limX Or cy = limY Or cx = limX2 Or cy = limY2 Then
                         troops.Value(cx, cy) = troops.Value(cx, cy) / 4
                     End If
-                    If cx = 1 Or cy = 1 Or cx = ai.map.MapWidth - 1 Or cy = ai.map.MapHeight - 1 Then
+                    If cx = limX + 1 Or cy = limY + 1 Or cx = limX2 - 1 Or cy = limY2 - 1 Then
                         troops.Value(cx, cy) = troops.Value(cx, cy) / 2
                     End If
-                    If cx = 2 Or cy = 2 Or cx = ai.map.MapWidth - 2 Or cy = ai.map.MapHeight - 2 Then
+                    If cx = limX + 2 Or cy = limY + 2 Or cx = limX2 - 2 Or cy = limY2 - 2 Then
                         troops.Value(cx, cy) = troops.Value(cx, cy) / 1.5
                     End If
                 Next cy
@@ -1728,7 +1728,7 @@ Public Class AIWorld_Backup
             ' Supply stats are updated only while the front keeps more than 10% of its original
             ' power.
             If power > front.tempOrigAutomatonPower * 0.1 Then
-                front.StatAvgPercentageOutOfSupply = (front.StatLastPercentageOutOfSupply * (front.StatIterationCount + 1) + percentage) / (front.StatIterationCount + 1)
+                front.StatAvgPercentageOutOfSupply = (front.StatAvgPercentageOutOfSupply * front.StatIterationCount + percentage) / (front.StatIterationCount + 1)
                 front.StatLastPercentageOutOfSupply = percentage
                 front.StatIterationCount += 1
             End If
@@ -1968,7 +1968,7 @@ Public Class AIWorld_Backup
 
                 End If
             Next i
-            CellularAutomatonSpreadOut(fronting, 5, False, 99)
+            CellularAutomatonSpreadOut(Nothing, 5, False, 99)
         End If
     End Sub
 
@@ -1981,6 +1981,7 @@ Public Class AIWorld_Backup
         Dim ratio As Single
         Dim loss As Integer
         Dim rajgugut As Boolean = False
+        Dim roadBoth As Boolean
         Dim bestCellRiverType, defenderTotalPower, defCasPower, attackerBestDefence, stickyId As Integer
         Dim moved As AIMatrix
         Dim counter, casPower, defPower, cx, cy, n, j As Integer
@@ -2027,13 +2028,14 @@ Public Class AIWorld_Backup
                                     If defPower > defenderTotalPower Then
 
                                         'a road leading on in the same direction
+                                        roadBoth = False
                                         If DrawMod.TGame.Data.MapObj(0).HexObj(cx, cy).RoadType(n) > -1 Then
                                             j = n + 3
                                             If j > 5 Then
                                                 j -= 6
                                             End If
                                             If DrawMod.TGame.Data.MapObj(0).HexObj(nb.x, nb.y).RoadType(j) > -1 Then
-                                                rajgugut = True
+                                                roadBoth = True
                                             End If
                                         End If
                                         'no attacks over rivers without road or with bad supply
@@ -2052,6 +2054,7 @@ Public Class AIWorld_Backup
                                         If ContinuousAttacking = True Then
                                             attackerBestDefence = nb.x
                                             stickyId = nb.y
+                                            rajgugut = roadBoth
                                             defenderTotalPower = defPower
                                             ' Recomputed without the front's offensive modifier.
                                             ' The loss function uses it as the real attacker
@@ -2328,7 +2331,7 @@ wup:
                                                     ' scan scores double.
                                                     coteybrighty *= 2
                                                 End If
-                                                coteybrighty += vp.Value(cx, cy) * Math.Max(3, vp.Value(cx, cy))
+                                                coteybrighty += vp.Value(coordVal.x, coordVal.y) * Math.Max(3, vp.Value(coordVal.x, coordVal.y))
 
                                                 If coteybrighty > bestI Then
                                                     troopx = coordVal.x
@@ -2370,7 +2373,7 @@ wup:
                                             troops.Value(troopx, troopy) = troops.Value(troopx, troopy) - casPower
 
                                             'the enemy conquers the hex
-                                            If CellularAutomatonGetTotalEnemyPowerOn(coordVal.x, coordVal.y, moved) > troops.Value(troopx, troopy) * 3 AndAlso casPower * 3 >= troops.Value(troopx, troopy) Then
+                                            If CellularAutomatonGetTotalEnemyPowerOn(troopx, troopy, moved) > troops.Value(troopx, troopy) * 3 AndAlso casPower * 3 >= troops.Value(troopx, troopy) Then
                                                 If leavebehind > troops.Value(troopx, troopy) Then
                                                     troops.Value(troopx, troopy) = leavebehind
                                                 End If
@@ -3313,7 +3316,7 @@ wup:
                                 idy = y2
                                 ' Only x wraps on looping maps; y stays bounded.
                                 If ai.map.MapLoop Then
-                                    If idx < 0 Then idx = ai.map.MapWidth + 1 - idx
+                                    If idx < 0 Then idx = ai.map.MapWidth + 1 + idx
                                     If idx > ai.map.MapWidth Then idx -= ai.map.MapWidth + 1
                                 End If
                                 If idx >= limX And idy >= limY And idx <= limX2 And idy <= limY2 Then
@@ -3401,7 +3404,7 @@ wup:
                                 idx = x2
                                 idy = y2
                                 If ai.map.MapLoop Then
-                                    If idx < 0 Then idx = ai.map.MapWidth + 1 - idx
+                                    If idx < 0 Then idx = ai.map.MapWidth + 1 + idx
                                     If idx > ai.map.MapWidth Then idx -= ai.map.MapWidth + 1
                                 End If
                                 If idx >= limX And idy >= limY And idx <= limX2 And idy <= limY2 Then
@@ -3580,7 +3583,7 @@ wup:
                                 x2 = x1
                                 y2 = y1
                                 If ai.map.MapLoop Then
-                                    If x2 < 0 Then x2 = ai.map.MapWidth + 1 - x2
+                                    If x2 < 0 Then x2 = ai.map.MapWidth + 1 + x2
                                     If x2 > ai.map.MapWidth Then x2 -= ai.map.MapWidth + 1
                                 End If
 
@@ -3899,7 +3902,7 @@ wup:
                                 x2 = x1
                                 y2 = y1
                                 If ai.map.MapLoop Then
-                                    If x2 < 0 Then x2 = ai.map.MapWidth + 1 - x2
+                                    If x2 < 0 Then x2 = ai.map.MapWidth + 1 + x2
                                     If x2 > ai.map.MapWidth Then x2 -= ai.map.MapWidth + 1
                                 End If
 
