@@ -635,6 +635,8 @@ Public Class CombatResultWindowClass2
             startX(0) = 0
             startX(1) = 0
 
+            ReDim StartRdn(1), StartEntr(1), StartMor(1), StartXp(1)
+
             ' Per-type tallies for the textual table: newsortR killed, newsortX retreating,
             ' newsortL still present. newsortD/M/E sum PowerPts over the same three groups.
             For tt = 0 To game.TempCombat.ICounter
@@ -2470,9 +2472,9 @@ Public Class CombatResultWindowClass2
                     qty1 = qty1 - 50
                 ElseIf qty2 >= 50 Then
                     nr = nr + 1
-                    snelh(nr) = 10
+                    snelh(nr) = 50
                     livery(nr) = 2
-                    qty2 = qty2 - 10
+                    qty2 = qty2 - 50
                 ElseIf qty1 >= 10 Then
                     nr = nr + 1
                     snelh(nr) = 10
@@ -2840,7 +2842,7 @@ Public Class CombatResultWindowClass2
     ''' </summary>
     Public Function EndTheBattle() As WindowReturnClass
 
-        Dim uret2 As WindowReturnClass = Nothing
+        Dim uret2 As WindowReturnClass = New WindowReturnClass
 
         game.TempCombat.EndBattle()
 
