@@ -36,6 +36,19 @@ Public Class CombatSelectWindowClass
     Private rlist2id As Integer
     Private oddsThread As Thread
     Public oddsThreadBlock As Boolean
+    Private ReadOnly oddsBlockGate As New Object
+
+    Private Sub AcquireOddsBlock()
+        Do
+            SyncLock oddsBlockGate
+                If oddsThreadBlock = False Then
+                    oddsThreadBlock = True
+                    Exit Sub
+                End If
+            End SyncLock
+            Thread.Sleep(1)
+        Loop
+    End Sub
 
     ''' <summary>
     ''' Last result published by the odds worker; previewTemp is the worker's own result before
@@ -340,7 +353,7 @@ Public Class CombatSelectWindowClass
             End If
 
         Catch e As Exception
-            oddsThreadBlock = False
+            previewTemp = New SimpleStringList
         Finally
             game.TempCombat = Nothing
             game.EditObj.TempUnitList = New UnitList
@@ -354,10 +367,7 @@ Public Class CombatSelectWindowClass
         ' oddsThreadBlock acts as a hand-made lock between this worker, View and BreakOff.
         ' Each one waits until it is False, sets it, and clears it when done. It guards
         ' preview, which View reads while drawing the odds.
-        While oddsThreadBlock = True
-            Thread.Sleep(1)
-        End While
-        oddsThreadBlock = True
+        AcquireOddsBlock()
         Try
             ' preview is replaced only while the flag is held, and with a clone, so View never
             ' reads a list the worker is still filling.
@@ -377,11 +387,7 @@ Public Class CombatSelectWindowClass
     ''' </summary>
     Public Sub BreakOff()
 
-        While oddsThreadBlock = True
-            Thread.Sleep(1)
-        End While
-
-        oddsThreadBlock = True
+        AcquireOddsBlock()
 
         Try
             ' Abort is sent only while a calculation is marked started; otherwise the thread
@@ -851,11 +857,7 @@ Public Class CombatSelectWindowClass
 
         ' The flag is held from here until the odds panel is drawn, while preview is read and
         ' decoded.
-        While oddsThreadBlock = True
-            Thread.Sleep(1)
-        End While
-
-        oddsThreadBlock = True
+        AcquireOddsBlock()
 
         Dim losses As Integer = 0
         Dim winned As Integer = 0
@@ -1672,7 +1674,7 @@ Public Class CombatSelectWindowClass
                     reconPts += game.Data.SFObj(sp1).Qty * game.Data.MapObj(0).HexObj(game.Data.UnitObj(h).X, game.Data.UnitObj(h).Y).get_ReconPts(defRegime)
                 End If
                 limit1 = game.Data.SFObj(sp1).Type
-                limit2 = game.Data.SFObj(sp1).Qty * game.Data.SFTypeObj(limit1).Ratio
+                limit2 = game.Data.SFObj(sp1).Qty * If(game.Data.SFTypeObj(limit1).Ratio > 0, game.Data.SFTypeObj(limit1).Ratio, 1)
                 h3 = game.Data.SFTypeObj(limit1).UnitGroup
 
                 inAttackRange = True
@@ -1726,7 +1728,7 @@ Public Class CombatSelectWindowClass
                 For h2 = 0 To game.Data.UnitObj(h).SFCount
                     sp1 = game.Data.UnitObj(h).SFList(h2)
                     limit1 = game.Data.SFObj(sp1).Type
-                    limit2 = game.Data.SFObj(sp1).Qty * game.Data.SFTypeObj(limit1).Ratio
+                    limit2 = game.Data.SFObj(sp1).Qty * If(game.Data.SFTypeObj(limit1).Ratio > 0, game.Data.SFTypeObj(limit1).Ratio, 1)
                     h3 = game.Data.SFTypeObj(limit1).UnitGroup
                     h4 = game.HandyFunctionsObj.GetReconMinusHide(h, game.Data.Turn, False)
                     ' Units with a recon-minus-hide value above 1 are counted. For the rest,
@@ -1746,7 +1748,7 @@ Public Class CombatSelectWindowClass
                             fac3 = fac2 * Rnd() + fac1
                             sfQty = CInt(fac3 * sfQty)
                             If sfQty < 1 Then sfQty = 1
-                            limit2 = sfQty * game.Data.SFTypeObj(limit1).Ratio
+                            limit2 = sfQty * If(game.Data.SFTypeObj(limit1).Ratio > 0, game.Data.SFTypeObj(limit1).Ratio, 1)
                             Randomize()
                         End If
                         defenderList(h3) += limit2
@@ -1803,7 +1805,7 @@ Public Class CombatSelectWindowClass
             spval = CInt(game.Data.RuleVar(834))
         End If
 
-        If defenderList(dd) = 0 And seenEnemyStack = True Then
+        If defStack = 0 And seenEnemyStack = True Then
             tempListObj.add("Stack Points", -1, LTrim$(Str$(atkStack)) & " / " & LTrim$(Str$(spval)), "? / " & LTrim$(Str$(spval2)), "", "", -1, Nothing, -1)
         Else
             tempListObj.add("Stack Points", -1, LTrim$(Str$(atkStack)) & " / " & LTrim$(Str$(spval)), LTrim$(Str$(defStack)) & " / " & LTrim$(Str$(spval2)), "", "", -1, Nothing, -1)
