@@ -225,9 +225,9 @@ Partial Public Class CustomBitmapClass
                         If isattacker = True And ShowAttacker = True Then DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                         If isattacker = True And ShowAttacker = True Then DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                     Else
-                        r = (0.4 + game.Data.PeopleObj(pow).Red + dx) / 256
-                        gg = (0.4 + game.Data.PeopleObj(pow).Green + pcn) / 256
-                        b = (0.4 + game.Data.PeopleObj(pow).Blue + a) / 256
+                        r = 0.4 + (game.Data.PeopleObj(pow).Red + dx) / 256
+                        gg = 0.4 + (game.Data.PeopleObj(pow).Green + pcn) / 256
+                        b = 0.4 + (game.Data.PeopleObj(pow).Blue + a) / 256
                         If r > 1 Then r = 1
                         If gg > 1 Then gg = 1
                         If b > 1 Then b = 1
@@ -255,9 +255,9 @@ Partial Public Class CustomBitmapClass
                         If isattacker = True And ShowAttacker = True Then DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                         If isattacker = True And ShowAttacker = True Then DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                     Else
-                        r = (0.4 + game.Data.RegimeObj(regime).Red + dx) / 256
-                        gg = (0.4 + game.Data.RegimeObj(regime).Green + pcn) / 256
-                        b = (0.4 + game.Data.RegimeObj(regime).Blue + a) / 256
+                        r = 0.4 + (game.Data.RegimeObj(regime).Red + dx) / 256
+                        gg = 0.4 + (game.Data.RegimeObj(regime).Green + pcn) / 256
+                        b = 0.4 + (game.Data.RegimeObj(regime).Blue + a) / 256
                         If r > 1 Then r = 1
                         If gg > 1 Then gg = 1
                         If b > 1 Then b = 1
@@ -831,18 +831,18 @@ Partial Public Class CustomBitmapClass
                         Else
                             If (game.EditObj.PrefMinimalistCounter = True Or cansupply = True Or OverruleHis > -1) And nr > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False AndAlso game.Data.Turn = game.Data.UnitObj(nr).Regime AndAlso (game.Data.UnitObj(nr).DidMove Or game.Data.UnitObj(nr).DidAttack) Then
-                                    DrawTextColouredBradatroCounter(g2, Trim(ftst), stdFont1, tx + textx, ty + 22, Color.FromArgb(255, r, gg, b), False)
-                                Else
                                     DrawTextColouredBradatroCounter(g2, Trim(ftst), stdFont1, tx + textx, ty + 22, Color.FromArgb(255, r / 1.2, gg / 1.2, b / 1.2), False)
+                                Else
+                                    DrawTextColouredBradatroCounter(g2, Trim(ftst), stdFont1, tx + textx, ty + 22, Color.FromArgb(255, r, gg, b), False)
                                 End If
                             Else : DrawTextColouredBradatroCounter(g2, Trim(ftst), stdFont1, tx + textx, ty + 22, Color.FromArgb(128, r, gg, b), False)
                             End If
                             textx = textx + counter - c - 2
                             If (game.EditObj.PrefMinimalistCounter = True Or cansupply = True Or OverruleHis > -1) And nr > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False AndAlso game.Data.Turn = game.Data.UnitObj(nr).Regime AndAlso (game.Data.UnitObj(nr).DidMove Or game.Data.UnitObj(nr).DidAttack) Then
-                                    DrawTextColouredBradatroCounter(g2, Trim(ftstd), stdFont2, tx + textx, ty + 22, Color.FromArgb(255, r, gg, b), False)
-                                Else
                                     DrawTextColouredBradatroCounter(g2, Trim(ftstd), stdFont2, tx + textx, ty + 22, Color.FromArgb(255, r / 1.2, gg / 1.2, b / 1.2), False)
+                                Else
+                                    DrawTextColouredBradatroCounter(g2, Trim(ftstd), stdFont2, tx + textx, ty + 22, Color.FromArgb(255, r, gg, b), False)
                                 End If
                             Else : DrawTextColouredBradatroCounter(g2, Trim(ftstd), stdFont2, tx + textx, ty + 22, Color.FromArgb(128, r, gg, b), False)
                             End If
@@ -940,7 +940,7 @@ Partial Public Class CustomBitmapClass
                         End If
                     End If
                 Else
-                    If hisunit < game.Data.HistoricalUnitObj.GetUpperBound(0) Then
+                    If hisunit <= game.Data.HistoricalUnitObj.GetUpperBound(0) Then
                         If (game.Data.HistoricalUnitObj(hisunit).Type < 5 Or pcn = -9999) AndAlso pcn <> -9999 Then
                             ftst = Trim(Str(pcn))
                             tf = g2.MeasureString(ftst, stdFont2)
@@ -1175,6 +1175,7 @@ Partial Public Class CustomBitmapClass
                 ' When start power is 0, current power is used instead, so the ratio becomes 1
                 ' and the bar shows full.
                 If dx = 0 Then dx = tpo
+                If dx = 0 Then dx = 1
                 c = Int((tpo / dx) * 100)
 
                 b1 = game.HandyFunctionsObj.GetAverageRdn(nr)
@@ -1251,6 +1252,7 @@ Partial Public Class CustomBitmapClass
                 g1 = game.Data.RuleVar(307)
                 dx = game.HandyFunctionsObj.GetStartPower(nr)
                 If dx = 0 Then dx = tpo
+                If dx = 0 Then dx = 1
                 c = Int((tpo / dx) * 100)
 
                 counter = 14 - Int((tpo / dx) * 14)
