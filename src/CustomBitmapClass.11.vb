@@ -113,17 +113,19 @@ Partial Public Class CustomBitmapClass
                 ' The clamp keeps the number to at most four digits so it fits the counter.
                 If force > 9999 Then force = 9999
                 ForceStr = force
-                ForceStrSize = g2.MeasureString(Trim(Str(ForceStr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+                Dim forceFont As New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+                ForceStrSize = g2.MeasureString(Trim(Str(ForceStr)), forceFont)
 
                 ' This centres the text on x 18. For example, a width of 20 gives j = 8.
                 j = CInt(18 - ForceStrSize.Width / 2)
                 ' Four copies offset by one pixel left, right, up and down form the outline. The
                 ' regime-coloured fill at (j, 23) must stay the last draw so it sits on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), j - 1, 23, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), j + 1, 23, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), j, 22, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), j, 24, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), j, 23, Color.FromArgb(255, CInt(dPx), CInt(dPy), CInt(j2)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j - 1, 23, Color.FromArgb(255, Py, i, Px))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j + 1, 23, Color.FromArgb(255, Py, i, Px))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 22, Color.FromArgb(255, Py, i, Px))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 24, Color.FromArgb(255, Py, i, Px))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 23, Color.FromArgb(255, CInt(dPx), CInt(dPy), CInt(j2)))
+                forceFont.Dispose()
             End If
         Else
             If regnr > -1 Then
@@ -144,6 +146,7 @@ Partial Public Class CustomBitmapClass
                 j2 = 255
             End If
         End If
+        g2.Dispose()
         Return tmpbmp2
     End Function
 
@@ -377,11 +380,12 @@ Partial Public Class CustomBitmapClass
         End If
         If loaded = False Then
             If IO.File.Exists(fullfilename) = False Then Exit Sub
-            Dim fstream As IO.FileStream
+            Dim fstream As IO.FileStream = Nothing
             Try
                 fstream = New IO.FileStream(fullfilename, IO.FileMode.Open, IO.FileAccess.Read)
                 src = CType(Image.FromStream(fstream), Bitmap)
             Catch ex As Exception
+                If IsNothing(fstream) = False Then fstream.Dispose()
                 Exit Sub
             End Try
             nimg = New Bitmap(src.Width, src.Height, Imaging.PixelFormat.Format32bppPArgb)
@@ -396,6 +400,7 @@ Partial Public Class CustomBitmapClass
             g2.Dispose()
             g2 = Nothing
             If IsNothing(src) = False Then src.Dispose()
+            fstream.Dispose()
             nimg = Nothing
         End If
 
