@@ -60,7 +60,7 @@ Partial Public Class CustomBitmapClass
         End If
 
         ' A regime id of 0 counts as unset here, the same as a missing variable.
-        If regimeA <= 0 And regimeB <= 0 Then Exit Sub
+        If (regimeA <= 0 And regimeB <= 0) Or regimeA < 0 Or regimeB < 0 Then Exit Sub
 
         Dim majorA As Integer
         Dim minorA As Integer
@@ -487,12 +487,12 @@ Partial Public Class CustomBitmapClass
         If game.Data.Winner > -1 Then
             topText = "Game won by " & game.Data.RegimeObj(game.Data.Winner).Name
             aaName = game.Data.RegimeObj(regimeA).Name & " currently has " & isRegimeAVp.ToString & " VP. "
-            If regimeKillVp > 0 Then
+            If regimeKillVpLegacy > 0 Then
                 aaName += ControlChars.NewLine & "Which includes +" & regimeKillVp.ToString & " VP for casualty ratio. (hex VP=" & paintRegimeVp.ToString & ")"
 
             End If
 
-            If regimeKillVp < 0 Then
+            If regimeKillVpLegacy < 0 Then
                 aaName += ControlChars.NewLine & "Which includes " & regimeKillVp.ToString & " VP for casualty ratio. (hex VP=" & paintRegimeVp.ToString & ")"
 
             End If
@@ -501,12 +501,12 @@ Partial Public Class CustomBitmapClass
             topText = "Game was a draw"
 
             aaName = game.Data.RegimeObj(regimeA).Name & " currently has " & isRegimeAVp.ToString & " VP. "
-            If regimeKillVp > 0 Then
+            If regimeKillVpLegacy > 0 Then
                 aaName += ControlChars.NewLine & "Which includes +" & regimeKillVp.ToString & " VP for casualty ratio. (hex VP=" & paintRegimeVp.ToString & ")"
 
             End If
 
-            If regimeKillVp < 0 Then
+            If regimeKillVpLegacy < 0 Then
                 aaName += ControlChars.NewLine & "Which includes " & regimeKillVp.ToString & " VP for casualty ratio. (hex VP=" & paintRegimeVp.ToString & ")"
 
             End If
