@@ -414,7 +414,7 @@ Partial Public Class CustomBitmapClass
                                     If cData.maxLines > 0 And cData.lineHeightLevel(1) = 0 Then contB = False
 
                                     If cData.lineHeightLevel(1) = neighData(j).lineHeightLevel(1) And neighData(j).lineHeightLevel(1) >= 1 Then If game.Data.MapObj(0).HexObj(cx, cy).RiverType(j - 1) = -1 Then contB = False
-                                    If cData.lineHeightLevel(1) = neighData(i).lineHeightLevel(1) And neighData(i).lineHeightLevel(1) >= 1 Then If game.Data.MapObj(0).HexObj(cx, cy).RiverType(j - 1) = -1 Then contB = False
+                                    If cData.lineHeightLevel(1) = neighData(i).lineHeightLevel(1) And neighData(i).lineHeightLevel(1) >= 1 Then If game.Data.MapObj(0).HexObj(cx, cy).RiverType(i - 1) = -1 Then contB = False
 
                                     If cData.lineHeightLevel(1) = neighData(j).lineHeightLevel(2) And neighData(j).lineHeightLevel(2) >= 1 Then If game.Data.MapObj(0).HexObj(cx, cy).RiverType(j - 1) = -1 And game.Data.MapObj(0).HexObj(cx, cy).RiverType(i - 1) = -1 Then contB = False
                                     If cData.lineHeightLevel(1) = neighData(i).lineHeightLevel(2) And neighData(i).lineHeightLevel(2) >= 1 Then If game.Data.MapObj(0).HexObj(cx, cy).RiverType(j - 1) = -1 And game.Data.MapObj(0).HexObj(cx, cy).RiverType(i - 1) = -1 Then contB = False
