@@ -138,6 +138,7 @@ Partial Public Class CustomBitmapClass
         ' RegimeObj(regnr) is evaluated here even when Round is 0, because the plain And operators
         ' do not short-circuit. That is why regnr has to be a valid index by this point.
         If game.Data.Round > 0 AndAlso ImageDrawn = False And game.Data.ActionCardObj(nr).AlternateEventPicNr > -1 And game.Data.RegimeObj(regnr).UseAlternateActionCardPics = True Then
+            ImageDrawn = True
             If size = 1 Then
                 SS = BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).AlternateEventPicNr), 0) : DrawMod.DrawScaled(g, SS, 8, 37, 165, 76, False)
             ElseIf size = 2 Then
@@ -289,8 +290,8 @@ Partial Public Class CustomBitmapClass
             ' The title is trimmed one character at a time until it fits 160 pixels in
             ' BradatroFont16. An ellipsis is added if anything was cut.
             Do While SizeF.Width > 160
-                SizeF = g.MeasureString(TempString2, game.BradatroFont16)
                 TempString2 = Left(TempString2, Len(TempString2) - 1)
+                SizeF = g.MeasureString(TempString2, game.BradatroFont16)
                 A = 1
             Loop
             If A = 1 Then TempString2 = TempString2 & "..."
@@ -345,8 +346,8 @@ Partial Public Class CustomBitmapClass
             ' The title is fitted against 122 pixels in BradatroFont16 but drawn in BradatroFont5.
             ' The width is therefore measured again below for centring.
             Do While SizeF.Width > 122
-                SizeF = g.MeasureString(TempString2, game.BradatroFont16)
                 TempString2 = Left(TempString2, Len(TempString2) - 1)
+                SizeF = g.MeasureString(TempString2, game.BradatroFont16)
                 A = 1
             Loop
             If A = 1 Then TempString2 = TempString2 & "..."
