@@ -245,11 +245,11 @@ Partial Public Class CustomBitmapClass
 
             tsize = G.MeasureString(s, game.BradatroFont16)
             tx = 0
-            ' Each pass measures the string before cutting a character, so the loop stops one cut
-            ' after the text already fits. tsize then holds that earlier width, without the "...".
+            ' Each pass cuts a character and then measures, so the loop stops as soon as the text
+            ' fits. tsize then holds that width, without the "...".
             While tsize.Width > 160
-                tsize = G.MeasureString(s, game.BradatroFont16)
                 s = Left(s, Len(s) - 1)
+                tsize = G.MeasureString(s, game.BradatroFont16)
                 tx = 1
             End While
             If tx = 1 Then s = s & "..."
@@ -288,6 +288,7 @@ Partial Public Class CustomBitmapClass
             TAC = Nothing
             TAC = New TextAreaClass(game, 220, 8, game.BradatroFont8c, "", False, s, Color.Black, 0, 13, IM, -17, 196 + CInt((56 - HeightUsed) / 2), True, True, 0, True)
             DrawMod.DrawSimple(G, TAC.Paint, -17, 196 + CInt((56 - HeightUsed) / 2))
+            TAC.Dispose()
         ElseIf size = 2 Then
             Dim tsize As New SizeF()
             s = UCase(game.Data.ActionCardObj(nr).Title)
@@ -297,8 +298,8 @@ Partial Public Class CustomBitmapClass
             ' Truncation is judged with BradatroFont16, but the title is drawn and centred with
             ' BradatroFont5.
             While tsize.Width > 108
-                tsize = G.MeasureString(s, game.BradatroFont16)
                 s = Left(s, Len(s) - 1)
+                tsize = G.MeasureString(s, game.BradatroFont16)
                 tx = 1
             End While
             If tx = 1 Then s = s & "..."
@@ -341,9 +342,10 @@ Partial Public Class CustomBitmapClass
             Dim HeightUsed As Integer
             HeightUsed = TAC.HeightUsed
 
-            ' The text is cut to about 80% of its length plus "..." until it fits 35 pixels. For
-            ' example, 100 characters become 80 + "..." = 83.
+            ' The text is cut to about 80% of its length plus "..." until it fits 35 pixels or a
+            ' cut no longer shortens it. For example, 100 characters become 80 + "..." = 83.
             While HeightUsed > 35
+                If Left(s, 0.8 * (s.Length)).Length + 3 >= s.Length Then Exit While
                 TAC.Dispose()
                 TAC = Nothing
 
@@ -354,10 +356,11 @@ Partial Public Class CustomBitmapClass
             TAC.Dispose()
             TAC = Nothing
 
-            ' Centres the final text in a 45-pixel band starting at y=99. HeightUsed here is never
-            ' above 35.
+            ' Centres the final text in a 45-pixel band starting at y=99. HeightUsed here is above
+            ' 35 only when the text could not be shortened further.
             TAC = New TextAreaClass(game, 155, 9, game.BradatroFont13, "", False, s, Color.Black, 0, maxlines, IM, -22, 99 + CInt((45 - HeightUsed) / 2), True, True, 0, True)
             DrawMod.DrawSimple(G, TAC.Paint, -22, 99 + CInt((45 - HeightUsed) / 2))
+            TAC.Dispose()
 
             ' The dark gradient overlay applies only to size 2.
             If Shaded = True Then
