@@ -221,7 +221,7 @@ Partial Public Class CustomBitmapClass
             End If
 
             ' The small counter images are built lazily, once per regime, before the first use.
-            If IsNothing(game.Data.RegimeObj(regime).TempCountersmall) = True Then
+            If regime > -1 AndAlso IsNothing(game.Data.RegimeObj(regime).TempCountersmall) = True Then
                 game.Data.RegimeObj(regime).DoTempCounterSmall()
             End If
 
@@ -263,11 +263,11 @@ Partial Public Class CustomBitmapClass
                         If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
                         If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16 - 1, 16 - 1, 0, 0, 0, 255, 1)
                     Else
-                        ' In the highlighted variant, 0.4 is added before dividing by 256, so each
-                        ' factor only rises by about 0.0016.
-                        dr2 = CType((0.4 + game.Data.PeopleObj(people).Red + dr) / 256.0, Single)
-                        dg2 = CType((0.4 + game.Data.PeopleObj(people).Green + dg) / 256.0, Single)
-                        dg3 = CType((0.4 + game.Data.PeopleObj(people).Blue + db) / 256.0, Single)
+                        ' In the highlighted variant, 0.4 is added after dividing by 256, so each
+                        ' factor rises by 0.4 before clamping.
+                        dr2 = CType(0.4 + (game.Data.PeopleObj(people).Red + dr) / 256.0, Single)
+                        dg2 = CType(0.4 + (game.Data.PeopleObj(people).Green + dg) / 256.0, Single)
+                        dg3 = CType(0.4 + (game.Data.PeopleObj(people).Blue + db) / 256.0, Single)
                         If dr2 > 1 Then dr2 = 1
                         If dg2 > 1 Then dg2 = 1
                         If dg3 > 1 Then dg3 = 1
@@ -295,9 +295,9 @@ Partial Public Class CustomBitmapClass
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16 - 1, 16 - 1, 0, 0, 0, 255, 1)
                         Else
-                            dr2 = CType((0.4 + game.Data.RegimeObj(regime2).Red + dr) / 256.0, Single)
-                            dg2 = CType((0.4 + game.Data.RegimeObj(regime2).Green + dg) / 256.0, Single)
-                            dg3 = CType((0.4 + game.Data.RegimeObj(regime2).Blue + db) / 256.0, Single)
+                            dr2 = CType(0.4 + (game.Data.RegimeObj(regime2).Red + dr) / 256.0, Single)
+                            dg2 = CType(0.4 + (game.Data.RegimeObj(regime2).Green + dg) / 256.0, Single)
+                            dg3 = CType(0.4 + (game.Data.RegimeObj(regime2).Blue + db) / 256.0, Single)
                             If dr2 > 1 Then dr2 = 1
                             If dg2 > 1 Then dg2 = 1
                             If dg3 > 1 Then dg3 = 1
@@ -803,7 +803,7 @@ Partial Public Class CustomBitmapClass
         End If
 
         If IsNothing(toG) Then
-            Return tmpbmp2
+            Return tmpbmp2b
         Else
             Return Nothing
         End If
