@@ -290,9 +290,9 @@ Partial Public Class CustomBitmapClass
                     Else
 
 
-                        HisColourRed2 = (0.4 + game.Data.PeopleObj(peoplenr).Red + HisColourRed) / 256
-                        HisColourGreen2 = (0.4 + game.Data.PeopleObj(peoplenr).Green + HisColourGreen) / 256
-                        HisColourBlue2 = (0.4 + game.Data.PeopleObj(peoplenr).Blue + HisColourBlue) / 256
+                        HisColourRed2 = 0.4 + (game.Data.PeopleObj(peoplenr).Red + HisColourRed) / 256
+                        HisColourGreen2 = 0.4 + (game.Data.PeopleObj(peoplenr).Green + HisColourGreen) / 256
+                        HisColourBlue2 = 0.4 + (game.Data.PeopleObj(peoplenr).Blue + HisColourBlue) / 256
                         If HisColourRed2 > 1.0 Then HisColourRed2 = 1.0
                         If HisColourGreen2 > 1.0 Then HisColourGreen2 = 1.0
                         If HisColourBlue2 > 1.0 Then HisColourBlue2 = 1.0
@@ -326,9 +326,9 @@ Partial Public Class CustomBitmapClass
                         Else
 
 
-                            HisColourRed2 = (0.4 + game.Data.RegimeObj(tempint).Red + HisColourRed) / 256
-                            HisColourGreen2 = (0.4 + game.Data.RegimeObj(tempint).Green + HisColourGreen) / 256
-                            HisColourBlue2 = (0.4 + game.Data.RegimeObj(tempint).Blue + HisColourBlue) / 256
+                            HisColourRed2 = 0.4 + (game.Data.RegimeObj(tempint).Red + HisColourRed) / 256
+                            HisColourGreen2 = 0.4 + (game.Data.RegimeObj(tempint).Green + HisColourGreen) / 256
+                            HisColourBlue2 = 0.4 + (game.Data.RegimeObj(tempint).Blue + HisColourBlue) / 256
                             If HisColourRed2 > 1.0 Then HisColourRed2 = 1.0
                             If HisColourGreen2 > 1.0 Then HisColourGreen2 = 1.0
                             If HisColourBlue2 > 1.0 Then HisColourBlue2 = 1.0
@@ -1190,19 +1190,20 @@ Partial Public Class CustomBitmapClass
                                     sizeSrc = g2.MeasureString(tempstring, stdFont1)
                                     corr = 70 - sizeSrc.Width
 
-                                    gfxnr = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
+                                    gfxnr = -1
+                                    If game.Data.UnitObj(nr).Historical > -1 Then gfxnr = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
 
                                     If unitdidmove = True Or game.EditObj.PrefMinimalistCounter Then
                                         If game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) And game.EditObj.PrefMinimalistCounter = False Then
                                             DrawMod.DrawTextColouredBradatro(g2, tempstring, stdFont1, tx + corr, ty + 60, Color.FromArgb(205, HisColourRed2 / 1.2, HisColourGreen2 / 1.2, HisColourBlue2 / 1.2), False)
-                                            DrawMod.DrawSimplePart2Coloured(g2, BitmapStore.GetBitmap(gfxnr, -1), New Rectangle(0, 0, 18, 18), New Rectangle(tx + 21, ty + 58, 18, 18), HisColourRed2 / 305, HisColourGreen2 / 255, HisColourBlue2 / 305, 1.0)
+                                            If gfxnr > -1 Then DrawMod.DrawSimplePart2Coloured(g2, BitmapStore.GetBitmap(gfxnr, -1), New Rectangle(0, 0, 18, 18), New Rectangle(tx + 21, ty + 58, 18, 18), HisColourRed2 / 305, HisColourGreen2 / 305, HisColourBlue2 / 305, 1.0)
                                         Else
                                             DrawMod.DrawTextColouredBradatro(g2, tempstring, stdFont1, tx + corr, ty + 60, Color.FromArgb(205, HisColourRed2, HisColourGreen2, HisColourBlue2), False)
-                                            DrawMod.DrawSimplePart2Coloured(g2, BitmapStore.GetBitmap(gfxnr, -1), New Rectangle(0, 0, 18, 18), New Rectangle(tx + 21, ty + 58, 18, 18), HisColourRed2 / 255, HisColourGreen2 / 255, HisColourBlue2 / 255, 1.0)
+                                            If gfxnr > -1 Then DrawMod.DrawSimplePart2Coloured(g2, BitmapStore.GetBitmap(gfxnr, -1), New Rectangle(0, 0, 18, 18), New Rectangle(tx + 21, ty + 58, 18, 18), HisColourRed2 / 255, HisColourGreen2 / 255, HisColourBlue2 / 255, 1.0)
                                         End If
                                     Else
                                         DrawMod.DrawTextColouredBradatro(g2, tempstring, stdFont1, tx + corr, ty + 60, Color.FromArgb(150, HisColourRed2, HisColourGreen2, HisColourBlue2), False)
-                                        DrawMod.DrawSimplePart2Coloured(g2, BitmapStore.GetBitmap(gfxnr, -1), New Rectangle(0, 0, 18, 18), New Rectangle(tx + 21, ty + 58, 18, 18), HisColourRed2 / 255, HisColourGreen2 / 255, HisColourBlue2 / 255, 1.0)
+                                        If gfxnr > -1 Then DrawMod.DrawSimplePart2Coloured(g2, BitmapStore.GetBitmap(gfxnr, -1), New Rectangle(0, 0, 18, 18), New Rectangle(tx + 21, ty + 58, 18, 18), HisColourRed2 / 255, HisColourGreen2 / 255, HisColourBlue2 / 255, 1.0)
                                     End If
                                 End If
 
@@ -1335,8 +1336,9 @@ Partial Public Class CustomBitmapClass
                 If game.Data.RuleVar(847) = 1 And OverruleHis = -1 And game.Data.UnitObj(nr).IsHQ = False And position.x >= 3 Then
                     barpower = unitpower
                     startpower = game.HandyFunctionsObj.GetStartPower(nr)
-                    ' A start power of 0 falls back to the current power, which gives a full bar.
-                    If startpower = 0 Then startpower = barpower
+                    ' A start power of 0 falls back to the current power (at least 1), which gives a
+                    ' full bar.
+                    If startpower = 0 Then startpower = Math.Max(barpower, 1)
                     ' The strength bar is 35 px tall. For example, power 30 of 40 gives 34 - 25 =
                     ' 9 px empty at the top. Power above the start value goes negative and is
                     ' clamped to a full bar.
@@ -1574,7 +1576,7 @@ Partial Public Class CustomBitmapClass
         End If
 
         If IsNothing(toG) Then
-            Return tmpbmp2
+            Return tmpbmp2b
         End If
         Return Nothing
     End Function
