@@ -265,7 +265,7 @@ Partial Public Class CustomBitmapClass
             If sandMode And game.Data.UnitObj(nr).AIGroup > -1 Then
                 If game.EditObj.rightSideBarMode = 4 Then
                     If Not IsNothing(game.Data.RegimeObj(game.Data.Turn).sandAI) Then
-                        IsNothing(game.Data.RegimeObj(game.Data.Turn).sandAI.sandState.FindArea(game.Data.UnitObj(nr).AIGroup))
+                        validArea = Not IsNothing(game.Data.RegimeObj(game.Data.Turn).sandAI.sandState.FindArea(game.Data.UnitObj(nr).AIGroup))
                     End If
                 End If
             End If
@@ -344,9 +344,9 @@ Partial Public Class CustomBitmapClass
                             DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (-1 + r3), (-1 + g4), (-1 + b4), 1)
                         End If
                     Else
-                        r3 = ((0.4 + game.Data.PeopleObj(hq).Red + r2) / 256)
-                        g4 = ((0.4 + game.Data.PeopleObj(hq).Green + g3) / 256)
-                        b4 = ((0.4 + game.Data.PeopleObj(hq).Blue + b3) / 256)
+                        r3 = (0.4 + (game.Data.PeopleObj(hq).Red + r2) / 256)
+                        g4 = (0.4 + (game.Data.PeopleObj(hq).Green + g3) / 256)
+                        b4 = (0.4 + (game.Data.PeopleObj(hq).Blue + b3) / 256)
 
                         If r3 > 1 Then r3 = 1
                         If g4 > 1 Then g4 = 1
@@ -385,9 +385,9 @@ Partial Public Class CustomBitmapClass
                             DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (-1 + r3), (-1 + g4), (-1 + b4), 1)
                         End If
                     Else
-                        r3 = ((0.4 + game.Data.RegimeObj(un).Red + r2) / 256)
-                        g4 = ((0.4 + game.Data.RegimeObj(un).Green + g3) / 256)
-                        b4 = ((0.4 + game.Data.RegimeObj(un).Blue + b3) / 256)
+                        r3 = (0.4 + (game.Data.RegimeObj(un).Red + r2) / 256)
+                        g4 = (0.4 + (game.Data.RegimeObj(un).Green + g3) / 256)
+                        b4 = (0.4 + (game.Data.RegimeObj(un).Blue + b3) / 256)
 
                         If r3 > 1 Then r3 = 1
                         If g4 > 1 Then g4 = 1
@@ -949,9 +949,9 @@ Partial Public Class CustomBitmapClass
 
                         If useZoom = -1 Then
                             If IsNothing(toG) Then
-                                matrix.Translate(-17, 0)
+                                matrix.Translate(-18, 0)
                             Else
-                                matrix.Translate(-(2 * tx + 17), 0)
+                                matrix.Translate(-(2 * tx + 18), 0)
                             End If
                         End If
 
