@@ -106,6 +106,7 @@ Partial Public Class CustomBitmapClass
                         ' Any transform already on g is replaced here. ResetTransform later sets
                         ' it to identity rather than restoring the old one.
                         g.Transform = matrix
+                        matrix.Dispose()
                     End If
                     If highLightFigurineNr = i Then
                         DrawMod.DrawSimplePart2(g, BitmapStore.GetBitmap(spriteNr, 0), New Rectangle(0, 0, 420, 240), New Rectangle(tx, ty, sizeX, sizeY))
@@ -155,10 +156,10 @@ Partial Public Class CustomBitmapClass
                 snowNr = Val(Game.Data.StringListObj(rn).Data(sheetFigurineId, 8))
                 ' spriteNr must be read before ry1 is reused as the mirror temporary below.
                 spriteNr = Game.Data.EventPicNr(ry1)
-                boundW = rx2
-                boundH = ry2
-                boundX = figX
-                boundY = figY - boundH
+                boundW = rx2 * sizeMod
+                boundH = ry2 * sizeMod
+                boundX = figX * sizeMod
+                boundY = (figY - ry2) * sizeMod
                 sizeX = rx2 * figScale / 100
                 sizeY = ry2 * figScale / 100
                 tx = figX + Floor((rx2 - sizeX) / 2)
@@ -184,6 +185,7 @@ Partial Public Class CustomBitmapClass
                     matrix.Scale(-1, 1)
                     matrix.Translate(-(2 * tx + sizeX), 0)
                     g.Transform = matrix
+                    matrix.Dispose()
                 End If
 
                 DrawDynamicGfx_Fast.Add(i, 1, tx, ty, sizeX, sizeY, 0, False, False)
@@ -301,6 +303,7 @@ Partial Public Class CustomBitmapClass
                         matrix.Scale(-1, 1)
                         matrix.Translate(-(2 * tx + sizeX), 0)
                         g.Transform = matrix
+                        matrix.Dispose()
                     End If
                     If highLightFigurineNr = i Then
                         DrawMod.DrawSimplePart2(g, BitmapStore.GetBitmap(spriteNr, 0), New Rectangle(0, 0, 420, 240), New Rectangle(tx, ty, sizeX, sizeY))
@@ -383,6 +386,7 @@ LastWizardAndAlch:
                         matrix.Scale(-1, 1)
                         matrix.Translate(-(2 * tx + sizeX), 0)
                         g.Transform = matrix
+                        matrix.Dispose()
                     End If
                     ' The stored box is the unflipped one. The flip maps the box onto itself, so
                     ' it still matches the drawn position.
