@@ -909,7 +909,7 @@ Public Class ResourceWindowClass2
             size = New SizeF(0, 0)
             size = g.MeasureString(s, DrawMod.TGame.BradatroFont5)
             xx = CInt(xx2 + ((15 - size.Width / 2)))
-            DrawMod.DrawTextColouredBradatro(g, s, DrawMod.TGame.BradatroFont5, xx, 15, Color.White, False)
+            DrawMod.DrawTextColouredBradatro(g, s, DrawMod.TGame.BradatroFont5, xx, 15, cl, False)
 
 
             If game.Data.RuleVar(419) > 0 Then
@@ -1273,6 +1273,7 @@ Public Class ResourceWindowClass2
 
                 onlyBasicName = ""
 
+                Dim scopeName As String = st
                 lt2 = DrawMod.TGame.Data.MapObj(DrawMod.TGame.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).LandscapeType
                 onlyBasicName = ""
 
@@ -1704,7 +1705,7 @@ Public Class ResourceWindowClass2
                     onlyBasicName = onlyBasicName & "Power points destroyed by you = " & Trim(Str(traffic))
                 End If
 
-                st = UCase(st)
+                st = UCase(scopeName)
                 ' The report is uppercased here, and the MX-ENTR marker is already in capitals, so
                 ' the fixed-width tooltip check still matches.
                 onlyBasicName = UCase(onlyBasicName)
