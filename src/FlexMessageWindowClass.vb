@@ -96,6 +96,7 @@ Public Class FlexMessageWindowClass
             AddMouse(New Rectangle(407, 100, 166, 36), "", game.EditObj.AnswerTextMouseOver(3))
         End If
 
+        g.Dispose()
     End Sub
 
     Public Overrides Function HandleKeyPress(nr As Integer, Optional ByVal fromTimer As Boolean = False) As WindowReturnClass
