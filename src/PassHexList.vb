@@ -9,6 +9,7 @@ Public Class PassHexList
     Public moveType() As Integer
     Public maxcounter As Integer
     Private blocked As Boolean = False
+    Private ReadOnly blockLock As New Object()
 #End Region
 
 	Public Sub New()
@@ -20,13 +21,22 @@ Public Class PassHexList
         maxcounter = 99
 	End Sub
 
+    Private Sub WaitAndBlock()
+        Do
+            SyncLock blockLock
+                If Not blocked Then
+                    blocked = True
+                    Return
+                End If
+            End SyncLock
+            System.Threading.Thread.Sleep(1)
+        Loop
+    End Sub
+
     Public Sub AddCoord(ByVal x As Integer, ByVal y As Integer, ByVal tMoveType As Integer)
 		' Spins in 1 ms sleeps while another AddCoord or Exists call has blocked set. Every exit
 		' path must clear it again, or all later calls wait forever.
-		While blocked
-			System.Threading.Thread.Sleep(1)
-		End While
-		blocked = True
+		WaitAndBlock()
 		
         counter += 1
         ' Grows by 100 slots when full. For example, the 101st add raises maxcounter to 199.
@@ -45,10 +55,7 @@ Public Class PassHexList
     End Sub
 
     Public Sub AddCoord(ByVal x As Integer, ByVal y As Integer, ByVal tMoveType As Integer, ByVal data1 As Integer)
-        While blocked
-            System.Threading.Thread.Sleep(1)
-        End While
-        blocked = True
+        WaitAndBlock()
 
         counter += 1
         If counter > maxcounter Then
@@ -66,10 +73,7 @@ Public Class PassHexList
     End Sub
 
 	Public Function Exists(ByVal x As Integer, ByVal y As Integer, ByVal tMoveType As Integer) As Boolean
-		While blocked
-			System.Threading.Thread.Sleep(1)
-		End While
-		blocked = True
+		WaitAndBlock()
 		
 		' An empty list returns False without scanning.
 		If counter = - 1 Then
@@ -93,10 +97,7 @@ Public Class PassHexList
 	End Function
 
     Public Function Exists(ByVal x As Integer, ByVal y As Integer, ByVal tMoveType As Integer, ByVal data1 As Integer) As Boolean
-        While blocked
-            System.Threading.Thread.Sleep(1)
-        End While
-        blocked = True
+        WaitAndBlock()
 
         If counter = -1 Then
             blocked = False
