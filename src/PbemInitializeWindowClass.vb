@@ -781,6 +781,7 @@ Public Class PbemInitializeWindowClass
             Dim tResignedRegimes As Integer
 
             If game.Data.PbemDrawGame > 0 Then
+                tGameFinished = True
                 tGameFinishedType = Pbem3GameEndType.Draw
             ElseIf game.Data.Winner > -1 Then
                 tActiveRegimes = 0
@@ -1059,7 +1060,7 @@ Public Class PbemInitializeWindowClass
         End If
 
         tempInt = 0
-        If myKeyCode = Keys.Space Or myKeyCode = Keys.Return Then
+        If myKeyCode = Keys.Return Then
             tempInt = 1
         End If
         If (tempInt And (LoginButtonId > 0)) Then
@@ -1079,7 +1080,7 @@ Public Class PbemInitializeWindowClass
         End If
 
         tempInt = 0
-        If myKeyCode = Keys.Space Or myKeyCode = Keys.Return Then
+        If myKeyCode = Keys.Return Then
             tempInt = 1
         End If
         If (tempInt And (RegisterButtonId > 0)) Then
