@@ -456,7 +456,8 @@ Partial Public Class PlayExtraWindowClass2
             ' eventnr -2 selects the location item table instead of event output.
             If eventnr = -2 Then
                 'LOCATION ITEMS
-                Dim LocationID As Integer = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location
+                Dim LocationID As Integer = -1
+                If game.SelectX > -1 Then LocationID = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location
 
                 If LocationID > -1 Then
                     'LIST HEADER
