@@ -147,8 +147,8 @@ Partial Public Class PlayExtraWindowClass2
                 Dim ideal As String = CStr(game.Data.LocTypeObj(loctype).Logistical)
 
                 ' On a single-line If, every colon-separated assignment is conditional, so all
-                ' four values become "?".
-                If extraWindow = False Then txt = "?" : txt2 = "?" : txt3 = "?" : ideal = "?"
+                ' five values become "?".
+                If extraWindow = False Then txt = "?" : txt2 = "?" : txt3 = "?" : txt4 = "?" : ideal = "?"
                 ss = g.MeasureString(txt3, game.BradatroFont8b)
                 i = CInt(j + 39 - ss.Width / 2)
                 DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, CInt(i), 79, Color.White, False)
@@ -166,7 +166,7 @@ Partial Public Class PlayExtraWindowClass2
 
 
 #If EDITOR = False Then
-        If extraWindow = False Then
+        If extraWindow = True Then
             If game.Data.LocTypeObj(loctype).isSupplyBase = True Then
 
                 ' The mode numbers 1 to 5 must match the values of supplyBaseMode, because the
@@ -295,7 +295,7 @@ Partial Public Class PlayExtraWindowClass2
                 txt = game.Data.LocTypeObj(loctype).maxDestroy.ToString & "%" : list.add("Max Destroy per Turn", -1, txt, "", "", "", -1, Nothing, -1)
 
                 listPic = New ListSubPartClass(list, 0 + 10, 270, -1, game, False, "", False, False, 0, True, 60, False, OwnBitmap, x, 16 + 13, True, Nothing, 16, False, False)
-                bm = listPic.Paint : DrawMod.DrawSimple(g, bm, x, 29)
+                bm = listPic.Paint : DrawMod.DrawSimple(g, bm, x, 29) : listPic.Dispose()
 
             End If
         End If
