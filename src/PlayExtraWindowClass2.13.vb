@@ -20,6 +20,7 @@ Partial Public Class PlayExtraWindowClass2
 
         ' Location2 of the selected hex is -1 when the hex has no location, and then nothing is
         ' drawn.
+        If game.SelectX = -1 Then Exit Sub
         LocNr = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location2
         If LocNr = -1 Then Exit Sub
         LocType = game.Data.LocObj(LocNr).Type
@@ -145,6 +146,7 @@ Partial Public Class PlayExtraWindowClass2
                 supply = "?"
                 maxsupply = "?"
                 max = "?"
+                max2 = "?"
                 max3 = "?"
             End If
             cc = Color.White
@@ -319,6 +321,7 @@ Partial Public Class PlayExtraWindowClass2
                 ListC.add("Max Destroy per Turn", -1, Txt, "", "", "", -1, Nothing, -1)
                 ListPart = New ListSubPartClass(ListC, 10, 270, -1, Me.game, False, "", False, False, 0, True, 60, False, Me.OwnBitmap, t, 29, True, Nothing, 16, False, False)
                 DrawMod.DrawSimple(g, ListPart.Paint(), t, 29)
+                ListPart.Dispose()
             End If
         End If
 
