@@ -53,6 +53,7 @@ Partial Public Class PlayExtraWindowClass2
 
         ' A hex with LandscapeType -1 has nothing to show, so the method returns before any tab or
         ' panel is added.
+        If game.SelectX = -1 Then Exit Sub
         h = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).LandscapeType
 
         If h = -1 Then
@@ -405,6 +406,7 @@ Partial Public Class PlayExtraWindowClass2
 
             tmpSize = ListSubPartObj.Paint()
             DrawSimple(g, tmpSize, HelpPosX, 29)
+            ListSubPartObj.Dispose()
         End If
 
     End Sub
