@@ -499,7 +499,7 @@ Partial Public Class PlayExtraWindowClass2
         If game.EditObj.UnitSelected = -1 Then t_active = False
         t_textlines = "Trp"
         ' When troop entries plus passengers exceed 7, a second "[>8]" line is added to the label.
-        If game.Data.UnitObj(game.EditObj.UnitSelected).SFCount + 1 + game.Data.UnitObj(game.EditObj.UnitSelected).PassengerCounter > 7 Then t_textlines = t_textlines + vbCrLf + "[>8]"
+        If game.EditObj.UnitSelected > -1 AndAlso game.Data.UnitObj(game.EditObj.UnitSelected).SFCount + 1 + game.Data.UnitObj(game.EditObj.UnitSelected).PassengerCounter > 7 Then t_textlines = t_textlines + vbCrLf + "[>8]"
         ' Tabs stack at y 2, 56, 112 and 168, each 56 tall. View codes are 0 to 3.
         midTab1 = Me.AddSubPart(New TextButtonPartClass2(1, t_textlines, 50,
                               "Click to view Troops", Me.BackBitmap, t_base, 2, Not (t_active), t_selected,
