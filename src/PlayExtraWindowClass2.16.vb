@@ -387,15 +387,17 @@ Partial Public Class PlayExtraWindowClass2
         ' Counts the filled subpart slots of the historical unit, out of 10. subPartCount ends as
         ' a zero-based last index, and subPartIndex is this unit's position among the filled
         ' slots, or -1 if not found.
-        For tempInt = 0 To 9
-            tempInt2 = game.Data.HistoricalUnitObj(historicalNr).SubParts(tempInt)
-            If tempInt2 > -1 Then
-                subPartCount += 1
-                If game.Data.UnitObj(unr).HistoricalSubPart = subPartCount Then
-                    subPartIndex = subPartCount
+        If historicalNr > -1 Then
+            For tempInt = 0 To 9
+                tempInt2 = game.Data.HistoricalUnitObj(historicalNr).SubParts(tempInt)
+                If tempInt2 > -1 Then
+                    subPartCount += 1
+                    If game.Data.UnitObj(unr).HistoricalSubPart = tempInt Then
+                        subPartIndex = subPartCount
+                    End If
                 End If
-            End If
-        Next
+            Next
+        End If
         ' The roman numeral prefix appears only when there are at least two filled slots. It is
         ' made 1-based; for example, the second of three gives "II/Name".
         If subPartCount > 0 And subPartIndex > -1 Then
@@ -646,7 +648,7 @@ Partial Public Class PlayExtraWindowClass2
         tempInt = game.HandyFunctionsObj.GetAverageOffensiveMod_SupplyOnly(game.EditObj.UnitSelected, True, True, -1, False)
         supplyText = supplyText + "Combined Supply+Fuel Attack Modifier if attacking for 10 combat rounds: " + tempInt.ToString
         supplyText = supplyText & vbNewLine
-        tempInt = game.HandyFunctionsObj.GetAverageOffensiveMod_SupplyOnly(game.EditObj.UnitSelected, True, False, combatRounds, False)
+        tempInt = game.HandyFunctionsObj.GetAverageOffensiveMod_SupplyOnly(game.EditObj.UnitSelected, True, True, combatRounds, False)
         supplyText = supplyText + "Combined Supply+Fuel Modifier if attacking for " + combatRounds.ToString + " combat rounds: " + tempInt.ToString
         supplyText = supplyText & vbNewLine
 
@@ -1046,7 +1048,7 @@ Partial Public Class PlayExtraWindowClass2
 
 
         'winter preparedness
-        If game.Data.RuleVar(727) > 0 AndAlso game.Data.UnitObj(unr).Regime = game.Data.Turn Then
+        If game.Data.RuleVar(727) > 0 AndAlso game.Data.UnitObj(unr).Regime = game.Data.Turn AndAlso game.Data.UnitObj(unr).Historical > -1 Then
             winterPoints = game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).GiveHisVarValue(4501) 'pts
             winterPercent = game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).GiveHisVarValue(4502) 'perc ratio
             winterFactor = game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).GiveHisVarValue(4503) 'and factor
