@@ -172,7 +172,7 @@ Partial Public Class PlayExtraWindowClass2
 									game.Data.UnitObj(game.EditObj.UnitSelected).Name = tstr
 								End If
 
-								tstr = InputBox("Give New Counter Text (max 5 characters)", "Rename a Unit", game.Data.HistoricalUnitObj(game.Data.UnitObj(game.EditObj.UnitSelected).Historical).CounterString)
+								tstr = InputBox("Give New Counter Text (max 5 characters)", "Rename a Unit", If(b2 > -1, game.Data.HistoricalUnitObj(b2).CounterString, ""))
 
 								' The counter text is cut to 5 characters and is stored only on
 								' the historical unit.
