@@ -57,6 +57,7 @@ Partial Public Class PlayExtraWindowClass2
                     DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, topoffset + 5, 191, 80, 19, -1, -1)
                     ' Str puts a leading space on non-negative numbers, hence the Trim. 150 staff
                     ' over 100 needed shows "S:T = 1.5".
+                    If k = 0 Then k = 1
                     t = Trim(Str(Math.Round((j / k), 2)))
                     DrawMod.DrawTextColouredBradatro(g, "S:T = " & t, game.BradatroFont5, topoffset + 10, 195, Color.White, False)
                     AddMouse(New Rectangle(topoffset + 10, 191, 80, 20), "STAFF : TROOPS RATIO", "If above 1 there is a full staff complement." & vbCrLf & "If below 1 there is not enough staff" & vbCrLf & "to command all troops. see details tab.", -1, -1)
@@ -172,7 +173,7 @@ Partial Public Class PlayExtraWindowClass2
 
                         DrawMod.DrawBlockGradient2(g, topoffset + 5, 165, 79, 20, game.BradatroCol1, game.BradatroCol2)
                         DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, topoffset + 5, 166, 80, 19, -1, -1)
-                        t = Trim(Str(Math.Round((p / j), 2)))
+                        t = Trim(Str(Math.Round((p / Math.Max(1, j)), 2)))
                         DrawMod.DrawTextColouredBradatro(g, "O:S = " & t, game.BradatroFont5, topoffset + 10, 170, Color.White, False)
                         AddMouse(New Rectangle(topoffset + 10, 166, 80, 20), "OFFICER : STAFF RATIO", "If above 1 the officer can command more staff without penalty." & vbCrLf & "If below 1 the officer has to much staff for his ability." & vbCrLf & "Maximum staff points officer can command = " & Trim(Str(p)) & "." & vbCrLf & "Current staff points under command = " & Trim(Str(j)), -1, -1)
                     End If
@@ -331,7 +332,7 @@ Partial Public Class PlayExtraWindowClass2
                             End If
 
                             If cardsel = 5000 + i Or _
-                            (cardsel = -1 And (cardhover = 7000 + i Or cardhover = 5000 + i)) Then
+                            (cardsel = -1 And cardhover = 5000 + i) Then
                                 bmp11 = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(SelUnit).Regime, game.Data.HistoricalUnitObj(SelHisUnit).HandCard(i), -1, 3, False, 0)
                                 DrawMod.Draw(g, bmp11, x, y, 0.2, 0.2, 0.2, 1)
                             Else
@@ -377,7 +378,7 @@ Partial Public Class PlayExtraWindowClass2
                                     End If
 
                                     If cardsel = 7000 + i Or _
-                                    (cardsel = -1 And (cardhover = 7000 + i Or cardhover = 5000 + i)) Then
+                                    (cardsel = -1 And cardhover = 7000 + i) Then
                                         bmp11 = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(SelUnit).Regime, game.Data.HistoricalUnitObj(SelHisUnit).DeckCard(i), -1, 3, True, game.Data.HistoricalUnitObj(SelHisUnit).DeckChance(i))
                                         DrawMod.Draw(g, bmp11, x, y, 0.2, 0.2, 0.2, 1)
                                     Else
@@ -411,6 +412,8 @@ Partial Public Class PlayExtraWindowClass2
                                         End If
                                     End If
                                     hf = False
+                                Else
+                                    Exit Sub
                                 End If
                             Else
                                 he = game.Data.HistoricalUnitObj(SelHisUnit).DeckCard(cardsel - 7000)
