@@ -30,7 +30,8 @@ Inherits WindowClass
         Dim l As Int32
         Dim unr As Int32
         unr = game.EditObj.UnitSelected
-        l = game.Data.UnitObj(unr).Historical
+        l = -1
+        If unr > -1 Then l = game.Data.UnitObj(unr).Historical
         Dim hisvartest2u As Coordinate
         Dim recon2 As Int32
         If unr > -1 Then
@@ -67,6 +68,7 @@ Inherits WindowClass
                     Staff = game.HandyFunctionsObj.GetStaffPoints(unr)
                     Dim staffneeded As Int32
                     staffneeded = game.HandyFunctionsObj.GetStaffNeeded(unr)
+                    If staffneeded = 0 Then staffneeded = 1
                     DrawBlockGradient2(g, x3 + 5, 190, 79, 20, game.MarcCol1, game.MarcCol2)
                     DrawFrame(OwnBitmap, BackBitmap, g, x3 + 5, 191, 80, 19, -1, -1)
                     c = VB.Trim(Str(System.Math.Round(Staff / staffneeded, 2)))
@@ -192,7 +194,7 @@ Inherits WindowClass
                         DrawFrame(OwnBitmap, BackBitmap, g, x3 + 5, 166, 80, 19, -1, -1)
                         ' A ratio above 1 means the officer can take on more staff than he now
                         ' has.
-                        c = VB.Trim(Str(System.Math.Round(game.Data.HistoricalUnitObj(l).StaffSize / Staff, 2)))
+                        c = VB.Trim(Str(System.Math.Round(game.Data.HistoricalUnitObj(l).StaffSize / Max(1, Staff), 2)))
                         DrawTextColouredMarc(g, "O:S = " & c, game.MarcFont5, x3 + 10, 170, Color.White, False)
                         AddMouse(New Rectangle(x3 + 10, 166, 80, 20), "OFFICER : STAFF RATIO", "If above 1 the officer can command more staff without penalty." & vbCrLf & "If below 1 the officer has to much staff for his ability." & vbCrLf & "Maximum staff points officer can command = " & VB.Trim(Str(game.Data.HistoricalUnitObj(l).StaffSize)) & "." & vbCrLf & "Current staff points under command = " & VB.Trim(Str(Staff)), -1, -1)
                     End If
@@ -212,7 +214,7 @@ Inherits WindowClass
                     ' whose name contains "trans." are excluded.
                     For z2 = 0 To game.Data.HistoricalUnitObj(l).HisVarCount
                         If game.Data.HistoricalUnitObj(l).HisVarCount >= z2 Then
-                            If game.Data.HistoricalUnitObj(l).HisVarNato(z2) <= 0 Or game.Data.HistoricalUnitObj(l).HisVarSmall(z2) > -1 Then
+                            If game.Data.HistoricalUnitObj(l).HisVarNato(z2) > 0 Or game.Data.HistoricalUnitObj(l).HisVarSmall(z2) > -1 Then
                                 supporttrue = True
                                 If game.Data.HistoricalUnitObj(l).HisVarType(z2) <= 99 Then
                                     If game.Data.TempString(1400 + game.Data.HistoricalUnitObj(l).HisVarType(z2)) = "1" Then
@@ -347,7 +349,7 @@ Inherits WindowClass
                     Dim xfactor As Int32
                     ' Spreads the hand over the panel width, capped at 107 (105-pixel card plus a
                     ' gap). Example: width 465 and 8 cards gives 58, so the cards overlap.
-                    xfactor = windowwidth / numbercard
+                    If numbercard > 0 Then xfactor = windowwidth / numbercard
                     If xfactor > 107 Then xfactor = 107
                     If mode3 = 1 Then
                         Dim cardshown As Int32
@@ -495,7 +497,7 @@ Inherits WindowClass
             Next
 
         Else
-            land = game.Data.LandscapeTypeObj(terrain1).BasicPicID(sprite)
+            If terrain1 > -1 And sprite > -1 Then land = game.Data.LandscapeTypeObj(terrain1).BasicPicID(sprite)
 
             DrawLeather(g, x3 + 20, 5, 410, 110)
             DrawBlockGradient2(g, x3 + 20, 5, 399, 99, game.MarcCol1, game.MarcCol2)
