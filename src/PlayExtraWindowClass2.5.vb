@@ -83,7 +83,7 @@ Partial Public Class PlayExtraWindowClass2
 
 
         Else
-            PicNr = game.Data.LandscapeTypeObj(ls).BasicPicID(ss)
+            If ls > -1 And ss > -1 Then PicNr = game.Data.LandscapeTypeObj(ls).BasicPicID(ss)
 
             DrawMod.DrawLeather(g, xcoord + 20, 5, 410, 110)
             DrawMod.DrawBlockGradient2(g, xcoord + 20, 5, 399, 99, game.MarcCol1, game.MarcCol2)
