@@ -778,9 +778,9 @@ Partial Public Class PlayExtraWindowClass2
                     If game.Data.SFTypeObj(v).ReinforcementType = detailnr Or detailnr = -1 Then
                         If game.Data.SFObj(m).People = detailnr3 Or detailnr3 = -1 Then
                             ' Id is the position in the unit's SFList, Data1 is the quantity times
-                            ' Ratio, Data2 is the subformation id and Data3 is its people. The
+                            ' Ratio when Ratio is positive, Data2 is the subformation id and Data3 is its people. The
                             ' list rows below read them in that order.
-                            slist5.Add(j, 1, (game.Data.SFObj(m).Qty * game.Data.SFTypeObj(v).Ratio), m, people, 0, 0, True, False)
+                            slist5.Add(j, 1, If(game.Data.SFTypeObj(v).Ratio > 0, game.Data.SFObj(m).Qty * game.Data.SFTypeObj(v).Ratio, game.Data.SFObj(m).Qty), m, people, 0, 0, True, False)
                         End If
                     End If
                 Next j
