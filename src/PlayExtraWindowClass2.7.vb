@@ -420,6 +420,9 @@ Partial Public Class PlayExtraWindowClass2
                                 If game.Data.UnitObj(SFselected).Historical > -1 AndAlso (game.Data.RuleVar(728) > 0 And (game.Data.SFTypeObj(trooptype).FigurinesList.Counter > -1)) Then
                                     If IsNothing(FigurinesGfx) = False Then
                                         If fullsize2scale <> scale Then
+                                            FigurinesCanvas.Dispose()
+                                            FigurinesCanvas = Nothing
+                                            FigurinesGfx.Dispose()
                                             FigurinesGfx = Nothing
                                         End If
                                     End If
@@ -574,7 +577,9 @@ Partial Public Class PlayExtraWindowClass2
                                 End If
                                 ' The count is multiplied by the type's Ratio. A Ratio of 3 with 4
                                 ' subformations shows 12.
-                                qty = qty * game.Data.SFTypeObj(trooptypenr).Ratio
+                                If game.Data.SFTypeObj(trooptypenr).Ratio > 0 Then
+                                    qty = qty * game.Data.SFTypeObj(trooptypenr).Ratio
+                                End If
                                 b1 = qty
                                 missingtroops += qty
 
