@@ -91,6 +91,9 @@ Partial Public Class PlayExtraWindowClass2
         BlockBlit = True
         calledFromPopup = tCalledFromPopup
 
+        CurrentView = 0
+        currentView4 = 0
+
         ' A pending view mode is cleared once it has been read, so it is not picked up again.
         If game.EditObj.SetViewMode > 0 Then
             CurrentView = game.EditObj.SetViewMode
@@ -120,9 +123,9 @@ Partial Public Class PlayExtraWindowClass2
         detailnr2Top = 0
         cardsel = -1
         cardhover = -1
-        CurrentView = 0
-        currentView4 = 0
-        game.EditObj.SetViewMode4 = 0
+        ' DrawViewPanel1280 draws the view that EditObj holds, so the view read above goes back there.
+        game.EditObj.SetViewMode = CurrentView
+        game.EditObj.SetViewMode4 = currentView4
         viewingtrooptab = False
         dostuff()
     End Sub
