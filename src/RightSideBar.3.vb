@@ -576,6 +576,7 @@ Partial Public Class RightSideBar
                         retval.AddCommand(4, 67)
                         retval.AddCommand(4, 2)
                         retval.AddCommand(4, 9)
+                        Return retval
 
                     End If
                     'DELEGATE END
