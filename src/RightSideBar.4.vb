@@ -295,8 +295,8 @@ Partial Public Class RightSideBar
                     iconNr = 8
                     str2 = "Dirt road"
                 End If
-                ' Ties go to sealed. When both road counts are 0 this still picks icon 9.
-                If sealedroad >= dirtroad Then
+                ' Ties go to sealed. When both road counts are 0 no road icon is picked.
+                If sealedroad > 0 AndAlso sealedroad >= dirtroad Then
                     iconNr = 9
                     str2 = "Sealed road"
                 End If
