@@ -196,11 +196,12 @@ Public Class TabCardsWindowClass2
 
         ' Snapshot of the bare tab background, taken before cards are drawn. DrawFrame uses it at
         ' the end.
+        If Not IsNothing(BackBitmap) Then BackBitmap.Dispose()
         BackBitmap = OwnBitmap.Clone
 
         Dim temp As New SimpleList
         Dim i, j, k, m, n, o, x, y, z, v, w1, w3 As Integer
-        Dim tempcat(5) As Integer
+        Dim tempcat(Math.Max(98, CInt(game.Data.RuleVar(905)))) As Integer
         For j = 0 To game.Data.RegimeObj(game.Data.Turn).ActionCardCounter
             x = game.Data.ActionCardObj(game.Data.RegimeObj(game.Data.Turn).ActionCard(j)).ColorScheme * 1000
             x += game.Data.RegimeObj(game.Data.Turn).ActionCard(j)
@@ -537,6 +538,7 @@ Public Class TabCardsWindowClass2
         End If
 
         DrawFrame(Me.OwnBitmap, BackBitmap, g, w - 240, 0, 201, 336)
+        g.Dispose()
     End Sub
 
 
