@@ -88,4 +88,36 @@ Public Class ComputerPlayerTests
         game.DC2AIObj.DoTurn()
         Assert.True(DistanceToEnemy(game) < before)
     End Sub
+
+    <Fact>
+    Public Sub ComputerTurnIsPlayedWithUnitsThatUseNoSupply()
+        Dim game As GameClass = ComputerToMove()
+        Dim d As DataClass = game.Data
+        For u As Integer = 0 To d.UnitCounter
+            If d.UnitObj(u).Regime = 1 Then d.UnitObj(u).SupplyConsume = 0
+        Next
+        Dim before As Integer = DistanceToEnemy(game)
+        game.DC2AIObj.DoTurn()
+        Assert.True(DistanceToEnemy(game) < before)
+    End Sub
+
+    <Fact>
+    Public Sub FallbackPlanSkipsAFrontUnitThatIsGone()
+        Dim game As GameClass = ComputerToMove()
+        Dim ai As DC2AIClass = game.DC2AIObj
+        ai.StartTurn()
+        Dim front As AIFront = Nothing
+        For i As Integer = 0 To ai.frontList.Counter
+            If ai.frontList.Front(i).FrontType = 1 And ai.frontList.Front(i).units.counter > 0 Then front = ai.frontList.Front(i)
+        Next
+        Dim th As New AITheater(ai, front, ai.frontList)
+        th.Initialize(1)
+        ' The front's first unit is destroyed after the fronts were set.
+        game.Data.RemoveUnit(game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(0)))
+        th.SetFallbackMove(New PassHexList, New PassHexList, New PassHexList, 1)
+        Assert.True(th.MoveList.Counter > -1)
+        For i As Integer = 0 To th.MoveList.Counter
+            Assert.True(game.HandyFunctionsObj.GetUnitByAIid(th.MoveList.Move(i).UnitAIid) > -1)
+        Next
+    End Sub
 End Class
