@@ -120,4 +120,38 @@ Public Class ComputerPlayerTests
             Assert.True(game.HandyFunctionsObj.GetUnitByAIid(th.MoveList.Move(i).UnitAIid) > -1)
         Next
     End Sub
+
+    ''' <summary>The first ground front of the computer player's turn that has headquarters.</summary>
+    Private Function GroundFrontWithHQ(ByVal ai As DC2AIClass) As AIFront
+        For i As Integer = 0 To ai.frontList.Counter
+            If ai.frontList.Front(i).FrontType = 1 And ai.frontList.Front(i).orgUnits.counter > -1 Then Return ai.frontList.Front(i)
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub GroundFrontIsPlayedAfterItsHeadquartersIsGone()
+        Dim game As GameClass = ComputerToMove()
+        Dim ai As DC2AIClass = game.DC2AIObj
+        ai.StartTurn()
+        Dim front As AIFront = GroundFrontWithHQ(ai)
+        ' The headquarters is lost in the turn, after the fronts were set up.
+        game.Data.RemoveUnit(front.orgUnits.unr(0))
+        ai.PlayGroundFront(front, 1)
+        Assert.Equal(-1, front.orgUnits.unr(0))
+    End Sub
+
+    <Fact>
+    Public Sub SpreadOfAFrontWithoutUnitsStartsFromTheFloor()
+        Dim game As GameClass = ComputerToMove()
+        Dim ai As DC2AIClass = game.DC2AIObj
+        ai.StartTurn()
+        Dim front As AIFront = GroundFrontWithHQ(ai)
+        Dim th As New AITheater(ai, front, ai.frontList)
+        th.Initialize(1)
+        ' All its combat units have left the front: only artillery or headquarters stay.
+        front.units = New AIUnitList
+        th.MakeSpreadMatrix()
+        Assert.NotNull(th.spreadMatrixFriendly)
+    End Sub
 End Class
