@@ -40,4 +40,48 @@ Public Class CustomBitmapTests
             Assert.Equal(tipSizes(gfxType - 1), bmp.Size)
         Next
     End Sub
+
+    <Fact>
+    Public Sub VpTipDrawsTheBarForRegimeZeroAndSkipsAMissingRegime()
+        Dim game As GameClass = SampleGameForDrawing()
+        Dim cb As CustomBitmapClass = game.CustomBitmapObj
+        Dim drawn As Bitmap = Nothing
+        cb.TileTipDC5(drawn, 1, "0", "0", 0)
+        ' Only VictoryRegimeB set: the first regime is missing.
+        game.Data.LibVarObj(game.Data.FindLibVar("VictoryRegimeA", "VR Basic Lib")).value = -1
+        Dim skipped As Bitmap = Nothing
+        cb.TileTipDC5(skipped, 1, "0", "0", 0)
+
+        Dim differs As Boolean = False
+        For x As Integer = 0 To drawn.Width - 1
+            If drawn.GetPixel(x, 12) <> skipped.GetPixel(x, 12) Then differs = True
+        Next
+        Assert.True(differs)
+    End Sub
+
+    <Fact>
+    Public Sub MediumCardWithManyShortLinesIsDrawn()
+        Dim game As GameClass = SampleGameForDrawing()
+        game.Data.ActionCardObj(0).Text = "Go" & vbLf & "Dig" & vbLf & "Hold" & vbLf & "Win"
+        Dim card As Bitmap = Nothing
+        Dim draw As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() card = game.CustomBitmapObj.DrawActionCardDC4interface(0, 0, -1, 2))
+        Assert.True(draw.Wait(20000))
+        Assert.NotNull(card)
+    End Sub
+
+    <Fact>
+    Public Sub CounterOfAUnitThatLostAllTroopsIsDrawn()
+        Dim game As GameClass = SampleGameForDrawing()
+        game.Data.RuleVar(492) = 0
+        game.Data.RuleVar(847) = 1
+        Dim unr As Integer = 2
+        ' Its sub formations have lost all their troops, and it has no template: power and start power are 0.
+        For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
+            game.Data.SFObj(game.Data.UnitObj(unr).SFList(i)).Qty = 0
+        Next
+        For Each bars As Integer In {1, 0}
+            game.Data.RuleVar(434) = bars
+            Assert.Equal(New Size(38, 38), game.CustomBitmapObj.DrawUnit(unr).Size)
+        Next
+    End Sub
 End Class
