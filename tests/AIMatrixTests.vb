@@ -28,4 +28,25 @@ Public Class AIMatrixTests
         Assert.Equal(10, avg.Value(1, 2))
         Assert.Equal(0, avg.Value(0, 2))
     End Sub
+
+    <Fact>
+    Public Sub TroopsMoveTowardTheFrontAcrossTheWrapSeam()
+        Dim ai As DC2AIClass = LoopedAI()
+        ai.map = ai.game.Data.MapObj(0)
+        Dim w As New AIWorld()
+        w.ai = ai
+        w.limX2 = 9
+        w.limY2 = 5
+        w.owner = New AIMatrix(ai)
+        w.owner.SetAllValuesTo(1)
+        w.frontline = New AIMatrix(ai)
+        w.troops = New AIMatrix(ai)
+        ' The enemy holds column 7; a stack at column 0 has it three columns away across the seam.
+        For y As Integer = 0 To 5
+            w.owner.Value(7, y) = 2
+        Next
+        w.troops.Value(0, 2) = 100
+        w.CellularAutomatonMoveTowardsFront(2, 0)
+        Assert.Equal(100, w.troops.Value(8, 2) + w.troops.Value(8, 1) + w.troops.Value(8, 3))
+    End Sub
 End Class
