@@ -143,6 +143,32 @@ Public Class CombatTests
         Assert.Equal(before, Snapshot(game.Data))
     End Sub
 
+    <Fact>
+    Public Sub OkAfterTheBattleOpensThePendingCardsUnitChoice()
+        Dim game As GameClass = Sample()
+        game.TempCombat = Fight(game, Function(b) True)
+        Dim win As New CombatResultWindowClass2(game, 768)
+        ' Rally (card 0) picks its unit once the battle is over.
+        game.EditObj.DoCardSlot = 0
+        Dim i As Integer = Enumerable.Range(0, win.SubPartCounter + 1).First(Function(n) TypeOf win.SubPartList(n) Is TextButtonPartClass AndAlso CType(win.SubPartList(n), TextButtonPartClass).ButtonText = "OK")
+        Dim ret As WindowReturnClass = win.HandleMouseClick(win.SubPartX(i) + 1, win.SubPartY(i) + 1, 1)
+        Assert.Equal(3, game.EditObj.PopupValue)
+        Assert.Equal(5, ret.CommandType(0))
+        Assert.Equal(10, ret.CommandData(0))
+    End Sub
+
+    <Fact>
+    Public Sub ARedrawBeforeTheFirstRoundKeepsTheInitialAverages()
+        Dim game As GameClass = Sample()
+        game.TempCombat = New CombatClass(game)
+        Assert.True(game.TempCombat.Init(Target(), 1, game.EditObj.TempUnitList, 2).OK)
+        Dim win As New CombatResultWindowClass2(game, 768)
+        Dim rdn As Integer = game.EditObj.StartRdn(1)
+        Assert.True(rdn > 0)
+        win.dostuff()
+        Assert.Equal(rdn, game.EditObj.StartRdn(1))
+    End Sub
+
     Private Shared Function MakeCommand(ByVal kind As Integer, ByVal value As Integer) As WindowReturnClass
         Dim r As New WindowReturnClass
         r.AddCommand(kind, value)
