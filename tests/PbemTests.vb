@@ -75,4 +75,18 @@ Public Class PbemTests
         Assert.True(win.MouseCounter > -1 AndAlso win.MouseText(win.MouseCounter).Length > 1)
         Assert.True(SubPartIndex(win, Function(p) TypeOf p Is TextButtonPartClass AndAlso CType(p, TextButtonPartClass).ButtonText = "LOGIN") > -1)
     End Sub
+
+    <Fact>
+    Public Sub ASpaceTypedIntoTheFormDoesNotLogIn()
+        Dim game As GameClass = Nothing
+        Dim win As PbemInitializeWindowClass = NewWindow(game)
+        TypeInto(game, win, 0, "anna")
+        ' Form1 hands the space key to the window as well as to the typed text.
+        win.HandleKeyPress(Windows.Forms.Keys.Space)
+        TypeInto(game, win, 0, " maria")
+
+        Assert.True(IsNothing(win.status) OrElse Not win.status.errorOccured)
+        Assert.Equal(0, win.steppy)
+        Assert.True(SubPartIndex(win, Function(p) TypeOf p Is InputTextClass3 AndAlso p.GetText() = "anna maria") > -1)
+    End Sub
 End Class
