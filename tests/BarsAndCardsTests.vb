@@ -134,6 +134,60 @@ Public Class BarsAndCardsTests
         Next
     End Sub
     <Fact>
+    Public Sub SupplyBaseTabWithNoHexSelectedDrawsNoPanel()
+        Dim game As GameClass = Sample()
+        game.Data.RuleVar(461) = 1
+        game.SelectX = 6
+        game.SelectY = 5
+        ClickPartAt(New PlayExtraWindowClass2(game), 1, 74)
+        ' A new turn starts with nothing selected and builds the bar again on the same tab.
+        game.SelectX = -1
+        game.SelectY = -1
+        Assert.Equal("", TitleOf(New PlayExtraWindowClass2(game), "SUPPLY POINTS"))
+    End Sub
+
+    <Fact>
+    Public Sub TheBarOpensOnTheViewChosenBeforeIt()
+        Dim game As GameClass = Sample()
+        ' I Corps with its officer, the Off tab chosen before the play screen is built again.
+        game.SelectX = 7
+        game.SelectY = 6
+        game.EditObj.UnitSelected = 1
+        game.EditObj.SetViewMode = 3
+        Assert.Equal("OFFICER PORTRAIT", TitleOf(New PlayExtraWindowClass2(game), "OFFICER PORTRAIT"))
+    End Sub
+
+    <Fact>
+    Public Sub OfficerTabShowsAnOfficerWithAnEmptyHand()
+        Dim game As GameClass = Sample()
+        game.SelectX = 7
+        game.SelectY = 6
+        game.EditObj.UnitSelected = 1
+        game.Data.HistoricalUnitObj(game.Data.UnitObj(1).Historical).HandCardCounter = -1
+        Dim bar As New PlayExtraWindowClass2(game)
+        ClickPartAt(bar, game.ScreenWidth - 50, 168)
+        Assert.Equal("OFFICER PORTRAIT", TitleOf(bar, "OFFICER PORTRAIT"))
+    End Sub
+
+    <Fact>
+    Public Sub UnitWithoutAHistoricalUnitShowsItsTroops()
+        Dim game As GameClass = Sample()
+        game.SelectX = 9
+        game.SelectY = 4
+        game.EditObj.UnitSelected = 2
+        game.Data.UnitObj(2).Historical = -1
+        Assert.Equal("Rifle infantry", TitleOf(New PlayExtraWindowClass2(game), "Rifle"))
+    End Sub
+
+    <Fact>
+    Public Sub CardViewShowsACardOfCategorySeven()
+        Dim game As GameClass = Sample()
+        game.Data.ActionCardObj(game.Data.RegimeObj(0).ActionCard(0)).Category = 7
+        Dim cards As TabCardsWindowClass2 = CardView(game)
+        Assert.Contains(100, cards.MouseData)
+    End Sub
+
+    <Fact>
     Public Sub ClosingTheCardViewRedrawsTheTopBar()
         Dim game As GameClass = Sample()
         ' Only Air reconnaissance in hand.
