@@ -40,8 +40,8 @@ Partial Public Class AITheater
         Dim tempBoolRiver2 As Boolean
         Dim tempBoolRiver3 As Boolean
         Dim tryCount As Integer
-        Dim bbid As Integer
-        Dim rrr As Random
+        Dim randomSeed As Integer
+        Dim seededRandom As Random
 
         Dim minAttack As Single = 3
         Dim maxAttack As Single = 1.5
@@ -645,8 +645,8 @@ Partial Public Class AITheater
                 Dim bTemp As Integer
                 Dim bTemp2 As Integer
                 Dim tempMove As AIMove
-                Dim unitIsArtillery As Integer
-                Dim unitIsArtillery2 As Integer
+                Dim scratchValue As Integer
+                Dim scratchValue2 As Integer
                 Dim tempBoolUnit As Boolean
                 Dim bool01 As Boolean
                 Dim bool03 As Boolean
@@ -744,11 +744,11 @@ Partial Public Class AITheater
 
                                         'TOP UNIT MOVEMENT MODIFIER!
                                         If ai.VAR_TOPUNIT_STIMULUS > 0 Then
-                                            unitIsArtillery = ai.game.Data.UnitObj(int1).TempType
-                                            If unitIsArtillery > -1 And ai.game.Data.UnitObj(int1).TempTopUnit = True Then
-                                                unitIsArtillery = ai.game.Data.SFTypeObj(unitIsArtillery).MoveType
-                                                unitIsArtillery2 = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).LandscapeType
-                                                If ai.game.Data.LandscapeTypeObj(unitIsArtillery2).MoveCost(unitIsArtillery) <= 33 Then
+                                            scratchValue = ai.game.Data.UnitObj(int1).TempType
+                                            If scratchValue > -1 And ai.game.Data.UnitObj(int1).TempTopUnit = True Then
+                                                scratchValue = ai.game.Data.SFTypeObj(scratchValue).MoveType
+                                                scratchValue2 = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).LandscapeType
+                                                If ai.game.Data.LandscapeTypeObj(scratchValue2).MoveCost(scratchValue) <= 33 Then
                                                     tempInt /= 2
                                                     If ai.VAR_TOPUNIT_STIMULUS >= 200 Then tempInt /= 3 Else If ai.VAR_TOPUNIT_STIMULUS >= 150 Then tempInt /= 2.5 Else If ai.VAR_TOPUNIT_STIMULUS >= 100 Then tempInt /= 2 Else If ai.VAR_TOPUNIT_STIMULUS >= 50 Then tempInt /= 1.5
                                                 End If
@@ -757,23 +757,23 @@ Partial Public Class AITheater
 
                                         'preparing middle part for killscore
                                         If forEncircled = False And front.FrontType <> 12 Then
-                                            unitIsArtillery = 0
-                                            If attackerList.counter = 0 Then unitIsArtillery = -6
-                                            If attackerList.counter = 1 Then unitIsArtillery = -10
-                                            If attackerList.counter = 2 Then unitIsArtillery = -15
-                                            If attackerList.counter >= 3 Then unitIsArtillery = -20
-                                            If concentricWith > tempsingle3 Then unitIsArtillery -= 10
-                                            If concentricWith > tempsingle3 + 0.4 Then unitIsArtillery -= 10
+                                            scratchValue = 0
+                                            If attackerList.counter = 0 Then scratchValue = -6
+                                            If attackerList.counter = 1 Then scratchValue = -10
+                                            If attackerList.counter = 2 Then scratchValue = -15
+                                            If attackerList.counter >= 3 Then scratchValue = -20
+                                            If concentricWith > tempsingle3 Then scratchValue -= 10
+                                            If concentricWith > tempsingle3 + 0.4 Then scratchValue -= 10
 
                                             If movementMaximumStrength > ai.game.Data.UnitObj(int1).TempUnitPower / 3 Then
-                                                bbid = ai.game.Data.GameID + front.FrontID + ai.game.Data.Round
-                                                rrr = New Random(bbid)
-                                                If rrr.Next(0, 100) < 50 Then
-                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 60 + tempSingleMoving + unitIsArtillery And front.Stance = 3 Then tempInt = 99999999
+                                                randomSeed = ai.game.Data.GameID + front.FrontID + ai.game.Data.Round
+                                                seededRandom = New Random(randomSeed)
+                                                If seededRandom.Next(0, 100) < 50 Then
+                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 60 + tempSingleMoving + scratchValue And front.Stance = 3 Then tempInt = 99999999
                                                 Else
-                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + unitIsArtillery And front.Stance = 3 Then tempInt = 99999999
+                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + scratchValue And front.Stance = 3 Then tempInt = 99999999
                                                 End If
-                                            ElseIf ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 45 + tempSingleMoving + unitIsArtillery And front.Stance = 3 Then
+                                            ElseIf ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 45 + tempSingleMoving + scratchValue And front.Stance = 3 Then
                                                 If movementMaximumStrength > ai.game.Data.UnitObj(int1).TempUnitPower / 15 Then tempInt = 99999999
                                             End If
 
@@ -788,10 +788,10 @@ Partial Public Class AITheater
                                             End If
 
 
-                                            If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + unitIsArtillery And front.Stance = 2 Then
+                                            If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + scratchValue And front.Stance = 2 Then
                                                 If movementMaximumStrength > ai.game.Data.UnitObj(int1).TempUnitPower / 6 Then tempInt = 99999999
                                             End If
-                                            If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 80 + tempSingleMoving + unitIsArtillery And tempBool = True Then
+                                            If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 80 + tempSingleMoving + scratchValue And tempBool = True Then
                                                 If movementMaximumStrength > ai.game.Data.UnitObj(int1).TempUnitPower / 6 Then tempInt = 99999999
                                             End If
                                         End If
@@ -827,10 +827,10 @@ Partial Public Class AITheater
                                                     bTemp2 += stimulateAttack
                                                     If bTemp2 > 300 Then bTemp2 = 300 + Math.Sqrt(bTemp2 - 300) * 3
 
-                                                    unitIsArtillery = HexAttackImportance(bestX, bestY, 0)
+                                                    scratchValue = HexAttackImportance(bestX, bestY, 0)
                                                     If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
                                                         defendImp = HexDefendImportance(bestX, bestY)
-                                                        If defendImp > unitIsArtillery Then unitIsArtillery = defendImp
+                                                        If defendImp > scratchValue Then scratchValue = defendImp
                                                     End If
 
                                                     hexStack = ai.game.HandyFunctionsObj.GetHexStackPts(GetRealX(helphex.x), helphex.y + Top, 0) + stackTempTable(helphex.x, helphex.y)
@@ -840,9 +840,9 @@ Partial Public Class AITheater
                                                     If IsLastUnit(int1, front) = True And ForceRatio.Value(int2, target) > 0 And ForceRatio.Value(int2, target) < 600 Then
                                                         If FrontArea.Value(int2, target) = front.FrontID Then
                                                             If front.Stance = 3 Then
-                                                                bTemp2 -= Math.Abs(unitIsArtillery / 3)
+                                                                bTemp2 -= Math.Abs(scratchValue / 3)
                                                             Else
-                                                                bTemp2 -= Math.Abs(unitIsArtillery / 2)
+                                                                bTemp2 -= Math.Abs(scratchValue / 2)
                                                             End If
                                                         End If
                                                     End If
@@ -850,16 +850,16 @@ Partial Public Class AITheater
                                                     If tempTable(int2, target) > 0 Then
                                                         int2 = int2
                                                     End If
-                                                    If unitIsArtillery > 200 Then
+                                                    If scratchValue > 200 Then
                                                         int2 = int2
                                                     End If
 
                                                     If hexStack > ai.VAR_HEX_STACK_REGULAR * 0.66 Then bTemp2 *= (ai.VAR_HEX_STACK_REGULAR * 0.66 / hexStack)
 
                                                     If enemyUnitDistance.Value(int2, target) = 1 Then
-                                                        If bTemp2 >= 150 - unitIsArtillery Then tempBoolUnit = True
+                                                        If bTemp2 >= 150 - scratchValue Then tempBoolUnit = True
                                                     Else
-                                                        If bTemp2 >= 100 - unitIsArtillery Then tempBoolUnit = True
+                                                        If bTemp2 >= 100 - scratchValue Then tempBoolUnit = True
                                                     End If
 
                                                     If tempBoolUnit = False Then If retreatBackup.Value(bestX, bestY) = 25 Then tempBoolUnit = True
@@ -885,16 +885,16 @@ Partial Public Class AITheater
                                                         tempInt += tempInt * (ai.game.Data.LandscapeTypeObj(ai.map.HexObj(GetRealX(bestX), bestY + Top).LandscapeType).TempDefenseBonus / 100)
                                                         If MoveFromAttack(counter, counter3).Value(bestX, bestY).onmap = True Then
                                                             counter2 = ai.game.HandyFunctionsObj.HexFacing(GetRealX(bestX), bestY + Top, 0, GetRealX(MoveFromAttack(counter, counter3).Value(bestX, bestY).x), MoveFromAttack(counter, counter3).Value(bestX, bestY).y + Top, 0)
-                                                            unitIsArtillery = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).RiverType(counter2 - 1) 'river
-                                                            If unitIsArtillery > -1 Then tempInt += tempInt * (ai.game.Data.RiverTypeObj(unitIsArtillery).TempDefenseBonus / 100)
+                                                            scratchValue = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).RiverType(counter2 - 1) 'river
+                                                            If scratchValue > -1 Then tempInt += tempInt * (ai.game.Data.RiverTypeObj(scratchValue).TempDefenseBonus / 100)
                                                         End If
                                                     Else
                                                         If UnitOffensiveModifier(int1) > 0 Then
                                                             tempInt += tempInt * UnitOffensiveModifier(int1) * (ai.game.Data.LandscapeTypeObj(ai.map.HexObj(GetRealX(bestX), bestY + Top).LandscapeType).TempDefenseBonus / 100)
                                                             If MoveFromAttack(counter, counter3).Value(bestX, bestY).onmap = True Then
                                                                 counter2 = ai.game.HandyFunctionsObj.HexFacing(bestX, bestY, 0, MoveFromAttack(counter, counter3).Value(bestX, bestY).x, MoveFromAttack(counter, counter3).Value(bestX, bestY).y, 0)
-                                                                unitIsArtillery = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).RiverType(counter2 - 1) 'river
-                                                                If unitIsArtillery > -1 Then tempInt += tempInt * UnitOffensiveModifier(int1) * (ai.game.Data.RiverTypeObj(unitIsArtillery).TempDefenseBonus / 100)
+                                                                scratchValue = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).RiverType(counter2 - 1) 'river
+                                                                If scratchValue > -1 Then tempInt += tempInt * UnitOffensiveModifier(int1) * (ai.game.Data.RiverTypeObj(scratchValue).TempDefenseBonus / 100)
                                                             End If
                                                         End If
                                                     End If
@@ -907,13 +907,13 @@ Partial Public Class AITheater
                                                         End If
                                                     End If
 
-                                                    unitIsArtillery = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).HeightLevel - ai.game.Data.MapObj(0).HexObj(GetRealX(MoveFromAttack(counter, counter3).Value(bestX, bestY).x), MoveFromAttack(counter, counter3).Value(bestX, bestY).y + Top).HeightLevel
+                                                    scratchValue = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).HeightLevel - ai.game.Data.MapObj(0).HexObj(GetRealX(MoveFromAttack(counter, counter3).Value(bestX, bestY).x), MoveFromAttack(counter, counter3).Value(bestX, bestY).y + Top).HeightLevel
                                                     v1 = 1
-                                                    If unitIsArtillery > 0 Then
-                                                        v1 = 1 - (unitIsArtillery * ai.game.Data.RuleVar(424) / 100)
+                                                    If scratchValue > 0 Then
+                                                        v1 = 1 - (scratchValue * ai.game.Data.RuleVar(424) / 100)
                                                         v1 = v1 * v1
-                                                    ElseIf unitIsArtillery < 0 Then
-                                                        v1 = 1 + (Math.Abs(unitIsArtillery) * ai.game.Data.RuleVar(425) / 100)
+                                                    ElseIf scratchValue < 0 Then
+                                                        v1 = 1 + (Math.Abs(scratchValue) * ai.game.Data.RuleVar(425) / 100)
                                                     End If
                                                     tempInt /= v1
 
@@ -964,11 +964,11 @@ Partial Public Class AITheater
                         movementTargetRawStrength += tempvar3
 
                         If ai.VAR_TOPUNIT_STIMULUS > 0 Then
-                            unitIsArtillery = ai.game.Data.UnitObj(tempInt3).TempType
-                            If unitIsArtillery > -1 And ai.game.Data.UnitObj(tempInt3).TempTopUnit = True Then
-                                unitIsArtillery = ai.game.Data.SFTypeObj(unitIsArtillery).MoveType
-                                unitIsArtillery2 = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).LandscapeType
-                                If ai.game.Data.LandscapeTypeObj(unitIsArtillery2).MoveCost(unitIsArtillery) <= 33 Then
+                            scratchValue = ai.game.Data.UnitObj(tempInt3).TempType
+                            If scratchValue > -1 And ai.game.Data.UnitObj(tempInt3).TempTopUnit = True Then
+                                scratchValue = ai.game.Data.SFTypeObj(scratchValue).MoveType
+                                scratchValue2 = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).LandscapeType
+                                If ai.game.Data.LandscapeTypeObj(scratchValue2).MoveCost(scratchValue) <= 33 Then
                                     tempvar3 += tempvar3 * ai.VAR_TOPUNIT_STIMULUS / 100
                                 End If
                             End If
@@ -1013,9 +1013,9 @@ Partial Public Class AITheater
                         tempvar3 *= v1
 
                         'movement cost bonus
-                        unitIsArtillery2 = MoveCostAttack(tempInt1, tempInt4).Value(bestX, bestY)
+                        scratchValue2 = MoveCostAttack(tempInt1, tempInt4).Value(bestX, bestY)
 
-                        tempInt = tempVar - unitIsArtillery2
+                        tempInt = tempVar - scratchValue2
 
                         If tempInt < 0 Then tempInt = tempInt
 

@@ -238,7 +238,7 @@ Partial Public Class AITheater
         Dim tempCost As Integer
         Dim x As Integer
         Dim y As Integer
-        Dim error9 As Coordinate
+        Dim pathHex As Coordinate
         Dim rangeToEnemy As Integer
         Dim loopA As Integer
         Dim loopB As Integer
@@ -405,11 +405,11 @@ Partial Public Class AITheater
                         If bestX > -1 Then
                             tempMove = New AIMove
                             tempMove.UnitAIid = ai.game.Data.UnitObj(tempUnit).AIid
-                            error9.x = bestX
-                            error9.y = bestY
-                            error9.onmap = True
+                            pathHex.x = bestX
+                            pathHex.y = bestY
+                            pathHex.onmap = True
 
-                            Dim error2 As Boolean = True
+                            Dim walking As Boolean = True
                             Dim Counter6 As Integer = 0
                             Dim lowestap8 As Integer
                             lowestap8 = ai.game.HandyFunctionsObj.GetLowestAP(tempUnit, False)
@@ -422,34 +422,34 @@ Partial Public Class AITheater
                             ' path the unit can reach now. Costs must fall strictly at each step
                             ' so a loop in MoveFromMove cannot repeat, and the walk is also capped
                             ' at 300 steps.
-                            While error9.onmap = True And error2 = True
+                            While pathHex.onmap = True And walking = True
                                 Counter6 += 1
-                                If error9.x > Width Or error9.y > Height Then
-                                    error2 = False
+                                If pathHex.x > Width Or pathHex.y > Height Then
+                                    walking = False
                                 Else
-                                    tempcost8 = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y, 0, error9.x, error9.y, 0, 9999)
+                                    tempcost8 = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnit).X, ai.game.Data.UnitObj(tempUnit).Y, 0, pathHex.x, pathHex.y, 0, 9999)
 
-                                    If MoveCostMove(loopB).Value(error9.x, error9.y) > lowestap8 And MoveCostMove(loopB).Value(error9.x, error9.y) < lowestcost8 Then
-                                        lowestcost8 = MoveCostMove(loopB).Value(error9.x, error9.y)
+                                    If MoveCostMove(loopB).Value(pathHex.x, pathHex.y) > lowestap8 And MoveCostMove(loopB).Value(pathHex.x, pathHex.y) < lowestcost8 Then
+                                        lowestcost8 = MoveCostMove(loopB).Value(pathHex.x, pathHex.y)
 
-                                        error9 = MoveFromMove(loopB).Value(error9.x, error9.y)
+                                        pathHex = MoveFromMove(loopB).Value(pathHex.x, pathHex.y)
                                     Else
-                                        error2 = False
+                                        walking = False
                                     End If
                                 End If
                                 If Counter6 > 299 Then Exit While
                             End While
 
-                            ' If the step cap ended the walk while error2 was still True, no move
+                            ' If the step cap ended the walk while walking was still True, no move
                             ' is added for this unit.
-                            If error2 = False Then
-                                If error9.x > Width Or error9.y > Height Then
+                            If walking = False Then
+                                If pathHex.x > Width Or pathHex.y > Height Then
                                 Else
-                                    If error9.x = ai.game.Data.UnitObj(tempUnit).X + Left And error9.y = ai.game.Data.UnitObj(tempUnit).Y + Top Then
+                                    If pathHex.x = ai.game.Data.UnitObj(tempUnit).X + Left And pathHex.y = ai.game.Data.UnitObj(tempUnit).Y + Top Then
                                         loopA = loopA
-                                    ElseIf MoveCostMove(loopB).Value(error9.x, error9.y) > 0 Then
-                                        tempMove.MoveTo.x = GetRealX(error9.x)
-                                        tempMove.MoveTo.y = error9.y + Top
+                                    ElseIf MoveCostMove(loopB).Value(pathHex.x, pathHex.y) > 0 Then
+                                        tempMove.MoveTo.x = GetRealX(pathHex.x)
+                                        tempMove.MoveTo.y = pathHex.y + Top
                                         tempMove.MoveTo.onmap = True
                                         MoveList.AddMove(tempMove)
                                     End If
@@ -532,37 +532,37 @@ Partial Public Class AITheater
                         If bestX > -1 Then
                             tempMove = New AIMove
                             tempMove.UnitAIid = ai.game.Data.UnitObj(tempUnit).AIid
-                            error9.x = bestX
-                            error9.y = bestY
-                            error9.onmap = True
+                            pathHex.x = bestX
+                            pathHex.y = bestY
+                            pathHex.onmap = True
 
-                            Dim error2 As Boolean = True
+                            Dim walking As Boolean = True
                             Dim Counter6 As Integer = 0
                             Dim lowestap8 As Integer
                             lowestap8 = ai.game.HandyFunctionsObj.GetLowestAP(tempUnit, False)
 
                             ' Same walk-back as for the other units, but costs are not required to
                             ' fall. The 100-step cap is the only bound.
-                            While error9.onmap = True And error2 = True
+                            While pathHex.onmap = True And walking = True
                                 Counter6 += 1
-                                If error9.x > Width Or error9.y > Height Then
-                                    error2 = False
+                                If pathHex.x > Width Or pathHex.y > Height Then
+                                    walking = False
                                 Else
-                                    If MoveCostArtMove(loopB).Value(error9.x, error9.y) > lowestap8 Then
-                                        error9 = MoveFromArtMove(loopB).Value(error9.x, error9.y)
+                                    If MoveCostArtMove(loopB).Value(pathHex.x, pathHex.y) > lowestap8 Then
+                                        pathHex = MoveFromArtMove(loopB).Value(pathHex.x, pathHex.y)
                                     Else
-                                        error2 = False
+                                        walking = False
                                     End If
                                 End If
                                 If Counter6 > 99 Then Exit While
                             End While
 
-                            If error2 = False Then
-                                If error9.x > Width Or error9.y > Height Then
+                            If walking = False Then
+                                If pathHex.x > Width Or pathHex.y > Height Then
                                 Else
-                                    If MoveCostArtMove(loopB).Value(error9.x, error9.y) > 0 Then
-                                        tempMove.MoveTo.x = GetRealX(error9.x)
-                                        tempMove.MoveTo.y = error9.y + Top
+                                    If MoveCostArtMove(loopB).Value(pathHex.x, pathHex.y) > 0 Then
+                                        tempMove.MoveTo.x = GetRealX(pathHex.x)
+                                        tempMove.MoveTo.y = pathHex.y + Top
                                         tempMove.MoveTo.onmap = True
                                         MoveList.AddMove(tempMove)
                                     End If
@@ -684,7 +684,7 @@ Partial Public Class AITheater
         Dim tempUnit As Integer
         Dim tempMove As AIMove
         Dim targetFront As AIFront
-        Dim error9 As Coordinate
+        Dim targetHex As Coordinate
         Dim TargetList As SimpleList
         Dim check As Integer
 
@@ -748,17 +748,17 @@ Partial Public Class AITheater
                         targetFront = frontList.FindFront(front.TargetFrontID)
                         ' If the average coordinate is off the map, the move stays a plain rebase
                         ' with no AttackOn.
-                        error9 = targetFront.GetAverageFrontCoordinate(-1)
+                        targetHex = targetFront.GetAverageFrontCoordinate(-1)
 
-                        If error9.onmap = True Then
+                        If targetHex.onmap = True Then
 
                             TargetList = New SimpleList
 
                             ' Scans a 13 by 13 square around the target front's average position.
                             ' Every unit of the target group adds one entry, so a hex with several
                             ' such units appears several times.
-                            For x = error9.x - 6 To error9.x + 6
-                                For y = error9.y - 6 To error9.y + 6
+                            For x = targetHex.x - 6 To targetHex.x + 6
+                                For y = targetHex.y - 6 To targetHex.y + 6
 
 
                                     If x >= 0 And y >= 0 And x <= Width And y <= Height Then
@@ -769,9 +769,9 @@ Partial Public Class AITheater
                                                     ' Airfield hexes have their sort key lowered by
                                                     ' 1000, which places them apart from non-airfield
                                                     ' hexes in the sorted list.
-                                                    TargetList.Add(check, -1000 + ai.game.HandyFunctionsObj.Distance(x, y, 0, error9.x, error9.y, 0, 9), x, y, 0, 0, 0, True, False)
+                                                    TargetList.Add(check, -1000 + ai.game.HandyFunctionsObj.Distance(x, y, 0, targetHex.x, targetHex.y, 0, 9), x, y, 0, 0, 0, True, False)
                                                 Else
-                                                    TargetList.Add(check, ai.game.HandyFunctionsObj.Distance(x, y, 0, error9.x, error9.y, 0, 9), x, y, 0, 0, 0, True, False)
+                                                    TargetList.Add(check, ai.game.HandyFunctionsObj.Distance(x, y, 0, targetHex.x, targetHex.y, 0, 9), x, y, 0, 0, 0, True, False)
                                                 End If
                                             End If
 
@@ -786,13 +786,13 @@ Partial Public Class AITheater
                                 TargetList.Sort()
                                 ' The entry at the highest index after sorting is taken. With no
                                 ' candidates, AttackOn stays at the average coordinate.
-                                error9.x = TargetList.Data1(TargetList.Counter)
-                                error9.y = TargetList.Data2(TargetList.Counter)
+                                targetHex.x = TargetList.Data1(TargetList.Counter)
+                                targetHex.y = TargetList.Data2(TargetList.Counter)
                             End If
 
                             tempMove.AttackOn.onmap = True
-                            tempMove.AttackOn.x = error9.x
-                            tempMove.AttackOn.y = error9.y
+                            tempMove.AttackOn.x = targetHex.x
+                            tempMove.AttackOn.y = targetHex.y
                             tempMove.IsTransportAir = True
                             tempMove.IsAir = True
 
@@ -819,7 +819,7 @@ Partial Public Class AITheater
         Dim loopC As Integer
         Dim tempUnit As Integer
         Dim tempMove As AIMove
-        Dim Dozer As Boolean = False
+        Dim movingToWorkHex As Boolean = False
         Dim bridgeApply As Boolean
         Dim chosenCounter As Integer = -1
         Dim dm As Integer
@@ -834,7 +834,7 @@ Partial Public Class AITheater
                 bestX = 99999
                 bestY = -1
                 tempBool = False
-                Dozer = False
+                movingToWorkHex = False
                 If front.coordCount > -1 Then
                     If front.Coords(0).x = ai.game.Data.UnitObj(tempUnit).X Then
                         If front.Coords(0).y = ai.game.Data.UnitObj(tempUnit).Y Then
@@ -865,7 +865,7 @@ Partial Public Class AITheater
                                 If tempMatrix.Value(loopA, y) < bestX Then
                                     bestX = tempMatrix.Value(loopA, y)
                                     bestY = loopA
-                                    Dozer = True
+                                    movingToWorkHex = True
                                     dm = y
                                 End If
                             End If
@@ -880,7 +880,7 @@ Partial Public Class AITheater
                         tempMove.MoveTo.y = dm + Top
                         tempMove.MoveTo.onmap = True
                         MoveList.AddMove(tempMove)
-                        Dozer = True
+                        movingToWorkHex = True
 
                     End If
                 End If
@@ -918,7 +918,7 @@ Partial Public Class AITheater
                         ' Confirms in map coordinates that the engineer stands on the work hex
                         ' before giving the order.
                         If ai.game.Data.UnitObj(tempUnit).X = bestY + Left And ai.game.Data.UnitObj(tempUnit).Y = dm + Top Then
-                            If Dozer = False Then
+                            If movingToWorkHex = False Then
                                 ' the unit is on the right spot and we will use it to build the object
                                 If bridgeApply = True Then
                                     tempMove = New AIMove

@@ -45,7 +45,7 @@ Partial Public Class AITheater
         Dim bestSupplyGain As Integer
         Dim moveSupplyGain As Integer
         Dim troopRoot As Integer
-        Dim bust As Integer
+        Dim stackCounter As Integer
         Dim tempUnitOnHex As Integer
         Dim createMoveBoolean As Boolean
         Dim excludeUnitAiidFound As Boolean
@@ -449,18 +449,18 @@ Partial Public Class AITheater
 
                                                         ' Moving to a hex with a higher front value that
                                                         ' lies farther from the enemy is penalised by
-                                                        ' sqrt(bust + 2) times the score. Example: bust 2
+                                                        ' sqrt(stackCounter + 2) times the score. Example: stackCounter 2
                                                         ' multiplies the score by 3.
                                                         If tempFrontArea.Value(i, j) > tempFrontArea.Value(tempX, tempY) Then
 
                                                             If enemyUnitDistance.Value(i, j) > enemyUnitDistance.Value(tempX, tempY) And enemyUnitDistance.Value(moveX, moveY) >= 1 Then
-                                                                bust = ai.game.Data.MapObj(0).HexObj(GetRealX(tempLoc.x), tempLoc.y + Top).UnitCounter
+                                                                stackCounter = ai.game.Data.MapObj(0).HexObj(GetRealX(tempLoc.x), tempLoc.y + Top).UnitCounter
                                                                 If tempLoc.x = tempX And tempLoc.y = tempY Then
-                                                                    bust -= 1
+                                                                    stackCounter -= 1
                                                                 End If
 
-                                                                If bust >= 0 Then
-                                                                    moveScore = moveScore + System.Math.Abs(CInt(moveScore * Math.Sqrt(1 * (bust + 2))))
+                                                                If stackCounter >= 0 Then
+                                                                    moveScore = moveScore + System.Math.Abs(CInt(moveScore * Math.Sqrt(1 * (stackCounter + 2))))
                                                                 End If
                                                             End If
                                                         End If
@@ -606,7 +606,7 @@ Partial Public Class AITheater
         Dim x4 As Integer
         Dim y4 As Integer
         Dim tempUnitOnHex As Integer
-        Dim contin As Boolean
+        Dim moveAllowed As Boolean
         Dim fromPressure As Integer
         Dim fromRemaining As Integer
         Dim fromRatio As Integer
@@ -681,7 +681,7 @@ Partial Public Class AITheater
 
                                 If Not (x4 = x And y4 = y) Then
 
-                                    contin = True
+                                    moveAllowed = True
 
                                     'strength ratio left behind on the start hex
                                     fromPressure = EnemyPressure.Value(x4, y4)
@@ -713,25 +713,25 @@ Partial Public Class AITheater
                                     ' the move, a bottlenecked start can veto it, and an evacuated
                                     ' start with nothing yet added always allows it.
                                     If fromRatio < toRatio Then
-                                        contin = False
+                                        moveAllowed = False
                                     End If
                                     If troopsstrength.Value(x, y) = 0 And fromRemaining > 0 Then
-                                        contin = True
+                                        moveAllowed = True
                                     End If
                                     If troopsstrength.Value(x, y) = 0 And fromRemaining = 0 AndAlso FriendlyBottleneck.Value(x, y) > FriendlyBottleneck.Value(x4, y4) Then
-                                        contin = True
+                                        moveAllowed = True
                                     End If
                                     If troopsstrength.Value(x, y) > 0 And FriendlyBottleneck.Value(x, y) > 35 And fromRemaining = 0 AndAlso FriendlyBottleneck.Value(x, y) / 3 > FriendlyBottleneck.Value(x4, y4) AndAlso ForceRatio.Value(x, y) < 50 Then
-                                        contin = True
+                                        moveAllowed = True
                                     End If
                                     If troopsstrength.Value(x, y) = 0 And FriendlyBottleneck.Value(x4, y4) > 35 AndAlso FriendlyBottleneck.Value(x4, y4) / 3 > FriendlyBottleneck.Value(x, y) AndAlso ForceRatio.Value(x4, y4) < 50 Then
-                                        contin = False
+                                        moveAllowed = False
                                     End If
                                     If EvacuateHex(x4, y4) And addedPower = 0 Then
-                                        contin = True
+                                        moveAllowed = True
                                     End If
 
-                                    If contin Then
+                                    If moveAllowed Then
                                         movingMoveCosts = MoveCostMove(j).Value(x, y)
                                         movingUnit = tempUnitOnHex
                                         FinallyTo = MoveFromMove(j).Value(x, y)
@@ -817,7 +817,7 @@ Partial Public Class AITheater
 
         Dim moveCounter As Integer
         Dim innerLoop As Integer
-        Dim zzehner As Integer
+        Dim unitIndex As Integer
         Dim i As Integer
         Dim k As Integer
         Dim isOwnUnit As Boolean
@@ -836,7 +836,7 @@ Partial Public Class AITheater
         Dim considerMatrixX As Integer
         Dim considerMatrixY As Integer
         Dim tempzaehler4 As Integer
-        Dim temptemp As Integer
+        Dim artPercent As Integer
 
         Me.tookNonFriendlyHex = False
 
@@ -864,9 +864,9 @@ Partial Public Class AITheater
 
             ' Moves for units outside this front keep unitFrontIndex at -1 and are skipped in this
             ' pass.
-            For zzehner = 0 To front.units.counter Step 1
-                If front.units.AIid(zzehner) = MoveList.Move(moveCounter).UnitAIid Then
-                    unitFrontIndex = zzehner
+            For unitIndex = 0 To front.units.counter Step 1
+                If front.units.AIid(unitIndex) = MoveList.Move(moveCounter).UnitAIid Then
+                    unitFrontIndex = unitIndex
                 End If
             Next
 
@@ -1067,7 +1067,7 @@ Partial Public Class AITheater
                     usableX = GetMatrixX(ai.game.Data.UnitObj(unitid).X)
                     usableY = ai.game.Data.UnitObj(unitid).Y - Top
 
-                    temptemp = DrawMod.TGame.HandyFunctionsObj.GetArtPercent(unitid, False)
+                    artPercent = DrawMod.TGame.HandyFunctionsObj.GetArtPercent(unitid, False)
 
                     If Owner.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) = 2 And unitid > -1 Then
 
@@ -1076,7 +1076,7 @@ Partial Public Class AITheater
                             ' Air and artillery remove half the power scaled by the artillery
                             ' percent, but never more than 90% of the target's troops. Example:
                             ' power 800 at 50% gives 200, limited to 135 when the target has 150.
-                            allTroops.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) = allTroops.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) - Min(CInt(DrawMod.TGame.Data.UnitObj(unitid).TempUnitPower * temptemp / 100 / 2), CInt(allTroops.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) * 0.9))
+                            allTroops.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) = allTroops.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) - Min(CInt(DrawMod.TGame.Data.UnitObj(unitid).TempUnitPower * artPercent / 100 / 2), CInt(allTroops.Value(GetMatrixX(CreateMove.AttackOn.x), CreateMove.AttackOn.y - Top) * 0.9))
                         Else
                             ' A ground attack on an Owner 2 hex clears its troops and takes the
                             ' hex.

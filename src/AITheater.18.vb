@@ -19,10 +19,10 @@ Partial Public Class AITheater
         Dim tothpts As Integer
         Dim loopctr As Integer
 
-        Dim cf1 As Integer
+        Dim combatWeight As Integer
         Dim cf2 As Single
         Dim cf3 As Single
-        Dim cf4 As Integer
+        Dim supplyPerAttack As Integer
 
         Dim sfneed As Integer
         Dim sfreq As Integer
@@ -57,30 +57,30 @@ Partial Public Class AITheater
             End If
 
 
-            cf4 = 10 'sup per attack
-            ' cf4 is an Integer, so 10 * 1.25 = 12.5 is rounded to even and cf4 becomes 12. Supply
+            supplyPerAttack = 10 'sup per attack
+            ' supplyPerAttack is an Integer, so 10 * 1.25 = 12.5 is rounded to even and supplyPerAttack becomes 12. Supply
             ' need below is divided by 12, and fuel need is multiplied by 12.
-            cf4 *= 1.25 ' increase allows for better fuel-management of division
+            supplyPerAttack *= 1.25 ' increase allows for better fuel-management of division
 
             For loopctr = 0 To ai.game.Data.UnitObj(unr).SFCount
                 counter = ai.game.Data.UnitObj(unr).SFList(loopctr)
-                ' cf1 is the squadron's combat weight, used to weight the no-supply and no-fuel
+                ' The squadron's combat weight, used to weight the no-supply and no-fuel
                 ' modifiers.
-                cf1 = CInt(ai.game.Data.SFObj(counter).Qty * 100 * ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).TempAvgCombatMatrixAtt)
+                combatWeight = CInt(ai.game.Data.SFObj(counter).Qty * 100 * ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).TempAvgCombatMatrixAtt)
 
                 ' Each squadron's need is rounded separately. Example: SupplyForAttack 6 and Qty 4
                 ' give CInt(60 / 12 * 4) = 20.
-                sfneed += CInt((ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).SupplyForAttack * 10) / cf4 * ai.game.Data.SFObj(counter).Qty)
+                sfneed += CInt((ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).SupplyForAttack * 10) / supplyPerAttack * ai.game.Data.SFObj(counter).Qty)
                 ' essential supply need of units (not supply from base), weighted by number of fighters
 
                 If ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).FuelForAttack > 0 Then
-                    sffuelneed += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).FuelForAttack * cf4 * ai.game.Data.SFObj(counter).Qty
-                    relSup_fuel += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfFuelAttack * cf1 ' modifier if we run out of fuel
-                    tothpts += cf1
+                    sffuelneed += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).FuelForAttack * supplyPerAttack * ai.game.Data.SFObj(counter).Qty
+                    relSup_fuel += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfFuelAttack * combatWeight ' modifier if we run out of fuel
+                    tothpts += combatWeight
                 End If
 
-                relSup += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfSupplyAttack * cf1 ' modifier if we run out of supply
-                sfreq += cf1
+                relSup += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfSupplyAttack * combatWeight ' modifier if we run out of supply
+                sfreq += combatWeight
 
             Next
 
@@ -147,10 +147,10 @@ Partial Public Class AITheater
         Dim tothpts As Integer
         Dim loopctr As Integer
 
-        Dim cf1 As Integer
+        Dim combatWeight As Integer
         Dim cf2 As Single
         Dim cf3 As Single
-        Dim cf4 As Integer
+        Dim supplyPerAttack As Integer
 
         Dim sfneed As Integer
         Dim sfreq As Integer
@@ -179,26 +179,26 @@ Partial Public Class AITheater
             End If
 
 
-            ' cf4 stays 10 here, unlike the 12 used for attack.
-            cf4 = 10 'sup per attack
+            ' supplyPerAttack stays 10 here, unlike the 12 used for attack.
+            supplyPerAttack = 10 'sup per attack
 
             For loopctr = 0 To ai.game.Data.UnitObj(unr).SFCount
                 counter = ai.game.Data.UnitObj(unr).SFList(loopctr)
-                cf1 = CInt(ai.game.Data.SFObj(counter).Qty * 100 * ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).TempAvgCombatMatrixDef)
+                combatWeight = CInt(ai.game.Data.SFObj(counter).Qty * 100 * ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).TempAvgCombatMatrixDef)
 
                 ' Defence uses 20 / 10, so the need is twice SupplyForAttackDef per fighter.
                 ' Example: SupplyForAttackDef 3 and Qty 5 give 30.
-                sfneed += CInt((ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).SupplyForAttackDef * 20) / cf4 * ai.game.Data.SFObj(counter).Qty)
+                sfneed += CInt((ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).SupplyForAttackDef * 20) / supplyPerAttack * ai.game.Data.SFObj(counter).Qty)
                 ' essential supply need of units (not supply from base), weighted by number of fighters
 
                 If ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).FuelForAttackDef > 0 Then
-                    sffuelneed += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).FuelForAttackDef * cf4 * ai.game.Data.SFObj(counter).Qty
-                    relSup_fuel += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfFuelDefense * cf1 ' modifier if we run out of fuel
-                    tothpts += cf1
+                    sffuelneed += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).FuelForAttackDef * supplyPerAttack * ai.game.Data.SFObj(counter).Qty
+                    relSup_fuel += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfFuelDefense * combatWeight ' modifier if we run out of fuel
+                    tothpts += combatWeight
                 End If
 
-                relSup += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfSupplyDefense * cf1 ' modifier if we run out of supply
-                sfreq += cf1
+                relSup += ai.game.Data.SFTypeObj(ai.game.Data.SFObj(counter).Type).OutOfSupplyDefense * combatWeight ' modifier if we run out of supply
+                sfreq += combatWeight
 
             Next
 

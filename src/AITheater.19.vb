@@ -104,12 +104,12 @@ Partial Public Class AITheater
         Dim penaltyNear, penaltyMid, penaltyFar, interceptCount, interceptSum As Integer
         Dim interceptBase, pointScoreBonus2 As Single
         Dim protWeight, protWeightFull, stackFactor As Single
-        Dim greatCounter1 As Integer
+        Dim scorePass As Integer
         Dim baseIsOutstacked As Boolean
-        Dim htableA As HashSet(Of Integer)
+        Dim countedUnitIds As HashSet(Of Integer)
         Dim x3, y3, stackPts, tempUnr2, overStackPenalty As Integer
-        Dim fsf1 As AIFront
-        Dim cpvHeight As Single
+        Dim neighbourFront As AIFront
+        Dim outsideShare As Single
         Dim sandBase, sandBonus As Integer
         Dim spreadFull, pointWeight, spreadPart, specSpreadValue As Integer
         Dim considerHex As Boolean
@@ -2583,10 +2583,10 @@ Partial Public Class AITheater
 
             ' Pass 1 scores movement and pass 2 scores attacks. A later entry for the same unit
             ' resets tempUnr, so only the unit's last move or attack is scored.
-            For greatCounter1 = 1 To 2
+            For scorePass = 1 To 2
                 tempUnr = -1
 
-                If greatCounter1 = 1 And MoveList.Move(i).MoveTo.onmap Then
+                If scorePass = 1 And MoveList.Move(i).MoveTo.onmap Then
 
                     tX = GetMatrixX(MoveList.Move(i).MoveTo.x)
                     tY = MoveList.Move(i).MoveTo.y - Top
@@ -2600,7 +2600,7 @@ Partial Public Class AITheater
 
                 End If
 
-                If greatCounter1 = 2 And MoveList.Move(i).AttackOn.onmap Then
+                If scorePass = 2 And MoveList.Move(i).AttackOn.onmap Then
 
                     tX = GetMatrixX(MoveList.Move(i).AttackOn.x)
                     tY = MoveList.Move(i).AttackOn.y - Top
@@ -2624,7 +2624,7 @@ Partial Public Class AITheater
                     If tempUnr > -1 AndAlso Not MoveList.Move(i).AttackOn.onmap AndAlso Not MoveList.Move(i).IsAir AndAlso Not MoveList.Move(i).IsTransportAir Then
                         x3 = GetRealX(tX)
                         y3 = tY + Top
-                        htableA = New HashSet(Of Integer)
+                        countedUnitIds = New HashSet(Of Integer)
                         baseIsOutstacked = False
                         tempInt = ai.game.HandyFunctionsObj.GetHexStackPts(x3, y3, 0)
                         For k = MoveList.Counter To 0 Step -1
@@ -2633,7 +2633,7 @@ Partial Public Class AITheater
                                 ' moves by air or air transport are not counted in the unit's hex
                                 If moveObj.IsAir Then Continue For
                                 If moveObj.IsTransportAir Then Continue For
-                                If Not htableA.Add(moveObj.UnitAIid) Then Continue For
+                                If Not countedUnitIds.Add(moveObj.UnitAIid) Then Continue For
                                 tempUnr2 = ai.game.HandyFunctionsObj.GetUnitByAIid(moveObj.UnitAIid)
                                 If tempUnr2 >= 0 Then
                                     stackPts = ai.game.HandyFunctionsObj.GetUnitStackPts(tempUnr2)
@@ -2713,7 +2713,7 @@ Partial Public Class AITheater
 
                             If ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn Then
 
-                                If (Owner.Value(tX, tY) = 1 Or greatCounter1 = 2) AndAlso (transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Or greatCounter1 = 2) Then
+                                If (Owner.Value(tX, tY) = 1 Or scorePass = 2) AndAlso (transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Or scorePass = 2) Then
 
                                     ' Value is AIVP + 9 + 4*VP, divided by 7 for attacks on hexes
                                     ' not held after the move. Example: AIVP 20 and VP 2 give 37,
@@ -2746,7 +2746,7 @@ Partial Public Class AITheater
 
                             End If
 
-                        ElseIf (front.Stance = 3 And greatCounter1 = 2) AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).UnitCounter > -1 Then
+                        ElseIf (front.Stance = 3 And scorePass = 2) AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).UnitCounter > -1 Then
 
                             ' Bridges weigh 16 and broken bridges 9. A unit ratio above 1 also
                             ' passes the 0.75 test, so it multiplies by 6.
@@ -2797,8 +2797,8 @@ Partial Public Class AITheater
                                 ' Each neighbour in an encircled front, FrontType 11 or 12, pays
                                 ' out separately.
                                 If tCoord1.onmap AndAlso ai.frontMatrix.Value(tCoord1.x, tCoord1.y) <> front.FrontID Then
-                                    fsf1 = frontList.FindFront(ai.frontMatrix.Value(tCoord1.x, tCoord1.y))
-                                    If Not IsNothing(fsf1) AndAlso (fsf1.FrontType = 11 Or fsf1.FrontType = 12) Then
+                                    neighbourFront = frontList.FindFront(ai.frontMatrix.Value(tCoord1.x, tCoord1.y))
+                                    If Not IsNothing(neighbourFront) AndAlso (neighbourFront.FrontType = 11 Or neighbourFront.FrontType = 12) Then
 
                                         If ai.game.Data.MapObj(0).HexObj(tCoord1.x, tCoord1.y).UnitCounter > -1 Then
                                             Log = Log & "*ContactWithEncircledUnit: +" & (550 + CInt(Abs(initialPower * 0.8) / (front.units.counter + 1))).ToString
@@ -2968,14 +2968,14 @@ Partial Public Class AITheater
             End If
             ' Share of front power ending outside the front and attack areas. Example: sandBase
             ' 1000 and share 0.2 give 1000 at stances 1, 2 and 4.
-            cpvHeight = CSng(counterF / (counterE + counterF))
-            If cpvHeight > 0 Then
+            outsideShare = CSng(counterF / (counterE + counterF))
+            If outsideShare > 0 Then
                 If front.Stance = 2 Or front.Stance = 1 Or front.Stance = 4 Then
-                    Score -= CInt(CSng(sandBase * 5 * cpvHeight))
-                    Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * cpvHeight * 5.0!)).ToString
+                    Score -= CInt(CSng(sandBase * 5 * outsideShare))
+                    Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * outsideShare * 5.0!)).ToString
                 Else
-                    Score -= CInt(CSng(sandBase * 3 * cpvHeight))
-                    Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * cpvHeight * 3.0!)).ToString
+                    Score -= CInt(CSng(sandBase * 3 * outsideShare))
+                    Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * outsideShare * 3.0!)).ToString
                 End If
             End If
 

@@ -5,7 +5,7 @@ Option Explicit On
 Partial Public Class AITheater
 
 
-    Public Sub propUpWithFantasticUnits(ByVal EnemyMoveLimit As AIMatrix, ByVal tTroops As AIMatrix, ByVal ByValtOwner As AIMatrix)
+    Public Sub propUpWithFantasticUnits(ByVal EnemyMoveLimit As AIMatrix, ByVal tTroops As AIMatrix, ByVal tOwner As AIMatrix)
 
         Dim fsum As Integer = front.GetPowerUnderFront(True)
 
@@ -102,7 +102,7 @@ Partial Public Class AITheater
 
                         Dim val As Integer
 
-                        If (FrontAreaForAttack.Value(h, i2) = front.FrontID Or frontAreaForExtraDefend.Value(h, i2) = front.FrontID) And TroopsReach.Value(h, i2) >= moveLimit And ByValtOwner.Value(h, i2) = 2 And (subhex.Value(h, i2) = 0 Or subhex.Value(h, i2) > 2) Then
+                        If (FrontAreaForAttack.Value(h, i2) = front.FrontID Or frontAreaForExtraDefend.Value(h, i2) = front.FrontID) And TroopsReach.Value(h, i2) >= moveLimit And tOwner.Value(h, i2) = 2 And (subhex.Value(h, i2) = 0 Or subhex.Value(h, i2) > 2) Then
 
                             If ((vpMatrix.Value(h, i2) > 0 Or Advance.Value(h, i2) > 0) Or True) And (tTroops.Value(h, i2) < 1) Then
 

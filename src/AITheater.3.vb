@@ -20,7 +20,7 @@ Partial Public Class AITheater
         Dim x, y As Integer
         Dim i0, i1, i2, oldX, oldY, lowestAp As Integer
         Dim co, po As Coordinate
-        Dim bbt1 As OrderResult
+        Dim blowResult As OrderResult
         Dim z1, currentUnitNumber, incx, incy, xa, ya As Integer
 
         EnemyUnitCounter = -1
@@ -419,12 +419,12 @@ Partial Public Class AITheater
                                         ' A failed blow is retried once, and only if the unit
                                         ' still has at least 50 AP. shownotice records that at
                                         ' least one bridge went down and becomes the return value.
-                                        bbt1 = ai.game.ProcessingObj.BlowBridge(i0, oldX + Left, oldY + Top, 0, i2)
-                                        If bbt1.OK = False Then
+                                        blowResult = ai.game.ProcessingObj.BlowBridge(i0, oldX + Left, oldY + Top, 0, i2)
+                                        If blowResult.OK = False Then
                                             lowestAp = ai.game.HandyFunctionsObj.GetLowestAp(i0, False)
                                             If lowestAp >= 50 Then
-                                                bbt1 = ai.game.ProcessingObj.BlowBridge(i0, oldX + Left, oldY + Top, 0, i2)
-                                                If bbt1.OK = True Then shownotice = True
+                                                blowResult = ai.game.ProcessingObj.BlowBridge(i0, oldX + Left, oldY + Top, 0, i2)
+                                                If blowResult.OK = True Then shownotice = True
                                             End If
 
                                         Else
@@ -477,12 +477,12 @@ Partial Public Class AITheater
                                 If ai.game.Data.MapObj(0).HexObj(oldX + Left, oldY + Top).Bridge(i2) And (riverLineSegmentForce <= templimit Or Owner.Value(co.x, co.y) = 2) Then
                                     lowestAp = ai.game.HandyFunctionsObj.GetLowestAp(currentUnitNumber, False)
                                     If lowestAp >= 50 Then
-                                        bbt1 = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
-                                        If bbt1.OK = False Then
+                                        blowResult = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
+                                        If blowResult.OK = False Then
                                             lowestAp = ai.game.HandyFunctionsObj.GetLowestAp(currentUnitNumber, False)
                                             If lowestAp >= 50 Then
-                                                bbt1 = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
-                                                If bbt1.OK = True Then shownotice = True
+                                                blowResult = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
+                                                If blowResult.OK = True Then shownotice = True
                                             End If
 
                                         Else
@@ -515,12 +515,12 @@ Partial Public Class AITheater
                                 If ai.game.Data.MapObj(0).HexObj(oldX + Left, oldY + Top).Bridge(i2) = True And ai.game.Data.MapObj(0).HexObj(oldX + Left, oldY + Top).RiverType(i2) > -1 And (riverLineSegmentForce <= templimit Or Owner.Value(co.x, co.y) = 2) Then
                                     lowestAp = ai.game.HandyFunctionsObj.GetLowestAp(currentUnitNumber, False)
                                     If lowestAp >= 50 Then
-                                        bbt1 = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
-                                        If bbt1.OK = False Then
+                                        blowResult = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
+                                        If blowResult.OK = False Then
                                             lowestAp = ai.game.HandyFunctionsObj.GetLowestAp(currentUnitNumber, False)
                                             If lowestAp >= 50 Then
-                                                bbt1 = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
-                                                If bbt1.OK = True Then shownotice = True
+                                                blowResult = ai.game.ProcessingObj.BlowBridge(currentUnitNumber, oldX + Left, oldY + Top, 0, i2)
+                                                If blowResult.OK = True Then shownotice = True
                                             End If
 
                                         Else

@@ -336,22 +336,22 @@ Partial Public Class AITheater
                     Next
                 Next
 
-                Dim gfc As Integer
-                Dim bcb As Integer
+                Dim maskX As Integer
+                Dim maskY As Integer
 
                 ' Non-enemy hexes with troops become 9999 and enemy hexes with troops become
                 ' 1. Empty non-enemy hexes and all enemy hexes are put in the mask.
                 Dim TroopMaskpaths As AIMatrix = Me.origAllTroops.Clone()
                 Dim Mask As New AIMatrix(ai, Width, Height, Top, Left)
-                For gfc = 0 To Me.Width
-                    For bcb = 0 To Height
-                        If Not Me.Owner.Value(gfc, bcb) = 2 Then
-                            If TroopMaskpaths.Value(gfc, bcb) > 0 Then
-                                TroopMaskpaths.Value(gfc, bcb) = 9999
-                            Else : Mask.Value(gfc, bcb) = 1
+                For maskX = 0 To Me.Width
+                    For maskY = 0 To Height
+                        If Not Me.Owner.Value(maskX, maskY) = 2 Then
+                            If TroopMaskpaths.Value(maskX, maskY) > 0 Then
+                                TroopMaskpaths.Value(maskX, maskY) = 9999
+                            Else : Mask.Value(maskX, maskY) = 1
                             End If
-                        Else : If TroopMaskpaths.Value(gfc, bcb) > 0 Then TroopMaskpaths.Value(gfc, bcb) = 1
-                            Mask.Value(gfc, bcb) = 1
+                        Else : If TroopMaskpaths.Value(maskX, maskY) > 0 Then TroopMaskpaths.Value(maskX, maskY) = 1
+                            Mask.Value(maskX, maskY) = 1
                         End If
                     Next
                 Next
@@ -378,12 +378,12 @@ Partial Public Class AITheater
                                 For hexnbr = 1 To 6
                                     hex = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(m, n, 0, hexnbr)
                                     If hex.onmap = True AndAlso hex.x <= Me.Width And hex.y <= Me.Height Then
-                                        bcb = TroopMaskpaths.Value(hex.x, hex.y)
+                                        maskY = TroopMaskpaths.Value(hex.x, hex.y)
                                         ' Values of 999 and above, including the 9999 marks,
                                         ' are ignored. frontmovepoints becomes the largest
                                         ' reach next to own troops on this front.
-                                        If bcb < 999 And bcb > frontmovepoints Then
-                                            frontmovepoints = bcb
+                                        If maskY < 999 And maskY > frontmovepoints Then
+                                            frontmovepoints = maskY
                                         End If
                                     End If
                                 Next

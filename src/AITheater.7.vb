@@ -15,7 +15,7 @@ Partial Public Class AITheater
         Dim MaxTroops As Integer
         Dim DefenderTroops As Integer
         Dim TempActVal, whatNow, RiverLoc, RiverBonus, X, Y, x1, y1, ThisCounter As Integer
-        Dim HelpLibeValue As Integer
+        Dim HelpLineValue As Integer
         Dim EnemyTroopsNearbyAdd As Integer
         Dim enemyTroopsNearby As Integer
         Dim EnemyAntiInfMod As Single
@@ -28,19 +28,19 @@ Partial Public Class AITheater
         Dim i, Iy, u As Integer
 
         Diminish = DiminishForMultipleTarget
-        HelpLibeValue = 0
+        HelpLineValue = 0
         Troops1 = 0
         DefenderTroops = 0
         Dim unrAiID As Integer
         For unrAiID = 0 To front.units.counter
             Troops1 = Troops1 + DrawMod.TGame.Data.UnitObj(front.units.unr(unrAiID)).TempUnitPowerAbs
         Next
-        ' HelpLibeValue is the average TempUnitPowerAbs of the front's units times
+        ' HelpLineValue is the average TempUnitPowerAbs of the front's units times
         ' HelpLineBuildingMod. Powers 300, 600 and 900 with mod 0.5 give 600, then 300. With no
         ' power it stays 0 and the help step is skipped.
         If Troops1 > 0 Then
             Troops1 = Troops1 / (front.units.counter + 1)
-            HelpLibeValue = CInt(Troops1 * HelpLineBuildingMod)
+            HelpLineValue = CInt(Troops1 * HelpLineBuildingMod)
         End If
         For X = 0 To Width
             For Y = 0 To Height
@@ -272,16 +272,16 @@ Partial Public Class AITheater
                             TempActVal += CInt(ai.game.Data.RuleVar(476))
                         End If
                     End If
-                    ' When HelpLibeValue exceeds TempActVal, the first addition equals TempActVal,
-                    ' so the value at most doubles. Then 20% of HelpLibeValue is added. With help
+                    ' When HelpLineValue exceeds TempActVal, the first addition equals TempActVal,
+                    ' so the value at most doubles. Then 20% of HelpLineValue is added. With help
                     ' 300 and TempActVal 62: 62 + 62 + 60 = 184.
-                    If ai.game.Data.MapObj(0).HexObj(X + Left, Y + Top).UnitCounter > -1 AndAlso (HelpLibeValue > 0 And TempActVal > 0) Then
-                        If HelpLibeValue > TempActVal Then
-                            TempActVal += CInt(HelpLibeValue * (TempActVal / HelpLibeValue))
+                    If ai.game.Data.MapObj(0).HexObj(X + Left, Y + Top).UnitCounter > -1 AndAlso (HelpLineValue > 0 And TempActVal > 0) Then
+                        If HelpLineValue > TempActVal Then
+                            TempActVal += CInt(HelpLineValue * (TempActVal / HelpLineValue))
                         Else
-                            TempActVal += HelpLibeValue
+                            TempActVal += HelpLineValue
                         End If
-                        TempActVal += CInt(HelpLibeValue * 0.2)
+                        TempActVal += CInt(HelpLineValue * 0.2)
                     End If
                     If Owner.Value(X, Y) = 1 Then
                         If ai.game.Data.MapObj(0).HexObj(X + Left, Y + Top).UnitCounter > -1 Then

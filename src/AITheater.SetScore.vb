@@ -12,7 +12,7 @@ Partial Public Class AITheater
         ' the matrix. When a split unit is given, allTroops and Owner are changed.
         ' EnemyMoveLimit, enemyDistance, the finalEncRatio and finalHexes values and InitHexes
         ' are overwritten too.
-        Dim inAdvanceS70 As Integer
+        Dim maxAdvance As Integer
         Dim doubleCheck As Boolean
         Dim loc, loc2, tempCoord As Coordinate
         Dim val2, val3, val8, val9, val4, val5 As Single
@@ -318,7 +318,7 @@ Partial Public Class AITheater
         tempMatrix2 = New AIMatrix(ai, Width, Height, Top, Left)
         tempMatrix2b = New AIMatrix(ai, Width, Height, Top, Left)
 
-        inAdvanceS70 = 0
+        maxAdvance = 0
         SchwerPuntDefUnits = 0
         SchwerPuntAttUnits = 0
         ScoreFriendlyAfterMove = 0
@@ -485,8 +485,8 @@ Partial Public Class AITheater
 
                         temp3 = tempDistance - tempDistanceV2
 
-                        If temp3 > inAdvanceS70 Then
-                            inAdvanceS70 = temp3
+                        If temp3 > maxAdvance Then
+                            maxAdvance = temp3
                         End If
 
                         If front.FrontType = 3 Then
@@ -1600,13 +1600,13 @@ Partial Public Class AITheater
             If tempOwnScoreCorrected < 1 Then tempOwnScoreCorrected = 1
             If tempscoreFriendlyBeforeMove < 1 Then tempscoreFriendlyBeforeMove = 1
 
-            ' Example: 1600 before and 800 after gives 1. An inAdvanceS70 of 5 adds (5-1)/4 =
+            ' Example: 1600 before and 800 after gives 1. A maxAdvance of 5 adds (5-1)/4 =
             ' 1, making 2. Stance 3 triples this to 6, and the compression gives 1 + sqrt(5) =
             ' 3.24. With both check flags set, 24 would compress to 5.8.
             distMod = tempscoreFriendlyBeforeMove / tempOwnScoreCorrected - 1
 
-            If inAdvanceS70 >= 2 Then
-                distMod += CSng((inAdvanceS70 - 1) / 4)
+            If maxAdvance >= 2 Then
+                distMod += CSng((maxAdvance - 1) / 4)
             End If
 
             If front.Stance = 3 Then
@@ -1642,13 +1642,13 @@ Partial Public Class AITheater
                 retParameter = retParameter & " ,enmDistMod: +" & (val2 - val2BeforeDist).ToString
 
             ElseIf front.Stance = 2 Then
-                ' Larger single-unit gains (inAdvanceS70, at most 15 after the clamp) unlock
+                ' Larger single-unit gains (maxAdvance, at most 15 after the clamp) unlock
                 ' larger multipliers for stance 2.
-                If inAdvanceS70 >= 4 Then
+                If maxAdvance >= 4 Then
                     val2 += 250 * distMod + distMod * Math.Abs(val2) * 0.25F
-                ElseIf inAdvanceS70 >= 3 Then
+                ElseIf maxAdvance >= 3 Then
                     val2 += 170 * distMod + distMod * Math.Abs(val2) * 0.15F
-                ElseIf inAdvanceS70 >= 2 Then
+                ElseIf maxAdvance >= 2 Then
                     val2 += 100 * distMod + distMod * Math.Abs(val2) * 0.07F
                 Else
                     val2 += 60 * distMod + distMod * Math.Abs(val2) * 0.03F
