@@ -564,7 +564,7 @@ Partial Public Class AITheater
                     Next counter
                 Next counter4
 
-                If tempSingleMoving > 0 Then tempSingleMoving /= CInt(movementMaximumStrength)
+                If tempSingleMoving > 0 Then tempSingleMoving /= movementMaximumStrength
                 If tempSingleMoving < 30 Then
                     tempSingleMoving = -20
                 ElseIf tempSingleMoving < 40 Then
@@ -639,7 +639,6 @@ Partial Public Class AITheater
                 minAttack += 2.5
 
                 Dim stackTempSingle As Integer = ai.map.HexObj(GetRealX(bestX), bestY + Top).BattleStack(ai.game.Data.Turn)
-                Dim stackTempTempSingle As Integer = stackTempSingle
 
                 Dim cTemp As Boolean = False
                 Dim bTemp As Integer
@@ -1064,8 +1063,8 @@ Partial Public Class AITheater
                         If UnitOffensiveModifier(tempInt3) < 0 Then counter6 = counter6
                         movementTargetStrength3 += (tempvar3 * 0.75) * UnitOffensiveModifier(tempInt3)
                         movementTargetStrength += (tempvar3 * 0.75) * UnitOffensiveModifier(tempInt3)
-                        tempsingle = movementTargetStrength3 / (Math.Max(0.25, CInt(movementMaximumStrength)))
-                        tempSingle2 = movementTargetStrength / (Math.Max(0.25, CInt(movementMaximumStrength)))
+                        tempsingle = movementTargetStrength3 / (Math.Max(0.25, movementMaximumStrength))
+                        tempSingle2 = movementTargetStrength / (Math.Max(0.25, movementMaximumStrength))
 
                         stackTempSingle += ai.game.HandyFunctionsObj.GetUnitStackPts(tempInt3)
 
@@ -1231,7 +1230,7 @@ Partial Public Class AITheater
                             bool01 = True
                         End If
                         'artillery can do as much damage as the units currently in crosshairs
-                        If tempInt4 > CInt(movementTargetStrength3) * Math.Sqrt(tempArraySimple.Counter + 1) / 2 Then
+                        If tempInt4 > movementTargetStrength3 * Math.Sqrt(tempArraySimple.Counter + 1) / 2 Then
                             bool01 = True
                         End If
                         'too many artillery
@@ -1248,8 +1247,8 @@ Partial Public Class AITheater
                     Next counter
 
                     If tempInt4 > 0 Then
-                        tempsingle = ((movementTargetStrength3 + (tempInt4 * 2)) / Math.Max(0.1, CInt(movementMaximumStrength)))
-                        tempSingle2 = ((movementTargetStrength + (tempInt4 * 2)) / Math.Max(0.1, CInt(movementMaximumStrength)))
+                        tempsingle = ((movementTargetStrength3 + (tempInt4 * 2)) / Math.Max(0.1, movementMaximumStrength))
+                        tempSingle2 = ((movementTargetStrength + (tempInt4 * 2)) / Math.Max(0.1, movementMaximumStrength))
                     End If
 
                 End If

@@ -843,7 +843,6 @@ Partial Public Class AITheater
         For moveCounter = 0 To MoveList.Counter Step 1
 
             Dim unitFrontIndex As Integer = -1
-            Dim UnitFromFrontIndex As Integer = -1
 
             CreateMove = MoveList.Move(moveCounter)
 

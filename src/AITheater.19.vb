@@ -1559,8 +1559,7 @@ Partial Public Class AITheater
             End If
 
             ResetOwner(tmatrixTo2, befMatrix, False)
-            Dim NOTHING1 As AIMatrix = Nothing
-            tHexesEnemy = GetInitialFrontAreaHexes(befMatrix, tmatrixTo2, 1, NOTHING1)
+            tHexesEnemy = GetInitialFrontAreaHexes(befMatrix, tmatrixTo2, 1, Nothing)
 
         End If
 
