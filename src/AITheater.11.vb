@@ -279,7 +279,7 @@ Partial Public Class AITheater
 
                 minAttack = 12
                 maxAttack = 2.75
-                If front.Stance = 2 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                     maxAttack = 3.75
 
                     If front.AverageStrength > 4 Then
@@ -301,7 +301,7 @@ Partial Public Class AITheater
                     End If
 
                 End If
-                If front.Stance = 3 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     maxAttack = 3.25
                     If front.AverageStrength > 4.6 Then
                         maxAttack -= 0.8
@@ -338,25 +338,25 @@ Partial Public Class AITheater
                     Case Is < 0.66
                     Case Is < 1.33
                     Case Else
-                        If front.UnitCountRatio < 1.6 And front.Stance = 3 Then
+                        If front.UnitCountRatio < 1.6 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                             minAttack *= 1.2
                             maxAttack *= 0.95
-                        ElseIf front.UnitCountRatio < 2.1 And front.Stance = 3 Then
+                        ElseIf front.UnitCountRatio < 2.1 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                             minAttack *= 1.3
                             maxAttack *= 0.9
-                        ElseIf front.UnitCountRatio < 3.2 And front.Stance = 3 Then
+                        ElseIf front.UnitCountRatio < 3.2 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                             minAttack *= 1.4
                             maxAttack *= 0.85
-                        ElseIf front.UnitCountRatio < 5 And front.Stance = 3 Then
+                        ElseIf front.UnitCountRatio < 5 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                             minAttack *= 1.5
                             maxAttack *= 0.8
-                        ElseIf front.Stance = 3 Then
+                        ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                             minAttack *= 1.75
                             maxAttack *= 0.7
                         End If
                 End Select
 
-                If front.Stance = 3 And ai.VAR_ZONES_TYPE = 1 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive And ai.VAR_ZONES_TYPE = 1 Then
 
                     If front.AverageStrength >= 4.66 Then
                         maxAttack *= 0.66
@@ -368,13 +368,13 @@ Partial Public Class AITheater
 
                 End If
 
-                If front.Stance <> 3 Then
+                If front.Stance <> DC2Enumerations.FrontStance.Offensive Then
                     If ai.game.Data.LandscapeTypeObj(ai.map.HexObj(GetRealX(bestX), bestY + Top).LandscapeType).TempDefenseBonus > 0 Then
                         maxAttack += maxAttack * (Math.Max(ai.game.Data.LandscapeTypeObj(ai.map.HexObj(GetRealX(bestX), bestY + Top).LandscapeType).TempDefenseBonus - 50, 0) / 200)
                     End If
                 End If
 
-                If front.Stance = 3 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 And front.AverageStrength >= 4.2 Then
                         minAttack += (minAttack * 0.05 * (FriendlyBottleneckIdealOwnFrontOnly.Value(bestX, bestY) / 30))
                         maxAttack -= (maxAttack * 0.4 * (FriendlyBottleneckIdealOwnFrontOnly.Value(bestX, bestY) / 100))
@@ -519,7 +519,7 @@ Partial Public Class AITheater
 
                     If front.FrontType = 12 Then
                         tempInt = tempInt
-                    ElseIf front.Stance = 3 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         tempInt = tempInt + (tempInt * ai.game.HandyFunctionsObj.GetAverageEntrench(int1) / 100)
                     Else
                         tempInt = tempInt + (tempInt * ai.game.HandyFunctionsObj.GetAverageEntrench(int1) / 80)
@@ -529,12 +529,12 @@ Partial Public Class AITheater
 
                     tempVar = ai.game.HandyFunctionsObj.GetAverageRdn(int1)
                     tempInt = ((tempInt * 0.5) + (tempInt * 0.5 * tempVar / 100))
-                    If front.Stance = 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         tempVar = Math.Max(tempVar / 4, tempVar + (GetAverageDefensiveMod2(int1) / 2))
                     End If
                     tempInt = ((tempInt * 0.1) + (tempInt * 0.9 * (GetAverageDefensiveMod2(int1) + 100) / 100))
 
-                    If front.Stance = 3 And ai.VAR_ZONES_TYPE = 1 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive And ai.VAR_ZONES_TYPE = 1 Then
                         tempInt = ((tempInt * 0.22) + (tempInt * 0.75 * (GetAverageDefensiveMod2(int1) + 100) / 100))
                         tempInt = ((tempInt * 0.33) + (tempInt * 0.66 * ai.game.HandyFunctionsObj.GetAverageRdn(int1) / 100))
                         tempvar3 = ai.game.HandyFunctionsObj.GetAverageMor(int1)
@@ -610,7 +610,7 @@ Partial Public Class AITheater
                         End If
                     End If
                 Next
-                If front.Stance <> 3 And tempSingleRiverPresent <> 1 Then
+                If front.Stance <> DC2Enumerations.FrontStance.Offensive And tempSingleRiverPresent <> 1 Then
                     tempSingleRiverPresent = (tempSingleRiverPresent + 1) / 2
                 End If
 
@@ -618,7 +618,7 @@ Partial Public Class AITheater
                     maxAttack = (maxAttack * tempSingleRiverPresent * 0.5) + (maxAttack * 0.5)
                 End If
 
-                If enemySupply.Value(bestX, bestY) >= 999 And front.Stance = 3 Then
+                If enemySupply.Value(bestX, bestY) >= 999 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If front.AverageStrength >= 4.7 Then
                         maxAttack *= 0.38
                     ElseIf front.AverageStrength >= 4.5 Then
@@ -768,11 +768,11 @@ Partial Public Class AITheater
                                                 randomSeed = ai.game.Data.GameID + front.FrontID + ai.game.Data.Round
                                                 seededRandom = New Random(randomSeed)
                                                 If seededRandom.Next(0, 100) < 50 Then
-                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 60 + tempSingleMoving + scratchValue And front.Stance = 3 Then tempInt = 99999999
+                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 60 + tempSingleMoving + scratchValue And front.Stance = DC2Enumerations.FrontStance.Offensive Then tempInt = 99999999
                                                 Else
-                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + scratchValue And front.Stance = 3 Then tempInt = 99999999
+                                                    If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + scratchValue And front.Stance = DC2Enumerations.FrontStance.Offensive Then tempInt = 99999999
                                                 End If
-                                            ElseIf ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 45 + tempSingleMoving + scratchValue And front.Stance = 3 Then
+                                            ElseIf ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 45 + tempSingleMoving + scratchValue And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                                 If movementMaximumStrength > ai.game.Data.UnitObj(int1).TempUnitPower / 15 Then tempInt = 99999999
                                             End If
 
@@ -787,7 +787,7 @@ Partial Public Class AITheater
                                             End If
 
 
-                                            If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + scratchValue And front.Stance = 2 Then
+                                            If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 75 + tempSingleMoving + scratchValue And front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                                 If movementMaximumStrength > ai.game.Data.UnitObj(int1).TempUnitPower / 6 Then tempInt = 99999999
                                             End If
                                             If ai.game.HandyFunctionsObj.GetAverageRdn(int1) < 80 + tempSingleMoving + scratchValue And tempBool = True Then
@@ -827,7 +827,7 @@ Partial Public Class AITheater
                                                     If bTemp2 > 300 Then bTemp2 = 300 + Math.Sqrt(bTemp2 - 300) * 3
 
                                                     scratchValue = HexAttackImportance(bestX, bestY, 0)
-                                                    If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
+                                                    If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
                                                         defendImp = HexDefendImportance(bestX, bestY)
                                                         If defendImp > scratchValue Then scratchValue = defendImp
                                                     End If
@@ -838,7 +838,7 @@ Partial Public Class AITheater
 
                                                     If IsLastUnit(int1, front) = True And ForceRatio.Value(int2, target) > 0 And ForceRatio.Value(int2, target) < 600 Then
                                                         If FrontArea.Value(int2, target) = front.FrontID Then
-                                                            If front.Stance = 3 Then
+                                                            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                                                 bTemp2 -= Math.Abs(scratchValue / 3)
                                                             Else
                                                                 bTemp2 -= Math.Abs(scratchValue / 2)
@@ -1464,7 +1464,7 @@ Partial Public Class AITheater
                             tempMove.AttackOn.y = bestY + Top
                             tempMove.AttackOn.onmap = True
                             Dim modeSingle As Single = (tempsingle - minAttack) * front.AverageStrength
-                            If modeSingle > 5 And front.Stance = 3 Then tempMove.isMode = 4
+                            If modeSingle > 5 And front.Stance = DC2Enumerations.FrontStance.Offensive Then tempMove.isMode = 4
                             MoveList.AddMove(tempMove)
                         End If
                     Next counter
@@ -1493,7 +1493,7 @@ Partial Public Class AITheater
                             tempMove.AttackOn.y = bestY + Top
                             tempMove.AttackOn.onmap = True
                             Dim modeSingle As Single = (tempsingle - minAttack) * front.AverageStrength
-                            If modeSingle > 5 And front.Stance = 3 Then tempMove.isMode = 4
+                            If modeSingle > 5 And front.Stance = DC2Enumerations.FrontStance.Offensive Then tempMove.isMode = 4
                             MoveList.AddMove(tempMove)
                         End If
                     Next counter
@@ -1579,7 +1579,7 @@ Partial Public Class AITheater
                             thresholdSingle = 0.4
                         End If
 
-                        If front.Stance <> 3 Then thresholdSingle += 0.33
+                        If front.Stance <> DC2Enumerations.FrontStance.Offensive Then thresholdSingle += 0.33
 
                         tempSingle2 = movementTargetStrength2 / Math.Max(1, movementStrength2)
 
@@ -1633,7 +1633,7 @@ Partial Public Class AITheater
             If ai.map.HexObj(GetRealX(bestX), bestY + Top).UnitCounter = -1 Then
                 Score /= 1.5
             End If
-            If front.Stance = 2 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                 Score /= 1.5
             End If
 
@@ -1702,20 +1702,20 @@ Partial Public Class AITheater
                 Score *= tempSingle2
                 Score = (Score * 0.33) + (Score * 0.66 * tempSingle2)
             End If
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 Score = (Score * 2) + 50
             End If
 
             Score /= 2.5
 
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
 
                 If tempInt2 < 0 And tempInt1 > -1 And tempInt3 < 0 Then
                     Score = Score * 0.66
                 ElseIf tempInt2 < 0 And tempInt3 > -1 Then
                     Score = Score * 0.66 * averageLos / 100
                 End If
-            ElseIf front.Stance = 2 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
                 If tempInt2 < 0 And tempInt1 > -1 And tempInt3 < 0 Then
                     Score = Score * 0.85
                 ElseIf tempInt2 < 0 And tempInt3 > -1 Then
@@ -1725,7 +1725,7 @@ Partial Public Class AITheater
 
 
 
-            If (front.Stance = 3 And ai.VAR_ZONES_TYPE = 1) Then
+            If (front.Stance = DC2Enumerations.FrontStance.Offensive And ai.VAR_ZONES_TYPE = 1) Then
 
                 If FrontAreaForAttack.Value(bestX, bestY) = front.FrontID And enemyUnitsInFrontArea > 0 Then
                     tempSingle2 = (front.units.counter + 1) / enemyUnitsInFrontArea
@@ -1744,7 +1744,7 @@ Partial Public Class AITheater
                 End If
             End If
 
-            If front.Stance = 3 Then Score *= 3
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then Score *= 3
 
             If front.sandUsage = True AndAlso FrontArea.Value(bestX, bestY) <> front.FrontID Then
                 Score /= 10

@@ -96,7 +96,7 @@ Partial Public Class AITheater
         End If
         ' Five or more enemy neighbours mean evacuation unless the front is in stance 3 with a
         ' unit ratio of at least 0.9.
-        If EnemyHexCounter >= 5 And (front.Stance <> 3 Or front.UnitCountRatio < 0.9) Then
+        If EnemyHexCounter >= 5 And (front.Stance <> DC2Enumerations.FrontStance.Offensive Or front.UnitCountRatio < 0.9) Then
             Return True
         End If
         If EnemyHexCounter >= 4 And front.UnitCountRatio < 0.57 Then
@@ -114,9 +114,9 @@ Partial Public Class AITheater
                 Return True
             Else
                 If f <= 0.5 Then
-                    If front.Stance <> 3 Then Return True
+                    If front.Stance <> DC2Enumerations.FrontStance.Offensive Then Return True
                 ElseIf f <= 0.75 Then
-                    If front.Stance <> 3 And front.Stance <> 2 Then Return True
+                    If front.Stance <> DC2Enumerations.FrontStance.Offensive And front.Stance <> DC2Enumerations.FrontStance.Defensive Then Return True
                 End If
             End If
         End If
@@ -176,7 +176,7 @@ Partial Public Class AITheater
             ' negative strength.
             If result < 0 Then result = 0
             If myEnemyTransformed < 0 Then myEnemyTransformed = 0
-            If front.Stance = 3 Then result = result * 2
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then result = result * 2
             ' Strength counts for less on VP hexes: 40% from VP 10 upwards, 66% from VP 5.
             If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP >= 10 Then result = result * 0.4 Else If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP >= 5 Then result = result * 0.66
             movepoints = 999
@@ -210,7 +210,7 @@ Partial Public Class AITheater
                 ' A weaker neighbour pulls TroopsPer halfway down. For example, 250 from distance
                 ' 2 and a weakest neighbour of 100 give 175.
                 If c < TroopsPer Then TroopsPer = Math.Round((c + TroopsPer) / 2)
-                If front.Stance = 3 Then TroopsPer = (TroopsPer * 2) + 75
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then TroopsPer = (TroopsPer * 2) + 75
             End If
 
             ' The result is never better than the direct troops-to-pressure ratio on the hex
@@ -252,8 +252,8 @@ Partial Public Class AITheater
                 ' gives about 17.
                 If enemyPressureFull.Value(x, y) < 33 Then EnemyPer = EnemyPer * enemyPressureFull.Value(x, y) / 33
                 If Not IsNothing(BaseEnemyMoveLimit) And EnemyUnitCounter > -1 Then
-                    If BaseEnemyMoveLimit.Value(x, y) < 5 And front.Stance = 3 Then EnemyPer = CInt(EnemyPer * 0.9 * BaseEnemyMoveLimit.Value(x, y) / 50) + CInt(EnemyPer * 0.1) Else If BaseEnemyMoveLimit.Value(x, y) < 20 Then EnemyPer = CInt(EnemyPer * 0.5 * BaseEnemyMoveLimit.Value(x, y) / 20) + CInt(EnemyPer * 0.5)
-                    If front.Stance = 3 Then
+                    If BaseEnemyMoveLimit.Value(x, y) < 5 And front.Stance = DC2Enumerations.FrontStance.Offensive Then EnemyPer = CInt(EnemyPer * 0.9 * BaseEnemyMoveLimit.Value(x, y) / 50) + CInt(EnemyPer * 0.1) Else If BaseEnemyMoveLimit.Value(x, y) < 20 Then EnemyPer = CInt(EnemyPer * 0.5 * BaseEnemyMoveLimit.Value(x, y) / 20) + CInt(EnemyPer * 0.5)
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         If TroopsPer < 2 And BaseEnemyMoveLimit.Value(x, y) > EnemyPer Then EnemyPer = BaseEnemyMoveLimit.Value(x, y)
                     ElseIf TroopsPer < 2 And BaseEnemyMoveLimit.Value(x, y) > 0 And EnemyPer < 100 Then
                         EnemyPer = 100
@@ -289,7 +289,7 @@ Partial Public Class AITheater
                 HexRating = HexRating + 9999
             End If
         End If
-        If front.Stance = 3 And Advance.Value(x, y) > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And Advance.Value(x, y) > 0 Then
             HexRating -= CInt(Advance.Value(x, y) / 3)
         End If
         ' Distance to the enemy multiplies the rating, capped at 9. Distance 4 gives x4 with
@@ -328,8 +328,8 @@ Partial Public Class AITheater
         HexValue = FriendlyBottleneck.Value(x, y) * 2 'How many units that can't be move out because of enemy presence
         HexValue = HexValue + 15 'Base value to make sure that VN hexes gets a positive value even if they are isolated
         If HexValue < 0 Then HexValue = 0
-        If front.Stance = 3 Then HexValue = HexValue * 0.1 'Lower weightage of holding hexes in offense
-        If front.Stance = 2 Then HexValue = HexValue * 0.2 'Lower weightage of holding hexes in offense
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then HexValue = HexValue * 0.1 'Lower weightage of holding hexes in offense
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then HexValue = HexValue * 0.2 'Lower weightage of holding hexes in offense
         HexValue = HexValue * 1 'Base defense importantance per hex
         If enemyUnitDistance.Value(x, y) >= 1 Then
             ' A bottleneck matters less the farther the hex is from the enemy.
@@ -341,7 +341,7 @@ Partial Public Class AITheater
         HexValue += 15 'Base value to make sure that VN hexes gets a positive value even if they are isolated
         If HexValue < 0 Then HexValue = 0
         HexValue = HexValue * 1 'Base defense importantance per hex
-        If front.Stance = 3 Then HexValue = HexValue * 0.5
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then HexValue = HexValue * 0.5
         If enemyUnitDistance.Value(x, y) >= 1 Then
             ' The divisor is at least 2 here, so this term never counts more than half even next
             ' to the enemy.
@@ -349,14 +349,14 @@ Partial Public Class AITheater
         End If
         i += HexValue
         ' Hexes that qualify for evacuation lose 250, or 150 in stance 3.
-        If EvacuateHex(x, y) Then If front.Stance = 3 Then i -= 150 Else i -= 250 'Hex is bad for movement
+        If EvacuateHex(x, y) Then If front.Stance = DC2Enumerations.FrontStance.Offensive Then i -= 150 Else i -= 250 'Hex is bad for movement
         If FrontArea.Value(x, y) <> front.FrontID And FrontAreaForAttack.Value(x, y) <> front.FrontID Then i -= 200 'Only for movement into enemy
         If 0 = 0 Then
             tempScore = vpMatrix.Value(x, y)
             If ai.CustomCalls.HasCustumCalls() Then
                 tempScore = tempScore * ai.CustomCalls.CustomRuleTheaterModifiers_VpModifier(GetRealX(x), y + Top)
             End If
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 tempScore = tempScore / 4
                 i += tempScore
                 ' CInt rounds half to even. For example, an average of 25 percent gives CInt(3.5)
@@ -367,9 +367,9 @@ Partial Public Class AITheater
                 i += ai.map.HexObj(GetRealX(x), y + Top).VP * CInt(3 + (front.vpScoreAveragePercent / 10)) 'Ratio between defending and fallback hexes is vp*3
 
             End If
-            If front.Stance = 2 Then If ai.map.HexObj(GetRealX(x), y + Top).Location > -1 Then i += 50
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then If ai.map.HexObj(GetRealX(x), y + Top).Location > -1 Then i += 50
         End If
-        If front.Stance = 2 Then 'Common river defense, AVERAGES
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then 'Common river defense, AVERAGES
             For j = 0 To 5
                 If ai.map.HexObj(GetRealX(x), y + Top).RiverType(j) > -1 Then
                     Dim neighbor As Coordinate
@@ -401,7 +401,7 @@ Partial Public Class AITheater
         ' to 199 change nothing.
         If retreatBackup.Value(x, y) <= 25 Then i += 75 Else If retreatBackup.Value(x, y) <= 50 Then i += 50 Else If retreatBackup.Value(x, y) <= 75 Then i += 25 Else If retreatBackup.Value(x, y) >= 400 Then i -= 75 Else If retreatBackup.Value(x, y) >= 300 Then i -= 50 Else If retreatBackup.Value(x, y) >= 200 Then i -= 25
 
-        If front.Stance = 2 Then i += Advance.Value(x, y) / 3
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then i += Advance.Value(x, y) / 3
         Dim isSupplyBase As Boolean = False
         If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).Location2 > -1 Then 'Supply bases
             If ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).Location2).Type).isSupplyBase Then i += 300 'Supply base may vanish or be isolated
@@ -414,7 +414,7 @@ Partial Public Class AITheater
             lowestAPCost = ai.game.HandyFunctionsObj.HexLowestRulevar99moveCost(x + Left, y + Top, 0)
             ' Move-cost bonuses only apply in stance 3 with zone type 1. Otherwise lowestAPCost is
             ' forced to 0.
-            If front.Stance <> 3 Or ai.VAR_ZONES_TYPE <> 1 Then lowestAPCost = 0
+            If front.Stance <> DC2Enumerations.FrontStance.Offensive Or ai.VAR_ZONES_TYPE <> 1 Then lowestAPCost = 0
             ' Only the first matching terrain feature scores. Road count only counts when the hex
             ' has no VP, assured-owner terrain or bridge.
             If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP > 0 Then 'VP hex
@@ -492,7 +492,7 @@ Partial Public Class AITheater
             ' with limit 50 gives 40 + 80 = 120.
             If EnemyUnitCounter > -1 Then i = CInt(i * 0.2) + CInt((i * 0.8) * BaseEnemyMoveLimit.Value(x, y) / 100)
         End If
-        If protect = 0 And front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then 'Fewer units on front hexes if not all hexes can be covered or no point to cover
+        If protect = 0 And front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then 'Fewer units on front hexes if not all hexes can be covered or no point to cover
             close = 0
             shortest = 0
             ' close counts neighbours held by other regimes (including unowned ones) that have
@@ -687,7 +687,7 @@ Partial Public Class AITheater
                                         ElseIf j = 1 Then
                                             Score = 120 - MoveCostArtMove(i).Value(lowestX2, lowestY2)
                                         End If
-                                        If front.Stance = 2 Then Score += 50
+                                        If front.Stance = DC2Enumerations.FrontStance.Defensive Then Score += 50
                                         If front.Stance = 1 Then Score += 100
                                         Score = Score / 5
                                         MoveList.AddMove(move)

@@ -54,13 +54,13 @@ dangerous = False
 ' Owner 2 hexes are dangerous only under stance 3. Other hexes are dangerous unless the stance is
 ' 1 or 4, or the stance is 2 and an unbridged river edge leads to a hex with FrontArea 0.
 If Owner.Value(x, y) = 2 Then
-If tFront.Stance = 3 Then dangerous = True
+If tFront.Stance = DC2Enumerations.FrontStance.Offensive Then dangerous = True
 Else
 dangerous = True
 If tFront.Stance = 1 Then dangerous = False
 If tFront.Stance = 4 Then dangerous = False
 Dim hasNearbyEnemyBridge As Boolean = False
-If tFront.Stance = 2 Then
+If tFront.Stance = DC2Enumerations.FrontStance.Defensive Then
 For z = 1 To 6
 Dim c1 As Coordinate = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(x, y, 0, z)
 If c1.onmap And c1.x <= Width And c1.y <= Height Then
@@ -212,7 +212,7 @@ movecostvalue = movecostvalue + (hasEnemyZOC.Value(x, y) * 2500)
 If IsNothing(tFront) = False Then
 ' Enemy-distance penalties apply only below spread value 19. Stance 3 fronts get the milder set.
 If hasEnemyZOC.Value(x, y) < 19 Then
-If tFront.Stance = 3 Then
+If tFront.Stance = DC2Enumerations.FrontStance.Offensive Then
 If enemyUnitDistance.Value(x, y) = 1 Then movecostvalue = movecostvalue - (CInt((4000)))
 If enemyUnitDistance.Value(x, y) = 2 Then movecostvalue = movecostvalue - (CInt((1000)))
 If enemyUnitDistance.Value(x, y) = 3 Then movecostvalue = movecostvalue - (CInt((500)))
@@ -228,7 +228,7 @@ If ai.game.HandyFunctionsObj.GetRegime(map.HexObj(GetRealX(x), y + Top).Regime) 
 
 
 Dim hasNearbyEnemyBridge As Boolean = False
-If tFront.Stance = 2 Then
+If tFront.Stance = DC2Enumerations.FrontStance.Defensive Then
 For z = 1 To 6
 Dim c1 As Coordinate = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(x, y, 0, z)
 If c1.onmap And c1.x <= Width And c1.y <= Height Then

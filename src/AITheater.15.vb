@@ -27,7 +27,7 @@ Partial Public Class AITheater
         ' Stance 2 makes entrenchment weigh far more in move cost. For example, entrenchment 100
         ' adds 25 per term at divider 4 and 80 at divider 1.25.
         Dim defenceViewpointDivider As Single = 4
-        If front.Stance = 2 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
             defenceViewpointDivider = 1.25
         End If
 
@@ -95,7 +95,7 @@ Partial Public Class AITheater
                                     reallowscore *= 2
                                 End If
                             End If
-                            If front.sandUsage = True And front.Stance = 2 Then
+                            If front.sandUsage = True And front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                 If ai.frontMatrixWellSpread.Value(x + Left, y + Top) <> front.FrontID And FrontAreaForAttack.Value(x, y) <> front.FrontID Then
                                     ' 9999999 can never beat the 99999 start value or the 9999
                                     ' thread limit, so this hex is never chosen.
@@ -251,7 +251,7 @@ Partial Public Class AITheater
                                 ' Entrenchment cost is waived when the enemy move limit at the
                                 ' unit is below 50 in stance 3, or below 5 on front type 2.
                                 If EnemyUnitCounter > -1 Then
-                                    If front.Stance = 3 Then
+                                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                         If BaseEnemyMoveLimit.Value((GetMatrixX(ai.game.Data.UnitObj(unitNr).X)), ai.game.Data.UnitObj(unitNr).Y - Top) < 50 Then
                                             addEntrenchCost = False
                                         End If
@@ -282,7 +282,7 @@ Partial Public Class AITheater
                                         moveCost += CInt(ai.game.HandyFunctionsObj.GetAverageEntrench(unitNr) / defenceViewpointDivider)
                                         If enemyUnitDistance.Value(GetMatrixX(ai.game.Data.UnitObj(unitNr).X), ai.game.Data.UnitObj(unitNr).Y - Top) = 1 Then
                                             moveCost += CInt(ai.game.HandyFunctionsObj.GetAverageEntrench(unitNr) / defenceViewpointDivider)
-                                            If front.Stance = 2 Then
+                                            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                                 moveCost += CInt(ai.game.HandyFunctionsObj.GetAverageEntrench(unitNr) / defenceViewpointDivider)
                                             End If
                                         End If
@@ -379,7 +379,7 @@ Partial Public Class AITheater
                                             ' In stance 3, a unit farther from the enemy than the
                                             ' target gains 30 per extra hex plus 10% per extra
                                             ' hex.
-                                            If front.Stance = 3 And FrontArea.Value(lowX, lowY) = front.FrontID Then
+                                            If front.Stance = DC2Enumerations.FrontStance.Offensive And FrontArea.Value(lowX, lowY) = front.FrontID Then
                                                 reallowscore = enemyUnitDistance.Value(tempX, tempY) - enemyUnitDistance.Value(lowX, lowY)
                                                 If reallowscore > 0 Then
                                                     currentScore += reallowscore * 30
@@ -393,7 +393,7 @@ Partial Public Class AITheater
                                             ' With up to 25 less backup, it is also vetoed if it
                                             ' holds a location, is entrenched at 100 or more, or
                                             ' holds a bridge the target lacks.
-                                            If extraMoveIncentive < 1 AndAlso (front.Stance = 2 And FrontArea.Value(tempX, tempY) = front.FrontID) Then
+                                            If extraMoveIncentive < 1 AndAlso (front.Stance = DC2Enumerations.FrontStance.Defensive And FrontArea.Value(tempX, tempY) = front.FrontID) Then
                                                 If ai.game.Data.MapObj(0).HexObj(GetRealX(tempX), tempY + Top).UnitCounter <= 0 Then
                                                     If retreatBackup.Value(tempX, tempY) <> 0 Then
                                                         If retreatBackup.Value(tempX, tempY) < retreatBackup.Value(lowX, lowY) Then
@@ -425,7 +425,7 @@ Partial Public Class AITheater
                                                 If currentScore > 100 And targetScore > 100 And reallowscore > 50 Then
                                                     reallowscore -= 50
                                                     Dim multi As Single
-                                                    If front.Stance = 3 Then
+                                                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                                         multi = (currentScore + targetScore - 200) / 500
                                                         If multi > 1 Then multi = 1
                                                     Else
@@ -440,7 +440,7 @@ Partial Public Class AITheater
                                             ' multiplier is 1 - 20/120 = 0.83. The floor is 2/3,
                                             ' reached at 40.
                                             Dim userPressureMultiplier As Single = 1
-                                            If EnemyUnitCounter > -1 And front.Stance = 2 Then
+                                            If EnemyUnitCounter > -1 And front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                                 If BaseEnemyMoveLimit.Value(lowX, lowY) > 0 Or BaseEnemyMoveLimit.Value(tempX, tempY) > 0 Then
                                                     reallowscore = CInt((BaseEnemyMoveLimit.Value(lowX, lowY) + BaseEnemyMoveLimit.Value(tempX, tempY)) / 2)
                                                     If reallowscore > 40 Then reallowscore = 40
@@ -450,7 +450,7 @@ Partial Public Class AITheater
                                             End If
 
                                             'DEAL WITH THE EXCEPTION IN WHICH THE UNIT IS CLOSER TO DEFEND AGAINST ENEMY BUT WE CANNOT AFFORD THAT
-                                            If front.Stance = 3 And EnemyUnitCounter > -1 Then
+                                            If front.Stance = DC2Enumerations.FrontStance.Offensive And EnemyUnitCounter > -1 Then
                                                 If BaseEnemyMoveLimit.Value(lowX, lowY) < 10 Then
                                                     reallowscore = enemyUnitDistance.Value(tempX, tempY) * 20 - enemyUnitDistance.Value(lowX, lowY) * 20
                                                     Dim advanceDiff As Integer = Advance.Value(lowX, lowY) - Advance.Value(tempX, tempY)
@@ -557,8 +557,8 @@ Partial Public Class AITheater
             End If
         End If
         If MoveList.Counter > -1 Then
-            If front.Stance = 2 Then lowScore += 2 * counterUnitsMoved
-            If front.Stance = 3 Then lowScore += 1 * counterUnitsMoved
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then lowScore += 2 * counterUnitsMoved
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then lowScore += 1 * counterUnitsMoved
             ' Square roots compress large scores. Example: 300 becomes 300, and 1100 becomes 500
             ' and then 420.
             If lowScore > 200 Then

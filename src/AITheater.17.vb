@@ -796,7 +796,7 @@ Partial Public Class AITheater
         If MoveList.Counter > -1 Then
 
             Score = bestScore
-            If front.Stance = 2 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                 Score = Score * 2
             End If
 

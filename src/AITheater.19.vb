@@ -167,7 +167,7 @@ Partial Public Class AITheater
                             ' At stance 2, a candidate next to a hex outside every front area gets
                             ' nTWidth 10, which raises its weight by the factor 11/2 over the
                             ' normal (1+1).
-                            If front.Stance = 2 Then
+                            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                 For j = 1 To 6
                                     tempCoord = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(strctCoord.x, strctCoord.y, 0, j)
                                     If (tempCoord.onmap And tempCoord.x <= Width And tempCoord.y <= Height) AndAlso FrontArea.Value(tempCoord.x, tempCoord.y) = 0 Then
@@ -265,7 +265,7 @@ Partial Public Class AITheater
             Next
 
             If foundNonArtMove Then
-                If front.Stance = 3 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 Then
                         Score = 600 + CInt((System.Math.Max(1, Score) + 1) ^ 0.66)
                     Else
@@ -296,10 +296,10 @@ Partial Public Class AITheater
 
         ' And binds tighter than Or here, so stack changes count only for FrontType 1 at stance 2
         ' or 3 when the front is not in a real retreat.
-        considerStackChanges = CBool(If(front.FrontType <> 1 OrElse front.Stance <> 2 AndAlso front.Stance <> 3 OrElse front.RealRetreat, False, True))
+        considerStackChanges = CBool(If(front.FrontType <> 1 OrElse front.Stance <> DC2Enumerations.FrontStance.Defensive AndAlso front.Stance <> DC2Enumerations.FrontStance.Offensive OrElse front.RealRetreat, False, True))
 
         defLineStackChangeWeight = 1.0
-        If front.Stance = 3 Then defLineStackChangeWeight = 0.5
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then defLineStackChangeWeight = 0.5
 
         counterUnits = System.Math.Max(0, front.units.counter)
         ' Arrays are sized counter+1. Max(0, ...) keeps them at least one slot long when the front
@@ -591,9 +591,9 @@ Partial Public Class AITheater
             ' nets 0.75 of the raw change.
             If lineHexes(0) > 0 AndAlso lineHexes(1) > 0 Then frontShapeChange = CInt(defLineStackChangeWeight * (dimensionArea(1) - dimensionArea(0)))
 
-            If front.Stance = 2 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                 frontShapeChange *= 3
-            ElseIf front.Stance = 3 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 frontShapeChange = CInt(frontShapeChange * 1.5)
             End If
 
@@ -606,7 +606,7 @@ Partial Public Class AITheater
         ' by "modifier < n". Stance 3 ends at 1 to 3 after the tier, the minus one and the plus
         ' one. Other stances start at 0.
         stanceFacingEnemyModifier = 0
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             If ai.VAR_ZONES_TYPE = 1 Then
                 If front.AverageStrength >= 5 And front.UnitCountRatio > 1 And front.StatAvgPercentageOutOfSupply < 15 Then
                     stanceFacingEnemyModifier = 3
@@ -621,7 +621,7 @@ Partial Public Class AITheater
 
             stanceFacingEnemyModifier = System.Math.Max(stanceFacingEnemyModifier - 1, 0)
         End If
-        If front.Stance = 3 Then stanceFacingEnemyModifier += 1
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then stanceFacingEnemyModifier += 1
 
         stanceFacingEnemyModifier = System.Math.Min(stanceFacingEnemyModifier, 3)
 
@@ -695,15 +695,15 @@ Partial Public Class AITheater
         ' round 2, 2.1 by round 4, 2.0 by round 8, and 1.9 always. The flag later damps distance
         ' and total-hex terms and boosts supply terms.
         If ai.VAR_ZONES_TYPE = 2 Then
-            If front.Stance = 2 And front.AverageStrength <= 2.3 And ai.game.Data.Round <= 1 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.3 And ai.game.Data.Round <= 1 Then
                 tempvolume = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 2.2 And ai.game.Data.Round <= 2 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.2 And ai.game.Data.Round <= 2 Then
                 tempvolume = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 2.1 And ai.game.Data.Round <= 4 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.1 And ai.game.Data.Round <= 4 Then
                 tempvolume = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 2 And ai.game.Data.Round <= 8 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2 And ai.game.Data.Round <= 8 Then
                 tempvolume = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 1.9 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 1.9 Then
                 tempvolume = True
             End If
         End If
@@ -819,7 +819,7 @@ Partial Public Class AITheater
                     tInt2 = tInt + 15
                 End If
 
-                If Not tempvolume Or enemyDistance.Value(posX, posY) >= 3 Or front.Stance = 3 Then
+                If Not tempvolume Or enemyDistance.Value(posX, posY) >= 3 Or front.Stance = DC2Enumerations.FrontStance.Offensive Then
 
                     If Not (posX = tX And posY = tY) Then
                         tempInt3 = tInt - tInt2
@@ -842,7 +842,7 @@ Partial Public Class AITheater
 
                 ' Strong stance 2 fronts add the plain distance again, without tempvolume or the
                 ' moved-unit test.
-                If front.Stance = 2 And front.AverageStrength >= 2.75 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength >= 2.75 Then
                     belowSchwerpunktTotPower += tInt * 100
                     totWeight2 += tInt2 * 100
                 End If
@@ -1086,9 +1086,9 @@ Partial Public Class AITheater
                     areaRatio = CSng((front.units.counter + 1) / front.FrontHexes)
                 End If
                 If areaRatio > 1 Then areaRatio = 1.0!
-                If front.Stance = 2 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                     postShapeScore = CInt(CSng(postShapeScore * (2.0! * areaRatio)))
-                ElseIf front.Stance = 3 Then
+                ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     postShapeScore = CInt(CSng(postShapeScore * (1.0! * areaRatio)))
                 End If
                 ' Added to Score directly, outside the later x1000 scaling.
@@ -1141,7 +1141,7 @@ Partial Public Class AITheater
             trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, True, 1, 1, -1, -1, False, frontX, frontY, False)
         End If
 
-        If front.Stance = 2 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
             trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 40, -1, -1, True, -1, -1, False)
         Else
             trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 10, -1, -1, True, -1, -1, False)
@@ -1163,7 +1163,7 @@ Partial Public Class AITheater
         End If
 
         If ai.game.Data.RuleVar(711) < 1 Then
-            If front.Stance = 3 And front.AverageStrength >= 4.2 And ai.VAR_ZONES_TYPE = 1 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4.2 And ai.VAR_ZONES_TYPE = 1 Then
                 trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 90, Max(3, ai.VAR_GARRISON_RULE1_MIN_VP), -1, False, -1, -1, False)
             Else
                 trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 90, 1, -1, False, -1, -1, False)
@@ -1243,10 +1243,10 @@ Partial Public Class AITheater
 
             If FrontAreaForAttack.Value(tX, tY) = front.FrontID Or FrontAreaForAttack.Value(tX, tY) = front.FrontID Or FrontArea.Value(tX, tY) = front.FrontID Then
                 counterE += DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs
-            ElseIf FrontAreaForAttack.Value(tX, tY) = front.FrontID And front.Stance = 3 Then
+            ElseIf FrontAreaForAttack.Value(tX, tY) = front.FrontID And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 counterF += CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs / 10)
             ElseIf FrontAreaForAttack.Value(tX, tY) = front.FrontID Then
-                If front.Stance = 2 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                     counterF += CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs * 0.66)
                 Else
                     counterF += CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs / 2)
@@ -1305,7 +1305,7 @@ Partial Public Class AITheater
         Next
 
         ' At stance 2, objectives the enemy can barely reach are dropped.
-        If front.Stance = 2 And EnemyUnitCounter > -1 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive And EnemyUnitCounter > -1 Then
             For j = frontCenterOfMass.counter To 0 Step -1
                 tempInt = frontCenterOfMass.coord(j).x - Left
                 tempInt2 = frontCenterOfMass.coord(j).y - Top
@@ -1513,7 +1513,7 @@ Partial Public Class AITheater
                     ' stance 2. Each enemy hex in the areas gets half of that, plus that bonus
                     ' times its EnemyMoveLimit percentage. The three rounds accumulate.
                     maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes / 5)
-                    If front.Stance = 2 Then maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes)
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes)
                     For X = 0 To Width
                         For Y = 0 To Height
                             If (ai.extendedMatrix.Value(X + Left, Y + Top) = front.FrontID Or frontAreaForExtraDefend.Value(X, Y) = front.FrontID Or FrontAreaForAttack.Value(X, Y) = front.FrontID) AndAlso tmatrixTo2.Value(X, Y) = 2 Then
@@ -1538,7 +1538,7 @@ Partial Public Class AITheater
                 GetEnemyMove(7, True, tmatrixTo2, befMatrix, 1, False, True, False, 0.25!)
                 If front.addedFictivePower > 0 Then
                     maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes / 5)
-                    If front.Stance = 2 Then maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes)
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes)
                     For X = 0 To Width
                         For Y = 0 To Height
                             If (ai.extendedMatrix.Value(X + Left, Y + Top) = front.FrontID Or frontAreaForExtraDefend.Value(X, Y) = front.FrontID Or FrontAreaForAttack.Value(X, Y) = front.FrontID) AndAlso tmatrixTo2.Value(X, Y) = 2 Then
@@ -1572,7 +1572,7 @@ Partial Public Class AITheater
 
             hexDifference = finalHexes - tHexesEnemy
 
-            If front.Stance = 2 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                 If front.UnitCountRatio < 0.43 Then
                     hexDifference = hexDifference
                 ElseIf front.UnitCountRatio < 0.7 Then
@@ -1583,7 +1583,7 @@ Partial Public Class AITheater
                     hexDifference *= 3
                 End If
                 If hexDifference < 0 Then hexDifference = CInt(hexDifference / 6)
-            ElseIf front.Stance = 3 Or front.Stance = 5 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = DC2Enumerations.FrontStance.Sandbag Then
                 If front.UnitCountRatio < 0.43 Then
                     hexDifference = CInt(hexDifference / 3)
                 ElseIf front.UnitCountRatio < 0.7 Then
@@ -1599,7 +1599,7 @@ Partial Public Class AITheater
             tHexesEnemy -= hexDifference
             If 0 > tHexesEnemy Then tHexesEnemy = 0
 
-            If front.Stance = 2 And front.sandUsage Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.sandUsage Then
                 ' Weighted blend of the held-hex counts from each stage. Example with weight 5:
                 ' tHexes 50, tHexes2 48, tHexes3 45, finalHexes 40 and tHexesEnemy 22 give
                 ' (400+192+90+40+110)/20, which is about 42. The divisor always equals the sum of
@@ -1652,7 +1652,7 @@ Partial Public Class AITheater
             If Not tempvolume Or enemyDistance.Value(posX, posY) >= 3 Then
 
                 If Not (posX = tX And posY = tY) Then
-                    If ai.game.Data.UnitObj(tempInt).TempTopUnit Or (front.Stance = 3 And front.AverageStrength >= 4) Then
+                    If ai.game.Data.UnitObj(tempInt).TempTopUnit Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4) Then
 
                         If front.objectiveCounter < 0 Or FrontArea.Value(posX, posY) = front.FrontID Then
                             belowSchwerpunktPowerWithoutMod += Max(0, schwerpunktMatrix.Value(posX, posY))
@@ -1662,7 +1662,7 @@ Partial Public Class AITheater
                         End If
                     End If
                 End If
-            ElseIf Not (posX = tX2 And posY = tY2) AndAlso (ai.game.Data.UnitObj(tempInt).TempTopUnit Or (front.Stance = 3 And front.AverageStrength >= 4)) Then
+            ElseIf Not (posX = tX2 And posY = tY2) AndAlso (ai.game.Data.UnitObj(tempInt).TempTopUnit Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4)) Then
                 If front.objectiveCounter < 0 Or FrontArea.Value(posX, posY) = front.FrontID Then
                     belowSchwerpunktPowerWithoutMod += Max(0, schwerpunktMatrix.Value(posX, posY))
                 End If
@@ -1675,7 +1675,7 @@ Partial Public Class AITheater
 
         ' Each term is before minus after, so a positive value means fewer troops cut off.
         ' Example: stance 3 at unit ratio 1.5 weights the front term by 3/1.5 = 2.
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
 
             'zones stance3
             If tMoveLimit3 Then
@@ -1765,7 +1765,7 @@ Partial Public Class AITheater
             initialPower4 = initialPower4 * front.strengthModifier / 100
         End If
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             If tMoveLimit3 And finalPower1 > 0 Then
                 finalPower1 = finalPower1 * 3
             ElseIf tMoveLimit2 And finalPower1 > 0 Then
@@ -1793,13 +1793,13 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             initialPower3 = initialPower3 * 1
             initialPower4 = initialPower4 * 1
 
             finalPower1 = finalPower1 * 4
             finalPower3 = finalPower3 * 4
-        ElseIf front.Stance = 2 Then
+        ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
             initialPower3 = initialPower3 * 2
             initialPower4 = initialPower4 * 2
 
@@ -1840,10 +1840,10 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance = 3 And enmAllOut > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And enmAllOut > 0 Then
             enmAllOut *= 2
         End If
-        If front.Stance = 3 And finalPower3 > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And finalPower3 > 0 Then
             finalPower3 *= 2
         End If
 
@@ -1868,7 +1868,7 @@ Partial Public Class AITheater
                 ' 3, and its excess is added at triple weight, limited to 0..1500. Example: 8 to 2
                 ' units gives 2, and 0.4 gains 3*(0.8-0.4) = 1.2.
                 enemyUnitHexTaken = CSng(Math.Sqrt(initOrigEnemyUnits / finalOrigEnemyUnits))
-                If front.Stance = 3 Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
                 If tMoveLimit2 Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
                 If tMoveLimit3 Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
                 Log = Log & " * EnmUnitHexTaken: *" & enemyUnitHexTaken.ToString
@@ -1884,7 +1884,7 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance <> 3 Then
+        If front.Stance <> DC2Enumerations.FrontStance.Offensive Then
 
             counterJ = 0
             For X = 0 To Width
@@ -2023,7 +2023,7 @@ Partial Public Class AITheater
                 distRatio += CSng((maxDistGain - 1) / 4)
             End If
 
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 distRatio *= 3
             Else
                 distRatio *= 2
@@ -2036,7 +2036,7 @@ Partial Public Class AITheater
             If tempvolume Then distRatio = CSng(distRatio / 8)
 
             factorX = 1000
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 ' At stance 3 this is 600 per unit of distRatio, then divided by 20, 14, 8, 4 or 2
                 ' as the unit ratio falls. Example: 2 at ratio 1.1 gives 600.
                 enmDistMod += 250 * distRatio + distRatio * Math.Abs(factorX) * 0.35!
@@ -2061,7 +2061,7 @@ Partial Public Class AITheater
 
                 initialPower += enmDistMod
 
-            ElseIf front.Stance = 2 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
 
                 ' At stance 2 the rate per unit of distRatio is 500, 320, 170 or 90 as maxDistGain
                 ' falls from 4 or more to below 2.
@@ -2096,7 +2096,7 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance = 3 AndAlso ai.VAR_DC4_ATTACKUNIT_IS_IMPORTANT Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso ai.VAR_DC4_ATTACKUNIT_IS_IMPORTANT Then
 
             unitRatioFactor = 1.0!
 
@@ -2138,7 +2138,7 @@ Partial Public Class AITheater
                     ' 200*0.92 = 184. Only the first non-artillery attack is rewarded.
                     scoreAtackBonus = scoreAtackBonus * tempInt4 / 50.0!
 
-                    If front.Stance = 3 And ai.VAR_ZONES_TYPE = 1 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive And ai.VAR_ZONES_TYPE = 1 Then
                         If enemyUnitsInFrontArea > 0 Then
                             ' Own units per enemy unit, compressed above 3, or 3 when no enemy
                             ' unit is in the area.
@@ -2231,8 +2231,8 @@ Partial Public Class AITheater
             behindDLMsplit = False
             ' Strong or weakened stance 3 fronts are exempt from the intercept penalty. The
             ' thresholds are stricter under zones type 2.
-            If ai.VAR_ZONES_TYPE = 1 And Not (front.Stance = 3 And (front.strengthModifier < 100 Or front.AverageStrength >= 4.1)) Then behindDLMsplit = True
-            If ai.VAR_ZONES_TYPE >= 2 And Not (front.Stance = 3 And (front.strengthModifier < 80 Or front.AverageStrength >= 4.35)) Then behindDLMsplit = True
+            If ai.VAR_ZONES_TYPE = 1 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 100 Or front.AverageStrength >= 4.1)) Then behindDLMsplit = True
+            If ai.VAR_ZONES_TYPE >= 2 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 80 Or front.AverageStrength >= 4.35)) Then behindDLMsplit = True
 
             If behindDLMsplit Then
 
@@ -2265,7 +2265,7 @@ Partial Public Class AITheater
                             behindDLM2 = True
                         End If
 
-                        If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
                             tempInt4 = 0
                             tempInt5 = 0
                             For k = 1 To 6
@@ -2382,7 +2382,7 @@ Partial Public Class AITheater
 
                     pointScoreBonus2 = 0
                     interceptBase *= interceptSum
-                    If front.Stance = 2 And interceptSum > 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive And interceptSum > 3 Then
                         interceptBase = interceptBase * 2
                     End If
                     ' Only the nearest non-empty band counts, divided by all banded moves.
@@ -2515,7 +2515,7 @@ Partial Public Class AITheater
                         End If
                     Else
 
-                        If front.Stance = 3 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                             protWeight = CSng(protWeight * 0.25)
                         Else
                             protWeight = CSng(protWeight * 0.5)
@@ -2687,7 +2687,7 @@ Partial Public Class AITheater
                         tempInt2 = retreatBackup.Value(tX, tY)
                         If tempInt2 = 0 Then tempInt2 = 100
 
-                        If Not front.sandUsage AndAlso (front.FrontType = 1 And front.Stance = 2) AndAlso (FrontArea.Value(fromX, fromY) = front.FrontID And FrontArea.Value(tX, tY) = front.FrontID) Then
+                        If Not front.sandUsage AndAlso (front.FrontType = 1 And front.Stance = DC2Enumerations.FrontStance.Defensive) AndAlso (FrontArea.Value(fromX, fromY) = front.FrontID And FrontArea.Value(tX, tY) = front.FrontID) Then
 
                             If tempInt <= 50 And tempInt2 >= 200 Then
                                 Log = Log & "*MoveFromIdealHoldIntoBIGRetreatProne: -" & (225 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
@@ -2728,7 +2728,7 @@ Partial Public Class AITheater
 
                                     If tempInt3 > 0 Then
                                         tempInt3 = CInt(System.Math.Sqrt(tempInt3))
-                                        If front.Stance <> 3 Then tempInt3 = CInt(tempInt3 / 2)
+                                        If front.Stance <> DC2Enumerations.FrontStance.Offensive Then tempInt3 = CInt(tempInt3 / 2)
                                         If front.AverageStrength <= 3 Then tempInt3 = CInt(tempInt3 / 2)
                                         If front.AverageStrength <= 2.25 Then tempInt3 = CInt(tempInt3 / 2)
                                         tempInt3 = tempInt3 - 1
@@ -2745,7 +2745,7 @@ Partial Public Class AITheater
 
                             End If
 
-                        ElseIf (front.Stance = 3 And scorePass = 2) AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).UnitCounter > -1 Then
+                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive And scorePass = 2) AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).UnitCounter > -1 Then
 
                             ' Bridges weigh 16 and broken bridges 9. A unit ratio above 1 also
                             ' passes the 0.75 test, so it multiplies by 6.
@@ -2819,7 +2819,7 @@ Partial Public Class AITheater
                             initialPower += 200 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))
                         End If
 
-                        If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And Not (posX = tX And posY = tY) Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And Not (posX = tX And posY = tY) Then
                             tempInt4 = 0
                             tempInt5 = 0
                             For k = 1 To 6
@@ -2847,7 +2847,7 @@ Partial Public Class AITheater
                         End If
 
                         If (transformedSupply.Value(tX, tY) > ai.VAR_SUPPLY_MAXIMUM_RANGE And ownerInitialBeforeAlgo.Value(tX, tY) = 1) AndAlso transformedSupply.Value(fromX, fromY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                            If Not (ai.GetRegime(ai.map.HexObj(GetRealX(tX), tY + Top).Regime) = ai.GetGameDataTurn()) And front.Stance = 3 Then
+                            If Not (ai.GetRegime(ai.map.HexObj(GetRealX(tX), tY + Top).Regime) = ai.GetGameDataTurn()) And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
                                     Log = Log & "*MoveOutOfSup: -" & (125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                     initialPower -= 125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
@@ -2856,14 +2856,14 @@ Partial Public Class AITheater
                                     initialPower -= 425 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 End If
                             ElseIf ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
-                                If front.Stance = 3 Then
+                                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                     Log = Log & "*MoveOutOfSup: -" & (125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                     initialPower -= 125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 Else
                                     Log = Log & "*MoveOutOfSup: -" & (125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                     initialPower -= 125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 End If
-                            ElseIf front.Stance = 3 Then
+                            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 Log = Log & "*MoveOutOfSup: -" & (425 + CInt(Abs(initialPower * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 initialPower -= 425 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                             Else
@@ -2920,7 +2920,7 @@ Partial Public Class AITheater
             ' floored at 20.
             pointScoreBonus = CInt(maxScore3 * (schwerpunktPowerAfter / Math.Max(20, belowSchwerpunktPowerWithoutMod)))
         End If
-        If front.Stance = 3 AndAlso pointScoreBonus > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso pointScoreBonus > 0 Then
             If front.AverageStrength >= 4.7 Or front.UnitCountRatio >= 1.5 Then
                 pointScoreBonus = CInt(pointScoreBonus * 3.5)
             ElseIf front.AverageStrength >= 4.5 Or front.UnitCountRatio >= 1.5 Then
@@ -2939,9 +2939,9 @@ Partial Public Class AITheater
 
         Log = Log & "*Schwerpunkt (" & (tX + Left).ToString & "," & (tY + Top).ToString & "): +" & pointScoreBonus.ToString
 
-        If front.Stance = 2 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
             pointScoreBonus = CInt(pointScoreBonus / 3)
-        ElseIf front.Stance = 1 OrElse front.Stance = 5 Then
+        ElseIf front.Stance = 1 OrElse front.Stance = DC2Enumerations.FrontStance.Sandbag Then
             pointScoreBonus = CInt(pointScoreBonus / 6)
         ElseIf front.Stance = 4 Then
             pointScoreBonus = CInt(pointScoreBonus / 20)
@@ -2956,7 +2956,7 @@ Partial Public Class AITheater
         End If
 
         Score += pointScoreBonus
-        If front.strengthModifier > 0 And front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
+        If front.strengthModifier > 0 And front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
             Score += CInt(pointScoreBonus * 100 / front.strengthModifier)
         End If
 
@@ -2969,7 +2969,7 @@ Partial Public Class AITheater
             ' 1000 and share 0.2 give 1000 at stances 1, 2 and 4.
             outsideShare = CSng(counterF / (counterE + counterF))
             If outsideShare > 0 Then
-                If front.Stance = 2 Or front.Stance = 1 Or front.Stance = 4 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Or front.Stance = 1 Or front.Stance = 4 Then
                     Score -= CInt(CSng(sandBase * 5 * outsideShare))
                     Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * outsideShare * 5.0!)).ToString
                 Else
@@ -2985,7 +2985,7 @@ Partial Public Class AITheater
             Next
             If tempInt2 > 0 Then tempInt2 = CInt(tempInt2 / (front.units.counter + 1))
 
-            If front.Stance = 2 And Not IsNothing(frontCenterOfMass) And tempInt2 > 0 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And Not IsNothing(frontCenterOfMass) And tempInt2 > 0 Then
                 tempInt = 0
                 sandBonus = 0
                 For i = 0 To frontCenterOfMass.counter
@@ -3054,7 +3054,7 @@ Partial Public Class AITheater
                                 pointWeight = 10
                             End If
 
-                            If front.Stance = 3 Then
+                            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 If ownerInitialBeforeAlgo.Value(X, Y) = 2 Then pointWeight = vpMatrix.Value(X, Y) + 20
                             ElseIf ownerInitialBeforeAlgo.Value(X, Y) = 1 Then
                                 pointWeight = vpMatrix.Value(X, Y) + 20
@@ -3067,7 +3067,7 @@ Partial Public Class AITheater
 
                             If spreadFull > 0 AndAlso spreadPart < spreadFull Then
 
-                                If front.Stance = 3 Then
+                                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                     If ownerInitialBeforeAlgo.Value(X, Y) = 2 Then
                                         specSpreadValue += CInt((spreadFull - spreadPart) / spreadFull * maxScore3)
                                     Else
@@ -3089,7 +3089,7 @@ Partial Public Class AITheater
 
             If specSpreadValue > 0 Then
 
-                If front.Stance = 3 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 Then
                         specSpreadValue = CInt(specSpreadValue ^ 0.4)
                     Else
@@ -3163,7 +3163,7 @@ Partial Public Class AITheater
                         End If
                     End If
 
-                    If front.Stance = 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         If vigor < 66 Then
                             tempInt = tempInt * 2
                         Else
@@ -3185,7 +3185,7 @@ Partial Public Class AITheater
                     ' Lost entrenchment is charged only when the origin is within 25% supply
                     ' range.
                     If transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                        If front.Stance = 2 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                             If Not MoveList.Move(i).IsArt Or MoveList.Move(i).MoveTo.onmap Then
 
                                 entrBase = Abs(Score)
@@ -3212,7 +3212,7 @@ Partial Public Class AITheater
                                         tempInt = CInt(entrBase * 0.55 * entrench / 100)
                                     End If
                                 Else
-                                    If front.Stance = 2 Then
+                                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                         If enemyDistance.Value(tX, tY) <= 1 Then
                                             tempInt = CInt(entrBase * 0.3 * entrench / 100)
                                         Else
@@ -3278,7 +3278,7 @@ Partial Public Class AITheater
                                 Log = Log & " ,Lose-Entr penalty: -" & tempInt.ToString
                                 Score -= tempInt
                             End If
-                        ElseIf (front.Stance = 3 Or front.Stance = 1 Or front.Stance = 5) AndAlso (Not MoveList.Move(i).IsArt Or MoveList.Move(i).MoveTo.onmap) Then
+                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = 1 Or front.Stance = DC2Enumerations.FrontStance.Sandbag) AndAlso (Not MoveList.Move(i).IsArt Or MoveList.Move(i).MoveTo.onmap) Then
 
                             entrBase = Math.Abs(Score)
                             If entrBase < 200 Then entrBase = 200

@@ -89,7 +89,7 @@ Partial Public Class AITheater
                     If tOwner.Value(x1, y1) <> 2 Then Continue For
                     ThisCounter = 1
                     TempActVal = Iy
-                    If front.Stance = 2 OrElse enemyMoveFrom(TempActVal).Value(X, Y) > 0 OrElse notAdjustedForEnemyMoveMatrix OrElse RiverFound Then
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive OrElse enemyMoveFrom(TempActVal).Value(X, Y) > 0 OrElse notAdjustedForEnemyMoveMatrix OrElse RiverFound Then
                         ' Each product rounds to an Integer before the next step.
                         DefenderTroops = CInt(tTroops.Value(x1, y1) * ((RANGE + 1 - ThisCounter) / RANGE))
                         DefenderTroops = CInt(DefenderTroops * Ratio)

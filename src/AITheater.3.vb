@@ -52,14 +52,14 @@ Partial Public Class AITheater
 
         Dim useSand As Boolean
         useSand = False
-        If front.Stance <> 3 And front.sandUsage = True Then
+        If front.Stance <> DC2Enumerations.FrontStance.Offensive And front.sandUsage = True Then
             useSand = False 'prevents core issues. Charges are too early, controlled retreats are too early, coastal defense is worthless.
         End If
 
         If extraAP = 0 And isArt = False Then
             If front.DefensiveZone > 0 Then
                 FrontArea = ai.SetFrontAreaMatrix(Me, Owner, front.FrontID, True, False, False)
-            ElseIf front.Stance = 3 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 If front.receivedJoin > 0 Then
                     FrontArea = ai.SetFrontAreaMatrix(Me, Owner, -1, False, useSand, True)
                 Else
@@ -268,7 +268,7 @@ Partial Public Class AITheater
         If front.FrontID = 62 Or front.FrontID = 63 Then
             Top = Top
         End If
-        If front.Stance = 3 And (front.AverageStrength >= 3.8 Or ai.VAR_ZONES_TYPE = 1) Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And (front.AverageStrength >= 3.8 Or ai.VAR_ZONES_TYPE = 1) Then
             MakeSchwerpunktMatrix()
             If front.FrontID = 2 Then
                 x = x
@@ -276,7 +276,7 @@ Partial Public Class AITheater
         End If
 
         ' This must run before the tally below, which reads retreatBackup.
-        If front.Stance = 2 Or front.Stance = 1 Or front.Stance = 4 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Or front.Stance = 1 Or front.Stance = 4 Then
             ModifyRetreatBackup()
         End If
 
@@ -322,7 +322,7 @@ Partial Public Class AITheater
 
         ' Stance 2 scores run about twice as high as the others. In both tables the score rises as
         ' UnitCountRatio falls.
-        If front.Stance = 2 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
             If front.UnitCountRatio > 3 Then
                 Score = 60
             ElseIf front.UnitCountRatio > 2 Then
@@ -398,7 +398,7 @@ Partial Public Class AITheater
             templimit = 95
         End If
 
-        If 0 And front.Stance = 2 And ai.VAR_DC5_ALGO_ALLOWED > 0 Then
+        If 0 And front.Stance = DC2Enumerations.FrontStance.Defensive And ai.VAR_DC5_ALGO_ALLOWED > 0 Then
             For x = 0 To front.units.counter
                 i0 = front.units.unr(x)
                 oldX = ai.game.Data.UnitObj(i0).X - Left
@@ -641,7 +641,7 @@ Partial Public Class AITheater
         Next
         ' Stance 3 uses larger friendly spread factors and a final argument of 3 instead of 4. The
         ' enemy factors are the same in both branches.
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             spreadMatrixEnemy.ExpandValueForSpreadOut(enemySupplyIdeal, 0.7, 0.5, EnemyMoveLimit, 3)
             spreadMatrixFriendly.ExpandValueForSpreadOut(friendlySupplyIdeal, 0.6, 0.33, Nothing, 3)
         Else

@@ -436,7 +436,7 @@ Partial Public Class AITheater
                     If Owner.Value(x, y) = 1 And allTroops.Value(x, y) > 0 AndAlso ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).UnitCounter > -1 AndAlso ai.game.Data.UnitObj(ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).UnitList(0)).Regime = ai.game.Data.Turn Then
                         helplineDefense = ai.game.HandyFunctionsObj.HexAverageEntrenchment(x + Left, y + Top)
                         OP = CInt(defense * helplineDefense / 100)
-                        If front.Stance = 2 And helplineDefense > 50 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive And helplineDefense > 50 Then
                             OP += CInt(((helplineDefense - 50) / 60) * defense)
                         End If
 
@@ -469,7 +469,7 @@ Partial Public Class AITheater
                         If helplineDefense > 100 Then
                             OP = CInt(defense * (helplineDefense - 100) / 100)
                         End If
-                        If ai.VAR_DC5_ALGO_ALLOWED < 1 And front.Stance = 2 And helplineDefense > 100 Then
+                        If ai.VAR_DC5_ALGO_ALLOWED < 1 And front.Stance = DC2Enumerations.FrontStance.Defensive And helplineDefense > 100 Then
                             OP += CInt(((helplineDefense - 100) / 16) * defense)
                         End If
                         defense += OP

@@ -152,7 +152,7 @@ Partial Public Class AITheater
                                                     ' enemyMoveFrom allows movement from that direction,
                                                     ' when adjustment is turned off, or when RiverFound
                                                     ' was set above.
-                                                    If front.Stance = 2 Or enemyMoveFrom(TempActVal).Value(X, Y) > 0 Or notAdjustedForEnemyMoveMatrix Or RiverFound = True Then
+                                                    If front.Stance = DC2Enumerations.FrontStance.Defensive Or enemyMoveFrom(TempActVal).Value(X, Y) > 0 Or notAdjustedForEnemyMoveMatrix Or RiverFound = True Then
                                                         ' DefenderTroops is an Integer, so each product in
                                                         ' this block rounds before the next step.
                                                         DefenderTroops = tTroops.Value(x1, y1) * ((RANGE + 1 - ThisCounter) / RANGE)
@@ -293,7 +293,7 @@ Partial Public Class AITheater
                                 ' another 30 / 60 * 184 = 92.
                                 Entrenchment = ai.game.HandyFunctionsObj.HexAverageEntrenchment(X + Left, Y + Top)
                                 ExtraDefense = CInt(TempActVal * Entrenchment / 100)
-                                If front.Stance = 2 And Entrenchment > 50 Then
+                                If front.Stance = DC2Enumerations.FrontStance.Defensive And Entrenchment > 50 Then
                                     ExtraDefense += CInt((Entrenchment - 50) / 60 * TempActVal)
                                 End If
                                 ' Each listed move of a unit in this hex multiplies ExtraDefense
@@ -329,7 +329,7 @@ Partial Public Class AITheater
                             If DefenseBonus > 100 Then
                                 ExtraDefense = CInt(TempActVal * (DefenseBonus - 100) / 100)
                             End If
-                            If ai.VAR_DC5_ALGO_ALLOWED < 1 And front.Stance = 2 And DefenseBonus > 100 Then
+                            If ai.VAR_DC5_ALGO_ALLOWED < 1 And front.Stance = DC2Enumerations.FrontStance.Defensive And DefenseBonus > 100 Then
                                 ExtraDefense += CInt((DefenseBonus - 100) / 16 * TempActVal)
                             End If
 
@@ -520,7 +520,7 @@ Partial Public Class AITheater
                             ' Adjacency to an enemy unit overrides the adjustments above, but the
                             ' stance-3 additions below can still raise it.
                             If enemyUnitDistance.Value(X, Y) = 1 Then EnemyDist = 1
-                            If front.Stance = 3 AndAlso (ai.VAR_ZONES_TYPE = 1 Or ai.VAR_ZONES_TYPE = 3) Then
+                            If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso (ai.VAR_ZONES_TYPE = 1 Or ai.VAR_ZONES_TYPE = 3) Then
                                 If front.AverageStrength >= 4 Then
                                     EnemyGroundPower = ai.game.Data.UnitObj(unr).TempUnitPower
                                     ' Both flags can apply, giving 2.25 times TempUnitPower.

@@ -52,7 +52,7 @@ Partial Public Class AITheater
                         ' Counts enemy units in this front's area whose friendlyDistance is 1 to
                         ' 4. This happens only for stance 3 fronts with an average strength of at
                         ' least 4.2.
-                        If front.Stance = 3 And front.AverageStrength >= 4.2 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4.2 Then
                             If Me.FrontArea.Value(GetMatrixX(ai.game.Data.UnitObj(d).X), ai.game.Data.UnitObj(d).Y - Me.Top) = front.FrontID Then
                                 If ai.friendlyDistance.Value(ai.game.Data.UnitObj(d).X, ai.game.Data.UnitObj(d).Y) > 0 Then
                                     If ai.friendlyDistance.Value(ai.game.Data.UnitObj(d).X, ai.game.Data.UnitObj(d).Y) < 5 Then
@@ -105,11 +105,11 @@ Partial Public Class AITheater
                 If i > lowestAP Then lowestAP = i
                 If maxAp < lowestAP Then lowestAP = maxAp
 
-                If front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
+                If front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     lowestAP = (lowestAP + CInt(front.strengthModifier / 100 * lowestAP)) / 2
                 End If
 
-                If ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
+                If ai.VAR_ZONES_TYPE = 1 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
 
                     If front.AverageStrength >= 4.5 Then
                         lowestAP = lowestAP * 0.4
@@ -122,7 +122,7 @@ Partial Public Class AITheater
                     End If
 
                 Else
-                    If front.Stance = 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         If front.AverageStrength >= 4.5 Then
                             lowestAP = lowestAP * 0.6
                         ElseIf front.AverageStrength >= 4 Then
@@ -368,7 +368,7 @@ Partial Public Class AITheater
 
         Next
 
-        If front.FrontType = 6 Then
+        If front.FrontType = FrontTypeEnum.ExploitAttack Then
             If front.coordCount > -1 Then
                 For c = 0 To front.coordCount
                     ux = front.Coords(c).x
@@ -544,7 +544,7 @@ Partial Public Class AITheater
             End If
         Next
 
-        If front.FrontType = 6 Then
+        If front.FrontType = FrontTypeEnum.ExploitAttack Then
             If front.coordCount > -1 Then
                 For c = 0 To front.coordCount
                     ux = front.Coords(c).x
@@ -710,7 +710,7 @@ Partial Public Class AITheater
         u += TroopsReach.Value(x, y)
         u += CInt(Advance.Value(x, y) * 1.5)
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             u += Advance.Value(x, y)
         End If
 
@@ -903,7 +903,7 @@ Partial Public Class AITheater
         tempVP = CInt(tempVP / 2)
         ReturnValue += tempVP
 
-        If front.Stance = 3 AndAlso FrontAreaForAttack.Value(x, y) = front.FrontID Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso FrontAreaForAttack.Value(x, y) = front.FrontID Then
             If ai.VAR_OFFENSIVE_ZONE_IS_ALL_OUT_MODE = 2 Then
                 ReturnValue += CInt(Advance.Value(x, y) * 1.5)
                 If origAdvance.Value(x, y) >= 100 Then
@@ -950,7 +950,7 @@ Partial Public Class AITheater
         ' Roads only score from 3 per hex upward.
         i2 = ai.game.HandyFunctionsObj.HexRoadCount(x + Left, y + Top, 0)
 
-        If front.Stance <> 3 Then
+        If front.Stance <> DC2Enumerations.FrontStance.Offensive Then
             If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP + ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(x + Left, y + Top) > 0 Then
                 ' Example: 10 VP gives Ceiling(Sqrt(10)) = 4, so 120 here and 240 in offensive
                 ' stance. Outside offensive stance, VP, FuzzyOwnerAssured, bridges and roads form

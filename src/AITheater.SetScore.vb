@@ -119,7 +119,7 @@ Partial Public Class AITheater
                     If FrontArea.Value(loc.x, loc.y) = front.FrontID AndAlso Owner.Value(loc.x, loc.y) = 1 Then
 
                         temp2 = 0
-                        If front.Stance = 2 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                             For j = 1 To 6
                                 tempCoord = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(loc.x, loc.y, 0, j)
                                 If tempCoord.onmap = True And tempCoord.x <= Width And tempCoord.y <= Height AndAlso FrontArea.Value(tempCoord.x, tempCoord.y) = 0 Then
@@ -201,7 +201,7 @@ Partial Public Class AITheater
             Next
 
             If attackBool = True Then
-                If front.Stance = 3 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 Then
                         Score = 600 + CInt((Math.Max(1, Score) + 1) ^ 0.66)
                     Else
@@ -233,7 +233,7 @@ Partial Public Class AITheater
         ' For stance 3 the result is 1 to 3, or 1 when zone type is not 1. Other stances start
         ' at 0. Each higher value skips one more of the enemy-reply passes below, which are
         ' gated by < 1, < 2 and < 3.
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             If ai.VAR_ZONES_TYPE = 1 Then
                 If front.AverageStrength >= 5 And front.UnitCountRatio > 1 And front.StatAvgPercentageOutOfSupply < 15 Then
                     FinalStandAttack = 3
@@ -250,7 +250,7 @@ Partial Public Class AITheater
             If 0 > FinalStandAttack Then FinalStandAttack = 0
         End If
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             FinalStandAttack += 1
         End If
 
@@ -332,15 +332,15 @@ Partial Public Class AITheater
         If ai.VAR_ZONES_TYPE = 2 Then
             ' Weak defensive fronts use default scoring early on. The strength threshold falls
             ' as rounds pass, from 2.3 in round 1 to 1.9 at any round.
-            If front.Stance = 2 And front.AverageStrength <= 2.3 And ai.game.Data.Round <= 1 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.3 And ai.game.Data.Round <= 1 Then
                 doDefaultScore = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 2.2 And ai.game.Data.Round <= 2 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.2 And ai.game.Data.Round <= 2 Then
                 doDefaultScore = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 2.1 And ai.game.Data.Round <= 4 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.1 And ai.game.Data.Round <= 4 Then
                 doDefaultScore = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 2 And ai.game.Data.Round <= 8 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2 And ai.game.Data.Round <= 8 Then
                 doDefaultScore = True
-            ElseIf front.Stance = 2 And front.AverageStrength <= 1.9 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 1.9 Then
                 doDefaultScore = True
             End If
         End If
@@ -479,7 +479,7 @@ Partial Public Class AITheater
                     tempDistanceV2 = tempDistance + 15
                 End If
 
-                If doDefaultScore = False Or enemyDistance.Value(unitX, unitY) >= 3 Or front.Stance = 3 Then
+                If doDefaultScore = False Or enemyDistance.Value(unitX, unitY) >= 3 Or front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     'hindrance is hindrance, being there doesn't improve enemy hindrance
                     If Not (unitX = realX2 And unitY = realY2) Then
 
@@ -502,7 +502,7 @@ Partial Public Class AITheater
                     End If
                 End If
 
-                If front.Stance = 2 And front.AverageStrength >= 2.75 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength >= 2.75 Then
                     ' This also runs for units that do not move, adding the same amount to
                     ' both sums, so only the ratio below is diluted.
                     tempscoreFriendlyBeforeMove += tempDistance * 100
@@ -808,11 +808,11 @@ Partial Public Class AITheater
             ' area; otherwise full power counts as lost. The sand ratio uses these sums.
             If FrontArea.Value(realX2, realY2) = front.FrontID And tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE And Owner.Value(realX2, realY2) = 1 Then
                 ScoreFriendlyAfterMove += DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs
-            ElseIf FrontAreaForAttack.Value(realX2, realY2) = front.FrontID And front.Stance = 3 Then
+            ElseIf FrontAreaForAttack.Value(realX2, realY2) = front.FrontID And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 ScoreFriendlyOutOfArea += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs / 10)
             ElseIf frontAreaForExtraDefend.Value(realX2, realY2) = front.FrontID Then
                 'not too bad, it is defensible for further action
-                If front.Stance = 2 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                     ScoreFriendlyOutOfArea += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs * 0.66)
                 Else
                     ScoreFriendlyOutOfArea += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs / 2)
@@ -878,7 +878,7 @@ Partial Public Class AITheater
             End If
         Next
 
-        If front.Stance = 2 And EnemyUnitCounter > -1 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive And EnemyUnitCounter > -1 Then
             For j = objectiveHexes.counter To 0 Step -1
                 temp = objectiveHexes.coord(j).x - Left
                 temp2 = objectiveHexes.coord(j).y - Top
@@ -1068,7 +1068,7 @@ Partial Public Class AITheater
                     ' stance 2. The weight is added three times, with a simulated reply after
                     ' each addition.
                     fictiveWeight = CInt(front.addedFictivePower / front.FrontHexes / 5)
-                    If front.Stance = 2 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                         fictiveWeight = CInt(front.addedFictivePower / front.FrontHexes)
                     End If
                     For realX = 0 To Width
@@ -1121,7 +1121,7 @@ Partial Public Class AITheater
             hexDiff = finalHexes - finalHexes2
 
             'First check for superior situation AFTER expansive move
-            If front.Stance = 2 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
 
                 If front.UnitCountRatio < 0.43F Then
                     'keep as it is
@@ -1139,7 +1139,7 @@ Partial Public Class AITheater
                     hexDiff = CInt(hexDiff / 6)
                 End If
 
-            ElseIf front.Stance = 3 Or front.Stance = 5 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = DC2Enumerations.FrontStance.Sandbag Then
 
                 If front.UnitCountRatio < 0.43F Then
                     hexDiff = CInt(hexDiff / 3)
@@ -1161,7 +1161,7 @@ Partial Public Class AITheater
                 finalHexes2 = 0
             End If
 
-            If front.Stance = 2 And front.sandUsage = True Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.sandUsage = True Then
                 ' The start state carries weight 8, so the pre-reply hex count dominates the
                 ' blend. Example with start 40, mid 38, second 36, final 35 and fictive 10 on
                 ' the /20 line: 629 / 20 = 31.
@@ -1215,7 +1215,7 @@ Partial Public Class AITheater
                 If Not (unitX = realX2 And unitY = realY2) Then
                     ' Only top units, or all units on a strong attack front (stance 3,
                     ' strength 4 or more), add to the Schwerpunkt sums.
-                    If ai.game.Data.UnitObj(temp).TempTopUnit = True Or (front.Stance = 3 And front.AverageStrength >= 4) Then
+                    If ai.game.Data.UnitObj(temp).TempTopUnit = True Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4) Then
 
                         If front.objectiveCounter < 0 Or FrontArea.Value(unitX, unitY) = front.FrontID Then
                             SchwerPuntAttUnits += Math.Max(0, schwerpunktMatrix.Value(unitX, unitY))
@@ -1226,7 +1226,7 @@ Partial Public Class AITheater
                         End If
                     End If
                 End If
-            ElseIf Not (unitX = tempX2 And unitY = tempY2) AndAlso (ai.game.Data.UnitObj(temp).TempTopUnit = True Or (front.Stance = 3 And front.AverageStrength >= 4)) Then
+            ElseIf Not (unitX = tempX2 And unitY = tempY2) AndAlso (ai.game.Data.UnitObj(temp).TempTopUnit = True Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4)) Then
 
                 If front.objectiveCounter < 0 Or FrontArea.Value(unitX, unitY) = front.FrontID Then
                     SchwerPuntAttUnits += Math.Max(0, schwerpunktMatrix.Value(unitX, unitY))
@@ -1239,7 +1239,7 @@ Partial Public Class AITheater
 
         Next i
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             If retreatDoOwnCheck = True Then
                 val2 = (initEncRatio1 - finalEncRatio1) * 0.2F 'value smaller if attack is used!
                 val3 = (initEncRatio2 - finalEncRatio2) * 0.2F
@@ -1327,7 +1327,7 @@ Partial Public Class AITheater
             val5 = val5 * front.strengthModifier / 100
         End If
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             If retreatDoOwnCheck And val8 > 0 Then
                 val8 *= 3
             ElseIf doubleCheck And val8 > 0 Then
@@ -1358,12 +1358,12 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance = 3 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
             val4 *= 1
             val5 *= 1
             val8 *= 4
             val9 *= 4
-        ElseIf front.Stance = 2 Then
+        ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
             val4 *= 2
             val5 *= 2
             ' Only stance 2 rounds val8 to an integer here. Example: 0.3 * 4 = 1.2 becomes 1.
@@ -1403,11 +1403,11 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance = 3 And val1 > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And val1 > 0 Then
             val1 *= 2
         End If
 
-        If front.Stance = 3 And val9 > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And val9 > 0 Then
             val9 *= 2
         End If
 
@@ -1436,7 +1436,7 @@ Partial Public Class AITheater
                 ' and capped at 3. Example: init 8 and final 2 give sqrt(4) = 2, then 4 for
                 ' stance 3, capped to 3.
                 scoreMod = Math.Sqrt(initOrigEnemyUnits / finalOrigEnemyUnits)
-                If front.Stance = 3 Then scoreMod *= scoreMod
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then scoreMod *= scoreMod
                 If doubleCheck = True Then scoreMod *= scoreMod
                 If retreatDoOwnCheck = True Then scoreMod *= scoreMod
 
@@ -1457,7 +1457,7 @@ Partial Public Class AITheater
             End If
         End If
 
-        If front.Stance <> 3 Then
+        If front.Stance <> DC2Enumerations.FrontStance.Offensive Then
 
             sumTroopsAfter = 0
             For realX = 0 To Width
@@ -1609,7 +1609,7 @@ Partial Public Class AITheater
                 distMod += CSng((maxAdvance - 1) / 4)
             End If
 
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 distMod *= 3
             Else
                 distMod *= 2
@@ -1635,13 +1635,13 @@ Partial Public Class AITheater
             End If
 
             val2BeforeDist = val2
-            If front.Stance = 3 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                 ' Only stances 2 and 3 apply distMod. For other stances it is computed and
                 ' left unused. Example: distMod 3.24 with val2 600 adds 810 + 680 = 1490.
                 val2 += 250 * distMod + distMod * Math.Abs(val2) * 0.35F
                 retParameter = retParameter & " ,enmDistMod: +" & (val2 - val2BeforeDist).ToString
 
-            ElseIf front.Stance = 2 Then
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
                 ' Larger single-unit gains (maxAdvance, at most 15 after the clamp) unlock
                 ' larger multipliers for stance 2.
                 If maxAdvance >= 4 Then
@@ -1659,7 +1659,7 @@ Partial Public Class AITheater
         End If
 
         'Making troops attack when moving into attack is taking place
-        If front.Stance = 3 AndAlso ai.VAR_DC4_ATTACKUNIT_IS_IMPORTANT = True Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso ai.VAR_DC4_ATTACKUNIT_IS_IMPORTANT = True Then
             attackMod = 1
 
             For i = 0 To MoveList.Counter
@@ -1699,7 +1699,7 @@ Partial Public Class AITheater
                     ' / 50 = 504.
                     tempValue = tempValue * temp4 / 50
 
-                    If front.Stance = 3 And ai.VAR_ZONES_TYPE = 1 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive And ai.VAR_ZONES_TYPE = 1 Then
                         If enemyUnitsInFrontArea > 0 Then
                             attackMod = CSng((front.units.counter + 1) / enemyUnitsInFrontArea)
                             ' attackMod is own units per enemy unit in the area.
@@ -1816,10 +1816,10 @@ Partial Public Class AITheater
             ' Strong attack fronts skip the intercept check: stance 3 with a strength modifier
             ' below 100, or an average strength of 4.1 or more (80 and 4.35 when zone type is
             ' 2 or more).
-            If ai.VAR_ZONES_TYPE = 1 And Not (front.Stance = 3 And (front.strengthModifier < 100 Or front.AverageStrength >= 4.1)) Then
+            If ai.VAR_ZONES_TYPE = 1 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 100 Or front.AverageStrength >= 4.1)) Then
                 checkIntercept = True
             End If
-            If ai.VAR_ZONES_TYPE >= 2 And Not (front.Stance = 3 And (front.strengthModifier < 80 Or front.AverageStrength >= 4.35)) Then
+            If ai.VAR_ZONES_TYPE >= 2 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 80 Or front.AverageStrength >= 4.35)) Then
                 checkIntercept = True
             End If
 
@@ -1859,7 +1859,7 @@ Partial Public Class AITheater
                             tempBool1 = True
                         End If
 
-                        If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
                             temp4 = 0
                             temp5 = 0
                             For udr = 1 To 6
@@ -1992,7 +1992,7 @@ Partial Public Class AITheater
 
                     reductor *= interceptSum
 
-                    If front.Stance = 2 And interceptSum > 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive And interceptSum > 3 Then
                         reductor *= 2
                     End If
 
@@ -2121,7 +2121,7 @@ Partial Public Class AITheater
                                 End If
                             End If
                         Else
-                            If front.Stance = 3 Then
+                            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 needsProtectionScore = CSng(needsProtectionScore * 0.25)
                             Else
                                 needsProtectionScore = CSng(needsProtectionScore * 0.5)
@@ -2258,7 +2258,7 @@ Partial Public Class AITheater
                         If temp2 = 0 Then temp2 = 100
 
                         'ONLY DEFENSIVE UNITS FLANKS DO GO OUT!
-                        If front.sandUsage = False AndAlso (front.FrontType = 1 And front.Stance = 2) AndAlso (FrontArea.Value(origX, origY) = front.FrontID And FrontArea.Value(realX2, realY2) = front.FrontID) Then
+                        If front.sandUsage = False AndAlso (front.FrontType = 1 And front.Stance = DC2Enumerations.FrontStance.Defensive) AndAlso (FrontArea.Value(origX, origY) = front.FrontID And FrontArea.Value(realX2, realY2) = front.FrontID) Then
                             If temp <= 50 And temp2 >= 200 Then
                                 retParameter = retParameter & "*MoveFromIdealHoldIntoBIGRetreatProne: -" & (225 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 val2 -= 225 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
@@ -2298,7 +2298,7 @@ Partial Public Class AITheater
                                     End If
                                 End If
                             End If
-                        ElseIf (front.Stance = 3 And moveStep = 2) AndAlso ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).UnitCounter > -1 Then
+                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive And moveStep = 2) AndAlso ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).UnitCounter > -1 Then
                             'How much can you gain?
                             temp3 = 1
                             If ai.game.HandyFunctionsObj.HasHexBridge(realX2 + Left, realY2 + Top, 0) = True Then
@@ -2372,7 +2372,7 @@ Partial Public Class AITheater
                             End If
                         End If
 
-                        If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And Not (origX = realX2 And origY = realY2) Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And Not (origX = realX2 And origY = realY2) Then
                             temp4 = 0
                             temp5 = 0
                             For udr = 1 To 6
@@ -2417,7 +2417,7 @@ Partial Public Class AITheater
                         ' The penalty applies when the destination is still own but beyond
                         ' maximum supply after the reply, and the origin was within 25% range.
                         If (tempMatrix2.Value(realX2, realY2) > ai.VAR_SUPPLY_MAXIMUM_RANGE And tempMatrix.Value(realX2, realY2) = 1) AndAlso tempMatrix2.Value(origX, origY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                            If Not (ai.GetRegime(ai.map.HexObj(GetRealX(realX2), realY2 + Top).Regime) = ai.GetGameDataTurn()) And front.Stance = 3 Then
+                            If Not (ai.GetRegime(ai.map.HexObj(GetRealX(realX2), realY2 + Top).Regime) = ai.GetGameDataTurn()) And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
                                     retParameter = retParameter & "*MoveOutOfSup: -" & (125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                     val2 -= 125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
@@ -2426,14 +2426,14 @@ Partial Public Class AITheater
                                     val2 -= 425 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 End If
                             ElseIf ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
-                                If front.Stance = 3 Then
+                                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                     retParameter = retParameter & "*MoveOutOfSup: -" & (125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                     val2 -= 125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 Else
                                     retParameter = retParameter & "*MoveOutOfSup: -" & (125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                     val2 -= 125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 End If
-                            ElseIf front.Stance = 3 Then
+                            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 retParameter = retParameter & "*MoveOutOfSup: -" & (425 + CInt(Math.Abs(val2 * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                                 val2 -= 425 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                             Else
@@ -2491,7 +2491,7 @@ Partial Public Class AITheater
             schwerpunktScore = CInt(tempWeight * (SchwerPuntDefUnits / Math.Max(20, SchwerPuntAttUnits)))
         End If
 
-        If front.Stance = 3 AndAlso schwerpunktScore > 0 Then
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso schwerpunktScore > 0 Then
             If front.AverageStrength >= 4.7 Or front.UnitCountRatio >= 1.5F Then
                 schwerpunktScore = CInt(schwerpunktScore * 3.5)
             ElseIf front.AverageStrength >= 4.5 Or front.UnitCountRatio >= 1.5F Then
@@ -2511,7 +2511,7 @@ Partial Public Class AITheater
         ' The coordinates shown are whatever realX2 and realY2 last held. The amount is logged
         ' before the stance 2, pocket and zone-type changes below.
         retParameter = retParameter & "*Schwerpunkt (" & (realX2 + Left).ToString & "," & (realY2 + Top).ToString & "): +" & schwerpunktScore.ToString
-        If front.Stance = 2 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
             schwerpunktScore = CInt(schwerpunktScore / 3)
         End If
 
@@ -2525,7 +2525,7 @@ Partial Public Class AITheater
 
         Score += schwerpunktScore
 
-        If front.strengthModifier > 0 And front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
+        If front.strengthModifier > 0 And front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
             ' With zone type 1, stance 3 and a weak front, the Schwerpunkt score is added
             ' again, scaled up. Example: a modifier of 50 adds it twice more.
             Score += CInt(schwerpunktScore * 100 / front.strengthModifier)
@@ -2545,7 +2545,7 @@ Partial Public Class AITheater
 
             'DefUnitsOutside take away
             If sandRatio > 0 Then
-                If front.Stance = 2 Or front.Stance = 1 Or front.Stance = 4 Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Or front.Stance = 1 Or front.Stance = 4 Then
                     ' Example: 300 power out of area and 700 in gives a ratio of 0.3, which
                     ' costs 6400 * 5 * 0.3 = 9600 for stance 2.
                     Score -= CInt(sandWeight * 5 * sandRatio)
@@ -2567,7 +2567,7 @@ Partial Public Class AITheater
                 temp2 = CInt(temp2 / (front.units.counter + 1))
             End If
 
-            If front.Stance = 2 And Not IsNothing(objectiveHexes) And temp2 > 0 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And Not IsNothing(objectiveHexes) And temp2 > 0 Then
 
                 temp = 0
                 sandScore = 0
@@ -2642,7 +2642,7 @@ Partial Public Class AITheater
                                 spreadWeight = 10
                             End If
 
-                            If front.Stance = 3 Then
+                            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 If tempMatrix.Value(realX, realY) = 2 Then
                                     spreadWeight = vpMatrix.Value(realX, realY) + 20
                                 End If
@@ -2654,7 +2654,7 @@ Partial Public Class AITheater
                             spreadLocal = CInt(Math.Sqrt(spreadMatrixEnemy.Value(realX, realY)) * spreadWeight)
 
                             If spreadFull > 0 AndAlso spreadLocal < spreadFull Then
-                                If front.Stance = 3 Then
+                                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                     If tempMatrix.Value(realX, realY) = 2 Then
                                         spreadScore += CInt((spreadFull - spreadLocal) / spreadFull * tempWeight)
                                     Else
@@ -2673,7 +2673,7 @@ Partial Public Class AITheater
 
             If spreadScore > 0 Then
 
-                If front.Stance = 3 Then
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 Then
                         ' Stance 3 compresses hard. Example: 10000 becomes about 40 at ^0.4
                         ' and 251 at ^0.6, against 1000 at ^0.75 for other stances. The result
@@ -2776,7 +2776,7 @@ Partial Public Class AITheater
                         End If
                     End If
 
-                    If front.Stance = 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         If vigor < 66 Then
                             temp *= 2
                         Else
@@ -2801,7 +2801,7 @@ Partial Public Class AITheater
                     ' supply range after the reply.
                     If tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
 
-                        If front.Stance = 2 Then
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                             If MoveList.Move(i).IsArt = False Or MoveList.Move(i).MoveTo.onmap = True Then
 
                                 entrenchBase = Math.Abs(Score)
@@ -2832,7 +2832,7 @@ Partial Public Class AITheater
                                         temp = CInt(entrenchBase * 0.55 * entrench / 100)
                                     End If
                                 Else
-                                    If front.Stance = 2 Then
+                                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                         If enemyDistance.Value(realX2, realY2) <= 1 Then
                                             temp = CInt(entrenchBase * 0.3 * entrench / 100)
                                         Else
@@ -2898,7 +2898,7 @@ Partial Public Class AITheater
                                 retParameter = retParameter & " ,Lose-Entr penalty: -" & temp.ToString
                                 Score -= temp
                             End If
-                        ElseIf (front.Stance = 3 Or front.Stance = 1 Or front.Stance = 5) AndAlso (MoveList.Move(i).IsArt = False Or MoveList.Move(i).MoveTo.onmap = True) Then
+                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = 1 Or front.Stance = DC2Enumerations.FrontStance.Sandbag) AndAlso (MoveList.Move(i).IsArt = False Or MoveList.Move(i).MoveTo.onmap = True) Then
 
                             entrenchBaseAtt = Math.Abs(Score)
                             If entrenchBaseAtt < 200 Then

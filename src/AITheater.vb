@@ -165,7 +165,7 @@ Partial Public Class AITheater
         If front.FrontID = 5942 Then
             Score = Score
         End If
-        If front.Stance = 2 Then
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
             If front.UnitCountRatio > 3 Then
                 Score = 20
             ElseIf front.UnitCountRatio > 2 Then
