@@ -810,8 +810,8 @@ Partial Public Class AITheater
     ''' when data1 is 0.
     ''' </summary>
     Public Sub SetEngineerMoveForDelegation()
-        Dim bestX As Integer
-        Dim bestY As Integer
+        Dim bestValue As Integer
+        Dim workX As Integer
         Dim tempCost As Integer
         Dim y As Integer
         Dim loopA As Integer
@@ -822,7 +822,7 @@ Partial Public Class AITheater
         Dim movingToWorkHex As Boolean = False
         Dim bridgeApply As Boolean
         Dim chosenCounter As Integer = -1
-        Dim dm As Integer
+        Dim workY As Integer
         Dim tempBool As Boolean
         Dim tempApply As Boolean
         Dim tempMatrix As AIMatrix
@@ -831,53 +831,53 @@ Partial Public Class AITheater
         For loopB = 0 To front.units.counter
             tempUnit = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(loopB))
             If tempUnit > -1 Then
-                bestX = 99999
-                bestY = -1
+                bestValue = 99999
+                workX = -1
                 tempBool = False
                 movingToWorkHex = False
                 If front.coordCount > -1 Then
                     If front.Coords(0).x = ai.game.Data.UnitObj(tempUnit).X Then
                         If front.Coords(0).y = ai.game.Data.UnitObj(tempUnit).Y Then
                             tempBool = True
-                            ' From here on, bestY holds the matrix column, dm the matrix row, and
-                            ' bestX the best distance value.
-                            bestY = front.Coords(0).x - Left
-                            dm = front.Coords(0).y - Top
+                            ' From here on, workX holds the matrix column, workY the matrix row, and
+                            ' bestValue the best distance value.
+                            workX = front.Coords(0).x - Left
+                            workY = front.Coords(0).y - Top
                         End If
                     End If
                 End If
 
-                If bestY = -1 And tempBool = False Then
+                If workX = -1 And tempBool = False Then
                     tempMatrix = New AIMatrix(ai, Width, Height, Top, Left)
                     tempMatrix.SetAllValuesTo(9999)
                     For loopC = 0 To front.coordCount
                         tempMatrix.Value(GetMatrixX(front.Coords(loopC).x), front.Coords(loopC).y - Top) = 0
                     Next loopC
-                    bestX = 9999
+                    bestValue = 9999
                     tempMatrix.ExpandAsSimplifiedSupplyRouteMatrix(ai.VAR_SUPPLY_FRIENDLY_MOVETYPE, Owner, 1, True, True, True, 0, False, 1.0F, 0, Nothing, -1, -1, -1, -1)
 
                     For loopA = 0 To Width
                         For y = 0 To Height
                             If MoveCostMove(loopB).Value(loopA, y) <= ai.game.HandyFunctionsObj.GetLowestAP(tempUnit, False) Then
-                                ' Hexes still at 9999 are never chosen, because bestX starts at
+                                ' Hexes still at 9999 are never chosen, because bestValue starts at
                                 ' 9999 and the test is strict. If nothing better is reachable,
-                                ' bestY stays -1 and no move is made.
-                                If tempMatrix.Value(loopA, y) < bestX Then
-                                    bestX = tempMatrix.Value(loopA, y)
-                                    bestY = loopA
+                                ' workX stays -1 and no move is made.
+                                If tempMatrix.Value(loopA, y) < bestValue Then
+                                    bestValue = tempMatrix.Value(loopA, y)
+                                    workX = loopA
                                     movingToWorkHex = True
-                                    dm = y
+                                    workY = y
                                 End If
                             End If
                         Next y
                     Next loopA
 
 
-                    If bestY > -1 Then
+                    If workX > -1 Then
                         tempMove = New AIMove
                         tempMove.UnitAIid = ai.game.Data.UnitObj(tempUnit).AIid
-                        tempMove.MoveTo.x = GetRealX(bestY)
-                        tempMove.MoveTo.y = dm + Top
+                        tempMove.MoveTo.x = GetRealX(workX)
+                        tempMove.MoveTo.y = workY + Top
                         tempMove.MoveTo.onmap = True
                         MoveList.AddMove(tempMove)
                         movingToWorkHex = True
@@ -885,7 +885,7 @@ Partial Public Class AITheater
                     End If
                 End If
 
-                If bestY > -1 And tempBool = True Then
+                If workX > -1 And tempBool = True Then
                     chosenCounter = -1
                     tempApply = False
                     bridgeApply = False
@@ -902,11 +902,11 @@ Partial Public Class AITheater
                     ' blowing needs a side with one. The side index is what BridgeToo or BlowToo
                     ' receive.
                     For loopC = 0 To 5
-                        If ai.map.HexObj(GetRealX(bestY), dm + Top).RiverType(loopC) > -1 And ai.map.HexObj(GetRealX(bestY), dm + Top).RoadType(loopC) > -1 Then
-                            If ai.map.HexObj(GetRealX(bestY), dm + Top).Bridge(loopC) = False And tempApply = True Then
+                        If ai.map.HexObj(GetRealX(workX), workY + Top).RiverType(loopC) > -1 And ai.map.HexObj(GetRealX(workX), workY + Top).RoadType(loopC) > -1 Then
+                            If ai.map.HexObj(GetRealX(workX), workY + Top).Bridge(loopC) = False And tempApply = True Then
                                 chosenCounter = loopC
                                 Exit For
-                            ElseIf ai.map.HexObj(GetRealX(bestY), dm + Top).Bridge(loopC) = True And bridgeApply = True Then
+                            ElseIf ai.map.HexObj(GetRealX(workX), workY + Top).Bridge(loopC) = True And bridgeApply = True Then
                                 chosenCounter = loopC
                                 Exit For
                             End If
@@ -917,7 +917,7 @@ Partial Public Class AITheater
 
                         ' Confirms in map coordinates that the engineer stands on the work hex
                         ' before giving the order.
-                        If ai.game.Data.UnitObj(tempUnit).X = bestY + Left And ai.game.Data.UnitObj(tempUnit).Y = dm + Top Then
+                        If ai.game.Data.UnitObj(tempUnit).X = workX + Left And ai.game.Data.UnitObj(tempUnit).Y = workY + Top Then
                             If movingToWorkHex = False Then
                                 ' the unit is on the right spot and we will use it to build the object
                                 If bridgeApply = True Then
@@ -935,8 +935,8 @@ Partial Public Class AITheater
                         End If
                     End If
                 End If
-                If bestY = -1 Then
-                    bestY = bestY
+                If workX = -1 Then
+                    workX = workX
                 End If
             End If
         Next loopB

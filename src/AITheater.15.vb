@@ -189,7 +189,7 @@ Partial Public Class AITheater
         Dim bestUnit As Integer
         Dim bestMove As Coordinate
         Dim bi As Integer
-        Dim ug As UnitList
+        Dim chosenUnits As UnitList
         Dim currentScore As Integer
         Dim currentBaseScore As Integer
         Dim targetScore As Integer
@@ -206,7 +206,7 @@ Partial Public Class AITheater
         If lowScore < 9999 Then
             triedX = lowX
             triedY = lowY
-            ug = New UnitList
+            chosenUnits = New UnitList
             ' ViableHex records power already leaving each hex. It is fed into the current-hex
             ' score, so a second departure from the same hex is judged with the first one gone.
             ReDim ViableHex(Width, Height)
@@ -243,8 +243,8 @@ Partial Public Class AITheater
                         End If
                     End If
                     If unitNr > -1 Then
-                        ' ug stops the same unit from being chosen twice.
-                        If ug.CheckIfPresent(unitNr) = False Then
+                        ' chosenUnits stops the same unit from being chosen twice.
+                        If chosenUnits.CheckIfPresent(unitNr) = False Then
                             If MoveCostMove(bi).Value(lowX, lowY) < 999 Then
                                 moveCost = MoveCostMove(bi).Value(lowX, lowY)
                                 addEntrenchCost = True
@@ -493,7 +493,7 @@ Partial Public Class AITheater
                 ' move cost feeds the urgency rating.
                 If bestScore < 999 Then
                     counterUnitsMoved += bestScore
-                    ug.add(bestUnit, unitLimitOverrideTemp, -1, -1)
+                    chosenUnits.add(bestUnit, unitLimitOverrideTemp, -1, -1)
                     tempX = ai.game.Data.UnitObj(bestUnit).X
                     tempY = ai.game.Data.UnitObj(bestUnit).Y
 
@@ -507,14 +507,14 @@ Partial Public Class AITheater
                     second = True
                 End If
                 ' unitLimit is 1, so the loop ends after the first unit picked.
-                If ug.counter + 1 >= unitLimit Then second = False
+                If chosenUnits.counter + 1 >= unitLimit Then second = False
                 If RandomHex Then second = False
             Loop Until second = False
 
-            If ug.counter > -1 Then
-                For bi = 0 To ug.counter
-                    bestUnit = ug.unr(bi)
-                    unitLimitOverrideTemp = ug.data(bi)
+            If chosenUnits.counter > -1 Then
+                For bi = 0 To chosenUnits.counter
+                    bestUnit = chosenUnits.unr(bi)
+                    unitLimitOverrideTemp = chosenUnits.data(bi)
                     Dim finalPos As New Coordinate
                     finalPos.onmap = True
                     finalPos.x = lowX

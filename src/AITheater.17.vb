@@ -599,7 +599,7 @@ Partial Public Class AITheater
         Dim NextVal As Boolean
         Dim valueNr As Integer
         Dim movedList As UnitList
-        Dim test(,) As Integer
+        Dim chargedPower(,) As Integer
         Dim maxUnits As Integer
         Dim movingUnit As Integer
         Dim movingMoveCosts As Integer
@@ -660,9 +660,9 @@ Partial Public Class AITheater
             movedList = New UnitList()
 
             otherMoveAlreadyDefends = troopsstrength.Value(x, y)
-            ' test holds the power already charged against each start hex by units chosen in
+            ' chargedPower holds the power already charged against each start hex by units chosen in
             ' earlier passes of this loop.
-            test = New Integer(Width, Height) {}
+            chargedPower = New Integer(Width, Height) {}
             Do
                 NextVal = False
                 movingMoveCosts = 9999
@@ -687,7 +687,7 @@ Partial Public Class AITheater
                                     fromPressure = EnemyPressure.Value(x4, y4)
                                     fromRemaining = troopsstrength.Value(x4, y4)
                                     fromRemaining -= ai.game.Data.UnitObj(tempUnitOnHex).TempUnitPower
-                                    fromRemaining -= test(x4, y4)
+                                    fromRemaining -= chargedPower(x4, y4)
                                     ' Ratio in percent of remaining strength to pressure. Example:
                                     ' 300 against 200 gives 150; no pressure gives 999.
                                     If fromPressure > 0 Then
@@ -755,7 +755,7 @@ Partial Public Class AITheater
                     ' Power is charged against the start hex only when the target's predecessor is
                     ' not the unit's own hex.
                     If FinallyTo.x <> x4 Or FinallyTo.y <> y4 Then
-                        test(x4, y4) += ai.game.Data.UnitObj(movingUnit).TempUnitPower
+                        chargedPower(x4, y4) += ai.game.Data.UnitObj(movingUnit).TempUnitPower
                     End If
                     addedPower += ai.game.Data.UnitObj(movingUnit).TempUnitPower
 
