@@ -19,7 +19,7 @@ Partial Public Class AITheater
         Dim strctCoord As Coordinate
         Dim tempCoord As Coordinate
         Dim nb As Coordinate
-        Dim tCoord1, tCoord2, fsdx As Coordinate
+        Dim tCoord1, tCoord2, frontCenter As Coordinate
         Dim i, j, k, X, Y As Integer
         Dim tempInt, tempInt2, tempInt3, tempInt4, tempInt5 As Integer
         Dim posX, posY, tX, tY, tX2, tY2, fromX, fromY As Integer
@@ -2665,9 +2665,9 @@ Partial Public Class AITheater
                                 ' adds 400 + 0.2|Score|, and moving away subtracts the same.
                                 initialPower += 1000 + CInt(Math.Abs(Score) * 0.3)
                             Else
-                                fsdx = front.GetAverageFrontCoordinate(front.FrontID - 1000000)
-                                tempInt = ai.game.HandyFunctionsObj.Distance(tX + Left, tY + Top, 0, fsdx.x, fsdx.y, 0, 9999)
-                                tempInt2 = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y, 0, fsdx.x, fsdx.y, 0, 9999)
+                                frontCenter = front.GetAverageFrontCoordinate(front.FrontID - 1000000)
+                                tempInt = ai.game.HandyFunctionsObj.Distance(tX + Left, tY + Top, 0, frontCenter.x, frontCenter.y, 0, 9999)
+                                tempInt2 = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y, 0, frontCenter.x, frontCenter.y, 0, 9999)
                                 initialPower += (tempInt2 - tempInt) * (400 + CInt(Math.Abs(Score) * 0.2))
                             End If
                         End If

@@ -417,28 +417,28 @@ Partial Public Class AITheater
                 For m = 0 To Me.Width
                     For n = 0 To Me.Height
                         If Me.FrontArea.Value(m, n) = front.FrontID Then
-                            Dim b10 As Boolean = False
-                            ' b10 marks hexes to damp: own hexes beyond maxdist2, or enemy and
+                            Dim dampHex As Boolean = False
+                            ' dampHex marks hexes to damp: own hexes beyond maxdist2, or enemy and
                             ' nearby hexes whose enemy supply is at or above the 25 percent
                             ' range.
                             If Me.Owner.Value(m, n) = 1 And TroopMaskpaths.Value(m, n) > maxdist2 Then
-                                b10 = True
+                                dampHex = True
                             End If
                             If (Me.Owner.Value(m, n) = 2 Or
                                 (TroopMaskpaths.Value(m, n) > 0 And TroopMaskpaths.Value(m, n) < maxdist2)) AndAlso Me.enemySupply.Value(m, n) >= Me.ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                b10 = True
+                                dampHex = True
                             End If
                             ' Road hexes get the stronger boost and the milder damping. At
                             ' strength 9 that is ×3 or ÷1.73 on roads, and ×1.73 or ÷3 off
                             ' them.
                             If DrawMod.TGame.HandyFunctionsObj.HasHexRoad(m + Left, n + Top, 0) Then
-                                If b10 = True Then
+                                If dampHex = True Then
                                     Me.schwerpunktMatrix.Value(m, n) = CInt(Me.schwerpunktMatrix.Value(m, n) / maxValDist2)
                                 Else
                                     Me.schwerpunktMatrix.Value(m, n) = CInt(Me.schwerpunktMatrix.Value(m, n) * maxValDist)
                                 End If
                             Else
-                                If b10 = True Then
+                                If dampHex = True Then
                                     Me.schwerpunktMatrix.Value(m, n) = CInt(Me.schwerpunktMatrix.Value(m, n) / maxValDist)
                                 Else
                                     Me.schwerpunktMatrix.Value(m, n) = CInt(Me.schwerpunktMatrix.Value(m, n) * maxValDist2)
