@@ -40,28 +40,28 @@ Partial Public Class CustomBitmapClass
         If regnr = -1 Then
             regnr = 0
         End If
-        Dim dunewphendeh As Boolean = False
+        Dim pictureDrawn As Boolean = False
         ' Picture choice: from round 1 on, a regime without alternate pictures shows EventPicNr. A
         ' regime with them shows AlternateEventPicNr when that is set. Otherwise, and always in
         ' round 0, EventPicNr is used when set. Size 3 gets no picture.
         If (game.Data.ActionCardObj(nr).EventPicNr > -1 AndAlso game.Data.Round > 0 AndAlso game.Data.RegimeObj(regnr).UseAlternateActionCardPics = False) Then
-            dunewphendeh = True
+            pictureDrawn = True
             If size = 1 Then
                 DrawMod.DrawSimple(G, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).EventPicNr), 0), 0, 0)
             ElseIf size = 2 Then
                 DrawMod.DrawScaled(G, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).EventPicNr), 0), 0, 0, 105, 147, False)
             End If
         End If
-        If (game.Data.Round > 0 AndAlso (dunewphendeh = False And game.Data.ActionCardObj(nr).AlternateEventPicNr > -1 And game.Data.RegimeObj(regnr).UseAlternateActionCardPics = True)) Then
-            dunewphendeh = True
+        If (game.Data.Round > 0 AndAlso (pictureDrawn = False And game.Data.ActionCardObj(nr).AlternateEventPicNr > -1 And game.Data.RegimeObj(regnr).UseAlternateActionCardPics = True)) Then
+            pictureDrawn = True
             If size = 1 Then
                 DrawMod.DrawSimple(G, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).AlternateEventPicNr), 0), 0, 0)
             ElseIf size = 2 Then
                 DrawMod.DrawScaled(G, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).AlternateEventPicNr), 0), 0, 0, 105, 147, False)
             End If
         End If
-        If (dunewphendeh = False And game.Data.ActionCardObj(nr).EventPicNr > -1) Then
-            dunewphendeh = True
+        If (pictureDrawn = False And game.Data.ActionCardObj(nr).EventPicNr > -1) Then
+            pictureDrawn = True
             If size = 1 Then
                 DrawMod.DrawSimple(G, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).EventPicNr), 0), 0, 0)
             ElseIf size = 2 Then
@@ -388,8 +388,8 @@ Partial Public Class CustomBitmapClass
         Dim i As Integer
         Dim tempInt1 As Integer
         Dim LandSheetInt As Integer
-        Dim LandSheetInt2 As Integer
-        Dim LandBasicInt As Integer
+        Dim basicSpriteNr As Integer
+        Dim sheetSpriteNr As Integer
 
         If game.Data.RuleVar(998) = 1 Then
             ' A failure to set the cursor is ignored, so cache building still proceeds.
@@ -440,22 +440,22 @@ Partial Public Class CustomBitmapClass
                 If game.Data.SubProduct >= 1 Then
                     If game.Data.LandscapeTypeObj(i).useSheetTexture = True And game.Data.LandscapeTypeObj(i).UseSheet = True And game.Data.SubProduct >= 1 Then
                         LandSheetInt = game.Data.LandscapeTypeObj(i).SheetTextureID
-                        LandSheetInt2 = game.Data.LandscapeTypeObj(i).BasicSpriteID(0)
-                        LandBasicInt = game.Data.LandscapeTypeObj(i).SheetSpriteID
+                        basicSpriteNr = game.Data.LandscapeTypeObj(i).BasicSpriteID(0)
+                        sheetSpriteNr = game.Data.LandscapeTypeObj(i).SheetSpriteID
                         If BitmapStore.simpleByteCacheSet(LandSheetInt) = False Then
                             BitmapStore.simpleByteCacheObj(LandSheetInt) = New SimpleByteCache
                             BitmapStore.simpleByteCacheObj(LandSheetInt).SetMultiRGBCache(BitmapStore.GetBitmap(LandSheetInt, 0), BitmapStore.GetBitmap(LandSheetInt, 1), BitmapStore.GetBitmap(LandSheetInt, -1), LandSheetInt) 'LOADNINITIALIZE
                             BitmapStore.simpleByteCacheSet(LandSheetInt) = True
                         End If
-                        If BitmapStore.simpleByteCacheSet(LandSheetInt2) = False Then
-                            BitmapStore.simpleByteCacheObj(LandSheetInt2) = New SimpleByteCache
-                            BitmapStore.simpleByteCacheObj(LandSheetInt2).SetSingleFredAlphaCacheStrip(BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).BasicSpriteID(0), 0), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).BasicSpriteID(0), 1), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).BasicSpriteID(0), -1), game.Data.LandscapeTypeObj(i).BasicSpriteID(0)) 'LOADNINITIALIZE
-                            BitmapStore.simpleByteCacheSet(LandSheetInt2) = True
+                        If BitmapStore.simpleByteCacheSet(basicSpriteNr) = False Then
+                            BitmapStore.simpleByteCacheObj(basicSpriteNr) = New SimpleByteCache
+                            BitmapStore.simpleByteCacheObj(basicSpriteNr).SetSingleFredAlphaCacheStrip(BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).BasicSpriteID(0), 0), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).BasicSpriteID(0), 1), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).BasicSpriteID(0), -1), game.Data.LandscapeTypeObj(i).BasicSpriteID(0)) 'LOADNINITIALIZE
+                            BitmapStore.simpleByteCacheSet(basicSpriteNr) = True
                         End If
-                        If BitmapStore.simpleByteCacheSet(LandBasicInt) = False Then
-                            BitmapStore.simpleByteCacheObj(LandBasicInt) = New SimpleByteCache
-                            BitmapStore.simpleByteCacheObj(LandBasicInt).SetSingleFredAlphaCache(i, BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).SheetSpriteID, 0), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).SheetSpriteID, 1), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).SheetSpriteID, -1), game.Data.LandscapeTypeObj(i).SheetSpriteID, False) 'LOADNINITIALIZE
-                            BitmapStore.simpleByteCacheSet(LandBasicInt) = True
+                        If BitmapStore.simpleByteCacheSet(sheetSpriteNr) = False Then
+                            BitmapStore.simpleByteCacheObj(sheetSpriteNr) = New SimpleByteCache
+                            BitmapStore.simpleByteCacheObj(sheetSpriteNr).SetSingleFredAlphaCache(i, BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).SheetSpriteID, 0), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).SheetSpriteID, 1), BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(i).SheetSpriteID, -1), game.Data.LandscapeTypeObj(i).SheetSpriteID, False) 'LOADNINITIALIZE
+                            BitmapStore.simpleByteCacheSet(sheetSpriteNr) = True
                         End If
 
                     End If
