@@ -14,9 +14,9 @@ Partial Public Class CustomBitmapClass
     Function DrawUnit_DC4(ByVal nr As Integer, ByVal useZoom As Integer, Optional ByVal forcehighlight As Boolean = False, Optional ByVal toG As Graphics = Nothing, Optional ByVal tx As Integer = 0, Optional ByVal ty As Integer = 0, Optional ByVal ShowAttacker As Boolean = False, Optional ByVal FullRecon As Boolean = False, Optional ByVal OverruleHis As Integer = -1, Optional ByVal OverrulePower As Integer = -1, Optional ByVal OverruleRegime As Integer = -1, Optional ByVal overruleSfType As Integer = -1, Optional ByVal hideRectangles As Boolean = False) As Bitmap
         Dim nn As Integer, k As Integer, sc As Integer
         Dim rc As Integer, p As Integer
-        Dim un As Integer
-        Dim hq As Integer
-        Dim ttc As Integer
+        Dim regimeNr As Integer
+        Dim peopleNr As Integer
+        Dim previewPeople As Integer
         Dim highlightArea As Boolean
         Dim highlight As Boolean
         Dim highlightSpecial As Boolean
@@ -32,20 +32,20 @@ Partial Public Class CustomBitmapClass
         Dim r2 As Integer, g3 As Integer, b3 As Integer
         Dim r3 As Single, g4 As Single, b4 As Single
         Dim rrt1 As Single, rdt1 As Single, brt1 As Single
-        Dim _xx As Integer
-        Dim _y As Integer
-        Dim _offset As Integer
-        Dim offSetSmall As Integer
-        Dim sfObj As Integer
+        Dim sfType As Integer
+        Dim sfNr As Integer
+        Dim symbolGroup As Integer
+        Dim symbolWeight As Integer
+        Dim symbolSprite As Integer
         Dim unitCenter As Integer
         Dim highlightSF As Integer
         Dim highestWeight As Integer
         Dim highlightSFtype As Integer
         Dim highlightSFpeople As Integer
-        Dim selectArea As Integer
-        Dim yyy As Integer
+        Dim designationSprite As Integer
+        Dim previewSfType As Integer
         Dim hisID As Integer
-        Dim plusY As Integer
+        Dim subPartNr As Integer
         Dim SupplySpriteNr As Integer
         Dim ys As Integer
         Dim apMode As Integer
@@ -57,7 +57,7 @@ Partial Public Class CustomBitmapClass
         Dim hqNr As Integer
         Dim maxColor As Integer
         Dim resMinusHide As Coordinate
-        Dim rect As Coordinate
+        Dim moveTypeLogo As Coordinate
         Dim matrix As System.Drawing.Drawing2D.Matrix
         Dim sandArea As SandAreaClass
         Dim sandSubFront As SandAreaClass
@@ -246,14 +246,13 @@ Partial Public Class CustomBitmapClass
                 If game.EditObj.LayerSupplyHQ = game.Data.UnitObj(nr).HQ Then highlight = True
             End If
 
-            un = game.Data.UnitObj(nr).Regime
-            ' hq holds the unit's people index from here on, not an HQ number.
-            hq = game.HandyFunctionsObj.GetUnitPeople(nr)
+            regimeNr = game.Data.UnitObj(nr).Regime
+            peopleNr = game.HandyFunctionsObj.GetUnitPeople(nr)
 
-            k = un
+            k = regimeNr
             ' k is the regime whose counter art, second colours and national icon are used. A
             ' people with RegCol set overrides the unit's own regime.
-            If game.Data.PeopleObj(hq).RegCol > -1 Then k = game.Data.PeopleObj(hq).RegCol
+            If game.Data.PeopleObj(peopleNr).RegCol > -1 Then k = game.Data.PeopleObj(peopleNr).RegCol
 
             ' The regime's prebuilt counter images are created on first use and kept on the regime
             ' object.
@@ -318,16 +317,16 @@ Partial Public Class CustomBitmapClass
                     b3 = game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Blue
                 End If
 
-                If game.Data.PeopleObj(hq).Red > -1 Then
+                If game.Data.PeopleObj(peopleNr).Red > -1 Then
 
                     If highlight = False Then
                         ' Each channel is normalised by 256 and clamped to 0..1, then passed to
                         ' Draw as a value between -1 and 0. Example: people red 200 plus offset 80
                         ' gives 280 / 256 = 1.09, clamped to 1, so Draw gets 0. Red 128 gives 0.5,
                         ' so Draw gets -0.5.
-                        r3 = ((game.Data.PeopleObj(hq).Red + r2) / 256)
-                        g4 = ((game.Data.PeopleObj(hq).Green + g3) / 256)
-                        b4 = ((game.Data.PeopleObj(hq).Blue + b3) / 256)
+                        r3 = ((game.Data.PeopleObj(peopleNr).Red + r2) / 256)
+                        g4 = ((game.Data.PeopleObj(peopleNr).Green + g3) / 256)
+                        b4 = ((game.Data.PeopleObj(peopleNr).Blue + b3) / 256)
 
                         If r3 > 1 Then r3 = 1
                         If g4 > 1 Then g4 = 1
@@ -344,9 +343,9 @@ Partial Public Class CustomBitmapClass
                             DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (-1 + r3), (-1 + g4), (-1 + b4), 1)
                         End If
                     Else
-                        r3 = (0.4 + (game.Data.PeopleObj(hq).Red + r2) / 256)
-                        g4 = (0.4 + (game.Data.PeopleObj(hq).Green + g3) / 256)
-                        b4 = (0.4 + (game.Data.PeopleObj(hq).Blue + b3) / 256)
+                        r3 = (0.4 + (game.Data.PeopleObj(peopleNr).Red + r2) / 256)
+                        g4 = (0.4 + (game.Data.PeopleObj(peopleNr).Green + g3) / 256)
+                        b4 = (0.4 + (game.Data.PeopleObj(peopleNr).Blue + b3) / 256)
 
                         If r3 > 1 Then r3 = 1
                         If g4 > 1 Then g4 = 1
@@ -366,9 +365,9 @@ Partial Public Class CustomBitmapClass
                 ElseIf r2 <> 0 Or g3 <> 0 Or b3 <> 0 Then
 
                     If highlight = False Then
-                        r3 = ((game.Data.RegimeObj(un).Red + r2) / 256)
-                        g4 = ((game.Data.RegimeObj(un).Green + g3) / 256)
-                        b4 = ((game.Data.RegimeObj(un).Blue + b3) / 256)
+                        r3 = ((game.Data.RegimeObj(regimeNr).Red + r2) / 256)
+                        g4 = ((game.Data.RegimeObj(regimeNr).Green + g3) / 256)
+                        b4 = ((game.Data.RegimeObj(regimeNr).Blue + b3) / 256)
 
                         If r3 > 1 Then r3 = 1
                         If g4 > 1 Then g4 = 1
@@ -385,9 +384,9 @@ Partial Public Class CustomBitmapClass
                             DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (-1 + r3), (-1 + g4), (-1 + b4), 1)
                         End If
                     Else
-                        r3 = (0.4 + (game.Data.RegimeObj(un).Red + r2) / 256)
-                        g4 = (0.4 + (game.Data.RegimeObj(un).Green + g3) / 256)
-                        b4 = (0.4 + (game.Data.RegimeObj(un).Blue + b3) / 256)
+                        r3 = (0.4 + (game.Data.RegimeObj(regimeNr).Red + r2) / 256)
+                        g4 = (0.4 + (game.Data.RegimeObj(regimeNr).Green + g3) / 256)
+                        b4 = (0.4 + (game.Data.RegimeObj(regimeNr).Blue + b3) / 256)
 
                         If r3 > 1 Then r3 = 1
                         If g4 > 1 Then g4 = 1
@@ -451,7 +450,7 @@ Partial Public Class CustomBitmapClass
             ' The frame is drawn only for visible units with a regime, and never at small zoom.
             ' The sprite sheet has the plain frame at x 0 and the HQ frame one cell to the right:
             ' 76 px cells on the big sheet and 38 px cells on the normal sheet.
-            If resMinusHide.x > 1 And un > -1 Then
+            If resMinusHide.x > 1 And regimeNr > -1 Then
                 If p > -1 Then
 
                     r3 = game.Data.UnitObj(p).Red
@@ -498,15 +497,15 @@ Partial Public Class CustomBitmapClass
                     ' SFCount is the last index, not the count, so the loop is inclusive. With -1
                     ' it does not run.
                     For rc = 0 To game.Data.UnitObj(nr).SFCount
-                        _y = game.Data.UnitObj(nr).SFList(rc)
-                        _xx = game.Data.SFObj(_y).Type
-                        sc = game.Data.SFObj(_y).Qty
+                        sfNr = game.Data.UnitObj(nr).SFList(rc)
+                        sfType = game.Data.SFObj(sfNr).Type
+                        sc = game.Data.SFObj(sfNr).Qty
 
                         'troops that are not of theater 1 are not counted at sea
                         If game.Data.UnitObj(nr).X > -1 Then
-                            If _xx > -1 Then
-                                If game.Data.SFTypeObj(_xx).Theater <> 1 And game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType).IsSea = True Then
-                                    _xx = -1
+                            If sfType > -1 Then
+                                If game.Data.SFTypeObj(sfType).Theater <> 1 And game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType).IsSea = True Then
+                                    sfType = -1
                                 End If
                             End If
                         End If
@@ -515,16 +514,16 @@ Partial Public Class CustomBitmapClass
                         ' with the highest total becomes unitCenter. A later group must be
                         ' strictly heavier to take over. Example: 3 subformations of weight 4 (12)
                         ' beat 10 of weight 1 (10).
-                        If _xx > -1 Then
-                            _offset = game.Data.SFTypeObj(_xx).SymbolGroup
-                            offSetSmall = game.Data.SFTypeObj(_xx).SymbolWeight
+                        If sfType > -1 Then
+                            symbolGroup = game.Data.SFTypeObj(sfType).SymbolGroup
+                            symbolWeight = game.Data.SFTypeObj(sfType).SymbolWeight
 
-                            If _offset > -1 Then
-                                sfCounter(_offset) = sfCounter(_offset) + (offSetSmall * sc)
+                            If symbolGroup > -1 Then
+                                sfCounter(symbolGroup) = sfCounter(symbolGroup) + (symbolWeight * sc)
 
-                                If sfCounter(_offset) > highestWeight Then
-                                    highestWeight = sfCounter(_offset)
-                                    highlightSF = _offset
+                                If sfCounter(symbolGroup) > highestWeight Then
+                                    highestWeight = sfCounter(symbolGroup)
+                                    highlightSF = symbolGroup
                                 End If
 
                             End If
@@ -548,34 +547,34 @@ Partial Public Class CustomBitmapClass
                         ' DrawWithArtCode.
                         For nn = 0 To game.Data.UnitObj(nr).SFCount
 
-                            _y = game.Data.UnitObj(nr).SFList(nn)
-                            _xx = game.Data.SFObj(_y).Type
-                            hq = game.Data.SFObj(_y).People
-                            sc = game.Data.SFObj(_y).Qty
+                            sfNr = game.Data.UnitObj(nr).SFList(nn)
+                            sfType = game.Data.SFObj(sfNr).Type
+                            peopleNr = game.Data.SFObj(sfNr).People
+                            sc = game.Data.SFObj(sfNr).Qty
 
-                            _offset = game.Data.SFTypeObj(_xx).SymbolGroup
-                            offSetSmall = game.Data.SFTypeObj(_xx).SymbolWeight
+                            symbolGroup = game.Data.SFTypeObj(sfType).SymbolGroup
+                            symbolWeight = game.Data.SFTypeObj(sfType).SymbolWeight
 
-                            'takes all the units that have the same _offset
-                            If _offset = unitCenter Then
-                                sfCounter(_xx) = sfCounter(_xx) + (offSetSmall * sc)
+                            'takes all the units that have the same symbolGroup
+                            If symbolGroup = unitCenter Then
+                                sfCounter(sfType) = sfCounter(sfType) + (symbolWeight * sc)
 
-                                If sfCounter(_xx) > highestWeight Then
-                                    highestWeight = sfCounter(_xx)
-                                    highlightSF = _xx
-                                    highlightSFtype = _xx
-                                    highlightSFpeople = hq
+                                If sfCounter(sfType) > highestWeight Then
+                                    highestWeight = sfCounter(sfType)
+                                    highlightSF = sfType
+                                    highlightSFtype = sfType
+                                    highlightSFpeople = peopleNr
                                 End If
                             End If
                         Next
 
                         If highlightSF > -1 Or (game.Data.UnitObj(nr).Historical > -1 And game.EditObj.HideUnit = 2) Then
 
-                            sfObj = -1
-                            selectArea = -1
+                            symbolSprite = -1
+                            designationSprite = -1
 
                             If highlightSF > -1 Then
-                                sfObj = game.Data.SFTypeObj(highlightSF).SymbolSpriteID
+                                symbolSprite = game.Data.SFTypeObj(highlightSF).SymbolSpriteID
                             End If
 
                             ' Badge lookup order: SmallGfx through SmallPicNr first, then the NATO
@@ -584,13 +583,13 @@ Partial Public Class CustomBitmapClass
                             If game.EditObj.HideUnit = 2 And game.Data.UnitObj(nr).Historical > -1 And game.Data.RuleVar(344) = 1 Then
 
                                 If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx > -1 Then
-                                    sfObj = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
+                                    symbolSprite = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
                                 Else
-                                    sfObj = -1
+                                    symbolSprite = -1
                                 End If
 
-                                If sfObj = -1 And game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter > 0 And game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter <= game.NATO.GetUpperBound(0) Then
-                                    sfObj = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter)
+                                If symbolSprite = -1 And game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter > 0 And game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter <= game.NATO.GetUpperBound(0) Then
+                                    symbolSprite = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter)
                                 End If
 
                                 ' The designation image for the unit's subpart comes from
@@ -598,18 +597,18 @@ Partial Public Class CustomBitmapClass
                                 ' table. A value of 0 means none.
                                 If game.Data.UnitObj(nr).HistoricalSubPart > -1 Then
                                     If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart) > 0 Then
-                                        selectArea = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart))
+                                        designationSprite = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart))
                                     ElseIf game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Designation(game.Data.UnitObj(nr).HistoricalSubPart) > 0 Then
-                                        selectArea = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Designation(game.Data.UnitObj(nr).HistoricalSubPart))
+                                        designationSprite = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Designation(game.Data.UnitObj(nr).HistoricalSubPart))
                                     End If
                                 End If
 
                             End If
 
-                            un = game.Data.UnitObj(nr).Regime
+                            regimeNr = game.Data.UnitObj(nr).Regime
 
                             ' Sprite 0 counts as no symbol here, as does a unit without a regime.
-                            If un > -1 And highlightSF > -1 And sfObj > 0 Then
+                            If regimeNr > -1 And highlightSF > -1 And symbolSprite > 0 Then
 
                                 ' Flips the symbol for mirrored regimes. Matrix.Translate prepends
                                 ' by default, so a point maps to x' = -(x + t). In the scratch
@@ -618,7 +617,7 @@ Partial Public Class CustomBitmapClass
                                 ' symbol. Example: tx 100 sends x 100 to 176 and x 176 to 100. The
                                 ' width used (76, 34, 18) must match the width of the drawn
                                 ' symbol, or the symbol lands outside its slot.
-                                If game.Data.RegimeObj(un).Mirror = True And Not (game.EditObj.HideUnit = 2 And game.Data.UnitObj(nr).Historical > -1) Then
+                                If game.Data.RegimeObj(regimeNr).Mirror = True And Not (game.EditObj.HideUnit = 2 And game.Data.UnitObj(nr).Historical > -1) Then
 
                                     matrix = New System.Drawing.Drawing2D.Matrix
 
@@ -649,11 +648,11 @@ Partial Public Class CustomBitmapClass
                                 If game.EditObj.HideUnit = 1 Then
 
                                     If useZoom = 1 Then
-                                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, 1), 76, 38, highlightSFtype, highlightSFpeople, 0 + tx, 19 + ty, -1, -1, nr)
+                                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, 1), 76, 38, highlightSFtype, highlightSFpeople, 0 + tx, 19 + ty, -1, -1, nr)
                                     ElseIf useZoom = 0 Then
-                                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, 0), 34, 17, highlightSFtype, highlightSFpeople, 0 + tx, 11 + ty, -1, -1, nr)
+                                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, 0), 34, 17, highlightSFtype, highlightSFpeople, 0 + tx, 11 + ty, -1, -1, nr)
                                     ElseIf useZoom = -1 Then
-                                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, -1), 18, 9, highlightSFtype, highlightSFpeople, 0 + tx, 2 + ty, -1, -1, nr)
+                                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, -1), 18, 9, highlightSFtype, highlightSFpeople, 0 + tx, 2 + ty, -1, -1, nr)
                                     End If
 
                                     ' Nothing is drawn here while a defence line mode is set,
@@ -663,19 +662,19 @@ Partial Public Class CustomBitmapClass
 
                                     ElseIf useZoom = 1 Then
                                         'draw the move type logo, but not when it duplicates the symbol in the middle
-                                        rect = game.HandyFunctionsObj.GetMoveTypeLogo(nr, resMinusHide, True)
+                                        moveTypeLogo = game.HandyFunctionsObj.GetMoveTypeLogo(nr, resMinusHide, True)
 
-                                        If rect.y > -1 Then
-                                            If game.Data.SFObj(rect.y).MoveType = -1 Then
-                                                If game.Data.SFTypeObj(highlightSF).MoveType <> game.Data.SFTypeObj(game.Data.SFObj(rect.y).Type).MoveType Then
-                                                    ' sfObj is overwritten here. The later blocks that
-                                                    ' read sfObj run only when HideUnit is 2, so they
+                                        If moveTypeLogo.y > -1 Then
+                                            If game.Data.SFObj(moveTypeLogo.y).MoveType = -1 Then
+                                                If game.Data.SFTypeObj(highlightSF).MoveType <> game.Data.SFTypeObj(game.Data.SFObj(moveTypeLogo.y).Type).MoveType Then
+                                                    ' symbolSprite is overwritten here. The later blocks that
+                                                    ' read symbolSprite run only when HideUnit is 2, so they
                                                     ' never see this value.
-                                                    sfObj = game.Data.SFTypeObj(game.Data.SFObj(rect.y).Type).SymbolSpriteID
+                                                    symbolSprite = game.Data.SFTypeObj(game.Data.SFObj(moveTypeLogo.y).Type).SymbolSpriteID
                                                     ' The logo uses the normal-zoom sprite at 34x17 so
                                                     ' it fits in the lower-left corner of the big
                                                     ' counter.
-                                                    DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, 0), 34, 17, game.Data.SFObj(rect.y).Type, game.Data.SFObj(rect.y).People, 2 + tx, 40 + ty, -1, -1, nr)
+                                                    DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, 0), 34, 17, game.Data.SFObj(moveTypeLogo.y).Type, game.Data.SFObj(moveTypeLogo.y).People, 2 + tx, 40 + ty, -1, -1, nr)
                                                 End If
                                             End If
                                         End If
@@ -724,7 +723,7 @@ Partial Public Class CustomBitmapClass
 
                                     If txt.Length > 0 Then
 
-                                        If game.Data.RegimeObj(un).Mirror = True Then
+                                        If game.Data.RegimeObj(regimeNr).Mirror = True Then
                                             If useZoom = 1 Then
                                                 DrawMod.DrawTextColouredMarc(g2, txt, game.MarcFont16, tx + 45 - textNear, ty + 40, Color.FromArgb(255, CInt(r3), CInt(g4), CInt(b4)), False)
                                             ElseIf useZoom = 0 Then
@@ -746,11 +745,11 @@ Partial Public Class CustomBitmapClass
                                 'shows just the historical badge if it exists
                                 If game.EditObj.HideUnit = 2 Then
                                     If useZoom = 1 Then
-                                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, 1), -(7) + tx, 0 * 19 + 13 + ty)
+                                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, 1), -(7) + tx, 0 * 19 + 13 + ty)
 
-                                        If selectArea > -1 Then
+                                        If designationSprite > -1 Then
 
-                                            If game.Data.RegimeObj(un).Mirror = True Then
+                                            If game.Data.RegimeObj(regimeNr).Mirror = True Then
                                                 matrix = New System.Drawing.Drawing2D.Matrix
 
                                                 matrix.Scale(-1, 1)
@@ -761,23 +760,23 @@ Partial Public Class CustomBitmapClass
                                                 End If
 
                                                 g2.Transform = matrix
-                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(selectArea, 1), -7 + tx, 0 * 19 + 13 + ty)
+                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(designationSprite, 1), -7 + tx, 0 * 19 + 13 + ty)
                                                 g2.ResetTransform()
                                             Else
-                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(selectArea, 1), -7 + tx, 0 * 19 + 13 + ty)
+                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(designationSprite, 1), -7 + tx, 0 * 19 + 13 + ty)
                                             End If
 
                                         End If
 
                                     ElseIf useZoom = 0 Then
-                                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, 0), -(3) + tx, -(4) + 0 * 11 + ty)
+                                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, 0), -(3) + tx, -(4) + 0 * 11 + ty)
 
                                         ' At normal zoom the designation is left out while
                                         ' defLineModeHisID is 0 or more or fire brigade mode is
                                         ' on. A value of -2 does not count here.
-                                        If selectArea > -1 And (game.Data.UnitObj(nr).defLineModeHisID > -1 Or game.Data.UnitObj(nr).FireBrigadeMode > 0) = False Then
+                                        If designationSprite > -1 And (game.Data.UnitObj(nr).defLineModeHisID > -1 Or game.Data.UnitObj(nr).FireBrigadeMode > 0) = False Then
 
-                                            If game.Data.RegimeObj(un).Mirror = True Then
+                                            If game.Data.RegimeObj(regimeNr).Mirror = True Then
                                                 matrix = New System.Drawing.Drawing2D.Matrix
 
                                                 matrix.Scale(-1, 1)
@@ -788,16 +787,16 @@ Partial Public Class CustomBitmapClass
                                                 End If
 
                                                 g2.Transform = matrix
-                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(selectArea, 0), -1 + tx, -(4) + 0 * 11 + ty)
+                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(designationSprite, 0), -1 + tx, -(4) + 0 * 11 + ty)
                                                 g2.ResetTransform()
                                             Else
-                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(selectArea, 0), 3 + tx, -4 + 0 * 11 + ty)
+                                                DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(designationSprite, 0), 3 + tx, -4 + 0 * 11 + ty)
                                             End If
 
                                         End If
 
                                     ElseIf useZoom = -1 Then
-                                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), tx - 2, ty - 6)
+                                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), tx - 2, ty - 6)
                                     End If
 
                                     g2.ResetTransform()
@@ -842,7 +841,7 @@ Partial Public Class CustomBitmapClass
 
                                         ' In badge mode, a dark box (alpha 200) goes behind the
                                         ' mode text so it stays readable over the badge art.
-                                        If game.Data.RegimeObj(un).Mirror = True Then
+                                        If game.Data.RegimeObj(regimeNr).Mirror = True Then
                                             If useZoom = 1 Then
                                                 DrawMod.DrawBlock(g2, tx + 43, ty + 42, 31, 14, 0, 0, 0, 200)
                                                 DrawMod.DrawTextColouredMarc(g2, txt, game.MarcFont16, tx + 45 - textNear, ty + 40, Color.FromArgb(255, CInt(r3), CInt(g4), CInt(b4)), False)
@@ -871,27 +870,27 @@ Partial Public Class CustomBitmapClass
 
                     'Show simple HQ without designation
                     highlightSF = -1
-                    un = game.Data.UnitObj(nr).Regime
-                    If un > -1 Then
+                    regimeNr = game.Data.UnitObj(nr).Regime
+                    If regimeNr > -1 Then
 
-                        sfObj = game.Data.RegimeObj(k).HQSpriteNr
+                        symbolSprite = game.Data.RegimeObj(k).HQSpriteNr
 
                         If game.Data.UnitObj(nr).Historical > -1 Then
 
                             If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx > -1 Then
-                                sfObj = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
+                                symbolSprite = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
                             ElseIf game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter > 0 Then
-                                sfObj = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter)
+                                symbolSprite = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Counter)
                             End If
 
                         End If
 
                         If useZoom = 1 Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, 1), tx, ty)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, 1), tx, ty)
                         ElseIf useZoom = 0 Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), 1 * 9 + tx, ty + 9)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), 1 * 9 + tx, ty + 9)
                         ElseIf useZoom = -1 Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), tx, ty)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), tx, ty)
                         End If
                     End If
                 End If
@@ -913,20 +912,20 @@ Partial Public Class CustomBitmapClass
 
                 If overruleSfType > -1 And game.EditObj.HideUnit = 1 Then
 
-                    yyy = overruleSfType
+                    previewSfType = overruleSfType
 
-                    sfObj = game.Data.SFTypeObj(yyy).SymbolSpriteID
+                    symbolSprite = game.Data.SFTypeObj(previewSfType).SymbolSpriteID
 
                     ' OverruleRegime must be a valid regime index whenever overruleSfType is
                     ' given. The people then comes from the historical unit.
-                    ttc = game.Data.RegimeObj(OverruleRegime).People
+                    previewPeople = game.Data.RegimeObj(OverruleRegime).People
 
                     If OverruleHis > -1 Then
-                        ttc = game.Data.HistoricalUnitObj(OverruleHis).People
+                        previewPeople = game.Data.HistoricalUnitObj(OverruleHis).People
                     End If
 
-                    un = OverruleRegime
-                    If game.Data.RegimeObj(un).Mirror = True Then
+                    regimeNr = OverruleRegime
+                    If game.Data.RegimeObj(regimeNr).Mirror = True Then
 
                         matrix = New System.Drawing.Drawing2D.Matrix
 
@@ -959,11 +958,11 @@ Partial Public Class CustomBitmapClass
                     End If
 
                     If useZoom = 1 Then
-                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, 1), 76, 38, yyy, ttc, 0 + tx, 19 + ty, -1, -1, nr)
+                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, 1), 76, 38, previewSfType, previewPeople, 0 + tx, 19 + ty, -1, -1, nr)
                     ElseIf useZoom = 0 Then
-                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, 0), 34, 17, yyy, ttc, 0 + tx, 11 + ty, -1, -1, nr)
+                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, 0), 34, 17, previewSfType, previewPeople, 0 + tx, 11 + ty, -1, -1, nr)
                     ElseIf useZoom = -1 Then
-                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(sfObj, -1), 18, 9, yyy, ttc, 0 + tx, 2 + ty, -1, -1, nr)
+                        DrawMod.DrawWithArtCode(g2, BitmapStore.GetBitmap(symbolSprite, -1), 18, 9, previewSfType, previewPeople, 0 + tx, 2 + ty, -1, -1, nr)
                     End If
                     g2.ResetTransform()
                 Else
@@ -971,50 +970,50 @@ Partial Public Class CustomBitmapClass
                     ' Without a type symbol, the preview shows the badge only. Nothing is drawn
                     ' when the historical unit has neither SmallGfx nor a usable Counter.
                     If game.Data.HistoricalUnitObj(OverruleHis).SmallGfx > -1 Then
-                        sfObj = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(OverruleHis).SmallGfx)
+                        symbolSprite = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(OverruleHis).SmallGfx)
                     Else
-                        sfObj = -1
+                        symbolSprite = -1
                     End If
 
-                    If sfObj = -1 And game.Data.HistoricalUnitObj(OverruleHis).Counter > 0 And game.Data.HistoricalUnitObj(OverruleHis).Counter <= game.NATO.GetUpperBound(0) Then
-                        sfObj = game.NATO(game.Data.HistoricalUnitObj(OverruleHis).Counter)
+                    If symbolSprite = -1 And game.Data.HistoricalUnitObj(OverruleHis).Counter > 0 And game.Data.HistoricalUnitObj(OverruleHis).Counter <= game.NATO.GetUpperBound(0) Then
+                        symbolSprite = game.NATO(game.Data.HistoricalUnitObj(OverruleHis).Counter)
                     End If
 
-                    If sfObj > -1 Then
+                    If symbolSprite > -1 Then
 
                         If useZoom = 1 Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, 1), -(7) + tx, 0 * 19 + 13 + ty)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, 1), -(7) + tx, 0 * 19 + 13 + ty)
                         ElseIf useZoom = 0 Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, 0), -(3) + tx, -(4) + 0 * 11 + ty)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, 0), -(3) + tx, -(4) + 0 * 11 + ty)
                         ElseIf useZoom = -1 Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), tx - 2, ty - 6)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), tx - 2, ty - 6)
                         End If
                     End If
 
                 End If
             Else
                 highlightSF = -1
-                un = OverruleRegime
-                If un > -1 Then
+                regimeNr = OverruleRegime
+                If regimeNr > -1 Then
 
                     ' The regime's HQ sprite is replaced by the historical badge when one exists.
                     ' Normal zoom reuses the small sprite, shifted 9 px right and down.
-                    sfObj = game.Data.RegimeObj(un).HQSpriteNr
+                    symbolSprite = game.Data.RegimeObj(regimeNr).HQSpriteNr
 
                     If OverruleHis > -1 Then
                         If game.Data.HistoricalUnitObj(OverruleHis).SmallGfx > -1 Then
-                            sfObj = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(OverruleHis).SmallGfx)
+                            symbolSprite = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(OverruleHis).SmallGfx)
                         ElseIf game.Data.HistoricalUnitObj(OverruleHis).Counter > 0 Then
-                            sfObj = game.NATO(game.Data.HistoricalUnitObj(OverruleHis).Counter)
+                            symbolSprite = game.NATO(game.Data.HistoricalUnitObj(OverruleHis).Counter)
                         End If
                     End If
 
                     If useZoom = 1 Then
-                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, 1), tx, ty)
+                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, 1), tx, ty)
                     ElseIf useZoom = 0 Then
-                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), 1 * 9 + tx, ty + 9)
+                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), 1 * 9 + tx, ty + 9)
                     ElseIf useZoom = -1 Then
-                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), tx, ty)
+                        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), tx, ty)
                     End If
                 End If
             End If
@@ -1092,10 +1091,10 @@ Partial Public Class CustomBitmapClass
         textNear = 16
 
         ' A preview regime supplies the colours for the designation and the question mark.
-        If OverruleRegime > -1 Then un = OverruleRegime
+        If OverruleRegime > -1 Then regimeNr = OverruleRegime
 
         'Draw the hist unit designation (brigade, division, etc) on the counter
-        If ((resMinusHide.x > 1 Or (OverruleHis > -1 And OverrulePower >= 0)) = True) And un > -1 And useZoom >= 0 Then
+        If ((resMinusHide.x > 1 Or (OverruleHis > -1 And OverrulePower >= 0)) = True) And regimeNr > -1 And useZoom >= 0 Then
 
             If OverruleHis > -1 Then
                 hisID = OverruleHis
@@ -1103,9 +1102,9 @@ Partial Public Class CustomBitmapClass
                 hisID = game.Data.UnitObj(nr).Historical
             End If
 
-            r3 = game.Data.RegimeObj(un).Red2
-            g4 = game.Data.RegimeObj(un).Green2
-            b4 = game.Data.RegimeObj(un).Blue2
+            r3 = game.Data.RegimeObj(regimeNr).Red2
+            g4 = game.Data.RegimeObj(regimeNr).Green2
+            b4 = game.Data.RegimeObj(regimeNr).Blue2
 
             If hisID > -1 And rc <> -9999 Then
 
@@ -1156,20 +1155,20 @@ Partial Public Class CustomBitmapClass
                         ' other count draws no squares.
                         If OverruleHis = -1 And game.EditObj.HideUnit <> 2 AndAlso OverruleHis = -1 And game.Data.RuleVar(711) > 0 And game.Data.UnitObj(nr).Historical > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SubParts(1) > -1 Then
 
-                            plusY = game.Data.UnitObj(nr).HistoricalSubPart + 1
+                            subPartNr = game.Data.UnitObj(nr).HistoricalSubPart + 1
                             ' The anti-alias mode stays set on g2 for everything drawn after it,
                             ' including on a caller's toG.
                             g2.SmoothingMode = SmoothingMode.AntiAlias
-                            If plusY = 1 Then
+                            If subPartNr = 1 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 9, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 9, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
-                            ElseIf plusY = 2 Then
+                            ElseIf subPartNr = 2 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 6, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 6, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
 
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 11, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 11, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
-                            ElseIf plusY = 3 Then
+                            ElseIf subPartNr = 3 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 9, 4, 4, 0, 0, 0, 255)
@@ -1177,7 +1176,7 @@ Partial Public Class CustomBitmapClass
 
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 13, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 13, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
-                            ElseIf plusY = 4 Then
+                            ElseIf subPartNr = 4 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 4, 3, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 3, 2, CInt(r3), CInt(g4), CInt(b4), 255)
 
@@ -1243,18 +1242,18 @@ Partial Public Class CustomBitmapClass
 
                         If OverruleHis = -1 And game.EditObj.HideUnit <> 2 AndAlso OverruleHis = -1 And game.Data.RuleVar(711) > 0 And game.Data.UnitObj(nr).Historical > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SubParts(1) > -1 Then
 
-                            plusY = game.Data.UnitObj(nr).HistoricalSubPart + 1
+                            subPartNr = game.Data.UnitObj(nr).HistoricalSubPart + 1
                             g2.SmoothingMode = SmoothingMode.AntiAlias
-                            If plusY = 1 Then
+                            If subPartNr = 1 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 9, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 9, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
-                            ElseIf plusY = 2 Then
+                            ElseIf subPartNr = 2 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 6, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 6, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
 
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 11, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 11, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
-                            ElseIf plusY = 3 Then
+                            ElseIf subPartNr = 3 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 9, 4, 4, 0, 0, 0, 255)
@@ -1262,7 +1261,7 @@ Partial Public Class CustomBitmapClass
 
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 13, 4, 4, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 13, 3, 3, CInt(r3), CInt(g4), CInt(b4), 255)
-                            ElseIf plusY = 4 Then
+                            ElseIf subPartNr = 4 Then
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 4, 3, 0, 0, 0, 255)
                                 DrawMod.DrawBlock(g2, tx + textNear - 3, ty + 5, 3, 2, CInt(r3), CInt(g4), CInt(b4), 255)
 
@@ -1299,9 +1298,9 @@ Partial Public Class CustomBitmapClass
             End If
 
         ElseIf useZoom >= 0 Then
-            r3 = game.Data.RegimeObj(un).Red2
-            g4 = game.Data.RegimeObj(un).Green2
-            b4 = game.Data.RegimeObj(un).Blue2
+            r3 = game.Data.RegimeObj(regimeNr).Red2
+            g4 = game.Data.RegimeObj(regimeNr).Green2
+            b4 = game.Data.RegimeObj(regimeNr).Blue2
 
             'draw a question mark over the counter
             If useZoom = 1 Then
@@ -1358,7 +1357,7 @@ Partial Public Class CustomBitmapClass
         ' Rule 847 sets the last GetPower flag.
         If OverrulePower = -1 Then
 
-            un = game.Data.UnitObj(nr).Regime
+            regimeNr = game.Data.UnitObj(nr).Regime
 
             r3 = game.Data.RegimeObj(k).Red2
             g4 = game.Data.RegimeObj(k).Green2
@@ -1431,8 +1430,8 @@ Partial Public Class CustomBitmapClass
                     txtSize = g2.MeasureString(txt, game.MarcFont3)
                     textNear = CInt(10 + (30 - (txtSize.Width / 2)))
 
-                    DrawMod.DrawBlock(g2, tx + textNear - 2, ty + 29, CInt(txtSize.Width + 4), CInt(txtSize.Height - 4), game.Data.RegimeObj(un).Red, game.Data.RegimeObj(un).Green, game.Data.RegimeObj(un).Blue, 100)
-                    DrawMod.DrawRectangle(g2, tx + textNear - 2, ty + 29, CInt(txtSize.Width + 4), CInt(txtSize.Height - 4), game.Data.RegimeObj(un).Red, game.Data.RegimeObj(un).Green, game.Data.RegimeObj(un).Blue, 255, 1)
+                    DrawMod.DrawBlock(g2, tx + textNear - 2, ty + 29, CInt(txtSize.Width + 4), CInt(txtSize.Height - 4), game.Data.RegimeObj(regimeNr).Red, game.Data.RegimeObj(regimeNr).Green, game.Data.RegimeObj(regimeNr).Blue, 100)
+                    DrawMod.DrawRectangle(g2, tx + textNear - 2, ty + 29, CInt(txtSize.Width + 4), CInt(txtSize.Height - 4), game.Data.RegimeObj(regimeNr).Red, game.Data.RegimeObj(regimeNr).Green, game.Data.RegimeObj(regimeNr).Blue, 255, 1)
 
                     DrawMod.DrawTextColouredMarc(g2, txt, game.MarcFont3, tx + textNear, ty + 28, Color.White, False)
 
@@ -1441,8 +1440,8 @@ Partial Public Class CustomBitmapClass
                     txtSize = g2.MeasureString(txt, game.MarcFont4)
                     textNear = CInt(3 + (16 - (txtSize.Width / 2)))
 
-                    DrawMod.DrawBlock(g2, tx + textNear - 2, ty + 12, CInt(txtSize.Width + 2), CInt(txtSize.Height - 6), game.Data.RegimeObj(un).Red, game.Data.RegimeObj(un).Green, game.Data.RegimeObj(un).Blue, 100)
-                    DrawMod.DrawRectangle(g2, tx + textNear - 2, ty + 12, CInt(txtSize.Width + 2), CInt(txtSize.Height - 6), game.Data.RegimeObj(un).Red, game.Data.RegimeObj(un).Green, game.Data.RegimeObj(un).Blue, 255, 1)
+                    DrawMod.DrawBlock(g2, tx + textNear - 2, ty + 12, CInt(txtSize.Width + 2), CInt(txtSize.Height - 6), game.Data.RegimeObj(regimeNr).Red, game.Data.RegimeObj(regimeNr).Green, game.Data.RegimeObj(regimeNr).Blue, 100)
+                    DrawMod.DrawRectangle(g2, tx + textNear - 2, ty + 12, CInt(txtSize.Width + 2), CInt(txtSize.Height - 6), game.Data.RegimeObj(regimeNr).Red, game.Data.RegimeObj(regimeNr).Green, game.Data.RegimeObj(regimeNr).Blue, 255, 1)
 
                     DrawMod.DrawTextColouredMarc(g2, txt, game.MarcFont4, tx + textNear, ty + 10, Color.White, False)
                 End If
@@ -1757,19 +1756,19 @@ Partial Public Class CustomBitmapClass
                 ' counter.
                 hqNr = game.Data.UnitObj(nr).HQ
                 If hqNr > -1 Then
-                    sfObj = -1
+                    symbolSprite = -1
                     If game.Data.UnitObj(hqNr).Historical > -1 Then
                         If game.Data.HistoricalUnitObj(game.Data.UnitObj(hqNr).Historical).SmallGfx > -1 Then
-                            sfObj = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(hqNr).Historical).SmallGfx)
+                            symbolSprite = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(hqNr).Historical).SmallGfx)
                         ElseIf game.Data.HistoricalUnitObj(game.Data.UnitObj(hqNr).Historical).Counter > 0 Then
-                            sfObj = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(hqNr).Historical).Counter)
+                            symbolSprite = game.NATO(game.Data.HistoricalUnitObj(game.Data.UnitObj(hqNr).Historical).Counter)
                         End If
                     End If
-                    If sfObj > -1 Then
+                    If symbolSprite > -1 Then
                         If game.Data.RegimeObj(game.Data.UnitObj(nr).Regime).Mirror Then
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), tx + 1, ty + 15)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), tx + 1, ty + 15)
                         Else
-                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfObj, -1), tx + 57, ty + 15)
+                            DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(symbolSprite, -1), tx + 57, ty + 15)
                         End If
                     End If
                 End If
