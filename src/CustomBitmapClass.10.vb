@@ -34,14 +34,14 @@ Partial Public Class CustomBitmapClass
         Dim cansupply As Boolean
         Dim regime As Integer
         Dim iscommand As Boolean
-        Dim pow As Integer
+        Dim unitPeople As Integer
         Dim ux As Integer
         Dim uy As Integer
         Dim tf As SizeF
         Dim c As Integer
         Dim dx As Integer
         Dim pcn As Integer
-        Dim svft As Integer
+        Dim handCards As Integer
         Dim mysum As Integer
         Dim peop As Integer
         Dim sfqty As Integer
@@ -178,13 +178,13 @@ Partial Public Class CustomBitmapClass
 
             regime = game.Data.UnitObj(nr).Regime
             If regime = -1 Then regime = 0
-            pow = game.HandyFunctionsObj.GetUnitPeople(nr)
+            unitPeople = game.HandyFunctionsObj.GetUnitPeople(nr)
 
             ' p is the colour regime. A people's RegCol, when set, replaces the owner's regime
             ' for the background counter, national icon, HQ sprite and text colour. regime
             ' still drives Mirror and ExtraGraphicUse.
             p = regime
-            If game.Data.PeopleObj(pow).RegCol > -1 Then p = game.Data.PeopleObj(pow).RegCol
+            If game.Data.PeopleObj(unitPeople).RegCol > -1 Then p = game.Data.PeopleObj(unitPeople).RegCol
 
 
             If IsNothing(game.Data.RegimeObj(p).TempCounter) Then game.Data.RegimeObj(p).DoTempCounter()
@@ -206,15 +206,15 @@ Partial Public Class CustomBitmapClass
                     pcn = 0
                     a = 0
                 End If
-                If game.Data.PeopleObj(pow).Red > -1 Then
+                If game.Data.PeopleObj(unitPeople).Red > -1 Then
                     If Not iscommand Then
                         ' Each channel is people colour plus the historical offset, divided by
                         ' 256, clamped to 0 to 1, and passed as a value minus 1. Example: 200
                         ' + 20 gives 0.859, so -0.141 is passed. A sum of 300 clamps to 1, so
                         ' 0 is passed.
-                        r = (game.Data.PeopleObj(pow).Red + dx) / 256
-                        gg = (game.Data.PeopleObj(pow).Green + pcn) / 256
-                        b = (game.Data.PeopleObj(pow).Blue + a) / 256
+                        r = (game.Data.PeopleObj(unitPeople).Red + dx) / 256
+                        gg = (game.Data.PeopleObj(unitPeople).Green + pcn) / 256
+                        b = (game.Data.PeopleObj(unitPeople).Blue + a) / 256
                         If r > 1 Then r = 1
                         If gg > 1 Then gg = 1
                         If b > 1 Then b = 1
@@ -225,9 +225,9 @@ Partial Public Class CustomBitmapClass
                         If isattacker = True And ShowAttacker = True Then DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                         If isattacker = True And ShowAttacker = True Then DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                     Else
-                        r = 0.4 + (game.Data.PeopleObj(pow).Red + dx) / 256
-                        gg = 0.4 + (game.Data.PeopleObj(pow).Green + pcn) / 256
-                        b = 0.4 + (game.Data.PeopleObj(pow).Blue + a) / 256
+                        r = 0.4 + (game.Data.PeopleObj(unitPeople).Red + dx) / 256
+                        gg = 0.4 + (game.Data.PeopleObj(unitPeople).Green + pcn) / 256
+                        b = 0.4 + (game.Data.PeopleObj(unitPeople).Blue + a) / 256
                         If r > 1 Then r = 1
                         If gg > 1 Then gg = 1
                         If b > 1 Then b = 1
@@ -354,10 +354,10 @@ Partial Public Class CustomBitmapClass
                     ' Adding 1 turns a HandCardCounter of -1 into 0, which draws no cards.
                     ' Example: a counter of 6 gives 7, capped at 5. That draws cards at ty+15,
                     ' 17, 19, 21 and 23.
-                    svft = game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).HandCardCounter + 1
+                    handCards = game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).HandCardCounter + 1
 
-                    If svft > 0 Then
-                        For i = 1 To Min(svft, smallpic)
+                    If handCards > 0 Then
+                        For i = 1 To Min(handCards, smallpic)
                             DrawSimple(g2, BitmapStore.GetBitmap(game.MINICARD, 0), tx, ty + 13 + 2 * i)
                         Next
                     End If
@@ -423,12 +423,12 @@ Partial Public Class CustomBitmapClass
                             End If
                         End If
                     Next
-                    Dim hasselsft As Integer
+                    Dim winningGroup As Integer
                     ' Second pass: within the winning group the single SF type with the
                     ' largest weight times qty is chosen, and its SymbolSpriteID becomes the
                     ' drawn symbol. unitssft is now indexed by SF type instead of by group.
                     If counter > -1 Or (game.Data.UnitObj(nr).Historical > -1 And game.EditObj.HideUnit = 2) Then
-                        hasselsft = counter
+                        winningGroup = counter
                         counter = -1
                         phasinglvl = 0
                         ' The first pass left group totals in the same array. It must be
@@ -443,7 +443,7 @@ Partial Public Class CustomBitmapClass
                             sfqty = game.Data.SFObj(sf).Qty
                             a = game.Data.SFTypeObj(sft).SymbolGroup
                             s = game.Data.SFTypeObj(sft).SymbolWeight
-                            If a = hasselsft Then
+                            If a = winningGroup Then
                                 unitssft(sft) = unitssft(sft) + s * sfqty
                                 If unitssft(sft) > phasinglvl Then
                                     phasinglvl = unitssft(sft)
@@ -468,9 +468,9 @@ Partial Public Class CustomBitmapClass
                                             sfqty = game.Data.SFTypeObj(counter).ExtraSymbolSpriteID(peop)
                                         End If
                                     Next
-                                ElseIf game.Data.PeopleObj(pow).ExtraGraphicUse > -1 Then
+                                ElseIf game.Data.PeopleObj(unitPeople).ExtraGraphicUse > -1 Then
                                     For peop = 0 To game.Data.SFTypeObj(counter).ExtraCounter
-                                        If game.Data.SFTypeObj(counter).ExtraCode(peop) = game.Data.PeopleObj(pow).ExtraGraphicUse Then
+                                        If game.Data.SFTypeObj(counter).ExtraCode(peop) = game.Data.PeopleObj(unitPeople).ExtraGraphicUse Then
                                             sfqty = game.Data.SFTypeObj(counter).ExtraSymbolSpriteID(peop)
                                         End If
                                     Next
