@@ -99,7 +99,7 @@ Partial Public Class CustomBitmapClass
         End If
         Dim p As Integer
         Dim val1 As Coordinate
-        Dim xxx, yyy As Integer
+        Dim sheetColumn, sheetRow As Integer
         If usestringlist > -1 Then
             For n = 0 To game.Data.StringListObj(usestringlist).Length
                 i = n
@@ -143,10 +143,10 @@ Partial Public Class CustomBitmapClass
                     If EZ(nh) > 0 Then
                         ' Row 11 of the shadow sheet holds one edge shadow per direction, in
                         ' column p-1.
-                        xxx = p - 1
-                        yyy = 11
+                        sheetColumn = p - 1
+                        sheetRow = 11
 
-                        DrawMod.DrawSimplePart2ColouredNewFast(useg, BitmapStore.GetBitmap(game.HEIGHTMAP_SHADOW1, Zoom), New Rectangle(xxx * ox1, yyy * oy1, ox1, oy1), New Rectangle(tx, ty, ox1, oy1), ER(nh), EG(nh), EB(nh), EZ(nh) / 255, Nothing)
+                        DrawMod.DrawSimplePart2ColouredNewFast(useg, BitmapStore.GetBitmap(game.HEIGHTMAP_SHADOW1, Zoom), New Rectangle(sheetColumn * ox1, sheetRow * oy1, ox1, oy1), New Rectangle(tx, ty, ox1, oy1), ER(nh), EG(nh), EB(nh), EZ(nh) / 255, Nothing)
                     End If
                 End If
             End If
