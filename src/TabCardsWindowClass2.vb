@@ -296,67 +296,67 @@ Public Class TabCardsWindowClass2
         If detailnr > game.Data.RegimeObj(game.Data.Turn).ActionCardCounter Then detailnr = -1
         If hovernr > game.Data.RegimeObj(game.Data.Turn).ActionCardCounter Then hovernr = -1
 
-        Dim x3, y3 As Integer
-        x3 = 150
-        y3 = 250
+        Dim categoryColumnWidth, closeUpWidth As Integer
+        categoryColumnWidth = 150
+        closeUpWidth = 250
 
         Dim maxi As Integer = h - 40
-        Dim xadd, playercards_maxrow, yadd, cardHeight As Integer
+        Dim verticalStep, playercards_maxrow, cardWidth, cardHeight As Integer
         ' Large cards are 190 wide. The 150 px category column and the 250 px close-up panel are
         ' taken off the width first, so w = 970 gives 3 columns.
-        playercards_maxrow = Math.Floor((w - (x3 + y3)) / 190)
-        ' In this layout y is the number of cards stacked per column, and xadd is the vertical
+        playercards_maxrow = Math.Floor((w - (categoryColumnWidth + closeUpWidth)) / 190)
+        ' In this layout y is the number of cards stacked per column, and verticalStep is the
         ' step between them. Cards overlap when the step is under the card height.
         y = Math.Ceiling((temp.Counter + 1) / playercards_maxrow) - 0
         If y > 1 Then
             ' Spreads the column so the last card ends at maxi. For example, maxi 760 with 3 cards
             ' per column gives (760 - 266) / 2 - 6 = 241.
-            xadd = (maxi - 266) / (y - 1) - 6
+            verticalStep = (maxi - 266) / (y - 1) - 6
         Else
-            xadd = 266
+            verticalStep = 266
         End If
-        If xadd > 266 Then xadd = 266
+        If verticalStep > 266 Then verticalStep = 266
 
-        yadd = 190
+        cardWidth = 190
         cardHeight = 266
 
         ' If large cards would overlap so much that less than 100 px of each shows, the layout is
         ' redone with small 105 x 147 cards.
-        If xadd < 100 Then
-            playercards_maxrow = Math.Floor((w - (x3 + y3)) / 105)
+        If verticalStep < 100 Then
+            playercards_maxrow = Math.Floor((w - (categoryColumnWidth + closeUpWidth)) / 105)
             y = Math.Ceiling((temp.Counter + 1) / playercards_maxrow) - 0
             If y > 1 Then
-                xadd = (maxi - 147) / (y - 1) - 6
+                verticalStep = (maxi - 147) / (y - 1) - 6
             Else
-                xadd = 147
+                verticalStep = 147
             End If
-            If xadd > 147 Then xadd = 147
-            yadd = 105
+            If verticalStep > 147 Then verticalStep = 147
+            cardWidth = 105
             cardHeight = 147
         End If
         ' Below 1600 screen width the small card size is forced, but the vertical step from the
         ' calculation above is kept.
         If game.ScreenWidth < 1600 Then
-            yadd = 105
+            cardWidth = 105
             cardHeight = 147
         End If
-        x = 3 + x3
+        x = 3 + categoryColumnWidth
         ' Starts one step above the top so the first increment places the first card at y = 5.
-        y = 5 - xadd
+        y = 5 - verticalStep
         For j = 0 To temp.Counter
-            y += xadd
-            ' Starts a new column, yadd to the right, when the card's bottom edge would pass maxi.
+            y += verticalStep
+            ' Starts a new column, cardWidth to the right, when the card's bottom edge would pass maxi.
             If y > maxi - cardHeight Then
-                x += yadd
+                x += cardWidth
                 y = 5
             End If
             k = game.Data.RegimeObj(game.Data.Turn).ActionCard(temp.Id(j))
 
 
-            ' yadd above 105 means the large layout: style 1 draws large cards and style 2 draws
+            ' cardWidth above 105 means the large layout: style 1 draws large cards and style 2 draws
             ' small ones. The selected card, or the hovered one while nothing is selected and
             ' auto-select is allowed, is drawn through Draw instead of DrawSimple.
-            If yadd > 105 Then
+            If cardWidth > 105 Then
                 If temp.Id(j) = detailnr Or (temp.Id(j) = hovernr And detailnr = -1 And allowAutoCardSelect = True) Then
                     Dim artemp As Bitmap
 
@@ -400,16 +400,16 @@ Public Class TabCardsWindowClass2
                 If col.A > 0 Then
                     Dim mod1 As Integer
                     mod1 = -60
-                    If yadd > 105 Then
+                    If cardWidth > 105 Then
                         DrawFilledPolygon(g, x, y + 150 + mod1, x, y + 200 + mod1, x + 184, y + 150 + mod1, x + 184, y + 100 + mod1, col.R, col.G, col.B, col.A)
                     Else
                         mod1 = -20
                         DrawFilledPolygon(g, x, y + 75 + mod1, x, y + 100 + mod1, x + 101, y + 75 + mod1, x + 101, y + 50 + mod1, col.R, col.G, col.B, col.A)
                     End If
-                    Dim sssize As SizeF
-                    sssize = g.MeasureString(s, game.MarcFont1)
+                    Dim textSize As SizeF
+                    textSize = g.MeasureString(s, game.MarcFont1)
                     Dim x22, y22 As Integer
-                    If yadd > 105 Then
+                    If cardWidth > 105 Then
                         x22 = x + 92
                         y22 = y + 153 + mod1
                     Else
@@ -421,12 +421,12 @@ Public Class TabCardsWindowClass2
                     g.TranslateTransform(x22, y22)
                     g.RotateTransform(-15)
                     g.TranslateTransform(-x22, -y22)
-                    If yadd > 105 Then
-                        sssize = g.MeasureString(s, game.MarcFont1)
-                        DrawTextColouredConsole(g, s, game.MarcFont1, x22 - (sssize.Width / 2), y22 - (sssize.Height / 2), Color.WhiteSmoke)
+                    If cardWidth > 105 Then
+                        textSize = g.MeasureString(s, game.MarcFont1)
+                        DrawTextColouredConsole(g, s, game.MarcFont1, x22 - (textSize.Width / 2), y22 - (textSize.Height / 2), Color.WhiteSmoke)
                     Else
-                        sssize = g.MeasureString(s, game.MarcFont4)
-                        DrawTextColouredConsole(g, s, game.MarcFont4, x22 - (sssize.Width / 2), y22 - (sssize.Height / 2), Color.WhiteSmoke)
+                        textSize = g.MeasureString(s, game.MarcFont4)
+                        DrawTextColouredConsole(g, s, game.MarcFont4, x22 - (textSize.Width / 2), y22 - (textSize.Height / 2), Color.WhiteSmoke)
                     End If
                     g.ResetTransform()
                 End If
@@ -443,7 +443,7 @@ Public Class TabCardsWindowClass2
                 ' Card areas carry slot + 100 as mouse data. HandleMouseMove and HandleMouseClick
                 ' subtract 100 to get the slot back. Close tab uses 999 and category rows use 1000
                 ' + category.
-                AddMouse(New Rectangle(x, y, yadd, cardHeight), game.Data.ActionCardObj(k).Title, s, temp.Id(j) + 100)
+                AddMouse(New Rectangle(x, y, cardWidth, cardHeight), game.Data.ActionCardObj(k).Title, s, temp.Id(j) + 100)
 
             Else
 
@@ -456,12 +456,12 @@ Public Class TabCardsWindowClass2
                     ' When MouseOver already ends in a line break, one more is added instead of
                     ' two, so there is always one blank line before the feedback.
                     If game.Data.ActionCardObj(k).MouseOver.EndsWith(vbNewLine) Then
-                        AddMouse(New Rectangle(x, y, yadd, cardHeight), game.Data.ActionCardObj(k).Title, game.Data.ActionCardObj(k).MouseOver + vbNewLine + s + "Click for close up and play option", temp.Id(j) + 100)
+                        AddMouse(New Rectangle(x, y, cardWidth, cardHeight), game.Data.ActionCardObj(k).Title, game.Data.ActionCardObj(k).MouseOver + vbNewLine + s + "Click for close up and play option", temp.Id(j) + 100)
                     Else
-                        AddMouse(New Rectangle(x, y, yadd, cardHeight), game.Data.ActionCardObj(k).Title, game.Data.ActionCardObj(k).MouseOver + vbNewLine + vbNewLine + s + "Click for close up and play option", temp.Id(j) + 100)
+                        AddMouse(New Rectangle(x, y, cardWidth, cardHeight), game.Data.ActionCardObj(k).Title, game.Data.ActionCardObj(k).MouseOver + vbNewLine + vbNewLine + s + "Click for close up and play option", temp.Id(j) + 100)
                     End If
                 Else
-                    AddMouse(New Rectangle(x, y, yadd, cardHeight), game.Data.ActionCardObj(k).Title, s + "Click for close up and play option", temp.Id(j) + 100)
+                    AddMouse(New Rectangle(x, y, cardWidth, cardHeight), game.Data.ActionCardObj(k).Title, s + "Click for close up and play option", temp.Id(j) + 100)
                 End If
             End If
 
@@ -522,16 +522,16 @@ Public Class TabCardsWindowClass2
                     x = w - 240 + 10
                     y = 10
                     DrawFilledPolygon(g, x, y + 150 + mod1, x, y + 200 + mod1, x + 184, y + 150 + mod1, x + 184, y + 100 + mod1, col.R, col.G, col.B, col.A)
-                    Dim sssize As SizeF
-                    sssize = g.MeasureString(s, game.MarcFont1)
+                    Dim textSize As SizeF
+                    textSize = g.MeasureString(s, game.MarcFont1)
                     Dim x22, y22 As Integer
                     x22 = x + 92
                     y22 = y + 153 + mod1
                     g.TranslateTransform(x22, y22)
                     g.RotateTransform(-16.5)
                     g.TranslateTransform(-x22, -y22)
-                    sssize = g.MeasureString(s, game.MarcFont1)
-                    DrawTextColouredConsole(g, s, game.MarcFont1, x22 - (sssize.Width / 2), y22 - (sssize.Height / 2), Color.WhiteSmoke)
+                    textSize = g.MeasureString(s, game.MarcFont1)
+                    DrawTextColouredConsole(g, s, game.MarcFont1, x22 - (textSize.Width / 2), y22 - (textSize.Height / 2), Color.WhiteSmoke)
                     g.ResetTransform()
                 End If
             End If
