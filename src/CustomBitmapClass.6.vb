@@ -55,8 +55,8 @@ Partial Public Class CustomBitmapClass
         Dim db As Integer = 0
         Dim dr2 As Single
         Dim dg2 As Single
-        Dim dg3 As Single
-        Dim Src As Coordinate = New Coordinate
+        Dim db2 As Single
+        Dim reconMinusHide As Coordinate = New Coordinate
         Dim r3 As Single
         Dim g3 As Single
         Dim b3 As Single
@@ -86,14 +86,14 @@ Partial Public Class CustomBitmapClass
 
         'given un unit, draw the SF's on top of it 
         If OverruleHis = -1 Then
-            ' Src.x = 3 stands for full knowledge: the unit is your own, the game is before round
-            ' 1, or fog of war is off. Later steps read Src.x. Values above 1 allow the HQ stripe
-            ' and symbol, 2 passes Src.y into the strength calculation, and values below 2 show
+            ' reconMinusHide.x = 3 stands for full knowledge: the unit is your own, the game is before round
+            ' 1, or fog of war is off. Later steps read reconMinusHide.x. Values above 1 allow the HQ stripe
+            ' and symbol, 2 passes reconMinusHide.y into the strength calculation, and values below 2 show
             ' "?".
             If game.Data.UnitObj(nr).Regime = game.Data.Turn Or game.Data.Round < 1 Or game.Data.FOWOn = False Then
-                Src.x = 3
+                reconMinusHide.x = 3
             Else
-                Src = game.HandyFunctionsObj.GetReconMinusHide(nr, game.Data.Turn, False) 'this function returns how many SF this unit know about
+                reconMinusHide = game.HandyFunctionsObj.GetReconMinusHide(nr, game.Data.Turn, False) 'this function returns how many SF this unit know about
             End If
 
             index1 = nr
@@ -249,15 +249,15 @@ Partial Public Class CustomBitmapClass
                         ' which is passed as about -0.10.
                         dr2 = CType(game.Data.PeopleObj(people).Red + dr, Single) / 256.0
                         dg2 = CType(game.Data.PeopleObj(people).Green + dg, Single) / 256.0
-                        dg3 = CType(game.Data.PeopleObj(people).Blue + db, Single) / 256.0
+                        db2 = CType(game.Data.PeopleObj(people).Blue + db, Single) / 256.0
                         If dr2 > 1 Then dr2 = 1
                         If dg2 > 1 Then dg2 = 1
-                        If dg3 > 1 Then dg3 = 1
+                        If db2 > 1 Then db2 = 1
                         If 0 > dr2 Then dr2 = 0
                         If 0 > dg2 Then dg2 = 0
-                        If 0 > dg3 Then dg3 = 0
+                        If 0 > db2 Then db2 = 0
 
-                        DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (dg3 - 1), 1.0F)
+                        DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (db2 - 1), 1.0F)
                         ' The white 17x17 rectangle at tx, ty and the black 15x15 one inset by 1
                         ' together form a double outline.
                         If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
@@ -267,14 +267,14 @@ Partial Public Class CustomBitmapClass
                         ' factor rises by 0.4 before clamping.
                         dr2 = CType(0.4 + (game.Data.PeopleObj(people).Red + dr) / 256.0, Single)
                         dg2 = CType(0.4 + (game.Data.PeopleObj(people).Green + dg) / 256.0, Single)
-                        dg3 = CType(0.4 + (game.Data.PeopleObj(people).Blue + db) / 256.0, Single)
+                        db2 = CType(0.4 + (game.Data.PeopleObj(people).Blue + db) / 256.0, Single)
                         If dr2 > 1 Then dr2 = 1
                         If dg2 > 1 Then dg2 = 1
-                        If dg3 > 1 Then dg3 = 1
+                        If db2 > 1 Then db2 = 1
                         If 0 > dr2 Then dr2 = 0
                         If 0 > dg2 Then dg2 = 0
-                        If 0 > dg3 Then dg3 = 0
-                        DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (dg3 - 1), 1.0F)
+                        If 0 > db2 Then db2 = 0
+                        DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (db2 - 1), 1.0F)
                         If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
                         If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16 - 1, 16 - 1, 0, 0, 0, 255, 1)
                     End If
@@ -284,27 +284,27 @@ Partial Public Class CustomBitmapClass
                         If reg = False Then
                             dr2 = CType(game.Data.RegimeObj(regime2).Red + dr, Single) / 256.0
                             dg2 = CType(game.Data.RegimeObj(regime2).Green + dg, Single) / 256.0
-                            dg3 = CType(game.Data.RegimeObj(regime2).Blue + db, Single) / 256.0
+                            db2 = CType(game.Data.RegimeObj(regime2).Blue + db, Single) / 256.0
                             If dr2 > 1 Then dr2 = 1
                             If dg2 > 1 Then dg2 = 1
-                            If dg3 > 1 Then dg3 = 1
+                            If db2 > 1 Then db2 = 1
                             If 0 > dr2 Then dr2 = 0
                             If 0 > dg2 Then dg2 = 0
-                            If 0 > dg3 Then dg3 = 0
-                            DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (dg3 - 1), 1.0F)
+                            If 0 > db2 Then db2 = 0
+                            DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (db2 - 1), 1.0F)
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16 - 1, 16 - 1, 0, 0, 0, 255, 1)
                         Else
                             dr2 = CType(0.4 + (game.Data.RegimeObj(regime2).Red + dr) / 256.0, Single)
                             dg2 = CType(0.4 + (game.Data.RegimeObj(regime2).Green + dg) / 256.0, Single)
-                            dg3 = CType(0.4 + (game.Data.RegimeObj(regime2).Blue + db) / 256.0, Single)
+                            db2 = CType(0.4 + (game.Data.RegimeObj(regime2).Blue + db) / 256.0, Single)
                             If dr2 > 1 Then dr2 = 1
                             If dg2 > 1 Then dg2 = 1
-                            If dg3 > 1 Then dg3 = 1
+                            If db2 > 1 Then db2 = 1
                             If 0 > dr2 Then dr2 = 0
                             If 0 > dg2 Then dg2 = 0
-                            If 0 > dg3 Then dg3 = 0
-                            DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (dg3 - 1), 1.0F)
+                            If 0 > db2 Then db2 = 0
+                            DrawMod.Draw(g2, BitmapStore.GetBitmap(game.DEFAULTCOUNTERSMALL, 0), tx, ty, (dr2 - 1), (dg2 - 1), (db2 - 1), 1.0F)
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16 - 1, 16 - 1, 0, 0, 0, 255, 1)
                         End If
@@ -333,13 +333,13 @@ Partial Public Class CustomBitmapClass
             End If
 
             'color stripe of the HQ
-            If Src.x > 1 AndAlso hq > -1 Then
+            If reconMinusHide.x > 1 AndAlso hq > -1 Then
                 dr2 = game.Data.UnitObj(hq).Red
                 dg2 = game.Data.UnitObj(hq).Green
-                dg3 = game.Data.UnitObj(hq).Blue
+                db2 = game.Data.UnitObj(hq).Blue
                 r3 = dr2 - 66
                 g3 = dg2 - 66
-                b3 = dg3 - 66
+                b3 = db2 - 66
                 If 0 > r3 Then r3 = 0
                 If 0 > g3 Then g3 = 0
                 If 0 > b3 Then b3 = 0
@@ -347,9 +347,9 @@ Partial Public Class CustomBitmapClass
                 ' for your own HQ or round 0, and 20 otherwise.
                 If game.EditObj.PrefMinimalistCounter Then
                     If game.Data.Round = 0 Or game.Data.Turn = game.Data.UnitObj(hq).Regime Then
-                        DrawMod.DrawBlock(g2, tx + 1, ty + 1, 16, 16, CInt(dr2), CInt(dg2), CInt(dg3), 100)
+                        DrawMod.DrawBlock(g2, tx + 1, ty + 1, 16, 16, CInt(dr2), CInt(dg2), CInt(db2), 100)
                     Else
-                        DrawMod.DrawBlock(g2, tx + 1, ty + 1, 16, 16, CInt(dr2), CInt(dg2), CInt(dg3), 20)
+                        DrawMod.DrawBlock(g2, tx + 1, ty + 1, 16, 16, CInt(dr2), CInt(dg2), CInt(db2), 20)
                     End If
                 ElseIf game.Data.Round = 0 Or game.Data.Turn = game.Data.UnitObj(hq).Regime Then
                     ' With rule 847 set, an HQ gets a full 16x16 gradient and other units a
@@ -357,21 +357,21 @@ Partial Public Class CustomBitmapClass
                     ' HQ and 128 otherwise.
                     If game.Data.RuleVar(847) = 1 Then
                         If game.Data.UnitObj(nr).IsHQ Then
-                            DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 16, 16, Color.FromArgb(130, CInt(dr2), CInt(dg2), CInt(dg3)), Color.FromArgb(130, CInt(r3), CInt(g3), CInt(b3)))
+                            DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 16, 16, Color.FromArgb(130, CInt(dr2), CInt(dg2), CInt(db2)), Color.FromArgb(130, CInt(r3), CInt(g3), CInt(b3)))
                         Else
-                            DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 2, 16, Color.FromArgb(170, CInt(dr2), CInt(dg2), CInt(dg3)), Color.FromArgb(170, CInt(r3), CInt(g3), CInt(b3)))
+                            DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 2, 16, Color.FromArgb(170, CInt(dr2), CInt(dg2), CInt(db2)), Color.FromArgb(170, CInt(r3), CInt(g3), CInt(b3)))
                         End If
                     Else
-                        DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 3, 17, Color.FromArgb(255, CInt(dr2), CInt(dg2), CInt(dg3)), Color.FromArgb(255, CInt(r3), CInt(g3), CInt(b3)))
+                        DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 3, 17, Color.FromArgb(255, CInt(dr2), CInt(dg2), CInt(db2)), Color.FromArgb(255, CInt(r3), CInt(g3), CInt(b3)))
                     End If
                 ElseIf game.Data.RuleVar(847) = 1 Then
                     If game.Data.UnitObj(nr).IsHQ Then
-                        DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 16, 16, Color.FromArgb(170, CInt(dr2), CInt(dg2), CInt(dg3)), Color.FromArgb(170, CInt(r3), CInt(g3), CInt(b3)))
+                        DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 16, 16, Color.FromArgb(170, CInt(dr2), CInt(dg2), CInt(db2)), Color.FromArgb(170, CInt(r3), CInt(g3), CInt(b3)))
                     Else
-                        DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 2, 16, Color.FromArgb(170, CInt(dr2), CInt(dg2), CInt(dg3)), Color.FromArgb(170, CInt(r3), CInt(g3), CInt(b3)))
+                        DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 2, 16, Color.FromArgb(170, CInt(dr2), CInt(dg2), CInt(db2)), Color.FromArgb(170, CInt(r3), CInt(g3), CInt(b3)))
                     End If
                 Else
-                    DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 3, 17, Color.FromArgb(128, CInt(dr2), CInt(dg2), CInt(dg3)), Color.FromArgb(128, CInt(r3), CInt(g3), CInt(b3)))
+                    DrawMod.DrawBlockGradient2(g2, tx + 1, ty + 1, 3, 17, Color.FromArgb(128, CInt(dr2), CInt(dg2), CInt(db2)), Color.FromArgb(128, CInt(r3), CInt(g3), CInt(b3)))
                 End If
             End If
 
@@ -383,8 +383,8 @@ Partial Public Class CustomBitmapClass
 
             labelSprite = -1
             MaxPop = -1
-            ' Unit symbols need Src.x above 1, and HQs take the separate HQ branch below.
-            If Src.x > 1 Then
+            ' Unit symbols need reconMinusHide.x above 1, and HQs take the separate HQ branch below.
+            If reconMinusHide.x > 1 Then
                 If Not game.Data.UnitObj(nr).IsHQ Then
                     'find the symbol group with the most weight
                     For i2 = 0 To game.Data.UnitObj(nr).SFCount
@@ -491,16 +491,16 @@ Partial Public Class CustomBitmapClass
                                 If game.Data.SFTypeObj(symbol).SymbolOverrule Then
                                     dr2 = 1
                                     dg2 = 1
-                                    dg3 = 1
+                                    db2 = 1
                                 Else
                                     dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 255)
                                     dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 255)
-                                    dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
+                                    db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
                                 End If
                                 If symb Then
                                     dr2 = 1
                                     dg2 = 1
-                                    dg3 = 1
+                                    db2 = 1
                                 End If
                                 ' The minimalist x shift is -1 normally and 2 when mirrored, set
                                 ' below.
@@ -530,21 +530,21 @@ Partial Public Class CustomBitmapClass
                                         If game.Data.RuleVar(847) = 0 Then
                                             ' A sprite number of 0 or below draws no symbol.
                                             If sfnr > 0 Then
-                                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + dg3 / 1.2), 1)
+                                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + db2 / 1.2), 1)
                                             End If
                                         ElseIf sfnr > 0 Then
                                             ' Under rule 847 the symbol sits 2 pixels lower, and
                                             ' the designation is not drawn at all.
-                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, 2 + ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + dg3 / 1.2), 1)
+                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, 2 + ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + db2 / 1.2), 1)
                                         End If
                                         ' The transform is reset right after the symbol is drawn,
                                         ' so the designation drawn next is never mirrored. Drawing
                                         ' it before this reset would flip it too.
                                         g2.ResetTransform()
                                         If designation > -1 And game.Data.RuleVar(847) <> 1 Then
-                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(designation, -1), ox + tx, ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + dg3 / 1.2), 1)
+                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(designation, -1), ox + tx, ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + db2 / 1.2), 1)
                                         End If
-                                    ElseIf dr2 = 1 And dg2 = 1 And dg3 = 1 Then
+                                    ElseIf dr2 = 1 And dg2 = 1 And db2 = 1 Then
                                         If game.Data.RuleVar(847) = 0 Then
                                             If sfnr > 0 Then
                                                 DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy)
@@ -559,27 +559,27 @@ Partial Public Class CustomBitmapClass
                                     Else
                                         If game.Data.RuleVar(847) = 0 Then
                                             If sfnr > 0 Then
-                                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + dg3, 1)
+                                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + db2, 1)
                                             End If
                                         ElseIf sfnr > 0 Then
-                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + 2 + oy, -1 + dr2, -1 + dg2, -1 + dg3, 1)
+                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + 2 + oy, -1 + dr2, -1 + dg2, -1 + db2, 1)
                                         End If
                                         g2.ResetTransform()
                                         If designation > -1 And game.Data.RuleVar(847) <> 1 Then
-                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(designation, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + dg3, 1)
+                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(designation, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + db2, 1)
                                         End If
                                     End If
                                 Else
                                     If game.Data.RuleVar(847) = 0 Then
                                         If sfnr > 0 Then
-                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2 / 2, -1 + dg2 / 2, -1 + dg3 / 2, 0.5F)
+                                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2 / 2, -1 + dg2 / 2, -1 + db2 / 2, 0.5F)
                                         End If
                                     ElseIf sfnr > 0 Then
-                                        DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy + 2, -1 + dr2 / 2, -1 + dg2 / 2, -1 + dg3 / 2, 0.5F)
+                                        DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy + 2, -1 + dr2 / 2, -1 + dg2 / 2, -1 + db2 / 2, 0.5F)
                                     End If
                                     g2.ResetTransform()
                                     If designation > -1 And game.Data.RuleVar(847) <> 1 Then
-                                        DrawMod.Draw(g2, BitmapStore.GetBitmap(designation, -1), ox + tx, ty + oy, -1 + dr2 / 2, -1 + dg2 / 2, -1 + dg3 / 2, 0.5F)
+                                        DrawMod.Draw(g2, BitmapStore.GetBitmap(designation, -1), ox + tx, ty + oy, -1 + dr2 / 2, -1 + dg2 / 2, -1 + db2 / 2, 0.5F)
                                     End If
                                 End If
                             Else
@@ -625,33 +625,33 @@ Partial Public Class CustomBitmapClass
                             ' HQ tint divides by 256, while unit symbols divide by 255.
                             dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 256)
                             dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 256)
-                            dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 256)
+                            db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 256)
                         Else
                             dr2 = 1
                             dg2 = 1
-                            dg3 = 1
+                            db2 = 1
                         End If
                         If MoveOK Or game.EditObj.PrefMinimalistCounter Then
                             If game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove Or game.Data.UnitObj(nr).DidAttack) And Not game.EditObj.PrefMinimalistCounter Then
                                 If game.Data.RuleVar(847) = 1 Then
-                                    DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx - 2, 2 + ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + dg3 / 1.2), 1)
+                                    DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx - 2, 2 + ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + db2 / 1.2), 1)
                                 Else
-                                    DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + dg3 / 1.2), 1)
+                                    DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, CSng(-1 + dr2 / 1.2), CSng(-1 + dg2 / 1.2), CSng(-1 + db2 / 1.2), 1)
                                 End If
                             ElseIf game.Data.RuleVar(847) = 1 Then
-                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx - 2, 2 + ty + oy, -1 + dr2, -1 + dg2, -1 + dg3, 1)
+                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx - 2, 2 + ty + oy, -1 + dr2, -1 + dg2, -1 + db2, 1)
                             Else
-                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + dg3, 1)
+                                DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + db2, 1)
                             End If
                         ElseIf game.Data.RuleVar(847) = 1 Then
-                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx - 2, 2 + ty + oy, -1 + dr2, -1 + dg2, -1 + dg3, 0.5F)
+                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx - 2, 2 + ty + oy, -1 + dr2, -1 + dg2, -1 + db2, 0.5F)
                         Else
-                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + dg3, 0.5F)
+                            DrawMod.Draw(g2, BitmapStore.GetBitmap(sfnr, -1), ox + tx, ty + oy, -1 + dr2, -1 + dg2, -1 + db2, 0.5F)
                         End If
                     End If
                 End If
             Else
-                ' With Src.x of 1 or less no symbol is drawn. Only the text colour is prepared
+                ' With reconMinusHide.x of 1 or less no symbol is drawn. Only the text colour is prepared
                 ' here.
                 regime2 = game.Data.UnitObj(nr).Regime
                 If regime2 > -1 Then
@@ -659,20 +659,20 @@ Partial Public Class CustomBitmapClass
                         If Not game.Data.RegimeObj(regime).HQSpriteOverrule Then
                             dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 256)
                             dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 256)
-                            dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 256)
+                            db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 256)
                         Else
                             dr2 = 1
                             dg2 = 1
-                            dg3 = 1
+                            db2 = 1
                         End If
                     ElseIf game.Data.SFTypeObj(symbol).SymbolOverrule Then
                         dr2 = 1
                         dg2 = 1
-                        dg3 = 1
+                        db2 = 1
                     Else
                         dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 255)
                         dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 255)
-                        dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
+                        db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
                     End If
                 End If
             End If
@@ -683,34 +683,34 @@ Partial Public Class CustomBitmapClass
                     If Not game.Data.RegimeObj(regime).HQSpriteOverrule Then
                         dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 256)
                         dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 256)
-                        dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 256)
+                        db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 256)
                     Else
                         dr2 = 1
                         dg2 = 1
-                        dg3 = 1
+                        db2 = 1
                     End If
                 ElseIf symbol > -1 Then
                     If game.Data.SFTypeObj(symbol).SymbolOverrule Then
                         dr2 = 1
                         dg2 = 1
-                        dg3 = 1
+                        db2 = 1
                     Else
                         dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 255)
                         dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 255)
-                        dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
+                        db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
                     End If
                 Else
                     dr2 = CSng(game.Data.RegimeObj(regime).Red2 / 255)
                     dg2 = CSng(game.Data.RegimeObj(regime).Green2 / 255)
-                    dg3 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
+                    db2 = CSng(game.Data.RegimeObj(regime).Blue2 / 255)
                 End If
-                ' Partial recon (Src.x = 2) passes Src.y to GetPower. Otherwise -1 and FullRecon
+                ' Partial recon (reconMinusHide.x = 2) passes reconMinusHide.y to GetPower. Otherwise -1 and FullRecon
                 ' are passed.
-                If Src.x = 2 Then
+                If reconMinusHide.x = 2 Then
                     If game.Data.RuleVar(847) = 1 Then
-                        i2 = game.HandyFunctionsObj.GetPower(nr, game.Data.Turn, False, False, True, Src.y, False, True)
+                        i2 = game.HandyFunctionsObj.GetPower(nr, game.Data.Turn, False, False, True, reconMinusHide.y, False, True)
                     Else
-                        i2 = game.HandyFunctionsObj.GetPower(nr, game.Data.Turn, False, False, True, Src.y, False, False)
+                        i2 = game.HandyFunctionsObj.GetPower(nr, game.Data.Turn, False, False, True, reconMinusHide.y, False, False)
                     End If
                 ElseIf game.Data.RuleVar(847) = 1 Then
                     i2 = game.HandyFunctionsObj.GetPower(nr, game.Data.Turn, False, False, True, -1, FullRecon, True)
@@ -719,7 +719,7 @@ Partial Public Class CustomBitmapClass
                 End If
                 text = Trim(Str(i2))
                 ' Strength is hidden as "?" when recon is below 2 or the power is negative.
-                If Src.x < 2 Or i2 < 0 Then
+                If reconMinusHide.x < 2 Or i2 < 0 Then
                     text = "?"
                 End If
                 pt = g2.MeasureString(text, game.VicFont6)
@@ -735,12 +735,12 @@ Partial Public Class CustomBitmapClass
                 End If
                 If dr2 > 1 Then dr2 = 1
                 If dg2 > 1 Then dg2 = 1
-                If dg3 > 1 Then dg3 = 1
+                If db2 > 1 Then db2 = 1
                 ' Units that cannot move show their strength at alpha 128.
                 If MoveOK Then
-                    DrawMod.DrawTextVic3(g2, text, game.VicFont6, tx + gx, ty + 9, Color.FromArgb(255, CInt(dr2 * 255), CInt(dg2 * 255), CInt(dg3 * 255)), Color.FromArgb(196, 0, 0, 0))
+                    DrawMod.DrawTextVic3(g2, text, game.VicFont6, tx + gx, ty + 9, Color.FromArgb(255, CInt(dr2 * 255), CInt(dg2 * 255), CInt(db2 * 255)), Color.FromArgb(196, 0, 0, 0))
                 Else
-                    DrawMod.DrawTextVic3(g2, text, game.VicFont6, tx + gx, ty + 9, Color.FromArgb(128, CInt(dr2 * 255), CInt(dg2 * 255), CInt(dg3 * 255)), Color.FromArgb(196, 0, 0, 0))
+                    DrawMod.DrawTextVic3(g2, text, game.VicFont6, tx + gx, ty + 9, Color.FromArgb(128, CInt(dr2 * 255), CInt(dg2 * 255), CInt(db2 * 255)), Color.FromArgb(196, 0, 0, 0))
                 End If
             End If
         End If
@@ -781,8 +781,8 @@ Partial Public Class CustomBitmapClass
                     If game.Data.UnitObj(nr).HQ = game.EditObj.UnitSelected Then
                         dr2 = 255
                         dg2 = 255
-                        dg3 = 255
-                        DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16, 16, CInt(dr2), CInt(dg2), CInt(dg3), alpha, 2)
+                        db2 = 255
+                        DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16, 16, CInt(dr2), CInt(dg2), CInt(db2), alpha, 2)
                     End If
                 End If
             End If
