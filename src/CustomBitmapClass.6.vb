@@ -127,7 +127,7 @@ Partial Public Class CustomBitmapClass
                 game.EditObj.TempUnitList = New UnitList
             End If
             'highight units selected for surrounding
-            If game.EditObj.OrderType = 2 AndAlso game.EditObj.TempUnitList.CheckIfPresent(index1) = True Then
+            If game.EditObj.OrderType = Orders.Attack AndAlso game.EditObj.TempUnitList.CheckIfPresent(index1) = True Then
                 reg = False
                 SurroundCheck = True
             End If

@@ -142,7 +142,7 @@ Partial Public Class CustomBitmapClass
 
             ' For order types 2, 11, 12, 13, 14 and 15, units in TempUnitList get tempsurrounded.
             ' This only draws the white and black double frame when ShowAttacker is set.
-            If game.EditObj.OrderType = 2 Then
+            If game.EditObj.OrderType = Orders.Attack Then
                 If game.EditObj.TempUnitList.CheckIfPresent(nr) Then
                     unitselect = False
                     tempsurrounded = True

@@ -147,7 +147,7 @@ Partial Public Class CustomBitmapClass
             ' TempPossibleUnitList that are not yet chosen get isPossible (white frame). These
             ' frames are drawn only when ShowAttacker is set. Type 2 also needs a stored screen
             ' image.
-            If game.EditObj.OrderType = 2 And IsNothing(game.FormRef.StoredScreeny) = False Then
+            If game.EditObj.OrderType = Orders.Attack And IsNothing(game.FormRef.StoredScreeny) = False Then
                 highlightSpecial = True
 
                 If game.EditObj.TempUnitList.CheckIfPresent(nr) = True Then
