@@ -187,7 +187,7 @@ Partial Public Class CustomBitmapClass
         paintRegimeVp = isRegimeAVp
         ' paintRegimeVp keeps the raw hex VP for the tooltip. From here on, isRegimeAVp includes
         ' the casualty adjustment.
-        isRegimeAVp = CInt(isRegimeAVp + regimeKillVpLegacy)
+        isRegimeAVp = isRegimeAVp + regimeKillVpLegacy
 
 
         x = 18

@@ -265,9 +265,9 @@ Partial Public Class CustomBitmapClass
                     Else
                         ' In the highlighted variant, 0.4 is added after dividing by 256, so each
                         ' factor rises by 0.4 before clamping.
-                        dr2 = CType(0.4 + (game.Data.PeopleObj(people).Red + dr) / 256.0, Single)
-                        dg2 = CType(0.4 + (game.Data.PeopleObj(people).Green + dg) / 256.0, Single)
-                        db2 = CType(0.4 + (game.Data.PeopleObj(people).Blue + db) / 256.0, Single)
+                        dr2 = 0.4 + (game.Data.PeopleObj(people).Red + dr) / 256.0
+                        dg2 = 0.4 + (game.Data.PeopleObj(people).Green + dg) / 256.0
+                        db2 = 0.4 + (game.Data.PeopleObj(people).Blue + db) / 256.0
                         If dr2 > 1 Then dr2 = 1
                         If dg2 > 1 Then dg2 = 1
                         If db2 > 1 Then db2 = 1
@@ -295,9 +295,9 @@ Partial Public Class CustomBitmapClass
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 16 + 1, 16 + 1, 255, 255, 255, 255, 1)
                             If SurroundCheck And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 16 - 1, 16 - 1, 0, 0, 0, 255, 1)
                         Else
-                            dr2 = CType(0.4 + (game.Data.RegimeObj(regime2).Red + dr) / 256.0, Single)
-                            dg2 = CType(0.4 + (game.Data.RegimeObj(regime2).Green + dg) / 256.0, Single)
-                            db2 = CType(0.4 + (game.Data.RegimeObj(regime2).Blue + db) / 256.0, Single)
+                            dr2 = 0.4 + (game.Data.RegimeObj(regime2).Red + dr) / 256.0
+                            dg2 = 0.4 + (game.Data.RegimeObj(regime2).Green + dg) / 256.0
+                            db2 = 0.4 + (game.Data.RegimeObj(regime2).Blue + db) / 256.0
                             If dr2 > 1 Then dr2 = 1
                             If dg2 > 1 Then dg2 = 1
                             If db2 > 1 Then db2 = 1

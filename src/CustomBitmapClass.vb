@@ -45,7 +45,6 @@ Partial Public Class CustomBitmapClass
         Dim EG() As Single
         Dim EB() As Single
         Dim EZ() As Integer
-        Dim tz As Integer
 
 
         ReDim ER(9)
@@ -53,7 +52,6 @@ Partial Public Class CustomBitmapClass
         ReDim EB(9)
         ReDim EZ(9)
         'default
-        tz = 0
         ' Default opacities are indexed by 9 minus height, so height 9 gets 90 and height 0 gets
         ' 0, which draws nothing. The colour arrays stay 0, giving a black tint unless a palette
         ' is set.
@@ -82,9 +80,6 @@ Partial Public Class CustomBitmapClass
             EZ(9) = 0
         End If
 
-        Dim tmph1, tmph2 As Integer
-        tmph1 = 0
-        tmph2 = 9
         Dim usestringlist As Integer = -1
 
 
@@ -102,7 +97,6 @@ Partial Public Class CustomBitmapClass
         Dim sheetColumn, sheetRow As Integer
         If usestringlist > -1 Then
             For n = 0 To game.Data.StringListObj(usestringlist).Length
-                i = n
                 ' The reversed index matches the 9 minus height lookup below, so row 2 is used for
                 ' height level 2.
                 i = 9 - n
