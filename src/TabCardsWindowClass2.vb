@@ -246,9 +246,7 @@ Public Class TabCardsWindowClass2
                                     ' 77.
                                     y = 70 - z * 7 + m * 14 - 14
                                     w1 = 60 * j - 25
-                                    Dim artemp As Bitmap
-                                    artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, game.Data.RegimeObj(game.Data.Turn).ActionCard(o), -1, 3, False)
-                                    DrawScaled(g, artemp, y, w1, 17, 23, False)
+                                    DrawScaled(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, game.Data.RegimeObj(game.Data.Turn).ActionCard(o), -1, 3, False), y, w1, 17, 23, False)
                                 End If
                             End If
                         End If
@@ -358,26 +356,17 @@ Public Class TabCardsWindowClass2
             ' auto-select is allowed, is drawn through Draw instead of DrawSimple.
             If cardWidth > 105 Then
                 If temp.Id(j) = detailnr Or (temp.Id(j) = hovernr And detailnr = -1 And allowAutoCardSelect = True) Then
-                    Dim artemp As Bitmap
-
-                    artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 1, False)
-                    Draw(g, artemp, x, y, 0.2, 0.2, 0.2, 1)
+                    Draw(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 1, False), x, y, 0.2, 0.2, 0.2, 1)
 
                 Else
-                    Dim artemp As Bitmap
-                    artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 1, False)
-                    DrawSimple(g, artemp, x, y)
+                    DrawSimple(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 1, False), x, y)
                 End If
             Else
                 If temp.Id(j) = detailnr Or (temp.Id(j) = hovernr And detailnr = -1 And allowAutoCardSelect = True) Then
-                    Dim artemp As Bitmap
-                    artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 2, False)
-                    Draw(g, artemp, x, y, 0.2, 0.2, 0.2, 1)
+                    Draw(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 2, False), x, y, 0.2, 0.2, 0.2, 1)
 
                 Else
-                    Dim artemp As Bitmap
-                    artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 2, False)
-                    DrawSimple(g, artemp, x, y)
+                    DrawSimple(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, k, -1, 2, False), x, y)
                 End If
             End If
             ' MouseOver is normalised here for every listed card. The hover close-up further down
@@ -474,9 +463,7 @@ Public Class TabCardsWindowClass2
         If detailnr > -1 Then
             i = game.Data.RegimeObj(game.Data.Turn).ActionCard(detailnr)
 
-            Dim artemp As Bitmap
-            artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, i, -1, 1, False)
-            DrawSimple(g, artemp, x + 10, 10)
+            DrawSimple(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, i, -1, 1, False), x + 10, 10)
             showcardfeedback = detailnr
 
             If IsNothing(game.Data.ActionCardObj(i).MouseOver) = True Then game.Data.ActionCardObj(i).MouseOver = ""
@@ -498,9 +485,7 @@ Public Class TabCardsWindowClass2
                 showcardfeedback = hovernr
                 i = game.Data.RegimeObj(game.Data.Turn).ActionCard(hovernr)
 
-                Dim artemp As Bitmap
-                artemp = game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, i, -1, 1, False)
-                DrawSimple(g, artemp, x + 10, 10)
+                DrawSimple(g, game.CustomBitmapObj.DrawActionCardMarc2(game.Data.Turn, i, -1, 1, False), x + 10, 10)
                 ' The hovered slot was drawn in the list above, so its MouseOver is already
                 ' non-Nothing.
                 If game.Data.ActionCardObj(i).MouseOver.Length > 0 Then
