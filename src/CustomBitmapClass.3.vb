@@ -36,35 +36,35 @@ Partial Public Class CustomBitmapClass
             bmp = New Bitmap(40, 60, Imaging.PixelFormat.Format32bppPArgb)
         End If
         bmp.SetResolution(DPIx, DPIy)
-        Dim g1g As Graphics = Graphics.FromImage(bmp)
+        Dim g As Graphics = Graphics.FromImage(bmp)
         If small = False Then
             ' A scheme of 0 or below uses CARD1, and any scheme of 4 or above falls back to CARD5.
             If game.Data.ActionCardObj(nr).ColorScheme <= 0 Then
-                DrawSimple(g1g, game.CARD1, 0, 0)
+                DrawSimple(g, game.CARD1, 0, 0)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 1 Then
-                DrawSimple(g1g, game.CARD2, 0, 0)
+                DrawSimple(g, game.CARD2, 0, 0)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 2 Then
-                DrawSimple(g1g, game.CARD3, 0, 0)
+                DrawSimple(g, game.CARD3, 0, 0)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 3 Then
-                DrawSimple(g1g, game.CARD4, 0, 0)
+                DrawSimple(g, game.CARD4, 0, 0)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 4 Then
-                DrawSimple(g1g, game.CARD5, 0, 0)
+                DrawSimple(g, game.CARD5, 0, 0)
             Else
-                DrawSimple(g1g, game.CARD5, 0, 0)
+                DrawSimple(g, game.CARD5, 0, 0)
             End If
         Else
             If game.Data.ActionCardObj(nr).ColorScheme <= 0 Then
-                DrawScaled(g1g, game.CARD1, 0, 0, 40, 60, False)
+                DrawScaled(g, game.CARD1, 0, 0, 40, 60, False)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 1 Then
-                DrawScaled(g1g, game.CARD2, 0, 0, 40, 60, False)
+                DrawScaled(g, game.CARD2, 0, 0, 40, 60, False)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 2 Then
-                DrawScaled(g1g, game.CARD3, 0, 0, 40, 60, False)
+                DrawScaled(g, game.CARD3, 0, 0, 40, 60, False)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 3 Then
-                DrawScaled(g1g, game.CARD4, 0, 0, 40, 60, False)
+                DrawScaled(g, game.CARD4, 0, 0, 40, 60, False)
             ElseIf game.Data.ActionCardObj(nr).ColorScheme = 4 Then
-                DrawScaled(g1g, game.CARD5, 0, 0, 40, 60, False)
+                DrawScaled(g, game.CARD5, 0, 0, 40, 60, False)
             Else
-                DrawScaled(g1g, game.CARD5, 0, 0, 40, 60, False)
+                DrawScaled(g, game.CARD5, 0, 0, 40, 60, False)
             End If
         End If
 
@@ -72,25 +72,25 @@ Partial Public Class CustomBitmapClass
             'now draw the icon..
             If small = False Then
                 Dim ptr As Bitmap = BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).EventPicNr), 0)
-                DrawScaled(g1g, ptr, 17, 66, 260, 194, False)
+                DrawScaled(g, ptr, 17, 66, 260, 194, False)
 
                 ptr = BitmapStore.GetBitmap(game.ACTIONFRAME, 0) 'draw the frame
-                DrawSimple(g1g, ptr, 17, 66)
+                DrawSimple(g, ptr, 17, 66)
             Else
                 Dim ptr As Bitmap
                 ' On the thumbnail a NATO symbol takes the picture's place when one is set. The
                 ' rectangles below are drawn only when the card has an event picture.
                 If game.Data.ActionCardObj(nr).Nato > -1 Then
                     ptr = BitmapStore.GetBitmap(game.NATO(game.Data.ActionCardObj(nr).Nato), 0)
-                    DrawScaled(g1g, ptr, 3, 11, 34, 22, False)
+                    DrawScaled(g, ptr, 3, 11, 34, 22, False)
                 Else
                     ptr = BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).EventPicNr), 0)
-                    DrawScaled(g1g, ptr, 3, 11, 34, 22, False)
+                    DrawScaled(g, ptr, 3, 11, 34, 22, False)
                 End If
-                DrawRectangle(g1g, 4, 4, 12, 1, 255, 255, 255, 255, 1)
-                DrawRectangle(g1g, 4, 37, 29, 1, 0, 0, 0, 255, 1)
-                DrawRectangle(g1g, 4, 41, 27, 1, 0, 0, 0, 255, 1)
-                DrawRectangle(g1g, 4, 45, 14, 1, 0, 0, 0, 255, 1)
+                DrawRectangle(g, 4, 4, 12, 1, 255, 255, 255, 255, 1)
+                DrawRectangle(g, 4, 37, 29, 1, 0, 0, 0, 255, 1)
+                DrawRectangle(g, 4, 41, 27, 1, 0, 0, 0, 255, 1)
+                DrawRectangle(g, 4, 45, 14, 1, 0, 0, 0, 255, 1)
             End If
         End If
 
@@ -98,15 +98,15 @@ Partial Public Class CustomBitmapClass
             Dim s As SizeF = New SizeF
             ' The title takes the first font in which it is under 200 pixels wide. PridaniaFont3
             ' is used without measuring.
-            s = g1g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont1)
+            s = g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont1)
             If s.Width < 200 Then
-                DrawTextPridania2(g1g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont1, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
+                DrawTextPridania2(g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont1, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
             Else
-                s = g1g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont2)
+                s = g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont2)
                 If s.Width < 200 Then
-                    DrawTextPridania2(g1g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont2, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
+                    DrawTextPridania2(g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont2, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
                 Else
-                    DrawTextPridania2(g1g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont3, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
+                    DrawTextPridania2(g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont3, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
                 End If
             End If
 
@@ -117,7 +117,7 @@ Partial Public Class CustomBitmapClass
             If game.Data.ActionCardObj(nr).PPCost = -1 Then
                 costtxt = "N/A"
             End If
-            DrawTextPridania2(g1g, costtxt, game.PridaniaFont1, 223, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
+            DrawTextPridania2(g, costtxt, game.PridaniaFont1, 223, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
 
             Dim ts2 As String
             ts2 = game.Data.ActionCardObj(nr).Text
@@ -251,13 +251,13 @@ Partial Public Class CustomBitmapClass
                 ta = New TextAreaClass(game, 282, 10, game.PridaniaFont3, "", False, tstring, Color.Black, 0, 16, bmp, 15, 275, False, True, 0, False)
             End If
             Dim btmp As Bitmap = ta.Paint()
-            DrawSimple(g1g, btmp, 15, 275)
+            DrawSimple(g, btmp, 15, 275)
         End If
 
         ' Only the Graphics object is released here. The bitmap stays open for the caller.
-        If IsNothing(g1g) = False Then
-            g1g.Dispose()
-            g1g = Nothing
+        If IsNothing(g) = False Then
+            g.Dispose()
+            g = Nothing
         End If
 
         Return bmp
