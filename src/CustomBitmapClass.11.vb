@@ -10,7 +10,6 @@ Partial Public Class CustomBitmapClass
         Dim i, j, sfgfx As Integer
         Dim ForceStr As Integer
         Dim ForceStrSize As SizeF
-        Dim tmpbmp As Bitmap
         Dim Px, Py As Integer
         Dim dPx, dPy As Single
         Dim HighCommand As Boolean
@@ -155,7 +154,6 @@ Partial Public Class CustomBitmapClass
     ''' big counter.
     ''' </summary>
     Public Function DrawBigCounter(ByVal regnr As Integer) As Bitmap
-        Dim strSize As SizeF
         Dim SFCountArr(0) As Integer
 
         Dim TargetBmp As New Bitmap(80, 80, Imaging.PixelFormat.Format32bppPArgb)
@@ -199,9 +197,7 @@ Partial Public Class CustomBitmapClass
         Dim cellsizey As Integer = 240
 
         Dim ymove As Integer = 0
-        Dim xmove As Integer = 0
         Dim ymove2 As Integer = 0
-        Dim xmove2 As Integer = 0
         Dim idx As Integer = 0
         Dim nx As Integer
         Dim ny As Integer

@@ -158,7 +158,6 @@ Partial Public Class CustomBitmapClass
 
         vp = 0
         Dim isRegimeAVp As Integer = 0
-        Dim isRegimeBVp As Integer = 0
 
         If Not game.EditObj.resourceVpCacheSet Then
             ' Both loop bounds are inclusive, so HexObj is read from 0 through MapWidth and 0

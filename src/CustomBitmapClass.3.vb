@@ -250,8 +250,7 @@ Partial Public Class CustomBitmapClass
             Else
                 ta = New TextAreaClass(game, 282, 10, game.PridaniaFont3, "", False, tstring, Color.Black, 0, 16, bmp, 15, 275, False, True, 0, False)
             End If
-            Dim btmp As Bitmap = ta.Paint()
-            DrawSimple(g, btmp, 15, 275)
+            DrawSimple(g, ta.Paint(), 15, 275)
         End If
 
         ' Only the Graphics object is released here. The bitmap stays open for the caller.

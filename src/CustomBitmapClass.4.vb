@@ -34,14 +34,10 @@ Partial Public Class CustomBitmapClass
         Dim SS As Bitmap
         Dim TextString, TempString, OldString, TempString1, TempString2 As String
         Dim g As Graphics = Graphics.FromImage(BitmapOfArea)
-        Dim PixelsWide, PixelsLow As Integer
-        Dim Found, A, B, C, C1, Customtextcolor1, Customtextcolor2, CustomTextColor3, NewRegnr As Integer
+        Dim Found, A, B, C, C1 As Integer
         Dim Colomn As Integer
         Dim ColorR As Color
-        Dim RequirementTextColor As Color
         Dim SizeF As New SizeF
-        Dim SizeF1 As New SizeF
-        Dim SizeF2 As New SizeF
 
         If game.Data.ActionCardObj(nr).ColorScheme <= 0 Then ColorR = Color.White
         If game.Data.ActionCardObj(nr).ColorScheme = 1 Then ColorR = Color.White
@@ -49,12 +45,9 @@ Partial Public Class CustomBitmapClass
         If game.Data.ActionCardObj(nr).ColorScheme = 3 Then ColorR = Color.White
         If game.Data.ActionCardObj(nr).ColorScheme = 4 Then ColorR = Color.White
         If game.Data.ActionCardObj(nr).ColorScheme > 4 Then ColorR = Color.White
-        Dim NewTextX As Integer
         Dim NewTextLayer As TextAreaClass
 
 
-        Dim SizeFTempText2 As New SizeF
-        Dim NewTextLayerTempText2 As TextAreaClass
         Dim ActionCost As String
         If size = 1 Then 'large card
             If game.Data.ActionCardObj(nr).ColorScheme <= 0 Then
@@ -110,7 +103,6 @@ Partial Public Class CustomBitmapClass
         ' A regnr of -1 is mapped to regime 0 because RegimeObj(regnr) is indexed further down,
         ' both in the picture tests and possibly with no round check at all.
         If regnr = -1 Then regnr = 0
-        NewRegnr = regnr
         Dim ImageDrawn As Boolean
 
 

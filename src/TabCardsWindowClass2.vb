@@ -200,7 +200,7 @@ Public Class TabCardsWindowClass2
         BackBitmap = OwnBitmap.Clone
 
         Dim temp As New SimpleList
-        Dim i, j, k, m, n, o, x, y, z, v, w1, w3 As Integer
+        Dim i, j, k, m, o, x, y, z, w1 As Integer
         Dim tempcat(Math.Max(98, CInt(game.Data.RuleVar(905)))) As Integer
         For j = 0 To game.Data.RegimeObj(game.Data.Turn).ActionCardCounter
             x = game.Data.ActionCardObj(game.Data.RegimeObj(game.Data.Turn).ActionCard(j)).ColorScheme * 1000
