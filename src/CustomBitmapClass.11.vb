@@ -10,10 +10,10 @@ Partial Public Class CustomBitmapClass
         Dim i, j, sfgfx As Integer
         Dim ForceStr As Integer
         Dim ForceStrSize As SizeF
-        Dim Px, Py As Integer
-        Dim dPx, dPy As Single
+        Dim outlineBlue, outlineRed As Integer
+        Dim fillRed, fillGreen As Single
         Dim HighCommand As Boolean
-        Dim j2 As Single
+        Dim fillBlue As Single
 
         'dc4
         If game.Data.RuleVar(492) > 0 And game.Data.Product >= 6 Then
@@ -78,15 +78,15 @@ Partial Public Class CustomBitmapClass
                     ' With SymbolOverrule the three colour arguments become 0. Otherwise each is
                     ' the regime colour / 256 - 1, so Red2 128 gives -0.5.
                     If game.Data.SFTypeObj(sftype).SymbolOverrule = True Then
-                        dPx = 1
-                        dPy = 1
-                        j2 = 1
+                        fillRed = 1
+                        fillGreen = 1
+                        fillBlue = 1
                     Else
-                        dPx = game.Data.RegimeObj(regnr).Red2 / 256
-                        dPy = game.Data.RegimeObj(regnr).Green2 / 256
-                        j2 = game.Data.RegimeObj(regnr).Blue2 / 256
+                        fillRed = game.Data.RegimeObj(regnr).Red2 / 256
+                        fillGreen = game.Data.RegimeObj(regnr).Green2 / 256
+                        fillBlue = game.Data.RegimeObj(regnr).Blue2 / 256
                     End If
-                    DrawMod.Draw(g2, BitmapStore.GetBitmap(sfgfx, 0), -3, 0, -1 + dPx, -1 + dPy, -1 + j2, 1)
+                    DrawMod.Draw(g2, BitmapStore.GetBitmap(sfgfx, 0), -3, 0, -1 + fillRed, -1 + fillGreen, -1 + fillBlue, 1)
                     ' The transform is reset here so the strength number below is not mirrored.
                     g2.ResetTransform()
                 Else
@@ -96,17 +96,17 @@ Partial Public Class CustomBitmapClass
             ' RegimeObj(regnr) is read without a check, so regnr must be a valid regime whenever
             ' force is 0 or more.
             If force > -1 Then
-                dPx = game.Data.RegimeObj(regnr).Red2
-                dPy = game.Data.RegimeObj(regnr).Green2
-                j2 = game.Data.RegimeObj(regnr).Blue2
-                Py = 0
-                Px = 0
+                fillRed = game.Data.RegimeObj(regnr).Red2
+                fillGreen = game.Data.RegimeObj(regnr).Green2
+                fillBlue = game.Data.RegimeObj(regnr).Blue2
+                outlineRed = 0
+                outlineBlue = 0
                 i = 0
                 ' The outline is black by default. It turns white when all three regime colour
                 ' parts are below 128, so the number stays readable on a dark fill.
-                If dPx < 128 And dPy < 128 And j2 < 128 Then
-                    Py = 255
-                    Px = 255
+                If fillRed < 128 And fillGreen < 128 And fillBlue < 128 Then
+                    outlineRed = 255
+                    outlineBlue = 255
                     i = 255
                 End If
                 ' The clamp keeps the number to at most four digits so it fits the counter.
@@ -119,30 +119,30 @@ Partial Public Class CustomBitmapClass
                 j = CInt(18 - ForceStrSize.Width / 2)
                 ' Four copies offset by one pixel left, right, up and down form the outline. The
                 ' regime-coloured fill at (j, 23) must stay the last draw so it sits on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j - 1, 23, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j + 1, 23, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 22, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 24, Color.FromArgb(255, Py, i, Px))
-                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 23, Color.FromArgb(255, CInt(dPx), CInt(dPy), CInt(j2)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j - 1, 23, Color.FromArgb(255, outlineRed, i, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j + 1, 23, Color.FromArgb(255, outlineRed, i, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 22, Color.FromArgb(255, outlineRed, i, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 24, Color.FromArgb(255, outlineRed, i, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(ForceStr)), forceFont, j, 23, Color.FromArgb(255, CInt(fillRed), CInt(fillGreen), CInt(fillBlue)))
                 forceFont.Dispose()
             End If
         Else
             If regnr > -1 Then
-                dPx = game.Data.RegimeObj(regnr).Red2
-                dPy = game.Data.RegimeObj(regnr).Green2
-                j2 = game.Data.RegimeObj(regnr).Blue2
-                Py = 0
-                Px = 0
+                fillRed = game.Data.RegimeObj(regnr).Red2
+                fillGreen = game.Data.RegimeObj(regnr).Green2
+                fillBlue = game.Data.RegimeObj(regnr).Blue2
+                outlineRed = 0
+                outlineBlue = 0
                 i = 0
-                If dPx < 128 And dPy < 128 And j2 < 128 Then
-                    Py = 255
-                    Px = 255
+                If fillRed < 128 And fillGreen < 128 And fillBlue < 128 Then
+                    outlineRed = 255
+                    outlineBlue = 255
                     i = 255
                 End If
             Else
-                dPx = 255
-                dPy = 255
-                j2 = 255
+                fillRed = 255
+                fillGreen = 255
+                fillBlue = 255
             End If
         End If
         g2.Dispose()
