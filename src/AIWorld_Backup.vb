@@ -1779,37 +1779,37 @@ Public Class AIWorld_Backup
     Public Sub CellularAutomatonSetStatsInitial()
         'stores the original power of every front
         Dim i As Integer
-        Dim herepower As Integer
-        Dim z1 As Integer
-        Dim zx As Integer
-        Dim changing As AIFront
-        Dim jcount As Integer
+        Dim frontPower As Integer
+        Dim hexX As Integer
+        Dim hexY As Integer
+        Dim currentFront As AIFront
+        Dim lowSupplyPower As Integer
 
         For i = 0 To frontList.Counter
-            changing = frontList.Front(i)
-            herepower = 0
-            jcount = 0
-            If changing.FrontType = 1 Then
-                For z1 = 0 To ai.map.MapWidth
-                    For zx = 0 To ai.map.MapHeight
-                        If frontline.Value(z1, zx) = changing.FrontID And owner.Value(z1, zx) = 1 Then
-                            herepower += troops.Value(z1, zx)
+            currentFront = frontList.Front(i)
+            frontPower = 0
+            lowSupplyPower = 0
+            If currentFront.FrontType = 1 Then
+                For hexX = 0 To ai.map.MapWidth
+                    For hexY = 0 To ai.map.MapHeight
+                        If frontline.Value(hexX, hexY) = currentFront.FrontID And owner.Value(hexX, hexY) = 1 Then
+                            frontPower += troops.Value(hexX, hexY)
 
 
-                            If friendlySupply.Value(z1, zx) > CInt((ai.VAR_SUPPLY_MAXIMUM_RANGE + ai.VAR_SUPPLY_25PERCENT_RANGE) / 2) Then
-                                If ai.game.data.MapObj(0).HexObj(z1, zx).Regime = ai.game.data.Turn Then
-                                    jcount += troops.Value(z1, zx)
+                            If friendlySupply.Value(hexX, hexY) > CInt((ai.VAR_SUPPLY_MAXIMUM_RANGE + ai.VAR_SUPPLY_25PERCENT_RANGE) / 2) Then
+                                If ai.game.data.MapObj(0).HexObj(hexX, hexY).Regime = ai.game.data.Turn Then
+                                    lowSupplyPower += troops.Value(hexX, hexY)
                                 End If
-                            ElseIf friendlySupply.Value(z1, zx) > CInt((ai.VAR_SUPPLY_50PERCENT_RANGE + ai.VAR_SUPPLY_25PERCENT_RANGE) / 2) Then
-                                If ai.game.data.MapObj(0).HexObj(z1, zx).Regime = ai.game.data.Turn Then
-                                    jcount += CInt(troops.Value(z1, zx) / 3)
+                            ElseIf friendlySupply.Value(hexX, hexY) > CInt((ai.VAR_SUPPLY_50PERCENT_RANGE + ai.VAR_SUPPLY_25PERCENT_RANGE) / 2) Then
+                                If ai.game.data.MapObj(0).HexObj(hexX, hexY).Regime = ai.game.data.Turn Then
+                                    lowSupplyPower += CInt(troops.Value(hexX, hexY) / 3)
                                 End If
                             End If
                         End If
-                    Next zx
-                Next z1
+                    Next hexY
+                Next hexX
             End If
-            changing.tempOrigAutomatonPower = herepower
+            currentFront.tempOrigAutomatonPower = frontPower
         Next i
     End Sub
 
@@ -1980,16 +1980,16 @@ Public Class AIWorld_Backup
         'friendly hexes of the front attack neighbouring enemy hexes
         Dim ratio As Single
         Dim loss As Integer
-        Dim rajgugut As Boolean = False
+        Dim targetHasRoad As Boolean = False
         Dim roadBoth As Boolean
-        Dim bestCellRiverType, defenderTotalPower, defCasPower, attackerBestDefence, stickyId As Integer
+        Dim bestCellRiverType, defenderTotalPower, defCasPower, targetX, targetY As Integer
         Dim moved As AIMatrix
         Dim counter, casPower, defPower, cx, cy, n, j As Integer
         Dim attacterNeeds As Single
         Dim defCounter As Integer
         Dim nb As Coordinate
         Dim tempMoving As Single
-        Dim ContinuousAttacking As Boolean
+        Dim canAttack As Boolean
         Dim i As Integer
 
         Do
@@ -2002,11 +2002,11 @@ Public Class AIWorld_Backup
                     ' supply within the 25% range and must lie inside the limited front.
                     If (frontline.Value(cx, cy) = front.FrontID Or run > 1) AndAlso (friendlySupply.Value(cx, cy) <= ai.VAR_SUPPLY_25PERCENT_RANGE And (limitedFrontID = -1 Or limitedFrontID = limitedFrontMatrix.Value(cx, cy))) AndAlso (troops.Value(cx, cy) > 0 And moved.Value(cx, cy) = 0) Then
 
-                        attackerBestDefence = -1
-                        stickyId = -1
+                        targetX = -1
+                        targetY = -1
                         bestCellRiverType = -1
                         defenderTotalPower = -1
-                        rajgugut = False
+                        targetHasRoad = False
 
                         For n = 0 To 5
 
@@ -2039,22 +2039,22 @@ Public Class AIWorld_Backup
                                             End If
                                         End If
                                         'no attacks over rivers without road or with bad supply
-                                        ContinuousAttacking = True
+                                        canAttack = True
                                         ' A river edge rules this target out unless the edge has a
                                         ' road and our supply is within the 50% range.
                                         If DrawMod.TGame.Data.MapObj(0).HexObj(cx, cy).RiverType(n) > -1 Then
 
                                             If DrawMod.TGame.Data.MapObj(0).HexObj(cx, cy).RoadType(n) = -1 Then
-                                                ContinuousAttacking = False
+                                                canAttack = False
                                             End If
                                             If friendlySupply.Value(cx, cy) > ai.VAR_SUPPLY_50PERCENT_RANGE Then
-                                                ContinuousAttacking = False
+                                                canAttack = False
                                             End If
                                         End If
-                                        If ContinuousAttacking = True Then
-                                            attackerBestDefence = nb.x
-                                            stickyId = nb.y
-                                            rajgugut = roadBoth
+                                        If canAttack = True Then
+                                            targetX = nb.x
+                                            targetY = nb.y
+                                            targetHasRoad = roadBoth
                                             defenderTotalPower = defPower
                                             ' Recomputed without the front's offensive modifier.
                                             ' The loss function uses it as the real attacker
@@ -2067,21 +2067,21 @@ Public Class AIWorld_Backup
                             End If
                         Next n
 
-                        If attackerBestDefence > -1 Then
-                            If troops.Value(attackerBestDefence, stickyId) <= 0 Then
+                        If targetX > -1 Then
+                            If troops.Value(targetX, targetY) <= 0 Then
                                 cx = cx
                             End If
 
-                            attacterNeeds = CellularAutomatonGetMinimumAttackAdvantage(front.Stance, ai.map.HexObj(attackerBestDefence, stickyId).LandscapeType, bestCellRiverType)
+                            attacterNeeds = CellularAutomatonGetMinimumAttackAdvantage(front.Stance, ai.map.HexObj(targetX, targetY).LandscapeType, bestCellRiverType)
 
                             ' Determines if the attack has a chance of working or not
-                            ratio = defenderTotalPower / ModifyPower(troops.Value(attackerBestDefence, stickyId), enemySupply.Value(attackerBestDefence, stickyId), True, Nothing, False)
+                            ratio = defenderTotalPower / ModifyPower(troops.Value(targetX, targetY), enemySupply.Value(targetX, targetY), True, Nothing, False)
                             ' ratio is our adjacent power over the defender's supply-modified
                             ' power, so 300 against 100 gives 3.
                             If ratio >= attacterNeeds Then
 
                                 'entrenchment raises the needed advantage
-                                i = DrawMod.TGame.HandyFunctionsObj.HexAverageEntrenchment(attackerBestDefence, stickyId)
+                                i = DrawMod.TGame.HandyFunctionsObj.HexAverageEntrenchment(targetX, targetY)
                                 ' Entrenchment above 33 raises the needed advantage by the same
                                 ' percentage; without the DC5 algorithm the threshold is 66. Need
                                 ' 2 at entrenchment 83 gives 2 + CInt(1) = 3 with DC5, and 2 +
@@ -2094,7 +2094,7 @@ Public Class AIWorld_Backup
                                     attacterNeeds += CInt(attacterNeeds * i / 100)
                                 End If
 
-                                If bestCellRiverType > -1 AndAlso rajgugut = False Then
+                                If bestCellRiverType > -1 AndAlso targetHasRoad = False Then
                                     ' A river at the target with no road through it makes the need
                                     ' 99999, which the 999 test below rejects.
                                     attacterNeeds = 99999
@@ -2102,7 +2102,7 @@ Public Class AIWorld_Backup
 
                                 If ratio >= attacterNeeds And attacterNeeds <= 999 Then
 
-                                    loss = CellularAutomatonGetLossForAttacker(front.Stance, defenderTotalPower, ModifyPower(troops.Value(attackerBestDefence, stickyId), enemySupply.Value(attackerBestDefence, stickyId), True, Nothing, False), ai.map.HexObj(attackerBestDefence, stickyId).LandscapeType, bestCellRiverType, defCasPower)
+                                    loss = CellularAutomatonGetLossForAttacker(front.Stance, defenderTotalPower, ModifyPower(troops.Value(targetX, targetY), enemySupply.Value(targetX, targetY), True, Nothing, False), ai.map.HexObj(targetX, targetY).LandscapeType, bestCellRiverType, defCasPower)
 
                                     'if enemy has no power left, do not lose troops
                                     If ratio > 100 Then
@@ -2111,14 +2111,14 @@ Public Class AIWorld_Backup
                                         loss = 0
                                     End If
 
-                                    casPower = CellularAutomatonGetLossForDefender(front.Stance, defenderTotalPower, ModifyPower(troops.Value(attackerBestDefence, stickyId), enemySupply.Value(attackerBestDefence, stickyId), True, Nothing, False))
+                                    casPower = CellularAutomatonGetLossForDefender(front.Stance, defenderTotalPower, ModifyPower(troops.Value(targetX, targetY), enemySupply.Value(targetX, targetY), True, Nothing, False))
 
                                     If loss > 0 Then
-                                        Call CellularAutomatonModifyTroopsOn(attackerBestDefence, stickyId, front, loss, moved)
+                                        Call CellularAutomatonModifyTroopsOn(targetX, targetY, front, loss, moved)
                                     End If
-                                    troops.Value(attackerBestDefence, stickyId) = troops.Value(attackerBestDefence, stickyId) - casPower
-                                    If troops.Value(attackerBestDefence, stickyId) < 0 Then
-                                        troops.Value(attackerBestDefence, stickyId) = 0
+                                    troops.Value(targetX, targetY) = troops.Value(targetX, targetY) - casPower
+                                    If troops.Value(targetX, targetY) < 0 Then
+                                        troops.Value(targetX, targetY) = 0
                                     End If
 
 
@@ -2131,7 +2131,7 @@ Public Class AIWorld_Backup
                                     End If
                                     ' The mark is set before the conquest test, so the hex cannot
                                     ' be attacked again in this pass even if it holds.
-                                    moved.Value(attackerBestDefence, stickyId) = 1
+                                    moved.Value(targetX, targetY) = 1
                                     If front.Stance = 2 Then
                                         tempMoving = 6
                                     End If
@@ -2141,14 +2141,14 @@ Public Class AIWorld_Backup
                                         ' their retreat looks for enemy neighbours. MoveIn runs
                                         ' after the flip, so the taken hex is not counted as an
                                         ' enemy neighbour.
-                                        Call CellularAutomatonRetreatEnemyTroops(attackerBestDefence, stickyId, front)
-                                        owner.Value(attackerBestDefence, stickyId) = 1
-                                        Call CellularAutomatonMoveIn(attackerBestDefence, stickyId, front, moved)
-                                        moved.Value(attackerBestDefence, stickyId) = 1
-                                        frontline.Value(attackerBestDefence, stickyId) = front.FrontID
+                                        Call CellularAutomatonRetreatEnemyTroops(targetX, targetY, front)
+                                        owner.Value(targetX, targetY) = 1
+                                        Call CellularAutomatonMoveIn(targetX, targetY, front, moved)
+                                        moved.Value(targetX, targetY) = 1
+                                        frontline.Value(targetX, targetY) = front.FrontID
                                         ' The taken hex inherits the attacker's supply value until
                                         ' supply is rebuilt.
-                                        friendlySupply.Value(attackerBestDefence, stickyId) = friendlySupply.Value(cx, cy)
+                                        friendlySupply.Value(targetX, targetY) = friendlySupply.Value(cx, cy)
                                     End If
 
                                     counter = 1
@@ -2178,28 +2178,28 @@ Public Class AIWorld_Backup
         Dim moved As AIMatrix
         Dim n As Integer
         Dim Counter As Integer
-        Dim tempCountr As Integer
-        Dim LandSea As Integer
+        Dim targetRiverType As Integer
+        Dim maxPasses As Integer
         Dim HighestPoss As Integer
         Dim attacterNeeds As Single
-        Dim highestbrighty As Integer
-        Dim highestbrighteyx As Integer
-        Dim highestbrighteyy As Integer
-        Dim coteybrighty As Integer
-        Dim testblock As Integer
+        Dim bestNeighbourScore As Integer
+        Dim bestNeighbourX As Integer
+        Dim bestNeighbourY As Integer
+        Dim attackScore As Integer
+        Dim riverType As Integer
         Dim movePenalty As Integer
         Dim targetScore As Integer
-        Dim troopx As Integer
-        Dim troopy As Integer
+        Dim targetX As Integer
+        Dim targetY As Integer
         Dim leavebehind As Integer
         Dim coordVal As Coordinate
-        Dim ContinuousAttacking As Boolean
+        Dim canAttack As Boolean
 
-        LandSea = 3
+        maxPasses = 3
         HighestPoss = 2
         If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE = 1 Then
             HighestPoss = 1
-            LandSea = 2
+            maxPasses = 2
         End If
         If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE = 2 Then
             Exit Sub
@@ -2221,9 +2221,9 @@ Public Class AIWorld_Backup
                                 ' Only stacks above 10 troops attack.
                                 If troops.Value(cx, cy) > 10 And moved.Value(cx, cy) = 0 Then
 
-                                    highestbrighteyx = -1
-                                    highestbrighteyy = -1
-                                    highestbrighty = 0
+                                    bestNeighbourX = -1
+                                    bestNeighbourY = -1
+                                    bestNeighbourScore = 0
 
                                     'find the most valuable friendly neighbour
                                     For n = 0 To 5
@@ -2232,51 +2232,51 @@ Public Class AIWorld_Backup
 
                                         If coordVal.onmap AndAlso (owner.Value(coordVal.x, coordVal.y) = 1 And (limitedFrontID = -1 Or limitedFrontID = limitedFrontMatrix.Value(coordVal.x, coordVal.y))) AndAlso ai.game.data.LandscapeTypeObj(ai.map.HexObj(coordVal.x, coordVal.y).LandscapeType).AIBlock < 1 Then
 
-                                            ContinuousAttacking = True
-                                            testblock = ai.game.data.MapObj(0).HexObj(cx, cy).RiverType(n)
-                                            If testblock > -1 Then
+                                            canAttack = True
+                                            riverType = ai.game.data.MapObj(0).HexObj(cx, cy).RiverType(n)
+                                            If riverType > -1 Then
                                                 'river without bridge: crossing gets easier with every run
                                                 If ai.game.data.MapObj(0).HexObj(cx, cy).Bridge(n) = True Then
 
                                                 Else
-                                                    movePenalty = ai.game.data.RiverTypeObj(testblock).MovePenalty(2)
+                                                    movePenalty = ai.game.data.RiverTypeObj(riverType).MovePenalty(2)
                                                     ' Unbridged rivers open up as runs pass. A
                                                     ' MovePenalty(2) of 120 blocks runs 1 and 2 and
                                                     ' opens at run 3, since 150 > 120.
                                                     If run * 50 > movePenalty Then
                                                         movePenalty = movePenalty
                                                     Else
-                                                        ContinuousAttacking = False
+                                                        canAttack = False
                                                     End If
                                                 End If
                                                 ' Any river edge, bridged or not, also rules out
                                                 ' this neighbour while enemy supply is past the 25%
                                                 ' range.
                                                 If enemySupply.Value(cx, cy) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                                    ContinuousAttacking = False
+                                                    canAttack = False
                                                 End If
                                             End If
 
-                                            If ContinuousAttacking = True Then
+                                            If canAttack = True Then
                                                 ' A friendly neighbour's value is its bottleneck
                                                 ' plus twice its VP.
                                                 targetScore = friendlyBottleneck.Value(coordVal.x, coordVal.y)
                                                 targetScore += (vp.Value(coordVal.x, coordVal.y) * 2)
 
-                                                If targetScore > highestbrighty Then
-                                                    highestbrighteyx = coordVal.x
-                                                    highestbrighteyy = coordVal.y
-                                                    highestbrighty = targetScore
+                                                If targetScore > bestNeighbourScore Then
+                                                    bestNeighbourX = coordVal.x
+                                                    bestNeighbourY = coordVal.y
+                                                    bestNeighbourScore = targetScore
                                                 End If
 
                                             End If
                                         End If
                                     Next n
 
-                                    troopx = -1
-                                    troopy = -1
+                                    targetX = -1
+                                    targetY = -1
                                     bestI = -9999
-                                    tempCountr = -1
+                                    targetRiverType = -1
 
                                     'find the best friendly hex to attack
                                     For n = 0 To 5
@@ -2284,28 +2284,28 @@ Public Class AIWorld_Backup
                                         coordVal = ai.TempHexNeighbour(cx, cy, n)
 
                                         If coordVal.x = 31 And coordVal.y = 30 Then
-                                            troopx = troopx
+                                            targetX = targetX
                                         End If
 
                                         If coordVal.onmap AndAlso (moved.Value(coordVal.x, coordVal.y) < 1 And owner.Value(coordVal.x, coordVal.y) = 1) AndAlso (ai.game.data.LandscapeTypeObj(ai.map.HexObj(coordVal.x, coordVal.y).LandscapeType).AIBlock < 1 And (limitedFrontID = -1 Or limitedFrontID = limitedFrontMatrix.Value(coordVal.x, coordVal.y))) Then
 
-                                            ContinuousAttacking = True
-                                            testblock = ai.game.data.MapObj(0).HexObj(cx, cy).RiverType(n)
-                                            If testblock > -1 Then
+                                            canAttack = True
+                                            riverType = ai.game.data.MapObj(0).HexObj(cx, cy).RiverType(n)
+                                            If riverType > -1 Then
                                                 If ai.game.data.MapObj(0).HexObj(cx, cy).Bridge(n) = True Then
                                                     ' A bridge skips the penalty test. This second scan
                                                     ' has no supply test.
                                                     GoTo wup
                                                 End If
-                                                movePenalty = ai.game.data.RiverTypeObj(testblock).MovePenalty(2)
+                                                movePenalty = ai.game.data.RiverTypeObj(riverType).MovePenalty(2)
                                                 If run * 50 <= movePenalty Then
-                                                    ContinuousAttacking = False
+                                                    canAttack = False
                                                 End If
                                             End If
 
 wup:
-                                            If ContinuousAttacking = True Then
-                                                coteybrighty = CellularAutomatonGetTotalEnemyPowerOn(coordVal.x, coordVal.y, moved)
+                                            If canAttack = True Then
+                                                attackScore = CellularAutomatonGetTotalEnemyPowerOn(coordVal.x, coordVal.y, moved)
                                                 ' An empty hex scores 25 times the adjacent enemy
                                                 ' power. Otherwise the score is half the power plus
                                                 ' half scaled by power over defenders, clamped to
@@ -2313,48 +2313,48 @@ wup:
                                                 ' 600.
                                                 If troops.Value(coordVal.x, coordVal.y) < 1 Then
                                                     'empty hexes are easy targets
-                                                    coteybrighty *= 25
+                                                    attackScore *= 25
                                                     If coordVal.x > 50 And coordVal.y < 7 Then
                                                         coordVal.x = coordVal.x
                                                     End If
                                                 Else
-                                                    coteybrighty = coteybrighty / 2 + coteybrighty / 2 * Math.Max(0.2, Math.Min(5, coteybrighty / troops.Value(coordVal.x, coordVal.y)))
+                                                    attackScore = attackScore / 2 + attackScore / 2 * Math.Max(0.2, Math.Min(5, attackScore / troops.Value(coordVal.x, coordVal.y)))
                                                 End If
 
                                                 ' Adds the attacker's troops times sqrt(bottleneck)
                                                 ' / 50, so 200 troops at bottleneck 100 add 40.
-                                                coteybrighty += CInt(troops.Value(cx, cy) * 1 * (Math.Sqrt(friendlyBottleneck.Value(coordVal.x, coordVal.y)) / 50))
+                                                attackScore += CInt(troops.Value(cx, cy) * 1 * (Math.Sqrt(friendlyBottleneck.Value(coordVal.x, coordVal.y)) / 50))
 
                                                 'prefer the most valuable hex
-                                                If highestbrighteyx = coordVal.x And highestbrighteyy = coordVal.y Then
+                                                If bestNeighbourX = coordVal.x And bestNeighbourY = coordVal.y Then
                                                     ' The most valuable neighbour found in the first
                                                     ' scan scores double.
-                                                    coteybrighty *= 2
+                                                    attackScore *= 2
                                                 End If
-                                                coteybrighty += vp.Value(coordVal.x, coordVal.y) * Math.Max(3, vp.Value(coordVal.x, coordVal.y))
+                                                attackScore += vp.Value(coordVal.x, coordVal.y) * Math.Max(3, vp.Value(coordVal.x, coordVal.y))
 
-                                                If coteybrighty > bestI Then
-                                                    troopx = coordVal.x
-                                                    troopy = coordVal.y
-                                                    bestI = coteybrighty
+                                                If attackScore > bestI Then
+                                                    targetX = coordVal.x
+                                                    targetY = coordVal.y
+                                                    bestI = attackScore
                                                     CellTroops = CellularAutomatonGetTotalEnemyPowerOn(coordVal.x, coordVal.y, moved)
-                                                    tempCountr = CellularAutomatonGetBestRiver(coordVal.x, coordVal.y, moved)
+                                                    targetRiverType = CellularAutomatonGetBestRiver(coordVal.x, coordVal.y, moved)
                                                 End If
                                             End If
                                         End If
                                     Next n
 
-                                    If troopx > -1 Then
-                                        bestI = CellularAutomatonGetTotalEnemyPowerOn(troopx, troopy, moved)
+                                    If targetX > -1 Then
+                                        bestI = CellularAutomatonGetTotalEnemyPowerOn(targetX, targetY, moved)
 
-                                        attacterNeeds = CellularAutomatonGetMinimumAttackAdvantage(3, ai.map.HexObj(troopx, troopy).LandscapeType, tempCountr)
+                                        attacterNeeds = CellularAutomatonGetMinimumAttackAdvantage(3, ai.map.HexObj(targetX, targetY).LandscapeType, targetRiverType)
                                         ' The attack happens only if adjacent enemy power exceeds
                                         ' 10 and also exceeds the defender's modified power times
                                         ' the advantage needed at stance 3.
-                                        If CellTroops > 10 And CellTroops > ModifyPower(troops.Value(troopx, troopy), friendlySupply.Value(troopx, troopy), True, Nothing, True) * attacterNeeds Then
-                                            loss = CellularAutomatonGetLossForAttacker(3, bestI, ModifyPower(troops.Value(troopx, troopy), friendlySupply.Value(troopx, troopy), True, Nothing, True), ai.map.HexObj(troopx, troopy).LandscapeType, tempCountr, -1)
+                                        If CellTroops > 10 And CellTroops > ModifyPower(troops.Value(targetX, targetY), friendlySupply.Value(targetX, targetY), True, Nothing, True) * attacterNeeds Then
+                                            loss = CellularAutomatonGetLossForAttacker(3, bestI, ModifyPower(troops.Value(targetX, targetY), friendlySupply.Value(targetX, targetY), True, Nothing, True), ai.map.HexObj(targetX, targetY).LandscapeType, targetRiverType, -1)
 
-                                            casPower = CellularAutomatonGetLossForDefender(3, bestI, ModifyPower(troops.Value(troopx, troopy), friendlySupply.Value(troopx, troopy), True, Nothing, True))
+                                            casPower = CellularAutomatonGetLossForDefender(3, bestI, ModifyPower(troops.Value(targetX, targetY), friendlySupply.Value(targetX, targetY), True, Nothing, True))
                                             If casPower > loss Then
                                                 ' A defender loss above the attacker's is cut to
                                                 ' their average, so 100 against 40 gives 70. Both
@@ -2366,32 +2366,32 @@ wup:
                                             loss *= attackForceModifier
                                             casPower *= attackForceModifier
 
-                                            Call CellularAutomatonModifyEnemyTroopsOn(troopx, troopy, loss, moved)
+                                            Call CellularAutomatonModifyEnemyTroopsOn(targetX, targetY, loss, moved)
                                             ' This is half of the defenders before losses. If the
                                             ' hex falls, at least this many retreat.
-                                            leavebehind = troops.Value(troopx, troopy) / 2
-                                            troops.Value(troopx, troopy) = troops.Value(troopx, troopy) - casPower
+                                            leavebehind = troops.Value(targetX, targetY) / 2
+                                            troops.Value(targetX, targetY) = troops.Value(targetX, targetY) - casPower
 
                                             'the enemy conquers the hex
-                                            If CellularAutomatonGetTotalEnemyPowerOn(troopx, troopy, moved) > troops.Value(troopx, troopy) * 3 AndAlso casPower * 3 >= troops.Value(troopx, troopy) Then
-                                                If leavebehind > troops.Value(troopx, troopy) Then
-                                                    troops.Value(troopx, troopy) = leavebehind
+                                            If CellularAutomatonGetTotalEnemyPowerOn(targetX, targetY, moved) > troops.Value(targetX, targetY) * 3 AndAlso casPower * 3 >= troops.Value(targetX, targetY) Then
+                                                If leavebehind > troops.Value(targetX, targetY) Then
+                                                    troops.Value(targetX, targetY) = leavebehind
                                                 End If
 
-                                                CellularAutomatonRetreatFriendlyTroops(troopx, troopy, frontline)
-                                                owner.Value(troopx, troopy) = 2
-                                                CellularAutomatonEnemyMoveIn(troopx, troopy, moved)
-                                                moved.Value(troopx, troopy) = 1
+                                                CellularAutomatonRetreatFriendlyTroops(targetX, targetY, frontline)
+                                                owner.Value(targetX, targetY) = 2
+                                                CellularAutomatonEnemyMoveIn(targetX, targetY, moved)
+                                                moved.Value(targetX, targetY) = 1
                                                 ' Hexes held by the enemy carry no front ID.
-                                                frontline.Value(troopx, troopy) = 0
-                                                enemySupply.Value(troopx, troopy) = enemySupply.Value(cx, cy)
+                                                frontline.Value(targetX, targetY) = 0
+                                                enemySupply.Value(targetX, targetY) = enemySupply.Value(cx, cy)
 
                                                 Counter = 1
                                             End If
                                         End If
 
                                         ' The target is marked whether or not it fell.
-                                        moved.Value(troopx, troopy) = 1
+                                        moved.Value(targetX, targetY) = 1
                                     End If
 
                                 End If
@@ -2403,7 +2403,7 @@ wup:
 
             defCounter += 1
 
-        Loop While (Counter > 0 And defCounter < LandSea)
+        Loop While (Counter > 0 And defCounter < maxPasses)
     End Sub
 
     ''' <summary>
@@ -3056,35 +3056,35 @@ wup:
         Dim troopAmountFloat As Single
         Dim troopAmountNeeded As Single
         Dim troopCountToAdd As Integer
-        Dim unitpowe, eachiterationadds, contTroop, x1, y1 As Integer
-        Dim eachiterationneeds As Integer
-        Dim contUnit As Integer
+        Dim unitIndex, hexesPerIteration, targetHexCount, x1, y1 As Integer
+        Dim reservePower As Integer
+        Dim unitNr As Integer
 
-        eachiterationadds = 4
+        hexesPerIteration = 4
 
-        If front.tempDelivered = False And front.Distance < (iteration * eachiterationadds) Then
+        If front.tempDelivered = False And front.Distance < (iteration * hexesPerIteration) Then
             For x1 = 0 To ai.map.MapWidth
                 For y1 = 0 To ai.map.MapHeight
                     If frontline.Value(x1, y1) = front.TargetFrontID Then
-                        contTroop += 1
+                        targetHexCount += 1
                     End If
                 Next y1
             Next x1
 
-            For unitpowe = 0 To front.units.counter
-                contUnit = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(unitpowe))
-                If contUnit > -1 Then
-                    eachiterationneeds += ai.game.data.UnitObj(contUnit).TempUnitPower
+            For unitIndex = 0 To front.units.counter
+                unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(unitIndex))
+                If unitNr > -1 Then
+                    reservePower += ai.game.data.UnitObj(unitNr).TempUnitPower
                 End If
-            Next unitpowe
+            Next unitIndex
 
-            If contTroop > 0 Then
-                If eachiterationneeds > 0 Then
+            If targetHexCount > 0 Then
+                If reservePower > 0 Then
 
-                    eachiterationneeds = eachiterationneeds * FriendlyMod
+                    reservePower = reservePower * FriendlyMod
 
                     'spread the power over the front hexes, the fraction is added at random
-                    troopAmountFloat = eachiterationneeds / contTroop
+                    troopAmountFloat = reservePower / targetHexCount
                     troopCountToAdd = Microsoft.VisualBasic.Int(troopAmountFloat)
                     troopAmountNeeded = troopAmountFloat - troopCountToAdd
 
@@ -3181,7 +3181,7 @@ wup:
         Dim troopAmount As Single
         Dim troopCount As Integer
         Dim troopCount2 As Integer
-        Dim empl As Integer
+        Dim friendlyReinforcements As Integer
         Dim encounts As Integer
         Dim x1, y1 As Integer
 
@@ -3200,16 +3200,16 @@ wup:
             Next y1
         Next x1
 
-        empl = ai.VAR_REINFORCEMENTS_FRIENDLY
+        friendlyReinforcements = ai.VAR_REINFORCEMENTS_FRIENDLY
 
         If troopCount > 0 Then
 
-            If empl <= 0 Then
+            If friendlyReinforcements <= 0 Then
                 Exit Sub
             End If
 
             'spread the reinforcements, the fraction is added at random
-            troopAmount = empl / troopCount
+            troopAmount = friendlyReinforcements / troopCount
             troopCount2 = Microsoft.VisualBasic.Int(troopAmount)
             troopAmount2 = troopAmount - troopCount2
 
@@ -3285,26 +3285,26 @@ wup:
         'moves friendly troops that are not at a front toward the hexes closest to the enemy
 
         Dim lowestpower, keyx, keyy, moving, dist As Integer
-        Dim aileron As AIMatrix = New AIMatrix(ai)
+        Dim enemyDistance As AIMatrix = New AIMatrix(ai)
         Dim x, idx, x2, y, idy, y2 As Integer
         Dim groupatrange As Single = 0.2F
         Dim groupatranges As Integer = 5
-        Dim movingman, cb, defvalxp As Integer
-        Dim tempy As AIMatrix
+        Dim movingTroops, cb, defvalxp As Integer
+        Dim incoming As AIMatrix
 
         'distance to the enemy areas
-        aileron = owner.Clone
-        aileron.SetAllValuesNotValueXTo(0, 2)
-        aileron.ExpandAndAddValueForAnyRegime(9999, False, 9999, False)
+        enemyDistance = owner.Clone
+        enemyDistance.SetAllValuesNotValueXTo(0, 2)
+        enemyDistance.ExpandAndAddValueForAnyRegime(9999, False, 9999, False)
 
-        tempy = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
         Do
             moving = 0
 
             For x = limX To limX2
                 For y = limY To limY2
 
-                    If (frontline.Value(x, y) = 0 Or aileron.Value(x, y) > mindist) AndAlso (troops.Value(x, y) > 0 And owner.Value(x, y) = 1) Then
+                    If (frontline.Value(x, y) = 0 Or enemyDistance.Value(x, y) > mindist) AndAlso (troops.Value(x, y) > 0 And owner.Value(x, y) = 1) Then
 
                         lowestpower = 999999
                         keyx = -1
@@ -3325,7 +3325,7 @@ wup:
 
                                         If dist > 0 And dist <= range Then
                                             If owner.Value(idx, idy) = 1 Then
-                                                defvalxp = aileron.Value(idx, idy)
+                                                defvalxp = enemyDistance.Value(idx, idy)
                                                 defvalxp *= 10
 
                                                 'hexes of the same front are preferred
@@ -3346,9 +3346,9 @@ wup:
                         Next x2
 
                         If keyx > -1 Then
-                            movingman = troops.Value(x, y)
-                            troops.Value(x, y) = troops.Value(x, y) - movingman
-                            tempy.Value(keyx, keyy) = tempy.Value(keyx, keyy) + movingman
+                            movingTroops = troops.Value(x, y)
+                            troops.Value(x, y) = troops.Value(x, y) - movingTroops
+                            incoming.Value(keyx, keyy) = incoming.Value(keyx, keyy) + movingTroops
                             moving = 1
                         End If
                     End If
@@ -3360,7 +3360,7 @@ wup:
 
         For x = limX To limX2
             For y = limY To limY2
-                troops.Value(x, y) = troops.Value(x, y) + tempy.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next y
         Next x
 
@@ -3374,26 +3374,26 @@ wup:
     Public Sub CellularAutomatonMoveEnemyTowardsFront(ByVal range As Integer, ByVal mindist As Integer)
         'moves enemy troops that are far from friendly areas toward them
         Dim lowestpower, keyx, keyy, moving, dist As Integer
-        Dim cellulofmove As AIMatrix = New AIMatrix(ai)
+        Dim friendlyDistance As AIMatrix = New AIMatrix(ai)
         Dim x, idx, x2, y, idy, y2 As Integer
         Dim groupatrange As Single = 0.2F
         Dim groupatranges As Integer = 5
-        Dim movingman, cb As Integer
-        Dim Movevalue As AIMatrix
+        Dim movingTroops, cb As Integer
+        Dim incoming As AIMatrix
 
         'distance to the friendly areas
-        cellulofmove = owner.Clone
-        cellulofmove.SetAllValuesNotValueXTo(0, 1)
-        cellulofmove.ExpandAndAddValueForAnyRegime(25, False, 9999, False)
+        friendlyDistance = owner.Clone
+        friendlyDistance.SetAllValuesNotValueXTo(0, 1)
+        friendlyDistance.ExpandAndAddValueForAnyRegime(25, False, 9999, False)
 
-        Movevalue = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
         Do
             moving = 0
 
             For x = limX To limX2
                 For y = limY To limY2
 
-                    If cellulofmove.Value(x, y) > mindist AndAlso (troops.Value(x, y) > 0 And owner.Value(x, y) = 2) Then
+                    If friendlyDistance.Value(x, y) > mindist AndAlso (troops.Value(x, y) > 0 And owner.Value(x, y) = 2) Then
 
                         lowestpower = 999999
                         keyx = -1
@@ -3415,8 +3415,8 @@ wup:
                                         If dist > 0 And dist <= range Then
                                             'closest to friendly areas, victory points as tie breaker
                                             If owner.Value(idx, idy) = 2 Then
-                                                If cellulofmove.Value(idx, idy) * 100 + vp.Value(idx, idy) < lowestpower Then
-                                                    lowestpower = (cellulofmove.Value(idx, idy) * 100) + vp.Value(idx, idy)
+                                                If friendlyDistance.Value(idx, idy) * 100 + vp.Value(idx, idy) < lowestpower Then
+                                                    lowestpower = (friendlyDistance.Value(idx, idy) * 100) + vp.Value(idx, idy)
                                                     keyx = idx
                                                     keyy = idy
                                                 End If
@@ -3428,9 +3428,9 @@ wup:
                         Next x2
 
                         If keyx > -1 Then
-                            movingman = troops.Value(x, y)
-                            troops.Value(x, y) = troops.Value(x, y) - movingman
-                            Movevalue.Value(keyx, keyy) = Movevalue.Value(keyx, keyy) + movingman
+                            movingTroops = troops.Value(x, y)
+                            troops.Value(x, y) = troops.Value(x, y) - movingTroops
+                            incoming.Value(keyx, keyy) = incoming.Value(keyx, keyy) + movingTroops
                             moving = 1
                         End If
 
@@ -3443,7 +3443,7 @@ wup:
 
         For x = 0 To ai.map.MapWidth
             For y = 0 To ai.map.MapHeight
-                troops.Value(x, y) = troops.Value(x, y) + Movevalue.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next y
         Next x
 
@@ -3461,15 +3461,15 @@ wup:
         Dim modif As AIMatrix = New AIMatrix(ai)
         Dim priorities As AIMatrix
         Dim frontNr, x, x2, x1, y, y2, y1, i2, changeCount, weakestValue As Integer
-        Dim movo As Single = 0.4F
+        Dim lossShare As Single = 0.4F
         Dim maxMove As Integer = 1
         Dim tloss As Integer
         Dim tempOwner As AIMatrix
         Dim checked As List(Of Integer)
         Dim tempTroop As AIMatrix
-        Dim allverif, riverType, roadCounter As Integer
+        Dim passCount, riverType, roadCounter As Integer
         Dim reserveSF, clone1 As AIMatrix
-        Dim charcheck, i, dir As Integer
+        Dim hexIndex, i, dir As Integer
         Dim nb As Coordinate
         Dim canmoveon As Boolean
         Dim riverTypeName As String
@@ -3567,9 +3567,9 @@ wup:
             Counter = 0
 
             For i = 0 To checked.Count - 1
-                charcheck = checked(i)
-                x = (charcheck Mod i2)
-                y = (charcheck \ i2)
+                hexIndex = checked(i)
+                x = (hexIndex Mod i2)
+                y = (hexIndex \ i2)
 
                 If troops.Value(x, y) > 0 Then
                     lowestNr = 999999
@@ -3717,7 +3717,7 @@ wup:
 
                             ' 40% is rounded with a minimum of 1: 7 troops send 3 (2.8 rounded), 2
                             ' troops send 1, and a hex with 1 troop sends it.
-                            tloss = movo * troops.Value(x, y)
+                            tloss = lossShare * troops.Value(x, y)
                             If tloss < maxMove Then
                                 If troops.Value(x, y) >= maxMove Then
                                     tloss = maxMove
@@ -3756,9 +3756,9 @@ wup:
                 End If
             Next i
             ' At most 5 passes.
-            allverif += 1
+            passCount += 1
 
-        Loop While Counter > 0 And allverif < 5
+        Loop While Counter > 0 And passCount < 5
 
         For x = limX To limX2
             For y = limY To limY2
@@ -3782,13 +3782,13 @@ wup:
         Dim x, x1, y, y1 As Integer
         Dim preferences As Single = 0.2F
         Dim gate As Integer = 99999
-        Dim movingman, cb As Integer
-        Dim tempgoofer As AIMatrix
+        Dim movingTroops, cb As Integer
+        Dim incoming As AIMatrix
 
         pressure = ai.SetEnemyPressureMatrix(owner, troops, frontline, front.FrontID, limX, limY, limX2, limY2)
         ratio = ai.SetRatioInPercentage(troops, pressure, frontline, front.FrontID)
 
-        tempgoofer = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
 
         Do
             moving = 0
@@ -3810,8 +3810,8 @@ wup:
 
                                         If dist > 0 And dist <= MAX_NUMBER_OF_STEPS Then
                                             If owner.Value(x1, y1) = 1 Then
-                                                If friendlySupplyRoute.Value(x1, y1) + tempgoofer.Value(x1, y1) < lowestpower And Not (x1 = x And y1 = y) Then
-                                                    lowestpower = friendlySupplyRoute.Value(x1, y1) + tempgoofer.Value(x1, y1)
+                                                If friendlySupplyRoute.Value(x1, y1) + incoming.Value(x1, y1) < lowestpower And Not (x1 = x And y1 = y) Then
+                                                    lowestpower = friendlySupplyRoute.Value(x1, y1) + incoming.Value(x1, y1)
                                                     lowestpowerx = x1
                                                     lowestpowery = y1
                                                 End If
@@ -3823,12 +3823,12 @@ wup:
                         Next x1
 
                         If lowestpowerx > -1 Then
-                            movingman = troops.Value(x, y)
-                            troops.Value(x, y) = troops.Value(x, y) - movingman
+                            movingTroops = troops.Value(x, y)
+                            troops.Value(x, y) = troops.Value(x, y) - movingTroops
                             If 0 > troops.Value(x, y) Then
                                 troops.Value(x, y) = 0
                             End If
-                            tempgoofer.Value(lowestpowerx, lowestpowery) = tempgoofer.Value(lowestpowerx, lowestpowery) + movingman
+                            incoming.Value(lowestpowerx, lowestpowery) = incoming.Value(lowestpowerx, lowestpowery) + movingTroops
 
                             'update the ratios of both hexes
                             If pressure.Value(x, y) = 0 Then
@@ -3839,7 +3839,7 @@ wup:
                             If pressure.Value(lowestpowerx, lowestpowery) = 0 Then
                                 ratio.Value(lowestpowerx, lowestpowery) = 999
                             Else
-                                ratio.Value(lowestpowerx, lowestpowery) = 100 * ((troops.Value(lowestpowerx, lowestpowery) + movingman) / pressure.Value(lowestpowerx, lowestpowery))
+                                ratio.Value(lowestpowerx, lowestpowery) = 100 * ((troops.Value(lowestpowerx, lowestpowery) + movingTroops) / pressure.Value(lowestpowerx, lowestpowery))
                             End If
                             moving = 1
                         End If
@@ -3856,7 +3856,7 @@ wup:
                     troops.Value(x, y) = 0
                 End If
                 ' Negative troops are reset before the arrivals are added back.
-                troops.Value(x, y) = troops.Value(x, y) + tempgoofer.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next y
         Next x
 
@@ -3870,19 +3870,19 @@ wup:
 
         Dim lowestNr, bestx, besty, moved, moveValue As Integer
         Dim ratio As AIMatrix
-        Dim weirdmain As AIMatrix = New AIMatrix(ai)
+        Dim friendlyPressure As AIMatrix = New AIMatrix(ai)
         Dim x, x2, x1, y, y2, y1 As Integer
-        Dim movo As Single = 0.4F
+        Dim moveShare As Single = 0.4F
         Dim maxMove As Integer = 5
-        Dim powerInArea As Integer
-        Dim rajah2 As Single
-        Dim cb, riverType, roadCounter As Integer
-        Dim Keymodi As AIMatrix
+        Dim troopsToMove As Integer
+        Dim bottleneckWeight As Single
+        Dim cb, riverType, requiredCallNumber As Integer
+        Dim incoming As AIMatrix
 
-        weirdmain = ai.SetFriendlyPressureMatrix(owner, troops, limX, limY, limX2, limY2)
-        ratio = ai.SetRatioForEnemyInPercentage(troops, weirdmain, owner)
+        friendlyPressure = ai.SetFriendlyPressureMatrix(owner, troops, limX, limY, limX2, limY2)
+        ratio = ai.SetRatioForEnemyInPercentage(troops, friendlyPressure, owner)
 
-        Keymodi = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
 
         Do
             moved = 0
@@ -3923,15 +3923,15 @@ wup:
                                                 End If
                                             End If
                                             If moveValue < 999 And ai.game.data.MapObj(0).HexObj(x, y).RiverType(riverType - 1) > -1 And ai.game.data.MapObj(0).HexObj(x, y).Bridge(riverType - 1) = False Then
-                                                roadCounter = 0
+                                                requiredCallNumber = 0
                                                 riverType = ai.game.data.MapObj(0).HexObj(x, y).RiverType(riverType - 1)
                                                 'larger rivers can only be crossed in later calls
-                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "minor") > 0 Then roadCounter = 2
-                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "medium") > 0 Then roadCounter = 4
-                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "major") > 0 Then roadCounter = 6
-                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "xl") > 0 Then roadCounter = 8
-                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "frozen") > 0 Then roadCounter = 0
-                                                If callNumber < roadCounter Then moveValue = 999
+                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "minor") > 0 Then requiredCallNumber = 2
+                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "medium") > 0 Then requiredCallNumber = 4
+                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "major") > 0 Then requiredCallNumber = 6
+                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "xl") > 0 Then requiredCallNumber = 8
+                                                If InStr(ai.game.data.RiverTypeObj(riverType).Name.ToLower, "frozen") > 0 Then requiredCallNumber = 0
+                                                If callNumber < requiredCallNumber Then moveValue = 999
                                             End If
 
                                         End If
@@ -3942,12 +3942,12 @@ wup:
                                             riverType = friendlyBottleneck.Value(x2, y2) - friendlyBottleneck.Value(x, y)
                                             If riverType > 10 Then riverType = 10
                                             If riverType < -10 Then riverType = -10
-                                            rajah2 = 10
-                                            If riverType > 0 Then rajah2 += riverType / 1.25F
-                                            If riverType < 0 Then rajah2 -= Math.Abs(riverType) / 1.25F
+                                            bottleneckWeight = 10
+                                            If riverType > 0 Then bottleneckWeight += riverType / 1.25F
+                                            If riverType < 0 Then bottleneckWeight -= Math.Abs(riverType) / 1.25F
 
-                                            If ratio.Value(x2, y2) * 100 / rajah2 < lowestNr Then
-                                                lowestNr = ratio.Value(x2, y2) * 100 / rajah2
+                                            If ratio.Value(x2, y2) * 100 / bottleneckWeight < lowestNr Then
+                                                lowestNr = ratio.Value(x2, y2) * 100 / bottleneckWeight
                                                 bestx = x2
                                                 besty = y2
                                             End If
@@ -3961,32 +3961,32 @@ wup:
                         ' A move needs the troops already sent to the target plus 40% of the
                         ' source ratio to stay below 60% of that ratio. At ratio 100 the target
                         ' may have received at most 19.
-                        If bestx > -1 AndAlso Keymodi.Value(bestx, besty) + CInt(movo * ratio.Value(x, y)) < ratio.Value(x, y) - CInt(movo * ratio.Value(x, y)) Then
+                        If bestx > -1 AndAlso incoming.Value(bestx, besty) + CInt(moveShare * ratio.Value(x, y)) < ratio.Value(x, y) - CInt(moveShare * ratio.Value(x, y)) Then
 
                             ' 40% is rounded, at least 5 when the hex holds 5 or more, otherwise
                             ' all of it: 20 troops send 8, 7 send 5 and 3 send 3.
-                            powerInArea = movo * troops.Value(x, y)
-                            If powerInArea < maxMove Then
+                            troopsToMove = moveShare * troops.Value(x, y)
+                            If troopsToMove < maxMove Then
                                 If troops.Value(x, y) >= maxMove Then
-                                    powerInArea = maxMove
+                                    troopsToMove = maxMove
                                 Else
-                                    powerInArea = troops.Value(x, y)
+                                    troopsToMove = troops.Value(x, y)
                                 End If
                             End If
 
-                            troops.Value(x, y) = troops.Value(x, y) - powerInArea
-                            Keymodi.Value(bestx, besty) = Keymodi.Value(bestx, besty) + powerInArea
+                            troops.Value(x, y) = troops.Value(x, y) - troopsToMove
+                            incoming.Value(bestx, besty) = incoming.Value(bestx, besty) + troopsToMove
 
                             'update the ratios of both hexes
-                            If weirdmain.Value(x, y) = 0 Then
+                            If friendlyPressure.Value(x, y) = 0 Then
                                 ratio.Value(x, y) = 999
                             Else
-                                ratio.Value(x, y) = (100 * (troops.Value(x, y) / weirdmain.Value(x, y)))
+                                ratio.Value(x, y) = (100 * (troops.Value(x, y) / friendlyPressure.Value(x, y)))
                             End If
-                            If weirdmain.Value(bestx, besty) = 0 Then
+                            If friendlyPressure.Value(bestx, besty) = 0 Then
                                 ratio.Value(bestx, besty) = 999
                             Else
-                                ratio.Value(bestx, besty) = (100 * ((troops.Value(bestx, besty) + Keymodi.Value(bestx, besty)) / weirdmain.Value(bestx, besty)))
+                                ratio.Value(bestx, besty) = (100 * ((troops.Value(bestx, besty) + incoming.Value(bestx, besty)) / friendlyPressure.Value(bestx, besty)))
                             End If
 
                             moved = 1
@@ -4001,7 +4001,7 @@ wup:
 
         For x = limX To limX2
             For y = limY To limY2
-                troops.Value(x, y) = troops.Value(x, y) + Keymodi.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next y
         Next x
     End Sub
