@@ -1198,9 +1198,9 @@ Public Class ResourceWindowClass2
                 st = game.HandyFunctionsObj.GetHexName(game.SelectX, game.SelectY, game.EditObj.MapSelected, False)
 
 
-                Dim cosonWidth As SizeF = New SizeF()
+                Dim textSize As SizeF = New SizeF()
                 Dim onlyBasicName As String
-                cosonWidth = g.MeasureString(st, DrawMod.TGame.BradatroFont5)
+                textSize = g.MeasureString(st, DrawMod.TGame.BradatroFont5)
                 If DrawMod.TGame.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location > -1 Then
                     lt = DrawMod.TGame.Data.LocTypeObj(DrawMod.TGame.Data.LocObj(DrawMod.TGame.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location).Type).PictureLT
                     If lt > -1 Then
@@ -1211,9 +1211,9 @@ Public Class ResourceWindowClass2
                 onlyBasicName = st
 
                 ' Coordinates are added only to names narrower than 135 px.
-                If cosonWidth.Width < 135 Then st &= " (" & Trim(Str(game.SelectX)) & "," & Trim(Str(game.SelectY)) & ") "
+                If textSize.Width < 135 Then st &= " (" & Trim(Str(game.SelectX)) & "," & Trim(Str(game.SelectY)) & ") "
                 onlyBasicName = onlyBasicName & " (" & Trim(Str(game.SelectX)) & "," & Trim(Str(game.SelectY)) & ") "
-                cosonWidth = g.MeasureString(st, DrawMod.TGame.BradatroFont5)
+                textSize = g.MeasureString(st, DrawMod.TGame.BradatroFont5)
 
                 ' Without rule 455 the owner is always shown. With it, the owner is shown only for
                 ' certain hexes: those with VP, a fuzzy-owner-assured landscape, a supply base or
@@ -1251,7 +1251,7 @@ Public Class ResourceWindowClass2
 
                 ' The owner name is added only when the text is under 110 px wide. In history mode
                 ' the owner is read from HisOwner.
-                If cosonWidth.Width < 110 And autoCol = True Then
+                If textSize.Width < 110 And autoCol = True Then
                     If DrawMod.TGame.EditObj.OrderType = 26 Then
                         If DrawMod.TGame.EditObj.HisOwner(DrawMod.TGame.EditObj.MapSelected).Value(game.SelectX, game.SelectY) > -1 Then
                             st &= DrawMod.TGame.Data.RegimeObj(DrawMod.TGame.EditObj.HisOwner(DrawMod.TGame.EditObj.MapSelected).Value(game.SelectX, game.SelectY)).Name
@@ -1279,19 +1279,19 @@ Public Class ResourceWindowClass2
 
                 Dim st3 As String
                 Dim st4 As String
-                Dim QuickCoord2 As SimpleList
-                Dim QuickCoord3 As SimpleList
+                Dim roadTypes As SimpleList
+                Dim riverTypes As SimpleList
                 Dim t As Integer
                 Dim t2 As Integer
                 Dim t3 As Integer
                 Dim t4 As Integer
                 st3 = ""
                 st4 = ""
-                QuickCoord2 = New SimpleList
-                QuickCoord3 = New SimpleList
+                roadTypes = New SimpleList
+                riverTypes = New SimpleList
                 ' Roads: for each road type, collect the hex sides carrying it (0 to 5 are N, NE,
                 ' SE, S, SW, NW), then list its name once. Setting t2 to 999 ends the inner loop
-                ' after the first match. QuickCoord2 records each road type present for the
+                ' after the first match. roadTypes records each road type present for the
                 ' movement table.
                 For t = 0 To game.Data.RoadTypeCounter
                     st = ""
@@ -1317,7 +1317,7 @@ Public Class ResourceWindowClass2
                             If st.Length > 0 Then
                                 st3 = st3 & "(" & st & ")"
                             End If
-                            QuickCoord2.Add(t, 0, t, 0, 0, 0, 0, True, False)
+                            roadTypes.Add(t, 0, t, 0, 0, 0, 0, True, False)
                             t2 = 999
                         End If
                         t2 += 1
@@ -1339,7 +1339,7 @@ Public Class ResourceWindowClass2
                         t2 += 1
                     End While
                     ' Only river types with a bridge cost modifier of 0 or more are listed and
-                    ' recorded in QuickCoord3.
+                    ' recorded in riverTypes.
                     If DrawMod.TGame.Data.RiverTypeObj(t).BridgeCostModifier >= 0 Then
                         t2 = 0
                         While t2 <= 5
@@ -1350,7 +1350,7 @@ Public Class ResourceWindowClass2
                                 If st.Length > 0 Then
                                     st4 = st4 & "(" & st & ")"
                                 End If
-                                QuickCoord3.Add(t, 0, t, 0, 0, 0, 0, True, False)
+                                riverTypes.Add(t, 0, t, 0, 0, 0, 0, True, False)
                                 t2 = 999
                             End If
                             t2 += 1
@@ -1479,8 +1479,8 @@ Public Class ResourceWindowClass2
                                 onlyBasicName += Space(Math.Max(1, 10 - st.Length))
 
                                 st = ""
-                                For t3 = 0 To QuickCoord3.Counter
-                                    t4 = QuickCoord3.Data1(t3)
+                                For t3 = 0 To riverTypes.Counter
+                                    t4 = riverTypes.Data1(t3)
                                     ' One penalty per river type present, joined with a slash, or
                                     ' a dash when there is none.
                                     Str2 = "-" & Trim(Str(CInt(DrawMod.TGame.Data.RiverTypeObj(t4).AttackPenalty(t) * 100))) & "%"
@@ -1489,7 +1489,7 @@ Public Class ResourceWindowClass2
                                     End If
                                     st = st & Str2
                                 Next
-                                If QuickCoord3.Counter = -1 Then
+                                If riverTypes.Counter = -1 Then
                                     st &= "-"
                                 End If
                                 If st.Length > 22 Then st = Left(st, 22)
@@ -1528,8 +1528,8 @@ Public Class ResourceWindowClass2
                                 onlyBasicName += Space(Math.Max(1, 10 - st.Length))
 
                                 st = ""
-                                For t3 = 0 To QuickCoord2.Counter
-                                    t4 = QuickCoord2.Data1(t3)
+                                For t3 = 0 To roadTypes.Counter
+                                    t4 = roadTypes.Data1(t3)
 
                                     ' Each road type present overrides the landscape cost for that
                                     ' movement type; 999 or more prints as NA.
@@ -1543,7 +1543,7 @@ Public Class ResourceWindowClass2
                                     End If
                                     st = st & st2
                                 Next
-                                If QuickCoord2.Counter = -1 Then
+                                If roadTypes.Counter = -1 Then
                                     st &= "-"
                                 End If
                                 If st.Length > 19 Then st = Left(st, 18)
@@ -1552,8 +1552,8 @@ Public Class ResourceWindowClass2
 
                                 st = ""
                                 st2 = ""
-                                For t3 = 0 To QuickCoord3.Counter
-                                    t4 = QuickCoord3.Data1(t3)
+                                For t3 = 0 To riverTypes.Counter
+                                    t4 = riverTypes.Data1(t3)
                                     Str2 = "+" & Trim(Str(DrawMod.TGame.Data.RiverTypeObj(t4).MovePenalty(t)))
                                     If DrawMod.TGame.Data.RiverTypeObj(t4).MovePenalty(t) >= 999 Then
                                         Str2 = "NA"
@@ -1577,7 +1577,7 @@ Public Class ResourceWindowClass2
                                     End If
                                     st2 = st2 & st_ep
                                 Next
-                                If QuickCoord3.Counter = -1 Then
+                                If riverTypes.Counter = -1 Then
                                     st &= "-"
                                 End If
                                 If st.Length > 22 Then st = Left(st, 22)
@@ -1710,8 +1710,8 @@ Public Class ResourceWindowClass2
                 ' the fixed-width tooltip check still matches.
                 onlyBasicName = UCase(onlyBasicName)
 
-                cosonWidth = g.MeasureString(st, DrawMod.TGame.BradatroFont5)
-                xx2 = CInt((game.ScreenWidth / 2) - (cosonWidth.Width / 2))
+                textSize = g.MeasureString(st, DrawMod.TGame.BradatroFont5)
+                xx2 = CInt((game.ScreenWidth / 2) - (textSize.Width / 2))
 
                 DrawMod.DrawTextColouredBradatro(g, st, DrawMod.TGame.BradatroFont5, xx2, 47, Color.White, False)
 
@@ -1737,7 +1737,7 @@ Public Class ResourceWindowClass2
             End If
             Dim s As String
             Dim lt As Integer
-            Dim ddddd As Date
+            Dim roundDate As Date
             Dim timeSp As TimeSpan
             Dim xx As Integer
             Dim s1 As SizeF = New SizeF()
@@ -1758,38 +1758,38 @@ Public Class ResourceWindowClass2
 
                         ' The date is built from DateTime's minimum value, 1 January of year 1, so
                         ' each start field is added as its value minus one.
-                        ddddd = New Date()
-                        ddddd = ddddd.AddYears(game.Data.StartData.Year - 1)
-                        ddddd = ddddd.AddMonths(game.Data.StartData.Month - 1)
-                        ddddd = ddddd.AddDays(game.Data.StartData.Day - 1)
-                        ddddd = ddddd.AddHours(game.Data.StartData.Hour)
+                        roundDate = New Date()
+                        roundDate = roundDate.AddYears(game.Data.StartData.Year - 1)
+                        roundDate = roundDate.AddMonths(game.Data.StartData.Month - 1)
+                        roundDate = roundDate.AddDays(game.Data.StartData.Day - 1)
+                        roundDate = roundDate.AddHours(game.Data.StartData.Hour)
                         ' Hourly rounds: round 1 is the start date and hour, and each later round
                         ' adds AlternateRound2 hours. A 6:00 start with 12-hour rounds puts round
                         ' 3 at 6:00 the next day.
                         timeSp = New TimeSpan(0, (game.Data.Round - 1) * game.Data.AlternateRound2, 0, 0)
-                        ddddd = ddddd.Add(timeSp)
-                        s = Trim(Str(ddddd.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(ddddd.Month), 3) + " " + Trim(Str(ddddd.Year)) + " - " + Trim(Str(ddddd.Hour)) + ":00"
+                        roundDate = roundDate.Add(timeSp)
+                        s = Trim(Str(roundDate.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(roundDate.Month), 3) + " " + Trim(Str(roundDate.Year)) + " - " + Trim(Str(roundDate.Hour)) + ":00"
 
                         s1 = New SizeF()
                         s1 = g.MeasureString(s, game.BradatroFont4)
                         xx = 83
 
-                        Dim mrlast As Integer = 0
+                        Dim lastRound As Integer = 0
                         If game.Data.RuleVar(717) > 0 Then
 
                             lt = game.Data.FindLibVar("VictoryLastRound", "VR Basic Lib")
-                            If lt > -1 Then mrlast = game.Data.LibVarObj(lt).value
+                            If lt > -1 Then lastRound = game.Data.LibVarObj(lt).value
 
                             ' Under rule 717 the line starts with the round and the last round,
                             ' e.g. 5/20, taken from VictoryLastRound. A missing variable shows 0
                             ' as the last round.
-                            s = game.Data.Round.ToString & "/" & mrlast.ToString & " - " & s
+                            s = game.Data.Round.ToString & "/" & lastRound.ToString & " - " & s
                         Else
                             s = game.Data.RegimeObj(game.Data.Turn).Name & " " & s
                         End If
 
                         If game.Data.RuleVar(717) > 0 Then
-                            AddMouse(New Rectangle(xx - 20, 45, CInt(s1.Width + 50), 20), "", "This is round " & Trim(Str(game.Data.Round)) & " of " & mrlast.ToString & "." & vbCrLf & "Currently: " & game.Data.RegimeObj(game.Data.Turn).Name & " turn.", -1, -1)
+                            AddMouse(New Rectangle(xx - 20, 45, CInt(s1.Width + 50), 20), "", "This is round " & Trim(Str(game.Data.Round)) & " of " & lastRound.ToString & "." & vbCrLf & "Currently: " & game.Data.RegimeObj(game.Data.Turn).Name & " turn.", -1, -1)
                             AddMouse(New Rectangle(0, 0, 80, 75), "", game.Data.RegimeObj(game.Data.Turn).Name & " turn.", -1, -1)
                         Else
                             AddMouse(New Rectangle(xx - 20, 45, CInt(s1.Width + 50), 20), "", "This is round " & Trim(Str(game.Data.Round)) & ".", -1, -1)
@@ -1800,21 +1800,21 @@ Public Class ResourceWindowClass2
                 Else
 
 
-                    ddddd = New Date()
-                    ddddd = ddddd.AddYears(game.Data.StartData.Year - 1)
-                    ddddd = ddddd.AddMonths(game.Data.StartData.Month - 1)
-                    ddddd = ddddd.AddDays(game.Data.StartData.Day - 1)
+                    roundDate = New Date()
+                    roundDate = roundDate.AddYears(game.Data.StartData.Year - 1)
+                    roundDate = roundDate.AddMonths(game.Data.StartData.Month - 1)
+                    roundDate = roundDate.AddDays(game.Data.StartData.Day - 1)
 
                     ' AlternateRound 31 steps one calendar month per round. Any other value is
                     ' days per round, so 7 puts round 4 three weeks after the start.
                     If game.Data.AlternateRound = 31 Then
-                        ddddd = ddddd.AddMonths((game.Data.Round - 1) * 1)
+                        roundDate = roundDate.AddMonths((game.Data.Round - 1) * 1)
                     Else
                         timeSp = New TimeSpan((game.Data.Round - 1) * game.Data.AlternateRound, 0, 0, 0)
-                        ddddd = ddddd.Add(timeSp)
+                        roundDate = roundDate.Add(timeSp)
                     End If
 
-                    s = Trim(Str(ddddd.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(ddddd.Month), 3) + "." + Trim(Str(ddddd.Year))
+                    s = Trim(Str(roundDate.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(roundDate.Month), 3) + "." + Trim(Str(roundDate.Year))
 
                     s1 = New SizeF()
                     s1 = g.MeasureString(s, game.BradatroFont4)
@@ -1823,10 +1823,10 @@ Public Class ResourceWindowClass2
 
                     If game.Data.RuleVar(717) > 0 Then
                         lt = game.Data.FindLibVar("VictoryLastRound", "VR Basic Lib")
-                        Dim mrlast As Integer = 0
-                        If lt > -1 Then mrlast = game.Data.LibVarObj(lt).value
-                        s = game.Data.Round.ToString & "/" & mrlast.ToString & " " & s
-                        AddMouse(New Rectangle(xx - 20, 45, CInt(s1.Width + 50), 20), "", "This is round " & Trim(Str(game.Data.Round)) & " of " & mrlast.ToString & "." & vbCrLf & "Currently: " & game.Data.RegimeObj(game.Data.Turn).Name & " turn.", -1, -1)
+                        Dim lastRound As Integer = 0
+                        If lt > -1 Then lastRound = game.Data.LibVarObj(lt).value
+                        s = game.Data.Round.ToString & "/" & lastRound.ToString & " " & s
+                        AddMouse(New Rectangle(xx - 20, 45, CInt(s1.Width + 50), 20), "", "This is round " & Trim(Str(game.Data.Round)) & " of " & lastRound.ToString & "." & vbCrLf & "Currently: " & game.Data.RegimeObj(game.Data.Turn).Name & " turn.", -1, -1)
                         AddMouse(New Rectangle(0, 0, 80, 75), "", game.Data.RegimeObj(game.Data.Turn).Name & " turn.", -1, -1)
                     Else
 
@@ -1861,13 +1861,13 @@ Public Class ResourceWindowClass2
         Dim hexX As Integer
         Dim hexY As Integer
         Dim cl3 As Color
-        Dim ptsRegimeA, ptsRegimeB As Integer
+        Dim regimeA, regimeB As Integer
 
-        Dim Regimes As Integer
+        Dim libVarNr As Integer
 
         Dim scoreText5 As String
 
-        Dim majorVraY, minorVraY, majorVraX, minorVraX, casDiv1, finalTurn, casDiv2 As Integer
+        Dim majorA, minorA, majorB, minorB, casDiv1, finalTurn, casDiv2 As Integer
 
         Dim killed1, killed2, plus1 As Integer
 
@@ -1917,61 +1917,61 @@ Public Class ResourceWindowClass2
         End If
 
         ' Victory settings come from VR Basic Lib library variables. Missing ones fall back to -1
-        ' for regimes and thresholds, and to 0 for the divider and the last round.
-        Regimes = game.Data.FindLibVar("VictoryRegimeA", "VR Basic Lib")
+        ' for libVarNr and thresholds, and to 0 for the divider and the last round.
+        libVarNr = game.Data.FindLibVar("VictoryRegimeA", "VR Basic Lib")
 
-        ptsRegimeA = -1
-        If Regimes > -1 Then ptsRegimeA = game.Data.LibVarObj(Regimes).value
+        regimeA = -1
+        If libVarNr > -1 Then regimeA = game.Data.LibVarObj(libVarNr).value
 
 
-        Regimes = game.Data.FindLibVar("VictoryRegimeB", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryRegimeB", "VR Basic Lib")
 
-        ptsRegimeB = -1
-        If Regimes > -1 Then ptsRegimeB = game.Data.LibVarObj(Regimes).value
+        regimeB = -1
+        If libVarNr > -1 Then regimeB = game.Data.LibVarObj(libVarNr).value
 
         'invisible
-        If ptsRegimeA <= 0 And ptsRegimeB <= 0 Then
+        If regimeA <= 0 And regimeB <= 0 Then
 
             ' Both regime ids at zero or below hide the score slot, which is also the case when
             ' the library variables are missing. Regime 0 as A with B unset hides it too.
             Exit Sub
         End If
 
-        Regimes = game.Data.FindLibVar("VictoryMajorA", "VR Basic Lib")
-        majorVraY = -1
-        If Regimes > -1 Then majorVraY = game.Data.LibVarObj(Regimes).value
-        Regimes = game.Data.FindLibVar("VictoryMinorA", "VR Basic Lib")
-        minorVraY = -1
-        If Regimes > -1 Then minorVraY = game.Data.LibVarObj(Regimes).value
-        Regimes = game.Data.FindLibVar("VictoryMajorB", "VR Basic Lib")
-        majorVraX = -1
-        If Regimes > -1 Then majorVraX = game.Data.LibVarObj(Regimes).value
-        Regimes = game.Data.FindLibVar("VictoryMinorB", "VR Basic Lib")
-        minorVraX = -1
-        If Regimes > -1 Then minorVraX = game.Data.LibVarObj(Regimes).value
+        libVarNr = game.Data.FindLibVar("VictoryMajorA", "VR Basic Lib")
+        majorA = -1
+        If libVarNr > -1 Then majorA = game.Data.LibVarObj(libVarNr).value
+        libVarNr = game.Data.FindLibVar("VictoryMinorA", "VR Basic Lib")
+        minorA = -1
+        If libVarNr > -1 Then minorA = game.Data.LibVarObj(libVarNr).value
+        libVarNr = game.Data.FindLibVar("VictoryMajorB", "VR Basic Lib")
+        majorB = -1
+        If libVarNr > -1 Then majorB = game.Data.LibVarObj(libVarNr).value
+        libVarNr = game.Data.FindLibVar("VictoryMinorB", "VR Basic Lib")
+        minorB = -1
+        If libVarNr > -1 Then minorB = game.Data.LibVarObj(libVarNr).value
 
-        Regimes = game.Data.FindLibVar("VictoryCasualtyDivider", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryCasualtyDivider", "VR Basic Lib")
         casDiv1 = 0
-        If Regimes > -1 Then casDiv1 = game.Data.LibVarObj(Regimes).value
+        If libVarNr > -1 Then casDiv1 = game.Data.LibVarObj(libVarNr).value
 
-        Regimes = game.Data.FindLibVar("VictoryLastRound", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryLastRound", "VR Basic Lib")
         finalTurn = 0
-        If Regimes > -1 Then finalTurn = game.Data.LibVarObj(Regimes).value
+        If libVarNr > -1 Then finalTurn = game.Data.LibVarObj(libVarNr).value
 
         ' Kill counts are recounted only while resourceVpCacheSet is False. The constructor clears
         ' the flag and a completed draw sets it True at the end. Every early exit (delegation
         ' strip, hidden slot, map without VP) leaves it False, so the next draw counts again.
         If game.EditObj.resourceVpCacheSet = False Then
 
-            killed1 = game.EventRelatedObj.CheckRegimeKills(ptsRegimeA, -1, -1, 1)
-            Dim mod1 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(ptsRegimeB, "VR Basic Lib", "casualtyModifier", 0)))
+            killed1 = game.EventRelatedObj.CheckRegimeKills(regimeA, -1, -1, 1)
+            Dim mod1 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(regimeB, "VR Basic Lib", "casualtyModifier", 0)))
             ' casualtyModifier is a percentage. Here it is read from regime B's library variables
             ' and scales the count returned for regime A, so 200 with modifier 150 becomes 300.
             ' Zero or a missing value leaves the count unchanged.
             If mod1 > 0 Then killed1 = CInt(killed1 * (mod1 / 100))
 
-            killed2 = game.EventRelatedObj.CheckRegimeKills(ptsRegimeB, -1, -1, 1)
-            Dim mod2 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(ptsRegimeA, "VR Basic Lib", "casualtyModifier", 0)))
+            killed2 = game.EventRelatedObj.CheckRegimeKills(regimeB, -1, -1, 1)
+            Dim mod2 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(regimeA, "VR Basic Lib", "casualtyModifier", 0)))
             If mod2 > 0 Then killed2 = CInt(killed2 * (mod2 / 100))
 
             cacheKillA = killed1
@@ -1994,7 +1994,7 @@ Public Class ResourceWindowClass2
             casDiv2 = plus1
         End If
 
-        Dim eyeX9 As Integer
+        Dim totalVp As Integer
 
         Dim vp3 As Integer
         Dim vp5 As Integer
@@ -2006,26 +2006,26 @@ Public Class ResourceWindowClass2
             For hexX = 0 To game.Data.MapObj(0).MapWidth
                 For hexY = 0 To game.Data.MapObj(0).MapHeight
 
-                    eyeX9 += game.Data.MapObj(0).HexObj(hexX, hexY).VP
+                    totalVp += game.Data.MapObj(0).HexObj(hexX, hexY).VP
 
-                    If ptsRegimeA = game.Data.MapObj(0).HexObj(hexX, hexY).Regime Then
+                    If regimeA = game.Data.MapObj(0).HexObj(hexX, hexY).Regime Then
 
                         vp3 += game.Data.MapObj(0).HexObj(hexX, hexY).VP
                     End If
 
                 Next
             Next
-            cacheTotalVp = eyeX9
+            cacheTotalVp = totalVp
             cacheVpA = vp3
         Else
-            eyeX9 = cacheTotalVp
+            totalVp = cacheTotalVp
             vp3 = cacheVpA
         End If
 
 
         ' With no VP anywhere on the map there is nothing to score, so only the empty frame stays
         ' and the cache flag stays False.
-        If eyeX9 < 1 Then
+        If totalVp < 1 Then
 
             Exit Sub
         End If
@@ -2045,9 +2045,9 @@ Public Class ResourceWindowClass2
         ' minorA 60, minorB 40 and majorB 20, a score of 50 is a draw, 40 a B minor victory and 20
         ' a B major victory. Both branches give the same result numbers. Only the palette is
         ' mirrored, so colours read from the viewing player's side.
-        If game.Data.Turn = ptsRegimeA Then
+        If game.Data.Turn = regimeA Then
 
-            If vp3 >= majorVraY Then
+            If vp3 >= majorA Then
                 cl3 = System.Drawing.Color.GreenYellow
                 masterResult = 1
                 ' masterDev is the margin shown in brackets after the result. For the two A
@@ -2055,54 +2055,54 @@ Public Class ResourceWindowClass2
                 ' still missing for an A minor victory. For the B results it is how far the score
                 ' sits at or below B's threshold. With the thresholds above, a score of 50 shows
                 ' Draw(+10).
-                masterDev = vp3 - majorVraY
+                masterDev = vp3 - majorA
 
-            ElseIf vp3 >= minorVraY Then
+            ElseIf vp3 >= minorA Then
                 cl3 = System.Drawing.Color.Yellow
                 masterResult = 2
-                masterDev = vp3 - minorVraY
+                masterDev = vp3 - minorA
 
 
-            ElseIf vp3 > minorVraX Then
+            ElseIf vp3 > minorB Then
                 cl3 = System.Drawing.Color.LightBlue
                 masterResult = 3
-                masterDev = minorVraY - vp3
-            ElseIf vp3 > majorVraX Then
+                masterDev = minorA - vp3
+            ElseIf vp3 > majorB Then
                 cl3 = System.Drawing.Color.Orange
                 masterResult = 4
-                masterDev = minorVraX - vp3
+                masterDev = minorB - vp3
 
             Else
                 cl3 = System.Drawing.Color.Red
                 masterResult = 5
-                masterDev = majorVraX - vp3
+                masterDev = majorB - vp3
             End If
         Else
 
 
-            If vp3 >= majorVraY Then
+            If vp3 >= majorA Then
                 cl3 = System.Drawing.Color.Red
                 masterResult = 1
-                masterDev = vp3 - majorVraY
-            ElseIf vp3 >= minorVraY Then
+                masterDev = vp3 - majorA
+            ElseIf vp3 >= minorA Then
                 cl3 = System.Drawing.Color.Orange
                 masterResult = 2
-                masterDev = vp3 - minorVraY
+                masterDev = vp3 - minorA
 
 
-            ElseIf vp3 > minorVraX Then
+            ElseIf vp3 > minorB Then
                 cl3 = System.Drawing.Color.LightBlue
                 masterResult = 3
-                masterDev = minorVraY - vp3
-            ElseIf vp3 > majorVraX Then
+                masterDev = minorA - vp3
+            ElseIf vp3 > majorB Then
                 cl3 = System.Drawing.Color.Yellow
                 masterResult = 4
-                masterDev = minorVraX - vp3
+                masterDev = minorB - vp3
 
             Else
                 cl3 = System.Drawing.Color.GreenYellow
                 masterResult = 5
-                masterDev = majorVraX - vp3
+                masterDev = majorB - vp3
             End If
         End If
 
@@ -2113,7 +2113,7 @@ Public Class ResourceWindowClass2
         height = 25
         winStr = ""
         winStrShort = ""
-        scoreText5 = game.Data.RegimeObj(ptsRegimeA).Name & " has " & vp3.ToString & " VP. "
+        scoreText5 = game.Data.RegimeObj(regimeA).Name & " has " & vp3.ToString & " VP. "
         If casDiv2 < 0 Then
 
             scoreText5 &= "Was modified with " & casDiv2.ToString & " VP for excess losses. (hex VP=" & vp5.ToString & ")"
@@ -2123,47 +2123,47 @@ Public Class ResourceWindowClass2
         scoreText5 &= vbCrLf & vbCrLf
         If masterResult = 1 Then
 
-            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeA).Name & " Major Victory' "
-            winStr = game.Data.RegimeObj(ptsRegimeA).Name & " Major Victory"
+            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(regimeA).Name & " Major Victory' "
+            winStr = game.Data.RegimeObj(regimeA).Name & " Major Victory"
             winStrShort = "Major Victory"
         ElseIf masterResult = 2 Then
-            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeA).Name & " Minor Victory' "
+            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(regimeA).Name & " Minor Victory' "
 
-            winStr = game.Data.RegimeObj(ptsRegimeA).Name & " Minor Victory"
+            winStr = game.Data.RegimeObj(regimeA).Name & " Minor Victory"
             winStrShort = "Minor Victory"
         ElseIf masterResult = 3 Then
             scoreText5 &= "That means current VP results in 'Draw' "
             winStr = "Draw"
             winStrShort = "Draw"
         ElseIf masterResult = 4 Then
-            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeB).Name & " Minor Victory' "
+            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(regimeB).Name & " Minor Victory' "
 
-            winStr = game.Data.RegimeObj(ptsRegimeB).Name & " Minor Victory"
+            winStr = game.Data.RegimeObj(regimeB).Name & " Minor Victory"
             winStrShort = "Minor Victory"
         ElseIf masterResult = 5 Then
-            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeB).Name & " Major Victory' "
-            winStr = game.Data.RegimeObj(ptsRegimeB).Name & " Major Victory"
+            scoreText5 &= "That means current VP results in '" & game.Data.RegimeObj(regimeB).Name & " Major Victory' "
+            winStr = game.Data.RegimeObj(regimeB).Name & " Major Victory"
             winStrShort = "Major Victory"
         End If
 
-        Dim ddddd As String = ""
+        Dim endDateText As String = ""
 
-        ' End date of the last round, only for scenarios with hourly rounds. Otherwise ddddd stays
+        ' End date of the last round, only for scenarios with hourly rounds. Otherwise endDateText stays
         ' empty in the tooltip text.
         If game.Data.AlternateRound2 > -1 Then
 
-            Dim pppp2 As Date
+            Dim endDate As Date
             Dim timeSp As TimeSpan
             Dim rounds7 As Integer
-            pppp2 = New Date()
-            pppp2 = pppp2.AddYears(game.Data.StartData.Year - 1)
-            pppp2 = pppp2.AddMonths(game.Data.StartData.Month - 1)
-            pppp2 = pppp2.AddDays(game.Data.StartData.Day - 1)
-            pppp2 = pppp2.AddHours(game.Data.StartData.Hour)
+            endDate = New Date()
+            endDate = endDate.AddYears(game.Data.StartData.Year - 1)
+            endDate = endDate.AddMonths(game.Data.StartData.Month - 1)
+            endDate = endDate.AddDays(game.Data.StartData.Day - 1)
+            endDate = endDate.AddHours(game.Data.StartData.Hour)
             rounds7 = finalTurn
             timeSp = New TimeSpan(0, (rounds7 - 1) * game.Data.AlternateRound2, 0, 0)
-            pppp2 = pppp2.Add(timeSp)
-            ddddd = Trim(Str(pppp2.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(pppp2.Month), 3) + " " + Trim(Str(pppp2.Year)) + " " + Trim(Str(pppp2.Hour)) + ":00"
+            endDate = endDate.Add(timeSp)
+            endDateText = Trim(Str(endDate.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(endDate.Month), 3) + " " + Trim(Str(endDate.Year)) + " " + Trim(Str(endDate.Hour)) + ":00"
         End If
 
 
@@ -2171,7 +2171,7 @@ Public Class ResourceWindowClass2
 
 
             winStr = "Game won by " & game.Data.RegimeObj(game.Data.Winner).Name
-            scoreText5 = game.Data.RegimeObj(ptsRegimeA).Name & " currently has " & vp3.ToString & " VP. "
+            scoreText5 = game.Data.RegimeObj(regimeA).Name & " currently has " & vp3.ToString & " VP. "
             If plus1 > 0 Then
                 scoreText5 &= vbCrLf & "Which includes +" & plus1.ToString & " VP for casualty ratio. (hex VP=" & vp5.ToString & ")"
 
@@ -2183,7 +2183,7 @@ Public Class ResourceWindowClass2
         ElseIf game.Data.PbemDrawGame > 0 Then
 
             winStr = "Game was a draw"
-            scoreText5 = game.Data.RegimeObj(ptsRegimeA).Name & " currently has " & vp3.ToString & " VP. "
+            scoreText5 = game.Data.RegimeObj(regimeA).Name & " currently has " & vp3.ToString & " VP. "
             If plus1 > 0 Then
                 scoreText5 &= vbCrLf & "Which includes +" & plus1.ToString & " VP for casualty ratio. (hex VP=" & vp5.ToString & ")"
 
@@ -2203,31 +2203,31 @@ Public Class ResourceWindowClass2
                 winStr += " in " & i.ToString & " rounds"
 
             End If
-            scoreText5 &= vbCrLf & "when game ends after the last round on " & ddddd & "." & vbCrLf & "(round " & finalTurn.ToString & ")."
+            scoreText5 &= vbCrLf & "when game ends after the last round on " & endDateText & "." & vbCrLf & "(round " & finalTurn.ToString & ")."
 
             scoreText5 &= vbCrLf
             scoreText5 &= vbCrLf
 
 
-            If ptsRegimeA = game.Data.Turn Then
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraY.ToString & " or more VP it is a Major " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (GREEN)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraY.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (YELLOW)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraX.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (ORANGE)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraX.ToString & " or less VP it is a Major " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (RED)" & vbCrLf
+            If regimeA = game.Data.Turn Then
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorA.ToString & " or more VP it is a Major " & game.Data.RegimeObj(regimeA).Name & " Victory. (GREEN)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorA.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(regimeA).Name & " Victory. (YELLOW)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorB.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(regimeB).Name & " Victory. (ORANGE)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorB.ToString & " or less VP it is a Major " & game.Data.RegimeObj(regimeB).Name & " Victory. (RED)" & vbCrLf
             Else
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraY.ToString & " or more VP it is a Major " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (RED)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraY.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (ORANGE)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraX.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (YELLOW)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraX.ToString & " or less VP it is a Major " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (GREEN)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorA.ToString & " or more VP it is a Major " & game.Data.RegimeObj(regimeA).Name & " Victory. (RED)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorA.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(regimeA).Name & " Victory. (ORANGE)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorB.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(regimeB).Name & " Victory. (YELLOW)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorB.ToString & " or less VP it is a Major " & game.Data.RegimeObj(regimeB).Name & " Victory. (GREEN)" & vbCrLf
             End If
         End If
 
         ' A draw (result 3) draws no flag.
         If masterResult = 1 Or masterResult = 2 Then
-            b = BitmapStore.GetBitmap(game.Data.RegimeObj(ptsRegimeA).NationalIconSprite, 1)
+            b = BitmapStore.GetBitmap(game.Data.RegimeObj(regimeA).NationalIconSprite, 1)
             DrawMod.DrawSimple(g, b, ScreenX + 3, ScreenY + 5)
         ElseIf masterResult = 4 Or masterResult = 5 Then
-            b = BitmapStore.GetBitmap(game.Data.RegimeObj(ptsRegimeB).NationalIconSprite, 1)
+            b = BitmapStore.GetBitmap(game.Data.RegimeObj(regimeB).NationalIconSprite, 1)
             DrawMod.DrawSimple(g, b, ScreenX + 3, ScreenY + 5)
         End If
 
@@ -2260,13 +2260,13 @@ Public Class ResourceWindowClass2
         Dim hexY As Integer
         Dim hexX1, hexX2, hexX3, hexX4, hexX5 As Integer
         Dim cl0, cl2, cl3 As Color
-        Dim ptsRegimeA, ptsRegimeB As Integer
+        Dim regimeA, regimeB As Integer
 
-        Dim Regimes As Integer
+        Dim libVarNr As Integer
 
         Dim scoreText5 As String
 
-        Dim majorVraY, minorVraY, majorVraX, minorVraX, casDiv1, finalTurn, casDiv2 As Integer
+        Dim majorA, minorA, majorB, minorB, casDiv1, finalTurn, casDiv2 As Integer
 
         Dim killed1, killed2, plus1 As Integer
 
@@ -2315,57 +2315,57 @@ Public Class ResourceWindowClass2
             Exit Sub
         End If
 
-        Regimes = game.Data.FindLibVar("VictoryRegimeA", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryRegimeA", "VR Basic Lib")
 
-        ptsRegimeA = -1
-        If Regimes > -1 Then
-            ptsRegimeA = game.Data.LibVarObj(Regimes).value
+        regimeA = -1
+        If libVarNr > -1 Then
+            regimeA = game.Data.LibVarObj(libVarNr).value
         End If
 
-        Regimes = game.Data.FindLibVar("VictoryRegimeB", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryRegimeB", "VR Basic Lib")
 
-        ptsRegimeB = -1
-        If Regimes > -1 Then ptsRegimeB = game.Data.LibVarObj(Regimes).value
+        regimeB = -1
+        If libVarNr > -1 Then regimeB = game.Data.LibVarObj(libVarNr).value
 
         'invisible
-        If ptsRegimeA <= 0 And ptsRegimeB <= 0 Then
+        If regimeA <= 0 And regimeB <= 0 Then
 
             Exit Sub
         End If
 
         'regime A
 
-        Regimes = game.Data.FindLibVar("VictoryMajorA", "VR Basic Lib")
-        majorVraY = -1
-        If Regimes > -1 Then majorVraY = game.Data.LibVarObj(Regimes).value
-        Regimes = game.Data.FindLibVar("VictoryMinorA", "VR Basic Lib")
-        minorVraY = -1
-        If Regimes > -1 Then minorVraY = game.Data.LibVarObj(Regimes).value
-        Regimes = game.Data.FindLibVar("VictoryMajorB", "VR Basic Lib")
-        majorVraX = -1
-        If Regimes > -1 Then majorVraX = game.Data.LibVarObj(Regimes).value
-        Regimes = game.Data.FindLibVar("VictoryMinorB", "VR Basic Lib")
-        minorVraX = -1
-        If Regimes > -1 Then minorVraX = game.Data.LibVarObj(Regimes).value
+        libVarNr = game.Data.FindLibVar("VictoryMajorA", "VR Basic Lib")
+        majorA = -1
+        If libVarNr > -1 Then majorA = game.Data.LibVarObj(libVarNr).value
+        libVarNr = game.Data.FindLibVar("VictoryMinorA", "VR Basic Lib")
+        minorA = -1
+        If libVarNr > -1 Then minorA = game.Data.LibVarObj(libVarNr).value
+        libVarNr = game.Data.FindLibVar("VictoryMajorB", "VR Basic Lib")
+        majorB = -1
+        If libVarNr > -1 Then majorB = game.Data.LibVarObj(libVarNr).value
+        libVarNr = game.Data.FindLibVar("VictoryMinorB", "VR Basic Lib")
+        minorB = -1
+        If libVarNr > -1 Then minorB = game.Data.LibVarObj(libVarNr).value
 
-        Regimes = game.Data.FindLibVar("VictoryCasualtyDivider", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryCasualtyDivider", "VR Basic Lib")
         casDiv1 = 0
-        If Regimes > -1 Then casDiv1 = game.Data.LibVarObj(Regimes).value
+        If libVarNr > -1 Then casDiv1 = game.Data.LibVarObj(libVarNr).value
 
-        Regimes = game.Data.FindLibVar("VictoryLastRound", "VR Basic Lib")
+        libVarNr = game.Data.FindLibVar("VictoryLastRound", "VR Basic Lib")
         finalTurn = 0
-        If Regimes > -1 Then finalTurn = game.Data.LibVarObj(Regimes).value
+        If libVarNr > -1 Then finalTurn = game.Data.LibVarObj(libVarNr).value
 
         If game.EditObj.resourceVpCacheSet = False Then
 
-            killed1 = game.EventRelatedObj.CheckRegimeKills(ptsRegimeA, -1, -1, 1)
-            Dim mod1 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(ptsRegimeA, "VR Basic Lib", "casualtyModifier", 0)))
+            killed1 = game.EventRelatedObj.CheckRegimeKills(regimeA, -1, -1, 1)
+            Dim mod1 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(regimeA, "VR Basic Lib", "casualtyModifier", 0)))
             ' In this variant each modifier is read from the same regime whose count it scales:
             ' 200 with 150 becomes 300. Zero or a missing value leaves the count unchanged.
             If mod1 > 0 Then killed1 = CInt(killed1 * (mod1 / 100))
 
-            killed2 = game.EventRelatedObj.CheckRegimeKills(ptsRegimeB, -1, -1, 1)
-            Dim mod2 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(ptsRegimeB, "VR Basic Lib", "casualtyModifier", 0)))
+            killed2 = game.EventRelatedObj.CheckRegimeKills(regimeB, -1, -1, 1)
+            Dim mod2 As Integer = CInt(Val(game.EventRelatedObj.CheckLibVarRegime(regimeB, "VR Basic Lib", "casualtyModifier", 0)))
             If mod2 > 0 Then killed2 = CInt(killed2 * (mod2 / 100))
 
             cacheKillA = killed1
@@ -2385,7 +2385,7 @@ Public Class ResourceWindowClass2
             casDiv2 = plus1
         End If
 
-        Dim eyeX9 As Integer
+        Dim totalVp As Integer
 
         Dim vp3 As Integer
         Dim vp5 As Integer
@@ -2397,26 +2397,26 @@ Public Class ResourceWindowClass2
             For hexX = 0 To game.Data.MapObj(0).MapWidth
                 For hexY = 0 To game.Data.MapObj(0).MapHeight
 
-                    eyeX9 += game.Data.MapObj(0).HexObj(hexX, hexY).VP
+                    totalVp += game.Data.MapObj(0).HexObj(hexX, hexY).VP
 
-                    If ptsRegimeA = game.Data.MapObj(0).HexObj(hexX, hexY).Regime Then
+                    If regimeA = game.Data.MapObj(0).HexObj(hexX, hexY).Regime Then
 
                         vp3 += game.Data.MapObj(0).HexObj(hexX, hexY).VP
                     End If
 
                 Next
             Next
-            cacheTotalVp = eyeX9
+            cacheTotalVp = totalVp
             cacheVpA = vp3
         Else
-            eyeX9 = cacheTotalVp
+            totalVp = cacheTotalVp
             vp3 = cacheVpA
         End If
 
 
         ' A map without VP leaves only the empty frame. Returning here also keeps the scaling
         ' below from dividing by zero.
-        If eyeX9 < 1 Then
+        If totalVp < 1 Then
 
             Exit Sub
         End If
@@ -2440,7 +2440,7 @@ Public Class ResourceWindowClass2
         hexX2 = ScreenY + 1
         ' The fill scales the adjusted score to 98 px of the 100 px frame, inset by 1 px. 45 VP
         ' out of 150 map VP gives floor(98*45/150) = 29 px.
-        hexX3 = CInt(Math.Floor((98 * vp3) / eyeX9))
+        hexX3 = CInt(Math.Floor((98 * vp3) / totalVp))
         hexX4 = 5
         cl0 = System.Drawing.Color.FromArgb(255, 140, 140, 140)
 
@@ -2448,21 +2448,21 @@ Public Class ResourceWindowClass2
         Dim masterResult As Integer = 0
 
 
-        If game.Data.Turn = ptsRegimeA Then
+        If game.Data.Turn = regimeA Then
 
-            If vp3 >= majorVraY Then
+            If vp3 >= majorA Then
                 cl3 = System.Drawing.Color.GreenYellow
                 masterResult = 1
 
-            ElseIf vp3 >= minorVraY Then
+            ElseIf vp3 >= minorA Then
                 cl3 = System.Drawing.Color.Yellow
                 masterResult = 2
 
 
-            ElseIf vp3 > minorVraX Then
+            ElseIf vp3 > minorB Then
                 cl3 = System.Drawing.Color.LightBlue
                 masterResult = 3
-            ElseIf vp3 > majorVraX Then
+            ElseIf vp3 > majorB Then
                 cl3 = System.Drawing.Color.Orange
                 masterResult = 4
 
@@ -2473,20 +2473,20 @@ Public Class ResourceWindowClass2
         Else
 
 
-            If vp3 >= majorVraY Then
+            If vp3 >= majorA Then
                 cl3 = System.Drawing.Color.Red
                 masterResult = 1
 
 
-            ElseIf vp3 >= minorVraY Then
+            ElseIf vp3 >= minorA Then
                 cl3 = System.Drawing.Color.Orange
                 masterResult = 2
 
 
-            ElseIf vp3 > minorVraX Then
+            ElseIf vp3 > minorB Then
                 cl3 = System.Drawing.Color.LightBlue
                 masterResult = 3
-            ElseIf vp3 > majorVraX Then
+            ElseIf vp3 > majorB Then
                 cl3 = System.Drawing.Color.Yellow
                 masterResult = 4
 
@@ -2506,16 +2506,16 @@ Public Class ResourceWindowClass2
         cl0 = System.Drawing.Color.FromArgb(255, 140, 140, 140)
         ' A reached threshold gets its result colour as the outline and a darker fill. The others
         ' get a translucent grey fill inside the default grey outline.
-        If majorVraY > 0 Then
+        If majorA > 0 Then
             If masterResult = 1 Then
 
                 cl2 = System.Drawing.Color.GreenYellow
-                If game.Data.Turn = ptsRegimeB Then cl2 = System.Drawing.Color.Red
+                If game.Data.Turn = regimeB Then cl2 = System.Drawing.Color.Red
                 cl0 = cl2
                 cl2 = DrawMod.LightenColor(cl2, -40)
             Else
 
-                If majorVraY < vp3 Then
+                If majorA < vp3 Then
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 Else
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
@@ -2524,7 +2524,7 @@ Public Class ResourceWindowClass2
         End If
         ' Each marker sits at the threshold's share of 100 px, moved 2 px left so the 4 px marker
         ' centres on it. A majorA of 80 with 100 map VP lands at ScreenX + 78.
-        hexX1 = ScreenX + CInt(Math.Floor(100 * majorVraY / eyeX9)) - 2
+        hexX1 = ScreenX + CInt(Math.Floor(100 * majorA / totalVp)) - 2
 
         hexX2 = ScreenY - 2
         hexX3 = 4
@@ -2537,23 +2537,23 @@ Public Class ResourceWindowClass2
 
 
         cl0 = System.Drawing.Color.FromArgb(255, 140, 140, 140)
-        If minorVraY > 0 Then
+        If minorA > 0 Then
             If masterResult = 2 Then
 
                 cl2 = System.Drawing.Color.Yellow
-                If game.Data.Turn = ptsRegimeB Then cl2 = System.Drawing.Color.Orange
+                If game.Data.Turn = regimeB Then cl2 = System.Drawing.Color.Orange
                 cl0 = cl2
                 cl2 = DrawMod.LightenColor(cl2, -40)
             Else
 
-                If minorVraY < vp3 Then
+                If minorA < vp3 Then
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 Else
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 End If
             End If
         End If
-        hexX1 = ScreenX + CInt(Math.Floor(100 * minorVraY / eyeX9)) - 2
+        hexX1 = ScreenX + CInt(Math.Floor(100 * minorA / totalVp)) - 2
         ' Each later marker is kept at least 4 px left of the one before, so close thresholds
         ' never overlap. With majorA at offset 78, a minorA computed at 77 is moved to 74. This
         ' relies on the order majorA, minorA, minorB, majorB running from highest to lowest.
@@ -2567,23 +2567,23 @@ Public Class ResourceWindowClass2
         hexX5 = hexX1
 
         cl0 = System.Drawing.Color.FromArgb(255, 140, 140, 140)
-        If minorVraX > 0 Then
+        If minorB > 0 Then
             If masterResult = 4 Then
 
                 cl2 = System.Drawing.Color.Orange
-                If game.Data.Turn = ptsRegimeB Then cl2 = System.Drawing.Color.Yellow
+                If game.Data.Turn = regimeB Then cl2 = System.Drawing.Color.Yellow
                 cl0 = cl2
                 cl2 = DrawMod.LightenColor(cl2, -40)
             Else
 
-                If minorVraX < vp3 Then
+                If minorB < vp3 Then
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 Else
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 End If
             End If
         End If
-        hexX1 = ScreenX + CInt(Math.Floor(100 * minorVraX / eyeX9)) - 2
+        hexX1 = ScreenX + CInt(Math.Floor(100 * minorB / totalVp)) - 2
         If hexX1 > hexX5 - 4 Then hexX1 = hexX5 - 4
         hexX2 = ScreenY - 2
         hexX3 = 4
@@ -2595,23 +2595,23 @@ Public Class ResourceWindowClass2
 
 
         cl0 = System.Drawing.Color.FromArgb(255, 140, 140, 140)
-        If majorVraX > 0 Then
+        If majorB > 0 Then
             If masterResult = 5 Then
 
                 cl2 = System.Drawing.Color.Red
-                If game.Data.Turn = ptsRegimeB Then cl2 = System.Drawing.Color.GreenYellow
+                If game.Data.Turn = regimeB Then cl2 = System.Drawing.Color.GreenYellow
                 cl0 = cl2
                 cl2 = DrawMod.LightenColor(cl2, -40)
             Else
 
-                If minorVraX < vp3 Then
+                If minorB < vp3 Then
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 Else
                     cl2 = System.Drawing.Color.FromArgb(120, 120, 120, 120)
                 End If
             End If
         End If
-        hexX1 = ScreenX + CInt(Math.Floor(100 * majorVraX / eyeX9)) - 2
+        hexX1 = ScreenX + CInt(Math.Floor(100 * majorB / totalVp)) - 2
         If hexX1 > hexX5 - 4 Then hexX1 = hexX5 - 4
         hexX2 = ScreenY - 2
         hexX3 = 4
@@ -2627,7 +2627,7 @@ Public Class ResourceWindowClass2
         width = 135
         height = 25
         winStr = ""
-        scoreText5 = game.Data.RegimeObj(ptsRegimeA).Name & " has " & vp3.ToString & " VP. "
+        scoreText5 = game.Data.RegimeObj(regimeA).Name & " has " & vp3.ToString & " VP. "
         If casDiv2 < 0 Then
 
             scoreText5 &= "Was modified with " & casDiv2.ToString & " VP for excess losses. (hex VP=" & vp5.ToString & ")"
@@ -2637,42 +2637,42 @@ Public Class ResourceWindowClass2
         scoreText5 &= vbCrLf & vbCrLf
         If masterResult = 1 Then
 
-            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeA).Name & " Major Victory' "
-            winStr = game.Data.RegimeObj(ptsRegimeA).Name & " Major Victory"
+            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(regimeA).Name & " Major Victory' "
+            winStr = game.Data.RegimeObj(regimeA).Name & " Major Victory"
         ElseIf masterResult = 2 Then
-            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeA).Name & " Minor Victory' "
+            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(regimeA).Name & " Minor Victory' "
 
-            winStr = game.Data.RegimeObj(ptsRegimeA).Name & " Minor Victory"
+            winStr = game.Data.RegimeObj(regimeA).Name & " Minor Victory"
         ElseIf masterResult = 3 Then
             scoreText5 = scoreText5 & "That means current VP results in 'Draw' "
             winStr = "Draw"
 
         ElseIf masterResult = 4 Then
-            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeB).Name & " Minor Victory' "
+            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(regimeB).Name & " Minor Victory' "
 
-            winStr = game.Data.RegimeObj(ptsRegimeB).Name & " Minor Victory"
+            winStr = game.Data.RegimeObj(regimeB).Name & " Minor Victory"
         ElseIf masterResult = 5 Then
-            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(ptsRegimeB).Name & " Major Victory' "
-            winStr = game.Data.RegimeObj(ptsRegimeB).Name & " Major Victory"
+            scoreText5 = scoreText5 & "That means current VP results in '" & game.Data.RegimeObj(regimeB).Name & " Major Victory' "
+            winStr = game.Data.RegimeObj(regimeB).Name & " Major Victory"
 
         End If
 
-        Dim ddddd As String = ""
+        Dim endDateText As String = ""
 
         If game.Data.AlternateRound2 > -1 Then
 
-            Dim pppp2 As Date
+            Dim endDate As Date
             Dim timeSp2 As TimeSpan
             Dim rounds7 As Integer
-            pppp2 = New Date()
-            pppp2 = pppp2.AddYears(game.Data.StartData.Year - 1)
-            pppp2 = pppp2.AddMonths(game.Data.StartData.Month - 1)
-            pppp2 = pppp2.AddDays(game.Data.StartData.Day - 1)
-            pppp2 = pppp2.AddHours(game.Data.StartData.Hour)
+            endDate = New Date()
+            endDate = endDate.AddYears(game.Data.StartData.Year - 1)
+            endDate = endDate.AddMonths(game.Data.StartData.Month - 1)
+            endDate = endDate.AddDays(game.Data.StartData.Day - 1)
+            endDate = endDate.AddHours(game.Data.StartData.Hour)
             rounds7 = finalTurn
             timeSp2 = New TimeSpan(0, (rounds7 - 1) * game.Data.AlternateRound2, 0, 0)
-            pppp2 = pppp2.Add(timeSp2)
-            ddddd = Trim(Str(pppp2.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(pppp2.Month), 3) + " " + Trim(Str(pppp2.Year)) + " " + Trim(Str(pppp2.Hour)) + ":00"
+            endDate = endDate.Add(timeSp2)
+            endDateText = Trim(Str(endDate.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(endDate.Month), 3) + " " + Trim(Str(endDate.Year)) + " " + Trim(Str(endDate.Hour)) + ":00"
         End If
 
 
@@ -2680,7 +2680,7 @@ Public Class ResourceWindowClass2
 
 
             winStr = "Game won by " & game.Data.RegimeObj(game.Data.Winner).Name
-            scoreText5 = game.Data.RegimeObj(ptsRegimeA).Name & " currently has " & vp3.ToString & " VP. "
+            scoreText5 = game.Data.RegimeObj(regimeA).Name & " currently has " & vp3.ToString & " VP. "
             If plus1 > 0 Then
                 scoreText5 &= vbCrLf & "Which includes +" & plus1.ToString & " VP for casualty ratio. (hex VP=" & vp5.ToString & ")"
 
@@ -2692,7 +2692,7 @@ Public Class ResourceWindowClass2
         ElseIf game.Data.PbemDrawGame > 0 Then
 
             winStr = "Game was a draw"
-            scoreText5 = game.Data.RegimeObj(ptsRegimeA).Name & " currently has " & vp3.ToString & " VP. "
+            scoreText5 = game.Data.RegimeObj(regimeA).Name & " currently has " & vp3.ToString & " VP. "
             If plus1 > 0 Then
                 scoreText5 &= vbCrLf & "Which includes +" & plus1.ToString & " VP for casualty ratio. (hex VP=" & vp5.ToString & ")"
 
@@ -2712,30 +2712,30 @@ Public Class ResourceWindowClass2
 
             End If
 
-            scoreText5 &= vbCrLf & "when game ends after the last round on " & ddddd & "." & vbCrLf & "(round " & finalTurn.ToString & ")."
+            scoreText5 &= vbCrLf & "when game ends after the last round on " & endDateText & "." & vbCrLf & "(round " & finalTurn.ToString & ")."
 
             scoreText5 &= vbCrLf
             scoreText5 &= vbCrLf
 
 
-            If ptsRegimeA = game.Data.Turn Then
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraY.ToString & " or more VP it is a Major " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (GREEN)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraY.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (YELLOW)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraX.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (ORANGE)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraX.ToString & " or less VP it is a Major " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (RED)" & vbCrLf
+            If regimeA = game.Data.Turn Then
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorA.ToString & " or more VP it is a Major " & game.Data.RegimeObj(regimeA).Name & " Victory. (GREEN)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorA.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(regimeA).Name & " Victory. (YELLOW)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorB.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(regimeB).Name & " Victory. (ORANGE)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorB.ToString & " or less VP it is a Major " & game.Data.RegimeObj(regimeB).Name & " Victory. (RED)" & vbCrLf
             Else
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraY.ToString & " or more VP it is a Major " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (RED)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraY.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(ptsRegimeA).Name & " Victory. (ORANGE)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & minorVraX.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (YELLOW)" & vbCrLf
-                scoreText5 &= "If " & game.Data.RegimeObj(ptsRegimeA).Name & " has " & majorVraX.ToString & " or less VP it is a Major " & game.Data.RegimeObj(ptsRegimeB).Name & " Victory. (GREEN)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorA.ToString & " or more VP it is a Major " & game.Data.RegimeObj(regimeA).Name & " Victory. (RED)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorA.ToString & " or more VP it is a Minor " & game.Data.RegimeObj(regimeA).Name & " Victory. (ORANGE)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & minorB.ToString & " or less VP it is a Minor " & game.Data.RegimeObj(regimeB).Name & " Victory. (YELLOW)" & vbCrLf
+                scoreText5 &= "If " & game.Data.RegimeObj(regimeA).Name & " has " & majorB.ToString & " or less VP it is a Major " & game.Data.RegimeObj(regimeB).Name & " Victory. (GREEN)" & vbCrLf
             End If
         End If
 
         ' Regime B's flag sits at the left and regime A's at the right, so a growing bar moves
         ' toward A. The score is right-aligned against A's flag.
-        b = BitmapStore.GetBitmap(game.Data.RegimeObj(ptsRegimeB).NationalIconSprite, 1)
+        b = BitmapStore.GetBitmap(game.Data.RegimeObj(regimeB).NationalIconSprite, 1)
         DrawMod.DrawSimple(g, b, ScreenX - 2, ScreenY + 4)
-        b = BitmapStore.GetBitmap(game.Data.RegimeObj(ptsRegimeA).NationalIconSprite, 1)
+        b = BitmapStore.GetBitmap(game.Data.RegimeObj(regimeA).NationalIconSprite, 1)
         DrawMod.DrawSimple(g, b, ScreenX + width - 24, ScreenY + 5)
 
         drawStr = vp3.ToString
@@ -2766,9 +2766,9 @@ Public Class ResourceWindowClass2
 
             Dim ss As String
             Dim efx As Integer
-            Dim efx2 As Integer
-            Dim eyeX As String
-            Dim eyeY As String
+            Dim picFrame As Integer
+            Dim slotLabel As String
+            Dim slotTip As String
             Dim xx2 As Integer
             Dim yy2 As Integer = 0
             Dim b As Bitmap
@@ -2790,9 +2790,9 @@ Public Class ResourceWindowClass2
                             ' and an empty first string skips the slot.
                             If game.Data.TempString(750 + (i * 4)).Length > 0 Then
                                 efx = CInt(Val(game.Data.TempString(750 + (i * 4))))
-                                efx2 = CInt(Val(game.Data.TempString(751 + (i * 4))))
-                                eyeX = game.Data.TempString(752 + (i * 4))
-                                eyeY = game.Data.TempString(753 + (i * 4))
+                                picFrame = CInt(Val(game.Data.TempString(751 + (i * 4))))
+                                slotLabel = game.Data.TempString(752 + (i * 4))
+                                slotTip = game.Data.TempString(753 + (i * 4))
                                 b = BitmapStore.GetBitmap(game.MARCOPTSLOTS, 0)
                                 DrawMod.DrawSimplePart2(g, b, New Rectangle(0, 0, 25, 25), New Rectangle(xx2, yy2, 25, 25))
                                 b = BitmapStore.GetBitmap(game.MARCOPTSLOTS, 0)
@@ -2801,17 +2801,17 @@ Public Class ResourceWindowClass2
                                 DrawMod.DrawSimplePart2(g, b, New Rectangle(50, 0, 25, 25), New Rectangle(xx2 + 65, yy2, 25, 25))
 
                                 b = BitmapStore.GetBitmap(game.Data.EventPicNr(efx), 0)
-                                DrawMod.DrawSimplePart2(g, b, New Rectangle(efx2 * 24, 0, 24, 16), New Rectangle(xx2 + 3, yy2 + 5, 24, 16))
+                                DrawMod.DrawSimplePart2(g, b, New Rectangle(picFrame * 24, 0, 24, 16), New Rectangle(xx2 + 3, yy2 + 5, 24, 16))
 
                                 ' Labels are cut in two steps. Anything over 6 characters becomes
                                 ' 6 plus a dot. In slots 0 and 2, anything still over 5 becomes 5
                                 ' plus a dot. A 10-character label thus ends as 6 characters in
                                 ' slots 0 and 2 and 7 in slot 1.
-                                If eyeX.Length > 6 Then eyeX = Left(eyeX, 6) & "."
-                                If i <> 1 And eyeX.Length > 5 Then eyeX = Left(eyeX, 5) & "."
-                                DrawMod.DrawTextColouredNicely(g, eyeX, game.BradatroFont8, xx2 + 27, yy2 + 5, Color.LightGray, 1)
+                                If slotLabel.Length > 6 Then slotLabel = Left(slotLabel, 6) & "."
+                                If i <> 1 And slotLabel.Length > 5 Then slotLabel = Left(slotLabel, 5) & "."
+                                DrawMod.DrawTextColouredNicely(g, slotLabel, game.BradatroFont8, xx2 + 27, yy2 + 5, Color.LightGray, 1)
 
-                                AddMouse(New Rectangle(xx2, yy2, 90, 20), eyeX, eyeY, -1, -1)
+                                AddMouse(New Rectangle(xx2, yy2, 90, 20), slotLabel, slotTip, -1, -1)
                                 xx2 += 85
 
                             End If
@@ -2827,28 +2827,28 @@ Public Class ResourceWindowClass2
 
                             If i = 0 Then
                                 efx = CInt(Val(game.Data.TempString(773)))
-                                eyeY = game.Data.TempString(774)
+                                slotTip = game.Data.TempString(774)
                             End If
                             If i = 1 Then
                                 efx = CInt(Val(game.Data.TempString(771)))
-                                eyeY = game.Data.TempString(772)
+                                slotTip = game.Data.TempString(772)
                             End If
 
 
                             ss = efx.ToString & "%"
-                            Dim eyeX2 As Integer = 0
+                            Dim iconColumn As Integer = 0
                             ' The delivery percent picks an icon column: 75 and up gives 1, 50
                             ' gives 2, 25 gives 3, anything above 0 gives 4, otherwise 5.
                             If efx >= 75 Then
-                                eyeX2 = 1
+                                iconColumn = 1
                             ElseIf efx >= 50 Then
-                                eyeX2 = 2
+                                iconColumn = 2
                             ElseIf efx >= 25 Then
-                                eyeX2 = 3
+                                iconColumn = 3
                             ElseIf efx > 0 Then
-                                eyeX2 = 4
+                                iconColumn = 4
                             Else
-                                eyeX2 = 5
+                                iconColumn = 5
                             End If
 
                             b = BitmapStore.GetBitmap(game.MARCOPTSLOTS, 0)
@@ -2863,25 +2863,25 @@ Public Class ResourceWindowClass2
                                 ' base icon at 153 over it. Fuel uses the top row, supply the row
                                 ' at 17.
                                 b = BitmapStore.GetBitmap(game.DC4COUNTER, 1)
-                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (eyeX2 * 17), 0, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
+                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (iconColumn * 17), 0, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
                                 b = BitmapStore.GetBitmap(game.DC4COUNTER, 1)
-                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (eyeX2 * 0), 0, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
+                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (iconColumn * 0), 0, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
                             End If
                             If i = 1 Then
                                 b = BitmapStore.GetBitmap(game.DC4COUNTER, 1)
-                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (eyeX2 * 17), 17, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
+                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (iconColumn * 17), 17, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
                                 b = BitmapStore.GetBitmap(game.DC4COUNTER, 1)
-                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (eyeX2 * 0), 17, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
+                                DrawMod.DrawSimplePart2(g, b, New Rectangle(153 + (iconColumn * 0), 17, 17, 17), New Rectangle(xx2 + 5, yy2 + 6, 17, 17))
                             End If
 
 
                             DrawMod.DrawTextColouredNicely(g, ss, game.BradatroFont8, xx2 + 27, yy2 + 3, Color.LightGray, 1)
 
                             If i = 0 Then
-                                AddMouse(New Rectangle(xx2, yy2, 90, 20), "Fuel requests delivered: " & efx.ToString & "%", eyeY, -1, -1)
+                                AddMouse(New Rectangle(xx2, yy2, 90, 20), "Fuel requests delivered: " & efx.ToString & "%", slotTip, -1, -1)
                             End If
                             If i = 1 Then
-                                AddMouse(New Rectangle(xx2, yy2, 90, 20), "Supply requests delivered: " & efx.ToString & "%", eyeY, -1, -1)
+                                AddMouse(New Rectangle(xx2, yy2, 90, 20), "Supply requests delivered: " & efx.ToString & "%", slotTip, -1, -1)
                             End If
 
                             xx2 += 85
@@ -2919,9 +2919,9 @@ Public Class ResourceWindowClass2
 
                             If game.Data.TempString(750 + (i * 4)).Length > 0 Then
                                 efx = CInt(Val(game.Data.TempString(750 + (i * 4))))
-                                efx2 = CInt(Val(game.Data.TempString(751 + (i * 4))))
-                                eyeX = game.Data.TempString(752 + (i * 4))
-                                eyeY = game.Data.TempString(753 + (i * 4))
+                                picFrame = CInt(Val(game.Data.TempString(751 + (i * 4))))
+                                slotLabel = game.Data.TempString(752 + (i * 4))
+                                slotTip = game.Data.TempString(753 + (i * 4))
                                 b = BitmapStore.GetBitmap(game.MARCOPTSLOTS, 0)
                                 DrawMod.DrawSimplePart2(g, b, New Rectangle(0, 0, 25, 25), New Rectangle(xx2, yy2, 25, 25))
                                 b = BitmapStore.GetBitmap(game.MARCOPTSLOTS, 0)
@@ -2930,10 +2930,10 @@ Public Class ResourceWindowClass2
                                 DrawMod.DrawSimplePart2(g, b, New Rectangle(50, 0, 25, 25), New Rectangle(xx2 + 110, yy2, 25, 25))
 
                                 b = BitmapStore.GetBitmap(game.Data.EventPicNr(efx), 0)
-                                DrawMod.DrawSimplePart2(g, b, New Rectangle(efx2 * 24, 0, 24, 16), New Rectangle(xx2 + 3, yy2 + 5, 24, 16))
+                                DrawMod.DrawSimplePart2(g, b, New Rectangle(picFrame * 24, 0, 24, 16), New Rectangle(xx2 + 3, yy2 + 5, 24, 16))
 
-                                DrawMod.DrawTextColouredNicely(g, eyeX, game.BradatroFont8, xx2 + 27, yy2 + 5, Color.LightGray, 1)
-                                AddMouse(New Rectangle(xx2, yy2, 135, 20), eyeX, eyeY, -1, -1)
+                                DrawMod.DrawTextColouredNicely(g, slotLabel, game.BradatroFont8, xx2 + 27, yy2 + 5, Color.LightGray, 1)
+                                AddMouse(New Rectangle(xx2, yy2, 135, 20), slotLabel, slotTip, -1, -1)
                                 xx2 += 130
 
                                 ' In this layout slots are 135 px wide and only two fit per row,
