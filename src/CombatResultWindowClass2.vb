@@ -104,21 +104,21 @@ Public Class CombatResultWindowClass2
     ''' </summary>
     Public Function GetCombatDescription() As String
 
-        Dim attenabled As Integer
+        Dim attackerState As Integer
         Dim ui As Integer
         Dim text As String
 
-        ' attenabled is 0 with no attacking units, 1 when every attacker has retreated or died,
+        ' attackerState is 0 with no attacking units, 1 when every attacker has retreated or died,
         ' and 2 when at least one is still active. With 1, a defender hold reads as running out of
         ' AP.
-        attenabled = 0
+        attackerState = 0
         For ui = 0 To game.TempCombat.UCounter
             If game.TempCombat.UList(ui).Uattacker = 1 Then
-                If attenabled = 0 Then
-                    attenabled = 1
+                If attackerState = 0 Then
+                    attackerState = 1
                 End If
                 If game.TempCombat.UList(ui).URetreat = 0 And game.TempCombat.UList(ui).UDead = 0 Then
-                    attenabled = 2
+                    attackerState = 2
                 End If
             End If
         Next ui
@@ -131,7 +131,7 @@ Public Class CombatResultWindowClass2
                 text = "AMBUSH FAILED"
             ElseIf game.TempCombat.BattleEnded = 2 Then
                 text = "AMBUSH SUCCES"
-                If attenabled = 1 Then
+                If attackerState = 1 Then
                     text = "AMBUSH OUT OF AP"
                 End If
             ElseIf game.TempCombat.BattleEnded = 3 Then
@@ -147,7 +147,7 @@ Public Class CombatResultWindowClass2
                 text = "ATTACKER WON"
             ElseIf game.TempCombat.BattleEnded = 2 Then
                 text = "DEFENDER HELD"
-                If attenabled = 1 Then
+                If attackerState = 1 Then
                     text = "ATTACK OUT OF AP"
                 End If
             ElseIf game.TempCombat.BattleEnded = 3 Then
@@ -214,10 +214,10 @@ Public Class CombatResultWindowClass2
 
     Public Sub dostuff()
 
-        Dim uatt2(,), udef2(,) As Object
-        Dim newsauto(,,,) As Object
+        Dim rowUnitNr(,), rowUnitListNr(,) As Object
+        Dim stateCounts(,,,) As Object
         Dim sfnrs(,,) As Integer
-        Dim i3, i4, i5, un, uis, tt, ii, n5, imag, imagx, nseh, nt, nAtt, nDef As Integer
+        Dim i3, i4, i5, un, uis, tt, ii, n5, row, lastRow, state, nt, nAtt, nDef As Integer
         Dim text As String
         Dim paneltext As String = ""
         Dim ui As String
@@ -371,11 +371,11 @@ Public Class CombatResultWindowClass2
 
             'Attacker troops
 
-            ReDim uatt2(1, 99)
-            ReDim udef2(1, 99)
+            ReDim rowUnitNr(1, 99)
+            ReDim rowUnitListNr(1, 99)
 
             ReDim sfnrs(1, 99, 8)
-            ReDim newsauto(1, 99, 8, 2)
+            ReDim stateCounts(1, 99, 8, 2)
 
             nAtt = -1
             nDef = -1
@@ -415,17 +415,17 @@ Public Class CombatResultWindowClass2
 
                         End If
                         ' krachts/krachtd count every unit of a side, hidden or not, and index
-                        ' uatt2 (unit number) and udef2 (combat list index). nAtt/nDef count only
+                        ' rowUnitNr (unit number) and rowUnitListNr (combat list index). nAtt/nDef count only
                         ' visible units and index sfnrs. The drawing loop uses the same row number
                         ' for both sets.
                         If game.TempCombat.UList(un).Uattacker = 1 Then
                             krachts = krachts + 1
-                            uatt2(1, krachts) = game.TempCombat.UList(un).UNr
-                            udef2(1, krachts) = un
+                            rowUnitNr(1, krachts) = game.TempCombat.UList(un).UNr
+                            rowUnitListNr(1, krachts) = un
                         Else
                             krachtd = krachtd + 1
-                            uatt2(0, krachtd) = game.TempCombat.UList(un).UNr
-                            udef2(0, krachtd) = un
+                            rowUnitNr(0, krachtd) = game.TempCombat.UList(un).UNr
+                            rowUnitListNr(0, krachtd) = un
                         End If
 
                         If fnd = True Then
@@ -462,29 +462,29 @@ Public Class CombatResultWindowClass2
                 n5 += 1
             Loop
 
-            ' Tally each individual into newsauto(side, row, slot, state). State 0 means still
+            ' Tally each individual into stateCounts(side, row, slot, state). State 0 means still
             ' fighting, 1 retreated or retreating, 2 killed or capitulated. Capitulation is tested
             ' first, so it counts as a loss even when the individual also retreated.
             For i5 = 0 To game.TempCombat.ICounter
 
                 If game.TempCombat.IList(i5).ICapitulate = True Then
-                    nseh = 2
+                    state = 2
                 ElseIf game.TempCombat.IList(i5).IRetreated = 0 And game.TempCombat.IList(i5).IKilled = 0 Then
-                    nseh = 0
+                    state = 0
                 ElseIf (game.TempCombat.IList(i5).IRetreated > 0 Or (game.TempCombat.IList(i5).IRetreat > 0 And game.TempCombat.IList(i5).IRetreatMode <> 2)) And _
                     game.TempCombat.IList(i5).IKilled = 0 Then
                     ' A pending retreat (IRetreat > 0) already counts as retreated, unless
                     ' IRetreatMode is 2.
-                    nseh = 1
+                    state = 1
                 ElseIf game.TempCombat.IList(i5).IKilled > 0 Then
-                    nseh = 2
+                    state = 2
                 Else
-                    nseh = 1
+                    state = 1
                 End If
 
                 nt = game.TempCombat.IList(i5).IAttacker
-                If nt = 0 Then imagx = krachtd
-                If nt = 1 Then imagx = krachts
+                If nt = 0 Then lastRow = krachtd
+                If nt = 1 Then lastRow = krachts
 
                 fnd = True
                 If game.Data.RuleVar(431) > 0 Then
@@ -511,20 +511,20 @@ Public Class CombatResultWindowClass2
                     ' An individual is matched to a row by unit number and to a slot by
                     ' subformation number. One whose unit or subformation is not among the listed
                     ' rows is not counted here.
-                    For imag = 0 To imagx
-                        If uatt2(nt, imag) = game.TempCombat.IList(i5).IUnr Then
+                    For row = 0 To lastRow
+                        If rowUnitNr(nt, row) = game.TempCombat.IList(i5).IUnr Then
                             For ii = 0 To 7
-                                If sfnrs(nt, imag, ii) = game.TempCombat.IList(i5).ISFNr Then
-                                    ' newsauto is an Object array, so unset cells are Nothing. The
+                                If sfnrs(nt, row, ii) = game.TempCombat.IList(i5).ISFNr Then
+                                    ' stateCounts is an Object array, so unset cells are Nothing. The
                                     ' late-bound + treats Nothing as 0 and CInt later turns it
                                     ' into 0, so the cells need no explicit zeroing.
-                                    newsauto(nt, imag, ii, nseh) = newsauto(nt, imag, ii, nseh) + 1
+                                    stateCounts(nt, row, ii, state) = stateCounts(nt, row, ii, state) + 1
                                 End If
                             Next ii
 
                         End If
 
-                    Next imag
+                    Next row
 
                 End If
 
@@ -793,7 +793,7 @@ Public Class CombatResultWindowClass2
                             ' krachtm counts this unit's individuals still fighting and krachtx
                             ' those that capitulated. Both feed the "completely capitulated" test
                             ' below.
-                            If game.TempCombat.IList(ii).IUlistNr = udef2(1, uis) Then
+                            If game.TempCombat.IList(ii).IUlistNr = rowUnitListNr(1, uis) Then
                                 If game.TempCombat.IList(ii).IKilled < 1 And game.TempCombat.IList(ii).IBroken = False Then
                                     If game.TempCombat.IList(ii).ICapitulate = False Then
 
@@ -811,25 +811,25 @@ Public Class CombatResultWindowClass2
                         Next ii
 
 
-                        If game.Data.UnitObj(game.TempCombat.UList(udef2(1, uis)).UNr).Regime = game.Data.Turn Or game.Data.Round < 1 Or game.Data.FOWOn = False Then
+                        If game.Data.UnitObj(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr).Regime = game.Data.Turn Or game.Data.Round < 1 Or game.Data.FOWOn = False Then
                             strR.x = 3
                         Else
-                            strR = game.HandyFunctionsObj.GetReconMinusHide(game.TempCombat.UList(udef2(1, uis)).UNr, game.Data.Turn, False)
+                            strR = game.HandyFunctionsObj.GetReconMinusHide(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, game.Data.Turn, False)
                         End If
                         t1 = 80
 
                         If game.Data.RuleVar(431) < 1 Then
-                            bm = game.CustomBitmapObj.DrawUnit(uatt2(1, uis), False, Nothing, 0, 0, False, -1, -1, -1, True, -1)
+                            bm = game.CustomBitmapObj.DrawUnit(rowUnitNr(1, uis), False, Nothing, 0, 0, False, -1, -1, -1, True, -1)
                             DrawMod.DrawSimple(b, bm, t1, imodx)
                         Else
-                            bm = game.CustomBitmapObj.DrawUnit(uatt2(1, uis), False, Nothing, 0, 0, False, -1, -1, -1, False, -1)
+                            bm = game.CustomBitmapObj.DrawUnit(rowUnitNr(1, uis), False, Nothing, 0, 0, False, -1, -1, -1, False, -1)
                             DrawMod.DrawSimple(b, bm, t1, imodx)
                         End If
 
                         Dim droplef As String = ""
                         Dim aptype As String = ""
 
-                        If game.TempCombat.UList(udef2(1, uis)).UpartialAttack = True Then
+                        If game.TempCombat.UList(rowUnitListNr(1, uis)).UpartialAttack = True Then
                             droplef = "%"
                             aptype = "Unit is only partially attacking. (no free move into Hex on victory)"
 
@@ -842,7 +842,7 @@ Public Class CombatResultWindowClass2
                         ' free movement into the target hex shows this marker instead, since both
                         ' write droplef and aptype.
                         If game.TempCombat.BattleEnded > 0 And game.TempCombat.CombatType = 1 Then
-                            If game.Data.UnitObj(uatt2(1, uis)).FreeCombatX > -1 Then
+                            If game.Data.UnitObj(rowUnitNr(1, uis)).FreeCombatX > -1 Then
                                 droplef = ChrW(8618)
                                 aptype = "Unit now has free movement into target Hex"
 
@@ -870,45 +870,45 @@ Public Class CombatResultWindowClass2
                         ' Status branches are tested in order and the first match wins:
                         ' capitulated, retreating, retreated, stuck without AP (mode 2-4), panic
                         ' (mode 5), broken, then held or remaining AP.
-                        If game.Data.Product >= 6 And game.TempCombat.UList(udef2(1, uis)).URetreat > 0 And krachtm < 1 And krachtx > 0 Then
+                        If game.Data.Product >= 6 And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreat > 0 And krachtm < 1 And krachtx > 0 Then
                             ' gradient completely capitulated
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 255, 0, 0), Color.FromArgb(155, 255, 0, 0))
                             text = "CAPITUL."
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, 75 - msize.Width, imodx + 12 + strT, Color.FromArgb(255, 55, 0, 0))
 
-                        ElseIf game.TempCombat.UList(udef2(1, uis)).URetreat > 0 And game.TempCombat.UList(udef2(1, uis)).URetreatMode = 1 And game.TempCombat.UList(udef2(1, uis)).URetreated < 1 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(1, uis)).URetreat > 0 And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreatMode = 1 And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreated < 1 Then
                             ' gradient retreating
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 175, 255, 0), Color.FromArgb(155, 175, 255, 0))
                             text = "RETR-ING"
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, 75 - msize.Width, imodx + 12 + strT, Color.FromArgb(255, 75, 75, 0))
-                        ElseIf game.TempCombat.UList(udef2(1, uis)).URetreated > 0 And game.TempCombat.UList(udef2(1, uis)).URetreatMode <= 1 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(1, uis)).URetreated > 0 And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreatMode <= 1 Then
                             ' gradient retreated
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 255, 255, 0), Color.FromArgb(155, 255, 255, 0))
                             text = "RETR-ED"
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, 75 - msize.Width, imodx + 12 + strT, Color.FromArgb(255, 75, 75, 0))
-                        ElseIf game.TempCombat.UList(udef2(1, uis)).URetreat > 0 And game.TempCombat.UList(udef2(1, uis)).URetreatMode >= 2 And _
-                            game.TempCombat.UList(udef2(1, uis)).URetreatMode < 5 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(1, uis)).URetreat > 0 And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreatMode >= 2 And _
+                            game.TempCombat.UList(rowUnitListNr(1, uis)).URetreatMode < 5 Then
                             'vast stuck: gradient no ap
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 0, 0, 0), Color.FromArgb(155, 0, 0, 0))
                             text = "0 AP"
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, 75 - msize.Width, imodx + 12 + strT, Color.FromArgb(255, 98, 98, 98))
-                        ElseIf game.TempCombat.UList(udef2(1, uis)).UBreaks = False And game.TempCombat.UList(udef2(1, uis)).URetreat > 0 And game.TempCombat.UList(udef2(1, uis)).URetreatMode = 5 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(1, uis)).UBreaks = False And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreat > 0 And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreatMode = 5 Then
                             'cant reach permanent retreat point: gradient panick
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 255, 128, 0), Color.FromArgb(155, 255, 128, 0))
                             text = "PANICK."
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, 75 - msize.Width, imodx + 12 + strT, Color.FromArgb(255, 75, 50, 0))
-                        ElseIf game.TempCombat.UList(udef2(1, uis)).UBreaks = True Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(1, uis)).UBreaks = True Then
                             ' gradient broken
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 255, 0, 0), Color.FromArgb(155, 255, 0, 0))
                             text = "BROKEN"
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, 75 - msize.Width, imodx + 12 + strT, Color.FromArgb(255, 55, 0, 0))
-                        ElseIf game.TempCombat.UList(udef2(1, uis)).UBreaks = True And game.TempCombat.UList(udef2(1, uis)).URetreatMode = 5 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(1, uis)).UBreaks = True And game.TempCombat.UList(rowUnitListNr(1, uis)).URetreatMode = 5 Then
                             ' gradient broken panic
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 175, 0, 0), Color.FromArgb(155, 175, 0, 0))
                             text = "BROKEN"
@@ -919,9 +919,9 @@ Public Class CombatResultWindowClass2
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(0, 0, 255, 0), Color.FromArgb(255, 0, 255, 0))
 
                             If game.TempCombat.BattleEnded > 0 Then
-                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(udef2(1, uis)).UNr, False))) & "AP"
+                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, False))) & "AP"
                             Else
-                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(udef2(1, uis)).UNr, False) - game.TempCombat.UList(udef2(1, uis)).UApSpend)) & "AP"
+                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, False) - game.TempCombat.UList(rowUnitListNr(1, uis)).UApSpend)) & "AP"
                             End If
 
                             msize = b.MeasureString(text, game.MarcFont5)
@@ -932,9 +932,9 @@ Public Class CombatResultWindowClass2
                             ' After the battle the lowest AP is shown as is. While the battle
                             ' runs, the AP spent in it is subtracted.
                             If game.TempCombat.BattleEnded > 0 Then
-                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(udef2(1, uis)).UNr, False))) & "AP"
+                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, False))) & "AP"
                             Else
-                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(udef2(1, uis)).UNr, False) - game.TempCombat.UList(udef2(1, uis)).UApSpend)) & "AP"
+                                text = Trim(Str(game.HandyFunctionsObj.GetLowestAp(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, False) - game.TempCombat.UList(rowUnitListNr(1, uis)).UApSpend)) & "AP"
                             End If
 
                             msize = b.MeasureString(text, game.MarcFont5)
@@ -955,7 +955,7 @@ Public Class CombatResultWindowClass2
                             DrawMod.DrawBlock(b, 58, imodx + 15, 16, 2, 60, 60, 30, 255)
                             DrawMod.DrawBlock(b, 58, imodx + 17, 16, 16, 120, 120, 60, 255)
 
-                            text = game.TempCombat.UList(udef2(1, uis)).UDice.ToString
+                            text = game.TempCombat.UList(rowUnitListNr(1, uis)).UDice.ToString
                             DrawMod.DrawTextColouredMarcCenter(b, text, game.MarcFont4, 66, imodx + 16, Color.FromArgb(255, 255, 255, 255), False)
                             AddMouse(New Rectangle(58, imodx + 17, 16, 16), "Unit's die roll", "This 'loaded' dice has been rolled only for this unit.", -1, -1)
 
@@ -974,8 +974,8 @@ Public Class CombatResultWindowClass2
                                 name = sfnrs(1, uis, tt)
                                 ' In the losses panel krachtr is retreated (drawn white) and
                                 ' krachtx is killed or capitulated (drawn red).
-                                krachtr = CInt(newsauto(1, uis, tt, 1))
-                                krachtx = CInt(newsauto(1, uis, tt, 2))
+                                krachtr = CInt(stateCounts(1, uis, tt, 1))
+                                krachtx = CInt(stateCounts(1, uis, tt, 2))
 
                                 estsize = -1
 
@@ -983,11 +983,11 @@ Public Class CombatResultWindowClass2
 
                                     estsize = game.Data.SFObj(name).Qty
 
-                                    If strR.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(udef2(1, uis)).UNr).Regime <> game.Data.Turn Then
+                                    If strR.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr).Regime <> game.Data.Turn Then
 
                                         If strR.x = 2 Then
 
-                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(udef2(1, uis)).UNr, name)
+                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, name)
 
                                             absfrom = strR.y / (game.Data.RuleVar(56) - game.Data.RuleVar(55))
                                             absto = (1 - absfrom) * 2
@@ -1033,7 +1033,7 @@ Public Class CombatResultWindowClass2
                                                 b.Transform = i7
 
                                                 bm = BitmapStore.GetBitmap(imoda, 0)
-                                                DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 4, imodx + 3, -1, -1, game.TempCombat.UList(udef2(1, uis)).UNr)
+                                                DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 4, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(1, uis)).UNr)
                                                 b.ResetTransform()
 
                                                 If krachtr + krachtx > 0 Then
@@ -1075,18 +1075,18 @@ Public Class CombatResultWindowClass2
                         For tt = 0 To 7
                             If sfnrs(1, uis, tt) > -1 Then
                                 name = sfnrs(1, uis, tt)
-                                krachtr = CInt(newsauto(1, uis, tt, 0))
+                                krachtr = CInt(stateCounts(1, uis, tt, 0))
 
                                 krachtm = -1
 
                                 If game.Data.Product = 6 Then
                                     krachtm = game.Data.SFObj(name).Qty
 
-                                    If strR.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(udef2(1, uis)).UNr).Regime <> game.Data.Turn Then
+                                    If strR.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr).Regime <> game.Data.Turn Then
 
                                         If strR.x = 2 Then
 
-                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(udef2(1, uis)).UNr, name)
+                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(rowUnitListNr(1, uis)).UNr, name)
 
                                             absfrom = strR.y / (game.Data.RuleVar(56) - game.Data.RuleVar(55))
                                             absto = (1 - absfrom) * 2
@@ -1126,7 +1126,7 @@ Public Class CombatResultWindowClass2
                                             b.Transform = i7
 
                                             bm = BitmapStore.GetBitmap(imoda, 0)
-                                            DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 4, imodx + 3, -1, -1, game.TempCombat.UList(udef2(1, uis)).UNr)
+                                            DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 4, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(1, uis)).UNr)
                                             b.ResetTransform()
 
                                             If krachtr > 0 Then
@@ -1223,19 +1223,19 @@ Public Class CombatResultWindowClass2
 
 
                     'Defender
-                    If uis <= nDef Or game.TempCombat.UList(udef2(0, uis)).UfbmRoundEnter > 0 Then
+                    If uis <= nDef Or game.TempCombat.UList(rowUnitListNr(0, uis)).UfbmRoundEnter > 0 Then
 
-                        If game.Data.UnitObj(game.TempCombat.UList(udef2(0, uis)).UNr).Regime = game.Data.Turn Or game.Data.Round < 1 Or game.Data.FOWOn = False Then
+                        If game.Data.UnitObj(game.TempCombat.UList(rowUnitListNr(0, uis)).UNr).Regime = game.Data.Turn Or game.Data.Round < 1 Or game.Data.FOWOn = False Then
                             strL.x = 3
                         Else
-                            strL = game.HandyFunctionsObj.GetReconMinusHide(game.TempCombat.UList(udef2(0, uis)).UNr, game.Data.Turn, False)
+                            strL = game.HandyFunctionsObj.GetReconMinusHide(game.TempCombat.UList(rowUnitListNr(0, uis)).UNr, game.Data.Turn, False)
                         End If
 
                         tot_a3 = 0
                         tot_d3 = 0
 
                         For ii = 0 To game.TempCombat.ICounter
-                            If game.TempCombat.IList(ii).IUlistNr = udef2(0, uis) Then
+                            If game.TempCombat.IList(ii).IUlistNr = rowUnitListNr(0, uis) Then
                                 If game.TempCombat.IList(ii).IKilled < 1 And game.TempCombat.IList(ii).IBroken = False Then
                                     If game.TempCombat.IList(ii).ICapitulate = False Then
 
@@ -1257,10 +1257,10 @@ Public Class CombatResultWindowClass2
                         t1 = 890
 
                         If game.Data.RuleVar(431) < 1 Then
-                            bm = game.CustomBitmapObj.DrawUnit(uatt2(0, uis), False, Nothing, 0, 0, False, -1, -1, -1, True, -1)
+                            bm = game.CustomBitmapObj.DrawUnit(rowUnitNr(0, uis), False, Nothing, 0, 0, False, -1, -1, -1, True, -1)
                             DrawMod.DrawSimple(b, bm, t1, imodx)
                         Else
-                            bm = game.CustomBitmapObj.DrawUnit(uatt2(0, uis), False, Nothing, 0, 0, False, -1, -1, -1, False, -1)
+                            bm = game.CustomBitmapObj.DrawUnit(rowUnitNr(0, uis), False, Nothing, 0, 0, False, -1, -1, -1, False, -1)
                             DrawMod.DrawSimple(b, bm, t1, imodx)
                         End If
 
@@ -1269,7 +1269,7 @@ Public Class CombatResultWindowClass2
 
                         ' This uses the same status order as the attacker side, plus a DESTROYED
                         ' case for dead units before HELD.
-                        If game.Data.Product >= 6 And game.TempCombat.UList(udef2(0, uis)).URetreat > 0 And tot_a3 < 1 And tot_d3 > 0 Then
+                        If game.Data.Product >= 6 And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreat > 0 And tot_a3 < 1 And tot_d3 > 0 Then
 
                             ' gradient completely capitulated
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 255, 0, 0), Color.FromArgb(0, 255, 0, 0))
@@ -1277,38 +1277,38 @@ Public Class CombatResultWindowClass2
                             msize = b.MeasureString(text, game.MarcFont5)
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 55, 0, 0))
 
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).URetreat > 0 And game.TempCombat.UList(udef2(0, uis)).URetreatMode = 1 And game.TempCombat.UList(udef2(0, uis)).URetreated < 1 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).URetreat > 0 And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreatMode = 1 And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreated < 1 Then
                             ' gradient retreating
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 175, 255, 0), Color.FromArgb(0, 175, 255, 0))
                             text = "RTR-ING"
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 75, 75, 0))
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).URetreated > 0 And game.TempCombat.UList(udef2(0, uis)).URetreatMode <= 1 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).URetreated > 0 And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreatMode <= 1 Then
                             ' gradient retreated
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 255, 255, 0), Color.FromArgb(0, 255, 255, 0))
                             text = "RETR-ED"
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 75, 75, 0))
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).URetreat > 0 And game.TempCombat.UList(udef2(0, uis)).URetreatMode >= 2 And _
-                          game.TempCombat.UList(udef2(0, uis)).URetreatMode < 5 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).URetreat > 0 And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreatMode >= 2 And _
+                          game.TempCombat.UList(rowUnitListNr(0, uis)).URetreatMode < 5 Then
                             'vast stuck: gradient no ap
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 0, 0, 0), Color.FromArgb(0, 0, 0, 0))
                             text = "OUT OF AP"
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 180, 180, 180))
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).UBreaks = False And game.TempCombat.UList(udef2(0, uis)).URetreat > 0 And game.TempCombat.UList(udef2(0, uis)).URetreatMode = 5 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).UBreaks = False And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreat > 0 And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreatMode = 5 Then
                             'cant reach permanent retreat point: gradient panick
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 255, 128, 0), Color.FromArgb(0, 255, 128, 0))
                             text = "PANICK."
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 75, 50, 0))
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).UBreaks = True Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).UBreaks = True Then
                             ' gradient broken
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 255, 0, 0), Color.FromArgb(0, 255, 0, 0))
                             text = "BROKEN"
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 55, 0, 0))
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).UBreaks = True And game.TempCombat.UList(udef2(0, uis)).URetreatMode = 5 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).UBreaks = True And game.TempCombat.UList(rowUnitListNr(0, uis)).URetreatMode = 5 Then
                             ' gradient broken panic
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 175, 0, 0), Color.FromArgb(0, 175, 0, 0))
                             text = "BROKEN"
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 55, 0, 0))
-                        ElseIf game.TempCombat.UList(udef2(0, uis)).UDead = 1 Then
+                        ElseIf game.TempCombat.UList(rowUnitListNr(0, uis)).UDead = 1 Then
                             DrawMod.DrawBlockGradient(b, t1, imodx, 69, 37, Color.FromArgb(155, 175, 0, 0), Color.FromArgb(0, 175, 0, 0))
                             text = "DESTROYED"
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 55, 0, 0))
@@ -1318,7 +1318,7 @@ Public Class CombatResultWindowClass2
                             DrawMod.DrawTextColoured(b, text, game.MarcFont5, t1 + 5, imodx + 12 + strT, Color.FromArgb(255, 255, 255, 255))
 
                         Else
-                            If game.TempCombat.UList(udef2(0, uis)).UDefIntercept Then
+                            If game.TempCombat.UList(rowUnitListNr(0, uis)).UDefIntercept Then
                                 text = "DEF.INTCP"
                             Else
                                 text = "HOLDING"
@@ -1332,7 +1332,7 @@ Public Class CombatResultWindowClass2
                             DrawMod.DrawBlock(b, t1 + 5, imodx + 15, 16, 2, 60, 60, 30, 255)
                             DrawMod.DrawBlock(b, t1 + 5, imodx + 17, 16, 16, 120, 120, 60, 255)
 
-                            text = game.TempCombat.UList(udef2(0, uis)).UDice.ToString
+                            text = game.TempCombat.UList(rowUnitListNr(0, uis)).UDice.ToString
                             DrawMod.DrawTextColouredMarcCenter(b, text, game.MarcFont4, t1 + 5 + 8, imodx + 16, Color.FromArgb(255, 255, 255, 255), False)
                             AddMouse(New Rectangle(t1 + 5, imodx + 17, 16, 16), "Unit's die roll", "This 'loaded' dice has been rolled only for this unit.", -1, -1)
 
@@ -1357,19 +1357,19 @@ Public Class CombatResultWindowClass2
                             If sfnrs(0, uis, tt) > -1 Then
 
                                 name = sfnrs(0, uis, tt)
-                                krachtr = CInt(newsauto(0, uis, tt, 1))
-                                krachtx = CInt(newsauto(0, uis, tt, 2))
+                                krachtr = CInt(stateCounts(0, uis, tt, 1))
+                                krachtx = CInt(stateCounts(0, uis, tt, 2))
 
                                 estsize = -1
 
                                 If game.Data.Product = 6 Then
                                     estsize = game.Data.SFObj(name).Qty
 
-                                    If strL.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(udef2(0, uis)).UNr).Regime <> game.Data.Turn Then
+                                    If strL.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(rowUnitListNr(0, uis)).UNr).Regime <> game.Data.Turn Then
 
                                         If strL.x = 2 Then
 
-                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(udef2(0, uis)).UNr, name)
+                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(rowUnitListNr(0, uis)).UNr, name)
 
                                             absfrom = strL.y / (game.Data.RuleVar(56) - game.Data.RuleVar(55))
                                             absto = (1 - absfrom) * 2
@@ -1404,7 +1404,7 @@ Public Class CombatResultWindowClass2
                                         armyloss1(tt) += krachtr + krachtx
 
                                         bm = BitmapStore.GetBitmap(imoda, 0)
-                                        DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 1, imodx + 3, -1, -1, game.TempCombat.UList(udef2(0, uis)).UNr)
+                                        DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 1, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(0, uis)).UNr)
 
                                         If krachtr + krachtx > 0 Then
                                             DrawBlockies(krachtr, krachtx, Color.FromArgb(255, 255, 255, 255), Color.FromArgb(255, 255, 0, 0), b, t1 + 10, imodx + 25, estsize)
@@ -1451,7 +1451,7 @@ Public Class CombatResultWindowClass2
                         For tt = 0 To 7
                             If sfnrs(0, uis, tt) > -1 Then
                                 name = sfnrs(0, uis, tt)
-                                krachtr = CInt(newsauto(0, uis, tt, 0))
+                                krachtr = CInt(stateCounts(0, uis, tt, 0))
                                 krachtx = 0
 
                                 krachtm = -1
@@ -1461,11 +1461,11 @@ Public Class CombatResultWindowClass2
                                     krachtm = game.Data.SFObj(name).Qty
 
 
-                                    If strL.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(udef2(0, uis)).UNr).Regime <> game.Data.Turn Then
+                                    If strL.x < 3 AndAlso game.Data.FOWOn = True And game.Data.UnitObj(game.TempCombat.UList(rowUnitListNr(0, uis)).UNr).Regime <> game.Data.Turn Then
 
                                         If strL.x = 2 Then
 
-                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(udef2(0, uis)).UNr, name)
+                                            game.HandyFunctionsObj.RandomizeForUnit(game.TempCombat.UList(rowUnitListNr(0, uis)).UNr, name)
 
                                             absfrom = strL.y / (game.Data.RuleVar(56) - game.Data.RuleVar(55))
                                             absto = (1 - absfrom) * 2
@@ -1504,7 +1504,7 @@ Public Class CombatResultWindowClass2
                                     If krachtr + krachtx > 0 Then
 
                                         bm = BitmapStore.GetBitmap(imoda, 0)
-                                        DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 1, imodx + 3, -1, -1, game.TempCombat.UList(udef2(0, uis)).UNr)
+                                        DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 1, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(0, uis)).UNr)
                                         DrawBlockies(krachtr, 0, Color.FromArgb(255, 255, 255, 255), Color.FromArgb(255, 255, 0, 0), b, t1 + 10, imodx + 25, krachtm)
                                         t1 = t1 + 23
 
@@ -1544,7 +1544,7 @@ Public Class CombatResultWindowClass2
 
                         boolpeople = True
 
-                        If game.TempCombat.UList(udef2(0, uis)).USupportInterceptFire = True Then
+                        If game.TempCombat.UList(rowUnitListNr(0, uis)).USupportInterceptFire = True Then
                             text = "Supporting Intercept Fire from Unknown source"
                         Else
                             text = "Fire from Unknown source"
