@@ -1096,9 +1096,9 @@ Public Class AIWorld
     End Sub
 
     ''' <summary>
-    ''' Evens out troops along each friendly front. ponlyList sums unit weights per front: 16 for a
+    ''' Evens out troops along each friendly front. frontUnitWeight sums unit weights per front: 16 for a
     ''' TempCategory 1 unit in supply, 6 out of supply, 4 for other units in supply, 1 out of
-    ''' supply. intens counts, per front, the hexes with ro 3 that hold troops, and their troops.
+    ''' supply. frontStrength counts, per front, the hexes with ro 3 that hold troops, and their troops.
     ''' </summary>
     Public Sub EqualizeFrontFriendly()
         Dim x As Integer
@@ -1106,8 +1106,8 @@ Public Class AIWorld
         Dim i As Integer
         Dim hits As Integer
         Dim ro As AIMatrix
-        Dim intens As SimpleList
-        Dim ponlyList As SimpleList
+        Dim frontStrength As SimpleList
+        Dim frontUnitWeight As SimpleList
         Dim percent As Single
         Dim nr As Integer
 
@@ -1116,8 +1116,8 @@ Public Class AIWorld
         ro.SetAllValuesNotValueXTo(0, 2)
         ro.ExpandAndAddValueForAnyRegime(9999, False, 9999, False)
 
-        intens = New SimpleList
-        ponlyList = New SimpleList
+        frontStrength = New SimpleList
+        frontUnitWeight = New SimpleList
 
         For x = limX To limX2
             For y = limY To limY2
@@ -1128,15 +1128,15 @@ Public Class AIWorld
                             hits = ai.game.Data.MapObj(0).HexObj(x, y).UnitList(i)
                             If ai.game.Data.UnitObj(hits).TempCategory = 1 Then
                                 If friendlySupply.Value(x, y) < 999 Then
-                                    ponlyList.AddWeight(frontline.Value(x, y), 16, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(frontline.Value(x, y), 16, 0, 0, 0, 0, 0, True, False, False)
                                 Else
-                                    ponlyList.AddWeight(frontline.Value(x, y), 6, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(frontline.Value(x, y), 6, 0, 0, 0, 0, 0, True, False, False)
                                 End If
                             Else
                                 If friendlySupply.Value(x, y) < 999 Then
-                                    ponlyList.AddWeight(frontline.Value(x, y), 4, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(frontline.Value(x, y), 4, 0, 0, 0, 0, 0, True, False, False)
                                 Else
-                                    ponlyList.AddWeight(frontline.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(frontline.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
                                 End If
                             End If
                         Next
@@ -1145,13 +1145,13 @@ Public Class AIWorld
                     If frontline.Value(x, y) > 0 Then
                         If ro.Value(x, y) = 3 Then
                             If troops.Value(x, y) > 0 Then
-                                hits = intens.FindNr(frontline.Value(x, y), -1, -1, -1, -1, -1)
+                                hits = frontStrength.FindNr(frontline.Value(x, y), -1, -1, -1, -1, -1)
                                 If hits = -1 Then
-                                    intens.Add(frontline.Value(x, y), 0, 0, 0, 0, 0, 0, True, False)
-                                    hits = intens.FindNr(frontline.Value(x, y), -1, -1, -1, -1, -1)
+                                    frontStrength.Add(frontline.Value(x, y), 0, 0, 0, 0, 0, 0, True, False)
+                                    hits = frontStrength.FindNr(frontline.Value(x, y), -1, -1, -1, -1, -1)
                                 End If
-                                intens.Weight(hits) += 1
-                                intens.Data1(hits) += troops.Value(x, y)
+                                frontStrength.Weight(hits) += 1
+                                frontStrength.Data1(hits) += troops.Value(x, y)
                             End If
                         End If
                     End If
@@ -1160,27 +1160,27 @@ Public Class AIWorld
         Next
 
 
-        For nr = 0 To intens.Counter
-            If intens.Weight(nr) > 0 Then
+        For nr = 0 To frontStrength.Counter
+            If frontStrength.Weight(nr) > 0 Then
                 percent = 1.0
-                hits = ponlyList.FindWeight(intens.Id(nr), -1, -1, -1, -1, -1)
+                hits = frontUnitWeight.FindWeight(frontStrength.Id(nr), -1, -1, -1, -1, -1)
                 If hits > 0 Then
                     ' percent is unit weight per counted hex in units of 16. It is capped at 1.5,
                     ' and above 0.33 it becomes the blend share (percent - 0.33) / 1.5. For
                     ' example, weight 48 over 2 hexes gives 1.5, so each hex keeps 22 % of its
                     ' troops and takes 78 % of the front average. A front without weight uses 1.0,
                     ' which gives 45 %.
-                    percent = CSng(hits / 16 / intens.Weight(nr))
+                    percent = CSng(hits / 16 / frontStrength.Weight(nr))
                 End If
                 If percent > 1.5 Then percent = 1.5
                 If percent > 0.33 Then
                     percent -= 0.33F
                     percent = percent / 1.5F
                     If percent > 1.0 Then percent = 1.0
-                    intens.Data2(nr) = CInt(Math.Ceiling(intens.Data1(nr) / intens.Weight(nr)))
-                    intens.Data3(nr) = CInt(percent * 100.0F)
+                    frontStrength.Data2(nr) = CInt(Math.Ceiling(frontStrength.Data1(nr) / frontStrength.Weight(nr)))
+                    frontStrength.Data3(nr) = CInt(percent * 100.0F)
                 Else
-                    intens.Data3(nr) = 0
+                    frontStrength.Data3(nr) = 0
                 End If
             End If
         Next
@@ -1192,10 +1192,10 @@ Public Class AIWorld
                 If friendlySupply.Value(x, y) < 999 And owner.Value(x, y) = 1 Then
                     If frontline.Value(x, y) > 0 Then
                         If ro.Value(x, y) = 3 And troops.Value(x, y) > 0 Then
-                            hits = intens.FindNr(frontline.Value(x, y), -1, -1, -1, -1, -1)
+                            hits = frontStrength.FindNr(frontline.Value(x, y), -1, -1, -1, -1, -1)
                             If hits > -1 Then
-                                If intens.Weight(hits) > 0 Then
-                                    troops.Value(x, y) = CInt(troops.Value(x, y) * (100 - intens.Data3(hits)) / 100.0) + CInt(intens.Data2(hits) * intens.Data3(hits) / 100.0)
+                                If frontStrength.Weight(hits) > 0 Then
+                                    troops.Value(x, y) = CInt(troops.Value(x, y) * (100 - frontStrength.Data3(hits)) / 100.0) + CInt(frontStrength.Data2(hits) * frontStrength.Data3(hits) / 100.0)
                                 End If
                             End If
                         End If
@@ -1218,8 +1218,8 @@ Public Class AIWorld
         Dim hits As Integer
         Dim ro As AIMatrix
         Dim fr As AIMatrix
-        Dim intens As SimpleList
-        Dim ponlyList As SimpleList
+        Dim frontStrength As SimpleList
+        Dim frontUnitWeight As SimpleList
         Dim percent As Single
         Dim nr As Integer
 
@@ -1229,8 +1229,8 @@ Public Class AIWorld
         fr = frontline.Clone
         fr.ExpandValueForAnyRegime(4, -1, False)
 
-        intens = New SimpleList
-        ponlyList = New SimpleList
+        frontStrength = New SimpleList
+        frontUnitWeight = New SimpleList
 
         For x = limX To limX2
             For y = limY To limY2
@@ -1242,28 +1242,28 @@ Public Class AIWorld
                             hits = TGame.Data.MapObj(0).HexObj(x, y).UnitList(i)
                             If ai.game.Data.UnitObj(hits).TempCategory = 1 Then
                                 If enemySupply.Value(x, y) < 999 Then
-                                    ponlyList.AddWeight(fr.Value(x, y), 16, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(fr.Value(x, y), 16, 0, 0, 0, 0, 0, True, False, False)
                                 Else
-                                    ponlyList.AddWeight(fr.Value(x, y), 6, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(fr.Value(x, y), 6, 0, 0, 0, 0, 0, True, False, False)
                                 End If
                             Else
                                 If enemySupply.Value(x, y) < 999 Then
-                                    ponlyList.AddWeight(fr.Value(x, y), 4, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(fr.Value(x, y), 4, 0, 0, 0, 0, 0, True, False, False)
                                 Else
-                                    ponlyList.AddWeight(fr.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
+                                    frontUnitWeight.AddWeight(fr.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
                                 End If
                             End If
 
                         Next
                         If ro.Value(x, y) = 2 Then
                             If troops.Value(x, y) > 0 Then
-                                hits = intens.FindNr(fr.Value(x, y), -1, -1, -1, -1, -1)
+                                hits = frontStrength.FindNr(fr.Value(x, y), -1, -1, -1, -1, -1)
                                 If hits = -1 Then
-                                    intens.Add(fr.Value(x, y), 0, 0, 0, 0, 0, 0, True, False)
-                                    hits = intens.FindNr(fr.Value(x, y), -1, -1, -1, -1, -1)
+                                    frontStrength.Add(fr.Value(x, y), 0, 0, 0, 0, 0, 0, True, False)
+                                    hits = frontStrength.FindNr(fr.Value(x, y), -1, -1, -1, -1, -1)
                                 End If
-                                intens.Weight(hits) += 1
-                                intens.Data1(hits) += troops.Value(x, y)
+                                frontStrength.Weight(hits) += 1
+                                frontStrength.Data1(hits) += troops.Value(x, y)
                             End If
                         End If
                     End If
@@ -1272,22 +1272,22 @@ Public Class AIWorld
         Next
 
 
-        For nr = 0 To intens.Counter
-            If intens.Weight(nr) > 0 Then
+        For nr = 0 To frontStrength.Counter
+            If frontStrength.Weight(nr) > 0 Then
                 percent = 1.0
-                hits = ponlyList.FindWeight(intens.Id(nr), -1, -1, -1, -1, -1)
+                hits = frontUnitWeight.FindWeight(frontStrength.Id(nr), -1, -1, -1, -1, -1)
                 If hits > 0 Then
-                    percent = CSng(hits / 16 / intens.Weight(nr))
+                    percent = CSng(hits / 16 / frontStrength.Weight(nr))
                 End If
                 If percent > 2.0 Then percent = 2.0
                 If percent > 0.33 Then
                     percent -= 0.33F
                     percent = percent / 1.5F
                     If percent > 1.0 Then percent = 1.0
-                    intens.Data2(nr) = CInt(Math.Ceiling(intens.Data1(nr) / intens.Weight(nr)))
-                    intens.Data3(nr) = CInt(percent * 100.0F)
+                    frontStrength.Data2(nr) = CInt(Math.Ceiling(frontStrength.Data1(nr) / frontStrength.Weight(nr)))
+                    frontStrength.Data3(nr) = CInt(percent * 100.0F)
                 Else
-                    intens.Data3(nr) = 0
+                    frontStrength.Data3(nr) = 0
                 End If
             End If
         Next
@@ -1297,10 +1297,10 @@ Public Class AIWorld
                 If enemySupply.Value(x, y) < 999 And owner.Value(x, y) = 2 Then
                     If fr.Value(x, y) > 0 Then
                         If ro.Value(x, y) = 2 And troops.Value(x, y) > 0 Then
-                            hits = intens.FindNr(fr.Value(x, y), -1, -1, -1, -1, -1)
+                            hits = frontStrength.FindNr(fr.Value(x, y), -1, -1, -1, -1, -1)
                             If hits > -1 Then
-                                If intens.Weight(hits) > 0 Then
-                                    troops.Value(x, y) = CInt(troops.Value(x, y) * (100 - intens.Data3(hits)) / 100.0) + CInt(intens.Data2(hits) * intens.Data3(hits) / 100.0)
+                                If frontStrength.Weight(hits) > 0 Then
+                                    troops.Value(x, y) = CInt(troops.Value(x, y) * (100 - frontStrength.Data3(hits)) / 100.0) + CInt(frontStrength.Data2(hits) * frontStrength.Data3(hits) / 100.0)
                                 End If
                             End If
                         End If
@@ -1873,10 +1873,10 @@ Public Class AIWorld
         Dim y As Integer
         Dim counter As Integer
         Dim steps As Integer = 0
-        Dim hnx As Integer
-        Dim hny As Integer
-        Dim bnx As Integer
-        Dim bny As Integer
+        Dim targetX As Integer
+        Dim targetY As Integer
+        Dim targetPower As Integer
+        Dim targetRiverType As Integer
         Dim attr As Boolean
         Dim roadBoth As Boolean
         Dim attforce As Integer
@@ -1912,10 +1912,10 @@ Public Class AIWorld
                         If friendlySupply.Value(x, y) <= ai.VAR_SUPPLY_25PERCENT_RANGE And (limitedFrontID = -1 Or limitedFrontID = limitedFrontMatrix.Value(x, y)) Then
                             If troops.Value(x, y) > 0 And workmatrix.Value(x, y) = 0 Then
 
-                                hnx = -1
-                                hny = -1
-                                bnx = -1
-                                bny = -1
+                                targetX = -1
+                                targetY = -1
+                                targetPower = -1
+                                targetRiverType = -1
                                 attr = False
 
                                 For ct3 = 0 To 5
@@ -1932,10 +1932,10 @@ Public Class AIWorld
 
                                                     attforce = CellularAutomatonGetTotalPowerOn(co.x, co.y, front, workmatrix, False)
 
-                                                    ' bnx holds the strongest force seen so far (it
+                                                    ' targetPower holds the strongest force seen so far (it
                                                     ' starts at -1), so the neighbour that can be hit
                                                     ' hardest wins.
-                                                    If attforce > bnx Then
+                                                    If attforce > targetPower Then
 
                                                         ' attr is set when a road runs across this side in
                                                         ' both directions. ct2 is the opposite side; for
@@ -1969,18 +1969,18 @@ Public Class AIWorld
 
                                                         If allowed = True Then
 
-                                                            hnx = co.x
-                                                            hny = co.y
+                                                            targetX = co.x
+                                                            targetY = co.y
                                                             attr = roadBoth
 
-                                                            bnx = attforce
+                                                            targetPower = attforce
                                                             ' bestforce leaves out the front's OffensiveModifier
                                                             ' and is the base for the attacker's losses.
                                                             bestforce = CellularAutomatonGetTotalPowerOn(co.x, co.y, front, workmatrix, True)
 
-                                                            ' bny is the river type that best shields the
+                                                            ' targetRiverType is the river type that best shields the
                                                             ' target, or -1.
-                                                            bny = CellularAutomatonGetBestRiver(co.x, co.y, workmatrix)
+                                                            targetRiverType = CellularAutomatonGetBestRiver(co.x, co.y, workmatrix)
 
                                                         End If
 
@@ -1993,13 +1993,13 @@ Public Class AIWorld
                                 Next
 
 
-                                If hnx > -1 Then
+                                If targetX > -1 Then
 
-                                    minpower = CellularAutomatonGetMinimumAttackAdvantage(front.Stance, ai.map.HexObj(hnx, hny).LandscapeType, bny)
+                                    minpower = CellularAutomatonGetMinimumAttackAdvantage(front.Stance, ai.map.HexObj(targetX, targetY).LandscapeType, targetRiverType)
 
                                     ' attpower is the attacking force divided by the defence. For
                                     ' example, 300 against a defence of 50 gives 6.
-                                    attpower = CSng(bnx / ModifyPower(troops.Value(hnx, hny), enemySupply.Value(hnx, hny), True, Nothing, False))
+                                    attpower = CSng(targetPower / ModifyPower(troops.Value(targetX, targetY), enemySupply.Value(targetX, targetY), True, Nothing, False))
 
                                     If attpower >= minpower Then
                                         ' The target's entrenchment minus 33 (minus another 33
@@ -2007,7 +2007,7 @@ Public Class AIWorld
                                         ' that percentage. For example, entrenchment 100 without
                                         ' DC5 leaves 34, so a minimum of 2 grows by CInt(0.68) = 1
                                         ' to 3.
-                                        hillBonus = TGame.HandyFunctionsObj.HexAverageEntrenchment(hnx, hny)
+                                        hillBonus = TGame.HandyFunctionsObj.HexAverageEntrenchment(targetX, targetY)
                                         hillBonus -= CInt(100 / 3)
                                         If ai.VAR_DC5_ALGO_ALLOWED < 1 Then
                                             hillBonus -= CInt(100 / 3)
@@ -2019,7 +2019,7 @@ Public Class AIWorld
                                         ' A river on the best defended side without the two-way
                                         ' road makes the attack impossible, because 99999 fails
                                         ' the check against 999 below.
-                                        If bny > -1 Then
+                                        If targetRiverType > -1 Then
                                             If attr = False Then
                                                 minpower = 99999
                                             End If
@@ -2027,7 +2027,7 @@ Public Class AIWorld
 
                                         If attpower >= minpower And minpower <= 999 Then
 
-                                            attackerLoss = CellularAutomatonGetLossForAttacker(True, front.Stance, bnx, ModifyPower(troops.Value(hnx, hny), enemySupply.Value(hnx, hny), True, Nothing, False), ai.map.HexObj(hnx, hny).LandscapeType, bny, bestforce)
+                                            attackerLoss = CellularAutomatonGetLossForAttacker(True, front.Stance, targetPower, ModifyPower(troops.Value(targetX, targetY), enemySupply.Value(targetX, targetY), True, Nothing, False), ai.map.HexObj(targetX, targetY).LandscapeType, targetRiverType, bestforce)
 
                                             ' At more than 100 to 1 the attacker loses nothing.
                                             If attpower > 100 Then attackerLoss = 0
@@ -2035,21 +2035,21 @@ Public Class AIWorld
                                             ' troopsLeft is the defender count before losses. It
                                             ' caps the defender loss and sets the floor kept for
                                             ' the retreat.
-                                            troopsLeft = Math.Max(0, troops.Value(hnx, hny))
-                                            defenderLoss = CellularAutomatonGetLossForDefender(front.Stance, bnx, ModifyPower(troops.Value(hnx, hny), enemySupply.Value(hnx, hny), True, Nothing, False), troopsLeft)
+                                            troopsLeft = Math.Max(0, troops.Value(targetX, targetY))
+                                            defenderLoss = CellularAutomatonGetLossForDefender(front.Stance, targetPower, ModifyPower(troops.Value(targetX, targetY), enemySupply.Value(targetX, targetY), True, Nothing, False), troopsLeft)
 
-                                            If attackerLoss > 0 Then CellularAutomatonModifyTroopsOn(hnx, hny, front, attackerLoss, workmatrix)
+                                            If attackerLoss > 0 Then CellularAutomatonModifyTroopsOn(targetX, targetY, front, attackerLoss, workmatrix)
 
-                                            troops.Value(hnx, hny) = troops.Value(hnx, hny) - defenderLoss
+                                            troops.Value(targetX, targetY) = troops.Value(targetX, targetY) - defenderLoss
 
-                                            If troops.Value(hnx, hny) < 0 Then troops.Value(hnx, hny) = 0
+                                            If troops.Value(targetX, targetY) < 0 Then troops.Value(targetX, targetY) = 0
 
                                             ' The ratio needed to take the hex is 3 in attack
                                             ' stance, 6 in hold and 10 otherwise. Below it the hex
                                             ' is only damaged.
                                             takeOverRatio = 10
                                             If front.Stance = 3 Then takeOverRatio = 3
-                                            workmatrix.Value(hnx, hny) = 1
+                                            workmatrix.Value(targetX, targetY) = 1
 
                                             If front.Stance = 2 Then
                                                 takeOverRatio = 6
@@ -2061,21 +2061,21 @@ Public Class AIWorld
                                                 ' retreat. CellularAutomatonRetreatEnemyTroops then
                                                 ' empties the hex into adjacent enemy hexes; with
                                                 ' none, those troops are lost.
-                                                troops.Value(hnx, hny) = Math.Max(troops.Value(hnx, hny), CInt(troopsLeft / 2))
+                                                troops.Value(targetX, targetY) = Math.Max(troops.Value(targetX, targetY), CInt(troopsLeft / 2))
 
-                                                CellularAutomatonRetreatEnemyTroops(hnx, hny, front)
+                                                CellularAutomatonRetreatEnemyTroops(targetX, targetY, front)
 
                                                 ' owner must flip before CellularAutomatonMoveIn,
                                                 ' which divides each neighbour's troops by its count
                                                 ' of enemy neighbours; the taken hex must no longer
                                                 ' count as one of them.
-                                                owner.Value(hnx, hny) = 1
-                                                CellularAutomatonMoveIn(hnx, hny, front, workmatrix)
-                                                workmatrix.Value(hnx, hny) = 1
-                                                frontline.Value(hnx, hny) = front.FrontID
+                                                owner.Value(targetX, targetY) = 1
+                                                CellularAutomatonMoveIn(targetX, targetY, front, workmatrix)
+                                                workmatrix.Value(targetX, targetY) = 1
+                                                frontline.Value(targetX, targetY) = front.FrontID
                                                 ' The taken hex inherits the attacker's supply
                                                 ' distance until supply is recomputed.
-                                                friendlySupply.Value(hnx, hny) = friendlySupply.Value(x, y)
+                                                friendlySupply.Value(targetX, targetY) = friendlySupply.Value(x, y)
                                             End If
 
                                             ' Any resolved attack, whether or not the hex was
@@ -2108,10 +2108,10 @@ Public Class AIWorld
         Dim y As Integer
         Dim counter As Integer
         Dim steps As Integer = 0
-        Dim hnx As Integer
-        Dim hny As Integer
-        Dim bnx As Integer
-        Dim bny As Integer
+        Dim targetX As Integer
+        Dim targetY As Integer
+        Dim targetPower As Integer
+        Dim targetRiverType As Integer
         Dim bestforce As Integer
         Dim allowed As Boolean
         Dim attackerLoss As Integer
@@ -2122,8 +2122,8 @@ Public Class AIWorld
         Dim reduceSum As Integer
         Dim cnt4 As Integer
         Dim cnt6 As Integer
-        Dim myx As Integer
-        Dim myy As Integer
+        Dim bestNeighbourX As Integer
+        Dim bestNeighbourY As Integer
         Dim minpower As Single
 
         Dim co As Coordinate
@@ -2151,8 +2151,8 @@ Public Class AIWorld
                                 ' Hexes with 10 troops or fewer never attack.
                                 If troops.Value(x, y) > 10 And workmatrix.Value(x, y) = 0 Then
 
-                                    myx = -1
-                                    myy = -1
+                                    bestNeighbourX = -1
+                                    bestNeighbourY = -1
                                     bestforce = 0
 
                                     ' The first pass picks a preferred target by friendly
@@ -2194,8 +2194,8 @@ Public Class AIWorld
                                                         attpower += vp.Value(co.x, co.y) * 2
 
                                                         If attpower > bestforce Then
-                                                            myx = co.x
-                                                            myy = co.y
+                                                            bestNeighbourX = co.x
+                                                            bestNeighbourY = co.y
                                                             bestforce = attpower
                                                         End If
 
@@ -2207,10 +2207,10 @@ Public Class AIWorld
                                         End If
                                     Next
 
-                                    hnx = -1
-                                    hny = -1
+                                    targetX = -1
+                                    targetY = -1
                                     bestforce = -9999
-                                    bny = -1
+                                    targetRiverType = -1
 
                                     For cnt6 = 0 To 5
                                         co = ai.TempHexNeighbour(x, y, cnt6)
@@ -2252,18 +2252,18 @@ Public Class AIWorld
                                                         'Tager flere angreb pr. hex, hvis vi kan
                                                         attpower += CInt((troops.Value(x, y) * 1) * (Math.Sqrt(friendlyBottleneck.Value(co.x, co.y)) / 50.0))
 
-                                                        If myx = co.x And myy = co.y Then
+                                                        If bestNeighbourX = co.x And bestNeighbourY = co.y Then
                                                             attpower *= 2
                                                         End If
 
                                                         attpower += vp.Value(co.x, co.y) * Math.Max(3, vp.Value(co.x, co.y))
 
                                                         If attpower > bestforce Then
-                                                            hnx = co.x
-                                                            hny = co.y
+                                                            targetX = co.x
+                                                            targetY = co.y
                                                             bestforce = attpower
-                                                            bnx = CellularAutomatonGetTotalEnemyPowerOn(co.x, co.y, workmatrix)
-                                                            bny = CellularAutomatonGetBestRiver(co.x, co.y, workmatrix)
+                                                            targetPower = CellularAutomatonGetTotalEnemyPowerOn(co.x, co.y, workmatrix)
+                                                            targetRiverType = CellularAutomatonGetBestRiver(co.x, co.y, workmatrix)
 
                                                         End If
 
@@ -2273,21 +2273,21 @@ Public Class AIWorld
                                         End If
                                     Next
 
-                                    If hnx > -1 Then
+                                    If targetX > -1 Then
                                         ' bestforce changes back from a selection score to the
                                         ' attacking power before losses are worked out.
-                                        bestforce = CellularAutomatonGetTotalEnemyPowerOn(hnx, hny, workmatrix)
+                                        bestforce = CellularAutomatonGetTotalEnemyPowerOn(targetX, targetY, workmatrix)
 
-                                        minpower = CellularAutomatonGetMinimumAttackAdvantage(3, ai.map.HexObj(hnx, hny).LandscapeType, bny)
+                                        minpower = CellularAutomatonGetMinimumAttackAdvantage(3, ai.map.HexObj(targetX, targetY).LandscapeType, targetRiverType)
 
                                         ' The attack goes ahead only if the power exceeds 10 and
                                         ' beats the friendly defence times the minimum ratio for
                                         ' attack stance.
-                                        If bnx > 10 And bnx > ModifyPower(troops.Value(hnx, hny), friendlySupply.Value(hnx, hny), True, Nothing, True) * minpower Then
+                                        If targetPower > 10 And targetPower > ModifyPower(troops.Value(targetX, targetY), friendlySupply.Value(targetX, targetY), True, Nothing, True) * minpower Then
 
-                                            attackerLoss = CellularAutomatonGetLossForAttacker(False, 3, bestforce, ModifyPower(troops.Value(hnx, hny), friendlySupply.Value(hnx, hny), True, Nothing, True), ai.map.HexObj(hnx, hny).LandscapeType, bny, -1)
+                                            attackerLoss = CellularAutomatonGetLossForAttacker(False, 3, bestforce, ModifyPower(troops.Value(targetX, targetY), friendlySupply.Value(targetX, targetY), True, Nothing, True), ai.map.HexObj(targetX, targetY).LandscapeType, targetRiverType, -1)
 
-                                            defenderLoss = CellularAutomatonGetLossForDefender(3, bestforce, ModifyPower(troops.Value(hnx, hny), friendlySupply.Value(hnx, hny), True, Nothing, True), troops.Value(hnx, hny))
+                                            defenderLoss = CellularAutomatonGetLossForDefender(3, bestforce, ModifyPower(troops.Value(targetX, targetY), friendlySupply.Value(targetX, targetY), True, Nothing, True), troops.Value(targetX, targetY))
 
                                             ' When the defender loss would exceed the attacker
                                             ' loss, it is held to the mean of both. For example,
@@ -2299,18 +2299,18 @@ Public Class AIWorld
                                             attackerLoss = CInt(attackerLoss * attackForceModifier)
                                             defenderLoss = CInt(defenderLoss * attackForceModifier * 0.33F)
 
-                                            CellularAutomatonModifyEnemyTroopsOn(hnx, hny, attackerLoss, workmatrix)
+                                            CellularAutomatonModifyEnemyTroopsOn(targetX, targetY, attackerLoss, workmatrix)
 
                                             ' plannedAttackAmount is half the defenders before
                                             ' this loss and becomes their floor if they are pushed
                                             ' out.
-                                            plannedAttackAmount = CInt(troops.Value(hnx, hny) / 2)
+                                            plannedAttackAmount = CInt(troops.Value(targetX, targetY) / 2)
 
                                             ' The loss is clamped to the range 0 to the current
                                             ' troops.
-                                            defenderLoss = Math.Min(Math.Max(0, defenderLoss), Math.Max(0, troops.Value(hnx, hny)))
+                                            defenderLoss = Math.Min(Math.Max(0, defenderLoss), Math.Max(0, troops.Value(targetX, targetY)))
 
-                                            troops.Value(hnx, hny) = troops.Value(hnx, hny) - defenderLoss
+                                            troops.Value(targetX, targetY) = troops.Value(targetX, targetY) - defenderLoss
 
                                             ' The hex is contested only when the remaining enemy
                                             ' power exceeds 5 times the defenders (7 times with
@@ -2318,36 +2318,36 @@ Public Class AIWorld
                                             reduceSum = 5
                                             If ai.VAR_ZONES_TYPE = 1 Then reduceSum = 7
 
-                                            If CellularAutomatonGetTotalEnemyPowerOn(hnx, hny, workmatrix) > troops.Value(hnx, hny) * reduceSum Then
+                                            If CellularAutomatonGetTotalEnemyPowerOn(targetX, targetY, workmatrix) > troops.Value(targetX, targetY) * reduceSum Then
 
-                                                If plannedAttackAmount > troops.Value(hnx, hny) Then
-                                                    troops.Value(hnx, hny) = plannedAttackAmount
+                                                If plannedAttackAmount > troops.Value(targetX, targetY) Then
+                                                    troops.Value(targetX, targetY) = plannedAttackAmount
                                                 End If
 
                                                 ' The retreat empties the hex only when a passable
                                                 ' friendly neighbour exists. With none, the troops
                                                 ' stay and are halved below.
-                                                CellularAutomatonRetreatFriendlyTroops(hnx, hny, frontline)
+                                                CellularAutomatonRetreatFriendlyTroops(targetX, targetY, frontline)
 
-                                                If troops.Value(hnx, hny) <= 0 Then
+                                                If troops.Value(targetX, targetY) <= 0 Then
 
-                                                    troops.Value(hnx, hny) = 0
+                                                    troops.Value(targetX, targetY) = 0
 
                                                     ' owner flips before the move-in so the new hex no
                                                     ' longer counts as a friendly neighbour in
                                                     ' CellularAutomatonEnemyMoveIn.
-                                                    owner.Value(hnx, hny) = 2
+                                                    owner.Value(targetX, targetY) = 2
 
-                                                    CellularAutomatonEnemyMoveIn(hnx, hny, workmatrix)
-                                                    workmatrix.Value(hnx, hny) = 1
+                                                    CellularAutomatonEnemyMoveIn(targetX, targetY, workmatrix)
+                                                    workmatrix.Value(targetX, targetY) = 1
 
                                                     ' The taken hex loses its front id.
-                                                    frontline.Value(hnx, hny) = 0
-                                                    enemySupply.Value(hnx, hny) = enemySupply.Value(x, y)
+                                                    frontline.Value(targetX, targetY) = 0
+                                                    enemySupply.Value(targetX, targetY) = enemySupply.Value(x, y)
 
                                                     counter = 1
                                                 Else
-                                                    troops.Value(hnx, hny) = CInt(troops.Value(hnx, hny) / 2)
+                                                    troops.Value(targetX, targetY) = CInt(troops.Value(targetX, targetY) / 2)
                                                 End If
 
 
@@ -2356,7 +2356,7 @@ Public Class AIWorld
                                         End If
 
                                         'Dette ses som en chance for at soldater ikke trækker sig tilbage
-                                        workmatrix.Value(hnx, hny) = 1
+                                        workmatrix.Value(targetX, targetY) = 1
                                     End If
 
                                 End If
@@ -3259,8 +3259,8 @@ Public Class AIWorld
 
     ''' <summary>
     ''' Moves whole friendly stacks that have no front id, or that sit deeper than mindist in
-    ''' co_pressure, to the reachable friendly hex within range with the lowest co_pressure. Hexes
-    ''' of the same front count a fifth. Moved troops wait in roi and land after all 5 passes, so
+    ''' enemyDistance, to the reachable friendly hex within range with the lowest enemyDistance. Hexes
+    ''' of the same front count a fifth. Moved troops wait in incoming and land after all 5 passes, so
     ''' each stack moves at most once per call.
     ''' </summary>
     Public Sub CellularAutomatonMoveTowardsFront(ByVal range As Integer, ByVal mindist As Integer)
@@ -3269,7 +3269,7 @@ Public Class AIWorld
         Dim bestY As Integer
         Dim moved As Integer
         Dim dist As Integer
-        Dim co_pressure As AIMatrix
+        Dim enemyDistance As AIMatrix
         Dim x As Integer
         Dim y As Integer
         Dim tx As Integer
@@ -3281,23 +3281,23 @@ Public Class AIWorld
         Dim number As Integer
         Dim steps As Integer
         Dim score As Integer
-        Dim roi As AIMatrix
+        Dim incoming As AIMatrix
         Dim slotsWithinRange As HashSet(Of Integer)
 
-        co_pressure = New AIMatrix(ai)
+        enemyDistance = New AIMatrix(ai)
 
-        co_pressure = owner.Clone
-        co_pressure.SetAllValuesNotValueXTo(0, 2)
-        co_pressure.ExpandAndAddValueForAnyRegime(9999, False, 9999, False)
+        enemyDistance = owner.Clone
+        enemyDistance.SetAllValuesNotValueXTo(0, 2)
+        enemyDistance.ExpandAndAddValueForAnyRegime(9999, False, 9999, False)
 
-        roi = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
 
         Do
             moved = 0
             For x = limX To limX2
                 For y = limY To limY2
 
-                    If frontline.Value(x, y) = 0 Or co_pressure.Value(x, y) > mindist Then
+                    If frontline.Value(x, y) = 0 Or enemyDistance.Value(x, y) > mindist Then
                         If troops.Value(x, y) > 0 And owner.Value(x, y) = 1 Then
 
                             slotsWithinRange = WorldReachableHexes(x, y, range, 1)
@@ -3331,7 +3331,7 @@ Public Class AIWorld
                                                     ' WorldReachableHexes.
                                                     If slotsWithinRange.Contains(nx + (ny * (ai.map.MapWidth + 1))) Then
 
-                                                        score = co_pressure.Value(nx, ny)
+                                                        score = enemyDistance.Value(nx, ny)
                                                         score *= 10
 
                                                         If frontline.Value(x, y) = frontline.Value(nx, ny) Then
@@ -3355,7 +3355,7 @@ Public Class AIWorld
                             If bestX > -1 Then
                                 number = troops.Value(x, y)
                                 troops.Value(x, y) = troops.Value(x, y) - number
-                                roi.Value(bestX, bestY) = roi.Value(bestX, bestY) + number
+                                incoming.Value(bestX, bestY) = incoming.Value(bestX, bestY) + number
                                 moved = 1
                             End If
 
@@ -3368,7 +3368,7 @@ Public Class AIWorld
 
         For x = limX To limX2
             For y = limY To limY2
-                troops.Value(x, y) = troops.Value(x, y) + roi.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next
         Next
     End Sub
@@ -3434,9 +3434,9 @@ Public Class AIWorld
     End Function
 
     ''' <summary>
-    ''' Enemy counterpart of CellularAutomatonMoveTowardsFront, with co_pressure seeded from
+    ''' Enemy counterpart of CellularAutomatonMoveTowardsFront, with friendlyDistance seeded from
     ''' friendly hexes and an expansion limit of 25. Stacks deeper than mindist move to a reachable
-    ''' enemy hex with a lower but positive co_pressure. The score is co_pressure × 100 + VP (3 with
+    ''' enemy hex with a lower but positive friendlyDistance. The score is friendlyDistance × 100 + VP (3 with
     ''' VP 5 gives 305), and the lowest wins.
     ''' </summary>
     Public Sub CellularAutomatonMoveEnemyTowardsFront(ByVal range As Integer, ByVal mindist As Integer)
@@ -3445,7 +3445,7 @@ Public Class AIWorld
         Dim bestY As Integer
         Dim moved As Integer
         Dim dist As Integer
-        Dim co_pressure As AIMatrix
+        Dim friendlyDistance As AIMatrix
         Dim x As Integer
         Dim y As Integer
         Dim tx As Integer
@@ -3456,22 +3456,22 @@ Public Class AIWorld
         Dim totalpowervalue As Integer = 5
         Dim number As Integer
         Dim steps As Integer
-        Dim roi As AIMatrix
+        Dim incoming As AIMatrix
         Dim slotsWithinRange As HashSet(Of Integer)
 
-        co_pressure = New AIMatrix(ai)
-        co_pressure = owner.Clone
-        co_pressure.SetAllValuesNotValueXTo(0, 1)
-        co_pressure.ExpandAndAddValueForAnyRegime(25, False, 9999, False)
+        friendlyDistance = New AIMatrix(ai)
+        friendlyDistance = owner.Clone
+        friendlyDistance.SetAllValuesNotValueXTo(0, 1)
+        friendlyDistance.ExpandAndAddValueForAnyRegime(25, False, 9999, False)
 
-        roi = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
 
         Do
             moved = 0
             For x = limX To limX2
                 For y = limY To limY2
 
-                    If co_pressure.Value(x, y) > mindist Then
+                    If friendlyDistance.Value(x, y) > mindist Then
                         If troops.Value(x, y) > 0 And owner.Value(x, y) = 2 Then
 
                             slotsWithinRange = WorldReachableHexes(x, y, range, 2)
@@ -3501,11 +3501,11 @@ Public Class AIWorld
 
                                             dist = ai.game.HandyFunctionsObj.Distance(x, y, 0, nx, ny, 0, 9999)
                                             If dist > 0 And dist <= range Then
-                                                If owner.Value(nx, ny) = 2 AndAlso co_pressure.Value(nx, ny) > 0 Then
-                                                    If co_pressure.Value(nx, ny) < co_pressure.Value(x, y) Then
+                                                If owner.Value(nx, ny) = 2 AndAlso friendlyDistance.Value(nx, ny) > 0 Then
+                                                    If friendlyDistance.Value(nx, ny) < friendlyDistance.Value(x, y) Then
                                                         If slotsWithinRange.Contains(nx + (ny * (ai.map.MapWidth + 1))) Then
-                                                            If co_pressure.Value(nx, ny) * 100 + vp.Value(nx, ny) < bestScore Then
-                                                                bestScore = (co_pressure.Value(nx, ny) * 100) + vp.Value(nx, ny)
+                                                            If friendlyDistance.Value(nx, ny) * 100 + vp.Value(nx, ny) < bestScore Then
+                                                                bestScore = (friendlyDistance.Value(nx, ny) * 100) + vp.Value(nx, ny)
                                                                 bestX = nx
                                                                 bestY = ny
                                                             End If
@@ -3522,7 +3522,7 @@ Public Class AIWorld
                             If bestX > -1 Then
                                 number = troops.Value(x, y)
                                 troops.Value(x, y) = troops.Value(x, y) - number
-                                roi.Value(bestX, bestY) = roi.Value(bestX, bestY) + number
+                                incoming.Value(bestX, bestY) = incoming.Value(bestX, bestY) + number
                                 moved = 1
                             End If
 
@@ -3535,7 +3535,7 @@ Public Class AIWorld
 
         For x = 0 To ai.map.MapWidth
             For y = 0 To ai.map.MapHeight
-                troops.Value(x, y) = troops.Value(x, y) + roi.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next
         Next
 
