@@ -53,100 +53,100 @@ Public Class CustomDC2AICalls
         ' Runs only when the DC5 algorithm is allowed and Product is 6. A missing library variable
         ' reads as -1 for regimes and thresholds, and 0 for the divider and last round.
         If ai.VAR_DC5_ALGO_ALLOWED = 1 And TGame.Data.Product = 6 Then
-            Dim m1, m2, col1, row1, kills As Integer
-            Dim vm1, vm2, vm3, vm4, DivideCaus As Integer
-            Dim endturn As Integer
-            Dim vart, vamo As Integer
+            Dim regimeA, regimeB, col1, row1, kills As Integer
+            Dim majorA, minorA, majorB, minorB, DivideCaus As Integer
+            Dim lastRound As Integer
+            Dim killModifier, libVarNr As Integer
 
             With TGame.Data
-                vamo = .FindLibVar("VictoryRegimeA", "VR Basic Lib")
-                m1 = -1
-                If vamo > -1 Then
-                    m1 = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryRegimeA", "VR Basic Lib")
+                regimeA = -1
+                If libVarNr > -1 Then
+                    regimeA = TGame.Data.LibVarObj(libVarNr).value
                 End If
 
-                vamo = .FindLibVar("VictoryRegimeB", "VR Basic Lib")
-                m2 = -1
-                If vamo > -1 Then
-                    m2 = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryRegimeB", "VR Basic Lib")
+                regimeB = -1
+                If libVarNr > -1 Then
+                    regimeB = TGame.Data.LibVarObj(libVarNr).value
                 End If
                 ' Exits only when both regimes are unset. One side can still be -1 below.
-                If m1 <= 0 And m2 <= 0 Then
+                If regimeA <= 0 And regimeB <= 0 Then
                     Exit Sub
                 End If
 
-                vamo = .FindLibVar("VictoryMajorA", "VR Basic Lib")
-                vm1 = -1
-                If vamo > -1 Then
-                    vm1 = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryMajorA", "VR Basic Lib")
+                majorA = -1
+                If libVarNr > -1 Then
+                    majorA = TGame.Data.LibVarObj(libVarNr).value
                 End If
 
-                vamo = .FindLibVar("VictoryMinorA", "VR Basic Lib")
-                vm2 = -1
-                If vamo > -1 Then
-                    vm2 = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryMinorA", "VR Basic Lib")
+                minorA = -1
+                If libVarNr > -1 Then
+                    minorA = TGame.Data.LibVarObj(libVarNr).value
                 End If
 
 
-                vamo = .FindLibVar("VictoryMajorB", "VR Basic Lib")
-                vm3 = -1
-                If vamo > -1 Then
-                    vm3 = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryMajorB", "VR Basic Lib")
+                majorB = -1
+                If libVarNr > -1 Then
+                    majorB = TGame.Data.LibVarObj(libVarNr).value
                 End If
 
-                vamo = .FindLibVar("VictoryMinorB", "VR Basic Lib")
-                vm4 = -1
-                If vamo > -1 Then
-                    vm4 = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryMinorB", "VR Basic Lib")
+                minorB = -1
+                If libVarNr > -1 Then
+                    minorB = TGame.Data.LibVarObj(libVarNr).value
                 End If
 
-                vamo = .FindLibVar("VictoryCasualtyDivider", "VR Basic Lib")
+                libVarNr = .FindLibVar("VictoryCasualtyDivider", "VR Basic Lib")
                 DivideCaus = 0
-                If vamo > -1 Then
-                    DivideCaus = TGame.Data.LibVarObj(vamo).value
+                If libVarNr > -1 Then
+                    DivideCaus = TGame.Data.LibVarObj(libVarNr).value
                 End If
 
-                vamo = .FindLibVar("VictoryLastRound", "VR Basic Lib")
-                endturn = 0
-                If vamo > -1 Then
-                    endturn = TGame.Data.LibVarObj(vamo).value
+                libVarNr = .FindLibVar("VictoryLastRound", "VR Basic Lib")
+                lastRound = 0
+                If libVarNr > -1 Then
+                    lastRound = TGame.Data.LibVarObj(libVarNr).value
                 End If
             End With
             ' Each side's kills are scaled by the other regime's casualtyModifier percent, e.g.
             ' 300 kills at 50 becomes 150. A value of 0 or a missing value leaves kills unchanged.
-            kills = TGame.EventRelatedObj.CheckRegimeKills(m1, -1, -1, 1)
-            vart = Val(TGame.EventRelatedObj.CheckLibVarRegime(m2, "VR Basic Lib", "casualtyModifier", 0))
-            If vart > 0 Then
+            kills = TGame.EventRelatedObj.CheckRegimeKills(regimeA, -1, -1, 1)
+            killModifier = Val(TGame.EventRelatedObj.CheckLibVarRegime(regimeB, "VR Basic Lib", "casualtyModifier", 0))
+            If killModifier > 0 Then
                 ' The product is a Double stored into an Integer, so halves round to even: 301 *
                 ' 0.5 = 150.5 gives 150.
-                kills = kills * (vart / 100)
+                kills = kills * (killModifier / 100)
             End If
-            Dim kills2 As Integer = TGame.EventRelatedObj.CheckRegimeKills(m2, -1, -1, 1)
-            vart = Val(TGame.EventRelatedObj.CheckLibVarRegime(m1, "VR Basic Lib", "casualtyModifier", 0))
-            If vart > 0 Then
-                kills2 = kills2 * (vart / 100)
+            Dim kills2 As Integer = TGame.EventRelatedObj.CheckRegimeKills(regimeB, -1, -1, 1)
+            killModifier = Val(TGame.EventRelatedObj.CheckLibVarRegime(regimeA, "VR Basic Lib", "casualtyModifier", 0))
+            If killModifier > 0 Then
+                kills2 = kills2 * (killModifier / 100)
             End If
 
-            Dim votekills As Integer
+            Dim killBalance As Integer
             ' Net kills are taken from the side whose turn it is. If Turn is neither regime,
-            ' votekills stays 0.
-            If ai.game.Data.Turn = m1 Then
-                votekills = kills - kills2
-            ElseIf ai.game.Data.Turn = m2 Then
-                votekills = kills2 - kills
+            ' killBalance stays 0.
+            If ai.game.Data.Turn = regimeA Then
+                killBalance = kills - kills2
+            ElseIf ai.game.Data.Turn = regimeB Then
+                killBalance = kills2 - kills
             End If
 
             Dim VpModifier As Integer = 0
             If DivideCaus > 0 Then
                 ' Int floors, so net 23 with divider 5 gives 4, and -7 gives -2. A divider of 0 or
                 ' missing disables the modifier entirely.
-                votekills = Int(votekills / DivideCaus)
-                VpModifier = votekills
+                killBalance = Int(killBalance / DivideCaus)
+                VpModifier = killBalance
             Else
-                votekills = 0
+                killBalance = 0
             End If
-            If votekills > 0 Then
-                vamo = vamo
+            If killBalance > 0 Then
+                libVarNr = libVarNr
             End If
 
             Dim totalVP1, totalVP2, totalVP3 As Integer
@@ -158,31 +158,31 @@ Public Class CustomDC2AICalls
             For col1 = 0 To TGame.Data.MapObj(0).MapWidth
                 For row1 = 0 To TGame.Data.MapObj(0).MapHeight
                     totalVP1 += TGame.Data.MapObj(0).HexObj(col1, row1).VP
-                    If m1 = TGame.Data.MapObj(0).HexObj(col1, row1).Regime Then
+                    If regimeA = TGame.Data.MapObj(0).HexObj(col1, row1).Regime Then
                         totalVP2 += TGame.Data.MapObj(0).HexObj(col1, row1).VP
                     End If
-                    If m2 = TGame.Data.MapObj(0).HexObj(col1, row1).Regime Then
+                    If regimeB = TGame.Data.MapObj(0).HexObj(col1, row1).Regime Then
                         totalVP3 += TGame.Data.MapObj(0).HexObj(col1, row1).VP
                     End If
                 Next
             Next
             ' For regime A, victory is the mean of A's major and minor thresholds, and defeat is
-            ' B's minor. Example: vm1 100, vm2 60, modifier 4 gives victory 76. Math.Round rounds
+            ' B's minor. Example: majorA 100, minorA 60, modifier 4 gives victory 76. Math.Round rounds
             ' a .5 mean to even, so 80.5 gives 80.
-            If ai.game.Data.Turn = m1 Then
-                ai.VAR_VP_AT_VICTORY = Math.Round((vm1 + vm2) / 2) - VpModifier
-                ai.VAR_VP_AT_DEFEAT = vm4 - VpModifier
-            ElseIf ai.game.Data.Turn = m2 Then
+            If ai.game.Data.Turn = regimeA Then
+                ai.VAR_VP_AT_VICTORY = Math.Round((majorA + minorA) / 2) - VpModifier
+                ai.VAR_VP_AT_DEFEAT = minorB - VpModifier
+            ElseIf ai.game.Data.Turn = regimeB Then
                 'overrule the defaults as I want to reduce VP's owned from losers point of view instead of settings the winning/losing vp difference
-                ai.VAR_VP_AT_VICTORY = totalVP1 - (Math.Round((vm3 + vm4) / 2) - VpModifier)
+                ai.VAR_VP_AT_VICTORY = totalVP1 - (Math.Round((majorB + minorB) / 2) - VpModifier)
                 ' For regime B, both thresholds are the map total minus A-side values. Example:
-                ' total 200, vm3 100, vm4 60, modifier 4 gives victory 200 - (80 - 4) = 124. With
-                ' vm2 60, defeat is 200 - 60 - 4 = 136.
-                ai.VAR_VP_AT_DEFEAT = totalVP1 - vm2 - VpModifier
+                ' total 200, majorB 100, minorB 60, modifier 4 gives victory 200 - (80 - 4) = 124. With
+                ' minorA 60, defeat is 200 - 60 - 4 = 136.
+                ai.VAR_VP_AT_DEFEAT = totalVP1 - minorA - VpModifier
             End If
 
             ' Set even when the turn belongs to neither regime.
-            ai.VAR_VP_LAST_ROUND = endturn
+            ai.VAR_VP_LAST_ROUND = lastRound
         End If
     End Sub
 
