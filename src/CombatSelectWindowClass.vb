@@ -577,16 +577,16 @@ Public Class CombatSelectWindowClass
         '----------------------------------------------------------------------------------------------------------------
         DrawMod.TGame.EditObj.MapPopupMode = True
 
-        Dim pp As Integer
-        Dim pq As Integer
-        Dim pr As Integer
-        Dim ps As Integer
+        Dim hexDrawX As Integer
+        Dim hexDrawY As Integer
+        Dim centreX As Integer
+        Dim centreY As Integer
 
-        pp = 136
-        pq = 152
+        hexDrawX = 136
+        hexDrawY = 152
 
-        pr = pp
-        ps = pq
+        centreX = hexDrawX
+        centreY = hexDrawY
 
         ' The target hex is drawn at 136,152 in a 400x400 bitmap, with its six neighbours 106
         ' px across and 48 or 96 px down; direction 1 is straight above. The bitmap is placed
@@ -609,40 +609,40 @@ Public Class CombatSelectWindowClass
 
         game.CustomBitmapObj.DrawHex(game.SelectX, game.SelectY, 0, False, False, False, g4, 0, 0, 0, 1, False, True, True, Nothing, False)
 
-        DrawMod.DrawSimple(g2, bmpHex, pp, pq)
+        DrawMod.DrawSimple(g2, bmpHex, hexDrawX, hexDrawY)
 
         For n = 1 To 6
             Dim p2 = game.HandyFunctionsObj.HexNeighbour(game.SelectX, game.SelectY, 0, n)
             If p2.onmap = True Then
-                pp = pr
-                pq = ps
+                hexDrawX = centreX
+                hexDrawY = centreY
                 If n = 1 Then
-                    pq = pq - 96
+                    hexDrawY = hexDrawY - 96
                 End If
                 If n = 2 Then
-                    pp = pp + 106
-                    pq = pq - 48
+                    hexDrawX = hexDrawX + 106
+                    hexDrawY = hexDrawY - 48
                 End If
                 If n = 3 Then
-                    pp = pp + 106
-                    pq = pq + 48
+                    hexDrawX = hexDrawX + 106
+                    hexDrawY = hexDrawY + 48
                 End If
 
                 If n = 4 Then
-                    pq = pq + 96
+                    hexDrawY = hexDrawY + 96
                 End If
                 If n = 5 Then
-                    pp = pp - 106
-                    pq = pq + 48
+                    hexDrawX = hexDrawX - 106
+                    hexDrawY = hexDrawY + 48
                 End If
                 If n = 6 Then
-                    pp = pp - 106
-                    pq = pq - 48
+                    hexDrawX = hexDrawX - 106
+                    hexDrawY = hexDrawY - 48
                 End If
 
                 game.CustomBitmapObj.DrawHex(p2.x, p2.y, 0, False, False, False, g4, 0, 0, 0, 1, False, True, True, Nothing, False)
 
-                DrawMod.DrawSimple(g2, bmpHex, pp, pq)
+                DrawMod.DrawSimple(g2, bmpHex, hexDrawX, hexDrawY)
             End If
         Next
 
@@ -859,16 +859,16 @@ Public Class CombatSelectWindowClass
         ' decoded.
         AcquireOddsBlock()
 
-        Dim losses As Integer = 0
-        Dim winned As Integer = 0
-        Dim winnedByChance As Integer = 0
+        Dim runCount As Integer = 0
+        Dim failedCount As Integer = 0
+        Dim standoffCount As Integer = 0
 
-        Dim totalExpectationWins As Integer = 0
+        Dim successCount As Integer = 0
 
         Dim totalExpectationTotalFailed As Integer = 0
         Dim totalExpectationTotalWon As Integer = 0
 
-        Dim infoStr As Integer = 0
+        Dim blindAttackMarker As Integer = 0
 
         Dim modf As Integer
         Dim modf2 As Integer
@@ -973,16 +973,16 @@ Public Class CombatSelectWindowClass
                         y = y + 32
                     End If
                 Else
-                    ' Summary codes: 1001 is losses, which the tooltip uses as the number of
-                    ' simulation runs. 1002 is winned, 1003 winnedByChance, 1004
-                    ' totalExpectationWins and 2001 the blind-attack marker. Codes 3001 to
+                    ' Summary codes: 1001 is runCount, which the tooltip uses as the number of
+                    ' simulation runs. 1002 is failedCount, 1003 standoffCount, 1004
+                    ' successCount and 2001 the blind-attack marker. Codes 3001 to
                     ' 3006 are loss weights, read from Weight rather than Data2.
                     c7 = preview.Data1(cd)
-                    If c7 = 1001 Then losses = preview.Data2(cd)
-                    If c7 = 1002 Then winned = preview.Data2(cd)
-                    If c7 = 1003 Then winnedByChance = preview.Data2(cd)
-                    If c7 = 1004 Then totalExpectationWins = preview.Data2(cd)
-                    If c7 = 2001 Then infoStr = preview.Data2(cd)
+                    If c7 = 1001 Then runCount = preview.Data2(cd)
+                    If c7 = 1002 Then failedCount = preview.Data2(cd)
+                    If c7 = 1003 Then standoffCount = preview.Data2(cd)
+                    If c7 = 1004 Then successCount = preview.Data2(cd)
+                    If c7 = 2001 Then blindAttackMarker = preview.Data2(cd)
                     If c7 = 3001 Then modf = preview.Weight(cd)
                     If c7 = 3002 Then modf2 = preview.Weight(cd)
                     If c7 = 3003 Then modf3 = preview.Weight(cd)
@@ -997,7 +997,7 @@ Public Class CombatSelectWindowClass
 
         ' isBlindAttack comes from the last preview, so the "Blind Attack" title shows only on
         ' the redraw after a calculation, and only for regular attacks.
-        If infoStr < 1 Then
+        If blindAttackMarker < 1 Then
             isBlindAttack = False
         Else
             isBlindAttack = True
@@ -1005,11 +1005,11 @@ Public Class CombatSelectWindowClass
 
         ' With more than one simulation run the odds come from the run counts. Ranged attacks
         ' always use the plain strength totals of codes 26 and 28.
-        Dim chanceb As Boolean = False
-        If losses > 1 Then chanceb = True
+        Dim useRunCounts As Boolean = False
+        If runCount > 1 Then useRunCounts = True
 
         If game.EditObj.OrderType = 11 Then
-            chanceb = False
+            useRunCounts = False
         End If
 
         Dim s4 As String = ""
@@ -1035,14 +1035,14 @@ Public Class CombatSelectWindowClass
             co = totalExpectationTotalFailed
             ci = totalExpectationTotalWon
 
-            ' The tooltip reads totalExpectationWins as successful attacks, winned as failed
-            ' ones and winnedByChance as standoffs, each standoff counting half a failure
+            ' The tooltip reads successCount as successful attacks, failedCount as failed
+            ' ones and standoffCount as standoffs, each standoff counting half a failure
             ' here. Both sums get +1 so that zero successes can't divide by zero. Example: 6
             ' successes, 3 failures and 1 standoff give Won = 3000 + 500 + 1 = 3501 and Failed
             ' = 6000 + 1 = 6001, so winProb is 0.583.
-            If chanceb Then
-                totalExpectationTotalWon = 1000 * winned + 500 * winnedByChance
-                totalExpectationTotalFailed = 1000 * totalExpectationWins
+            If useRunCounts Then
+                totalExpectationTotalWon = 1000 * failedCount + 500 * standoffCount
+                totalExpectationTotalFailed = 1000 * successCount
                 totalExpectationTotalWon += 1
                 totalExpectationTotalFailed += 1
 
@@ -1401,7 +1401,7 @@ Public Class CombatSelectWindowClass
         ' measures over 300 px in introFont2.
         If game.Data.SubProduct > 0 And game.Data.Product = 6 And (InStr(odds, "odds") > 0 Or InStr(odds, "return fire") > 0) And InStr(odds, "unknown") < 1 Then
             If s7 = "" Then s7 = "For a result in your favor"
-            If chanceb = True Then
+            If useRunCounts = True Then
 
                 DrawMod.DrawBlock(graphicsObj, 583, 556, 115, 80, 0, 0, 0, 65)
                 DrawMod.DrawBlock(graphicsObj, 468, 556, 344, 25, 255, 255, 255, 255)
@@ -1429,7 +1429,7 @@ Public Class CombatSelectWindowClass
                 Dim i2 As Integer = 0
                 ' Share of simulation runs that succeeded: 6 successes out of 6 + 3 + 1 runs
                 ' gives 60%.
-                If totalExpectationWins > 0 Then i2 = CInt((100 * totalExpectationWins) / (totalExpectationWins + winned + winnedByChance))
+                If successCount > 0 Then i2 = CInt((100 * successCount) / (successCount + failedCount + standoffCount))
 
                 Dim s5 As String
                 s5 = i2.ToString & "%"
@@ -1464,7 +1464,7 @@ Public Class CombatSelectWindowClass
 
                 Dim tempStr As String
                 tempStr = vbCrLf & "Friendly losses expected: " & (Math.Round(loss1 / 10, 1)).ToString & " sub formations." & vbCrLf & "Enemy losses expected: " & (Math.Round(loss2 / 10, 1)).ToString & " sub formations."
-                AddMouse(New Rectangle(468, 556, 344, 80), "Odds", "Odds is based on combat strength odds. In this case " & CStr(co) & " versus " & CStr(ci) & "." & vbCrLf & vbCrLf & "Chance signifies the chance to 'take' the Hex. " & vbCrLf & "Of a total of " & CStr(losses) & " simulation runs there was: " & CStr(totalExpectationWins) & "x succesful attack, " & CStr(winned) & "x failed attacks and " & CStr(winnedByChance) & "x standoffs." & vbCrLf & vbCrLf & "Losses signifies which side will incur more losses during the fighting. We expect the following losses: " & tempStr, -1, -1)
+                AddMouse(New Rectangle(468, 556, 344, 80), "Odds", "Odds is based on combat strength odds. In this case " & CStr(co) & " versus " & CStr(ci) & "." & vbCrLf & vbCrLf & "Chance signifies the chance to 'take' the Hex. " & vbCrLf & "Of a total of " & CStr(runCount) & " simulation runs there was: " & CStr(successCount) & "x succesful attack, " & CStr(failedCount) & "x failed attacks and " & CStr(standoffCount) & "x standoffs." & vbCrLf & vbCrLf & "Losses signifies which side will incur more losses during the fighting. We expect the following losses: " & tempStr, -1, -1)
             Else
 
                 DrawMod.DrawBlock(graphicsObj, 468, 556, 344, 25, 255, 255, 255, 255)
@@ -1488,7 +1488,7 @@ Public Class CombatSelectWindowClass
                 End If
 
                 Dim i2 As Integer = 0
-                If totalExpectationWins > 0 Then i2 = CInt((100 * totalExpectationWins) / (totalExpectationWins + winned + winnedByChance))
+                If successCount > 0 Then i2 = CInt((100 * successCount) / (successCount + failedCount + standoffCount))
 
                 Dim s5 As String
                 s5 = "ATTACK"
