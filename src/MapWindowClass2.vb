@@ -2864,10 +2864,10 @@ Public Class MapWindowClass2
                             ' TempValue is saved because MakeMovePrediction2 writes into it. It is
                             ' put back hex by hex in the loop below, so the move or order overlay
                             ' survives.
-                            Dim temptemp(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight) As Integer
+                            Dim savedTempValue(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight) As Integer
                             For tx = 0 To game.Data.MapObj(0).MapWidth
                                 For ty = 0 To game.Data.MapObj(0).MapHeight
-                                    temptemp(tx, ty) = game.EditObj.TempValue(0).Value(tx, ty)
+                                    savedTempValue(tx, ty) = game.EditObj.TempValue(0).Value(tx, ty)
                                 Next
                             Next
                             game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, t3, 0, t2 * 2, game.Data.UnitObj(game.EditObj.UnitSelected).X, game.Data.UnitObj(game.EditObj.UnitSelected).Y, , False, True, False, False, False, True, True)
@@ -2883,7 +2883,7 @@ Public Class MapWindowClass2
                                     Else
                                         game.EditObj.TempValue4(0).Value(tx, ty) = 9999
                                     End If
-                                    game.EditObj.TempValue(0).Value(tx, ty) = temptemp(tx, ty)
+                                    game.EditObj.TempValue(0).Value(tx, ty) = savedTempValue(tx, ty)
                                 Next
                             Next
                         Else
