@@ -314,7 +314,7 @@ Public Class AIWorld
 
                     ' Troops are counted over the whole map here, but SetEndValues counts them
                     ' only inside the window.
-                    If troops.Value(x, y) > 0 Then tFriendlyTroops += CInt(troops.Value(x, y))
+                    If troops.Value(x, y) > 0 Then tFriendlyTroops += troops.Value(x, y)
 
                     If x >= limX And x <= limX2 And y >= limY And y <= limY2 Then
                         If TGame.HandyFunctionsObj.HasHexRoad(x, y, 0) = True Then
@@ -333,7 +333,7 @@ Public Class AIWorld
                         tEnemyVP += ai.map.HexObj(x, y).VP + ai.game.Data.RegimeObj(ai.GetGameDataTurn()).AIVP(0).Value(x, y)
                     End If
 
-                    If troops.Value(x, y) > 0 Then tEnemyTroops += CInt(troops.Value(x, y))
+                    If troops.Value(x, y) > 0 Then tEnemyTroops += troops.Value(x, y)
 
                     If x >= limX And x <= limX2 And y >= limY And y <= limY2 Then
                         If enemySupply.Value(x, y) <= ai.VAR_SUPPLY_MAXIMUM_RANGE Then
@@ -386,7 +386,7 @@ Public Class AIWorld
                     If x >= limX And x <= limX2 And y >= limY And y <= limY2 Then
                         ' Troops, road hexes and supply are counted only inside the window, while
                         ' VP covers the whole map.
-                        If troops.Value(x, y) > 0 Then tFriendlyTroops += CInt(troops.Value(x, y))
+                        If troops.Value(x, y) > 0 Then tFriendlyTroops += troops.Value(x, y)
 
                         If TGame.HandyFunctionsObj.HasHexRoad(x, y, 0) = True Then
                             tFriendlyHex += 1
@@ -405,7 +405,7 @@ Public Class AIWorld
 
                     If x >= limX And x <= limX2 And y >= limY And y <= limY2 Then
 
-                        If troops.Value(x, y) > 0 Then tEnemyTroops += CInt(troops.Value(x, y))
+                        If troops.Value(x, y) > 0 Then tEnemyTroops += troops.Value(x, y)
 
                         If enemySupply.Value(x, y) <= ai.VAR_SUPPLY_MAXIMUM_RANGE Then
                             tEnemyInSupply += troops.Value(x, y)
@@ -458,7 +458,7 @@ Public Class AIWorld
                         End If
                     End If
 
-                    If troops.Value(x, y) > 0 Then tFriendlyTroops += CInt(troops.Value(x, y))
+                    If troops.Value(x, y) > 0 Then tFriendlyTroops += troops.Value(x, y)
 
                     If x >= limX And x <= limX2 And y >= limY And y <= limY2 Then
                         If TGame.HandyFunctionsObj.HasHexRoad(x, y, 0) = True Then
@@ -477,7 +477,7 @@ Public Class AIWorld
                         End If
                     End If
 
-                    If troops.Value(x, y) > 0 Then tEnemyTroops += CInt(troops.Value(x, y))
+                    If troops.Value(x, y) > 0 Then tEnemyTroops += troops.Value(x, y)
 
                     If x >= limX And x <= limX2 And y >= limY And y <= limY2 Then
                         If enemySupply.Value(x, y) <= ai.VAR_SUPPLY_MAXIMUM_RANGE Then
@@ -540,13 +540,13 @@ Public Class AIWorld
                     If ai.map.HexObj(x, y).VP + ai.game.Data.RegimeObj(ai.GetGameDataTurn()).AIVP(0).Value(x, y) > 0 Then
                         tFriendlyVP = tFriendlyVP + ai.map.HexObj(x, y).VP + ai.game.Data.RegimeObj(ai.GetGameDataTurn()).AIVP(0).Value(x, y)
                     End If
-                    If troops.Value(x, y) > 0 Then tFriendlyTroops = tFriendlyTroops + CInt(troops.Value(x, y))
+                    If troops.Value(x, y) > 0 Then tFriendlyTroops = tFriendlyTroops + troops.Value(x, y)
                 ElseIf owner.Value(x, y) = 2 Then
 
                     If ai.map.HexObj(x, y).VP + ai.game.Data.RegimeObj(ai.GetGameDataTurn()).AIVP(0).Value(x, y) > 0 Then
                         tEnemyVP = tEnemyVP + ai.map.HexObj(x, y).VP + ai.game.Data.RegimeObj(ai.GetGameDataTurn()).AIVP(0).Value(x, y)
                     End If
-                    If troops.Value(x, y) > 0 Then tEnemyTroops = tEnemyTroops + CInt(troops.Value(x, y))
+                    If troops.Value(x, y) > 0 Then tEnemyTroops = tEnemyTroops + troops.Value(x, y)
                 End If
             Next
         Next
@@ -1670,10 +1670,10 @@ Public Class AIWorld
                     For x = 0 To ai.map.MapWidth
                         For y = 0 To ai.map.MapHeight
                             If frontline.Value(x, y) = .FrontID And owner.Value(x, y) = 1 Then
-                                tPower += CInt(troops.Value(x, y))
+                                tPower += troops.Value(x, y)
                                 If friendlySupply.Value(x, y) > CInt((ai.VAR_SUPPLY_MAXIMUM_RANGE + ai.VAR_SUPPLY_25PERCENT_RANGE) / 2) Then
                                     If ai.game.Data.MapObj(0).HexObj(x, y).Regime = ai.game.Data.Turn Then
-                                        outPower += CInt(troops.Value(x, y))
+                                        outPower += troops.Value(x, y)
                                     End If
                                 ElseIf friendlySupply.Value(x, y) > CInt((ai.VAR_SUPPLY_50PERCENT_RANGE + ai.VAR_SUPPLY_25PERCENT_RANGE) / 2) Then
                                     If ai.game.Data.MapObj(0).HexObj(x, y).Regime = ai.game.Data.Turn Then
@@ -2537,7 +2537,7 @@ Public Class AIWorld
                     If frontline.Value(co.x, co.y) = front.FrontID Then
                         If blocked.Value(co.x, co.y) = 0 Then
                             If troops.Value(co.x, co.y) > 0 Then
-                                number = CInt(troops.Value(co.x, co.y))
+                                number = troops.Value(co.x, co.y)
                                 If getRealScore = True Then
                                     number = ModifyPower(number, friendlySupply.Value(co.x, co.y), False, Nothing, True)
                                 Else
@@ -2617,7 +2617,7 @@ Public Class AIWorld
                     If blocked.Value(co.x, co.y) = 0 Then
                         If troops.Value(co.x, co.y) > 0 Then
 
-                            number = CInt(troops.Value(co.x, co.y))
+                            number = troops.Value(co.x, co.y)
                             number = ModifyPower(number, enemySupply.Value(co.x, co.y), False, Nothing, False)
 
                             If number > 0 Then hits += 1
