@@ -2154,14 +2154,12 @@ Public Class ResourceWindowClass2
 
             Dim endDate As Date
             Dim timeSp As TimeSpan
-            Dim rounds7 As Integer
             endDate = New Date()
             endDate = endDate.AddYears(game.Data.StartData.Year - 1)
             endDate = endDate.AddMonths(game.Data.StartData.Month - 1)
             endDate = endDate.AddDays(game.Data.StartData.Day - 1)
             endDate = endDate.AddHours(game.Data.StartData.Hour)
-            rounds7 = finalTurn
-            timeSp = New TimeSpan(0, (rounds7 - 1) * game.Data.AlternateRound2, 0, 0)
+            timeSp = New TimeSpan(0, (finalTurn - 1) * game.Data.AlternateRound2, 0, 0)
             endDate = endDate.Add(timeSp)
             endDateText = Trim(Str(endDate.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(endDate.Month), 3) + " " + Trim(Str(endDate.Year)) + " " + Trim(Str(endDate.Hour)) + ":00"
         End If
@@ -2663,14 +2661,12 @@ Public Class ResourceWindowClass2
 
             Dim endDate As Date
             Dim timeSp2 As TimeSpan
-            Dim rounds7 As Integer
             endDate = New Date()
             endDate = endDate.AddYears(game.Data.StartData.Year - 1)
             endDate = endDate.AddMonths(game.Data.StartData.Month - 1)
             endDate = endDate.AddDays(game.Data.StartData.Day - 1)
             endDate = endDate.AddHours(game.Data.StartData.Hour)
-            rounds7 = finalTurn
-            timeSp2 = New TimeSpan(0, (rounds7 - 1) * game.Data.AlternateRound2, 0, 0)
+            timeSp2 = New TimeSpan(0, (finalTurn - 1) * game.Data.AlternateRound2, 0, 0)
             endDate = endDate.Add(timeSp2)
             endDateText = Trim(Str(endDate.Day)) + "." + Left(game.HandyFunctionsObj.GetMonth(endDate.Month), 3) + " " + Trim(Str(endDate.Year)) + " " + Trim(Str(endDate.Hour)) + ":00"
         End If
