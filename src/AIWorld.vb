@@ -630,8 +630,8 @@ Public Class AIWorld
                 If plan.Front(front).FrontType = 1 Then
                     s = s & vbCrLf
                     s = s & "STANCE: "
-                    If plan.Front(front).StartStance = 3 Then s = s & "ATTACK"
-                    If plan.Front(front).StartStance = 2 Then s = s & "HOLD"
+                    If plan.Front(front).StartStance = DC2Enumerations.FrontStance.Offensive Then s = s & "ATTACK"
+                    If plan.Front(front).StartStance = DC2Enumerations.FrontStance.Defensive Then s = s & "HOLD"
                     If plan.Front(front).StartStance = 1 Then s = s & "RETREAT"
                 End If
                 s = s & ", AVG.STRENGTH: " & plan.Front(front).AverageStrength.ToString
@@ -1736,15 +1736,15 @@ Public Class AIWorld
                     ' attackRange is 4 by default. In attack stance it grows with
                     ' OrigAverageStrength: 4.6 and up gives 7, 4.1 gives 6, 3.6 gives 5. The first
                     ' iteration adds 1, and attack steps are half of it rounded up, so 8 gives 4.
-                    If front.Stance = 2 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                         attackRange = 4
-                    ElseIf front.Stance = 3 And front.OrigAverageStrength >= 4.6 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive And front.OrigAverageStrength >= 4.6 Then
                         attackRange = 7
-                    ElseIf front.Stance = 3 And front.OrigAverageStrength >= 4.1 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive And front.OrigAverageStrength >= 4.1 Then
                         attackRange = 6
-                    ElseIf front.Stance = 3 And front.OrigAverageStrength >= 3.6 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive And front.OrigAverageStrength >= 3.6 Then
                         attackRange = 5
-                    ElseIf front.Stance = 3 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         attackRange = 4
                     Else
                         attackRange = 4
@@ -1754,7 +1754,7 @@ Public Class AIWorld
                         attackRange += 1
                     End If
 
-                    If front.Stance = 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
 
                         'Hvis det er en oprindelig firsklinje, så skal den altid angribe. Men hvis det er en kunstig front, så er det kun på run > 1 der gælder. På den måde forbliver et slag 
                         'altid et primært anbefalet slag som andre syntetiske slag tager et stykke fra.
@@ -1785,7 +1785,7 @@ Public Class AIWorld
                             CellularAutomatonSpreadOut(front, 1, False, 7)
                         End If
 
-                    ElseIf front.Stance = 2 Or iteration > 1 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Or iteration > 1 Then
 
 
                         ' From the second iteration on, fronts in every stance but attack take
@@ -1837,13 +1837,13 @@ Public Class AIWorld
                 If front.FrontType = 1 Then
                     attackRange = 4
 
-                    If front.Stance = 3 Then
+                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         If front.FrontID < 1000000 Or run > 1 Then
                             ' The cheap path attacks for 2 steps in attack stance and 1 step
                             ' otherwise.
                             CellularAutomatonAttack(front, Math.Max(1, CInt(attackRange / 2)))
                         End If
-                    ElseIf front.Stance = 2 Or iteration > 1 Then
+                    ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Or iteration > 1 Then
                         If front.FrontID < 1000000 Or run > 1 Then
                             If attackRange >= 2 Then
                                 CellularAutomatonAttack(front, 1)
@@ -2048,10 +2048,10 @@ Public Class AIWorld
                                             ' stance, 6 in hold and 10 otherwise. Below it the hex
                                             ' is only damaged.
                                             takeOverRatio = 10
-                                            If front.Stance = 3 Then takeOverRatio = 3
+                                            If front.Stance = DC2Enumerations.FrontStance.Offensive Then takeOverRatio = 3
                                             workmatrix.Value(targetX, targetY) = 1
 
-                                            If front.Stance = 2 Then
+                                            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                                 takeOverRatio = 6
                                             End If
 

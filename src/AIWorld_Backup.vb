@@ -750,8 +750,8 @@ Public Class AIWorld_Backup
                 If plan.Front(i).FrontType = 1 Then
                     t += vbNewLine
                     t += "STANCE: "
-                    If plan.Front(i).StartStance = 3 Then t += "ATTACK"
-                    If plan.Front(i).StartStance = 2 Then t += "HOLD"
+                    If plan.Front(i).StartStance = DC2Enumerations.FrontStance.Offensive Then t += "ATTACK"
+                    If plan.Front(i).StartStance = DC2Enumerations.FrontStance.Defensive Then t += "HOLD"
                     If plan.Front(i).StartStance = 1 Then t += "RETREAT"
                 End If
                 t = t + ", AVG.STRENGTH: " + plan.Front(i).averagestrength.ToString
@@ -1859,11 +1859,11 @@ Public Class AIWorld_Backup
                     ' Depth by stance: hold 3; attack 5 when OrigAverageStrength is 3.5 or more,
                     ' otherwise attack 4; any other stance 2. The first iteration adds 1.
                     dist = 4
-                    If fronting.Stance = 2 Then
+                    If fronting.Stance = DC2Enumerations.FrontStance.Defensive Then
                         dist = 3
-                    ElseIf fronting.Stance = 3 And fronting.OrigAverageStrength >= 3.5 Then
+                    ElseIf fronting.Stance = DC2Enumerations.FrontStance.Offensive And fronting.OrigAverageStrength >= 3.5 Then
                         dist = 5
-                    ElseIf fronting.Stance = 3 Then
+                    ElseIf fronting.Stance = DC2Enumerations.FrontStance.Offensive Then
                         dist = 4
                     Else
                         dist = 2
@@ -1873,7 +1873,7 @@ Public Class AIWorld_Backup
                         dist += 1
                     End If
 
-                    If fronting.Stance = 3 Then 'attacking front
+                    If fronting.Stance = DC2Enumerations.FrontStance.Offensive Then 'attacking front
 
                         ' Fronts with an ID of 1000000 or more do not attack in the first run.
                         ' Attack passes are half the depth rounded up, so depth 6 gives 3.
@@ -1901,7 +1901,7 @@ Public Class AIWorld_Backup
 
                         tempcounter = tempcounter
 
-                    ElseIf fronting.Stance = 2 Or iteration > 1 Then
+                    ElseIf fronting.Stance = DC2Enumerations.FrontStance.Defensive Or iteration > 1 Then
                         If fronting.FrontID < 1000000 Or run > 1 Then
                             If dist >= 2 Then
                                 CellularAutomatonAttack(fronting, Math.Ceiling(dist / 2))
@@ -1948,13 +1948,13 @@ Public Class AIWorld_Backup
                 If fronting.FrontType = 1 Then
                     dist = 4
 
-                    If fronting.Stance = 3 Then 'attacking front
+                    If fronting.Stance = DC2Enumerations.FrontStance.Offensive Then 'attacking front
                         If fronting.FrontID < 1000000 Or run > 1 Then
                             ' Depth is fixed at 4 in this branch, so attacking fronts get 2 passes
                             ' and holding fronts 1.
                             CellularAutomatonAttack(fronting, Math.Max(1, CInt(dist / 2)))
                         End If
-                    ElseIf fronting.Stance = 2 Or iteration > 1 Then
+                    ElseIf fronting.Stance = DC2Enumerations.FrontStance.Defensive Or iteration > 1 Then
                         If fronting.FrontID < 1000000 Or run > 1 Then
                             If dist >= 2 Then
                                 CellularAutomatonAttack(fronting, 1)
@@ -2126,13 +2126,13 @@ Public Class AIWorld_Backup
                                     tempMoving = 10
                                     ' Conquest needs a ratio of 3 for attack stance, 6 for hold
                                     ' and 10 for any other stance.
-                                    If front.Stance = 3 Then
+                                    If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                         tempMoving = 3
                                     End If
                                     ' The mark is set before the conquest test, so the hex cannot
                                     ' be attacked again in this pass even if it holds.
                                     moved.Value(targetX, targetY) = 1
-                                    If front.Stance = 2 Then
+                                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then
                                         tempMoving = 6
                                     End If
 
