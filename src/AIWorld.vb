@@ -3987,7 +3987,7 @@ Public Class AIWorld
     ''' <summary>
     ''' Friendly spread for one front, or for all fronts when front is Nothing. Troops move from
     ''' crowded hexes toward friendly hexes with the lowest troops-to-enemy-pressure ratio, less the
-    ''' bottleneck. Moves collect in workrelat and land at the end.
+    ''' bottleneck. Moves collect in incoming and land at the end.
     ''' </summary>
     Public Sub CellularAutomatonSpreadOut(ByVal front As AIFront, ByVal range As Integer, Optional ByRef roadsOnly As Boolean = False, Optional ByRef callNumber As Integer = 99)
         Dim newValue As Integer
@@ -4016,7 +4016,7 @@ Public Class AIWorld
         Dim cnt As Integer
         Dim steps As Integer
         Dim t1 As Integer
-        Dim workrelat As AIMatrix
+        Dim incoming As AIMatrix
         Dim OneUsed As AIMatrix
         Dim OneUsedHelp As AIMatrix
         Dim slotsWithinRange As HashSet(Of Integer)
@@ -4092,7 +4092,7 @@ Public Class AIWorld
         ratioMatrix.RemoveValueByPercentage(friendlyBottleneck, 100)
         ratioMatrix.RemoveValueByPercentage(friendlyBottleneck, 100)
 
-        workrelat = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
         unitCount = 9999
         needToSee = 9999
 
@@ -4193,7 +4193,7 @@ Public Class AIWorld
                                                 If slotsWithinRange.Contains(nx + (ny * (ai.map.MapWidth + 1))) Then
                                                     If co_pressure.Value(nx, ny) > 0 And ratioMatrix.Value(nx, ny) - friendlyBottleneck.Value(nx, ny) < bestValue Then
                                                         If friendlySupply.Value(nx, ny) < 9999 Then
-                                                            If needToSee > 0 Or troops.Value(nx, ny) + workrelat.Value(nx, ny) > 0 Then
+                                                            If needToSee > 0 Or troops.Value(nx, ny) + incoming.Value(nx, ny) > 0 Then
                                                                 bestValue = ratioMatrix.Value(nx, ny) - friendlyBottleneck.Value(nx, ny)
                                                                 bestX = nx
                                                                 bestY = ny
@@ -4245,7 +4245,7 @@ Public Class AIWorld
                                     If allowed = True Then
                                         If frontline.Value(nx, ny) = hasHex OrElse hasHex = -1 OrElse frontline.Value(nx, ny) < 1 Then
                                             If owner.Value(nx, ny) = 1 AndAlso co_pressure.Value(nx, ny) > 0 AndAlso friendlySupply.Value(nx, ny) < 9999 Then
-                                                If needToSee > 0 OrElse troops.Value(nx, ny) + workrelat.Value(nx, ny) > 0 Then
+                                                If needToSee > 0 OrElse troops.Value(nx, ny) + incoming.Value(nx, ny) > 0 Then
 
                                                     t1 = ratioMatrix.Value(nx, ny) - friendlyBottleneck.Value(nx, ny)
                                                     If t1 < bestValue Then
@@ -4264,13 +4264,13 @@ Public Class AIWorld
 
 
                     If bestX > -1 Then
-                        newValue = bestValue + workrelat.Value(bestX, bestY)
+                        newValue = bestValue + incoming.Value(bestX, bestY)
                         currentValue = ratioMatrix.Value(x, y)
                         ' Troops move only if the target, counting pending arrivals, stays below
                         ' the source's ratio.
                         If newValue < currentValue Then
 
-                            If troops.Value(bestX, bestY) + workrelat.Value(bestX, bestY) < 1 Then
+                            If troops.Value(bestX, bestY) + incoming.Value(bestX, bestY) < 1 Then
                                 needToSee -= 1
                             End If
 
@@ -4293,7 +4293,7 @@ Public Class AIWorld
                                 frontline.Value(bestX, bestY) = frontline.Value(x, y)
                             End If
                             troops.Value(x, y) = troops.Value(x, y) - troopsToSpend2
-                            workrelat.Value(bestX, bestY) = workrelat.Value(bestX, bestY) + troopsToSpend2
+                            incoming.Value(bestX, bestY) = incoming.Value(bestX, bestY) + troopsToSpend2
                             If co_pressure.Value(x, y) = 0 Then
                                 ' With no pressure the ratio is set to 999, which no later move
                                 ' undercuts.
@@ -4305,7 +4305,7 @@ Public Class AIWorld
                             If co_pressure.Value(bestX, bestY) = 0 Then
                                 ratioMatrix.Value(bestX, bestY) = 999
                             Else
-                                ratioMatrix.Value(bestX, bestY) = CInt(100 * ((troops.Value(bestX, bestY) + workrelat.Value(bestX, bestY)) / co_pressure.Value(bestX, bestY)))
+                                ratioMatrix.Value(bestX, bestY) = CInt(100 * ((troops.Value(bestX, bestY) + incoming.Value(bestX, bestY)) / co_pressure.Value(bestX, bestY)))
                             End If
 
 
@@ -4321,7 +4321,7 @@ Public Class AIWorld
 
         For x = limX To limX2
             For y = limY To limY2
-                troops.Value(x, y) = troops.Value(x, y) + workrelat.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next
         Next
 
@@ -4349,7 +4349,7 @@ Public Class AIWorld
         Dim number As Integer
         Dim cnt As Integer
         Dim step2 As Integer
-        Dim workrelat As AIMatrix
+        Dim incoming As AIMatrix
         Dim maxNumber As Integer = 99999
         Dim slotsWithinRange As HashSet(Of Integer)
 
@@ -4358,7 +4358,7 @@ Public Class AIWorld
         co_pressure = ai.SetEnemyPressureMatrix(owner, troops, frontline, front.FrontID, limX, limY, limX2, limY2)
         ro = ai.SetRatioInPercentage(troops, co_pressure, frontline, front.FrontID)
 
-        workrelat = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
 
         Do
             cnt = 0
@@ -4384,8 +4384,8 @@ Public Class AIWorld
                                             If dist > 0 And dist <= MAX_NUMBER_OF_STEPS Then
                                                 If owner.Value(tx, ty) = 1 Then
                                                     If slotsWithinRange.Contains(tx + (ty * (ai.map.MapWidth + 1))) Then
-                                                        If friendlySupplyRoute.Value(tx, ty) + workrelat.Value(tx, ty) < bestValue And Not (tx = x And ty = y) Then
-                                                            bestValue = friendlySupplyRoute.Value(tx, ty) + workrelat.Value(tx, ty)
+                                                        If friendlySupplyRoute.Value(tx, ty) + incoming.Value(tx, ty) < bestValue And Not (tx = x And ty = y) Then
+                                                            bestValue = friendlySupplyRoute.Value(tx, ty) + incoming.Value(tx, ty)
                                                             bestX = tx
                                                             bestY = ty
                                                         End If
@@ -4404,7 +4404,7 @@ Public Class AIWorld
                                 troops.Value(x, y) -= number
 
                                 If 0 > troops.Value(x, y) Then troops.Value(x, y) = 0
-                                workrelat.Value(bestX, bestY) = workrelat.Value(bestX, bestY) + number
+                                incoming.Value(bestX, bestY) = incoming.Value(bestX, bestY) + number
                                 If co_pressure.Value(x, y) = 0 Then
                                     ro.Value(x, y) = 999
                                 Else
@@ -4430,7 +4430,7 @@ Public Class AIWorld
         For x = limX To limX2
             For y = limY To limY2
                 If 0 > troops.Value(x, y) Then troops.Value(x, y) = 0
-                troops.Value(x, y) = troops.Value(x, y) + workrelat.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next
         Next
 
@@ -4446,7 +4446,7 @@ Public Class AIWorld
         If range < 1 Then Exit Sub
 
         Dim co_pressure As AIMatrix
-        Dim workrelat As AIMatrix
+        Dim incoming As AIMatrix
         Dim orig_press(,) As Double
         Dim orig_troops(,) As Integer
         Dim touchedByEnemy(,) As Boolean
@@ -4463,28 +4463,28 @@ Public Class AIWorld
         Dim ty As Integer
         Dim nx As Integer
         Dim ny As Integer
-        Dim mz As Integer
+        Dim wrappedX As Integer
         Dim w As Integer
         Dim cnt As Integer
         Dim relativeDist As Integer
         Dim facing As Integer
         Dim dirNr As Integer
-        Dim relat As Integer
+        Dim riverType As Integer
         Dim riverLevel As Integer
         Dim riverBypass As Boolean
         Dim riverName As String
         Dim vTroops As Integer
-        Dim npNum As Integer
+        Dim movableTroops As Integer
         Dim press As Double
         Dim maxPress As Double
         Dim tempPercentFactor As Double
         Dim bestNx As Integer
         Dim bestNy As Integer
-        Dim bestNpyNum As Integer
+        Dim bestMoveNum As Integer
         Dim bestPress As Double
         Dim targetTroops As Double
-        Dim nxPress As Double
-        Dim npPoint2 As Double
+        Dim targetPress As Double
+        Dim targetRatio As Double
         Dim balance As Double
         Dim amount As Double
         Dim neighbourSum As Double
@@ -4497,7 +4497,7 @@ Public Class AIWorld
 
         co_pressure = ai.SetFriendlyPressureMatrix(owner, troops, limX, limY, limX2, limY2)
 
-        workrelat = New AIMatrix(ai)
+        incoming = New AIMatrix(ai)
 
         ReDim orig_press(ai.map.MapWidth, ai.map.MapHeight)
         ReDim orig_troops(ai.map.MapWidth, ai.map.MapHeight)
@@ -4568,47 +4568,47 @@ Public Class AIWorld
                         vTroops = troops.Value(x, y)
                         ' A hex's own fill counts troops it received in this call, but only
                         ' troops.Value can be sent on.
-                        press = CDbl(vTroops) + CDbl(workrelat.Value(x, y))
+                        press = CDbl(vTroops) + CDbl(incoming.Value(x, y))
                         maxPress = orig_press(x, y)
                         tempPercentFactor = press / maxPress
 
-                        npNum = Math.Min(vTroops, orig_troops(x, y))
+                        movableTroops = Math.Min(vTroops, orig_troops(x, y))
 
-                        If npNum > 0 Then
+                        If movableTroops > 0 Then
                             bestNx = -1
                             bestNy = -1
-                            bestNpyNum = 0
+                            bestMoveNum = 0
                             bestPress = tempPercentFactor
 
                             For nx = x - (range + 1) To x + (range + 1)
                                 For ny = y - (range + 1) To y + (range + 1)
-                                    mz = nx
+                                    wrappedX = nx
 
                                     If ai.map.MapLoop Then
                                         w = ai.map.MapWidth + 1
-                                        mz = (mz Mod w + w) Mod w
+                                        wrappedX = (wrappedX Mod w + w) Mod w
                                     End If
 
-                                    If mz >= limX AndAlso mz <= limX2 AndAlso ny >= limY AndAlso ny <= limY2 Then
-                                        If orig_press(mz, ny) <= 0.0 Then Continue For
-                                        If touchedByEnemy(mz, ny) = False Then Continue For
+                                    If wrappedX >= limX AndAlso wrappedX <= limX2 AndAlso ny >= limY AndAlso ny <= limY2 Then
+                                        If orig_press(wrappedX, ny) <= 0.0 Then Continue For
+                                        If touchedByEnemy(wrappedX, ny) = False Then Continue For
 
-                                        relativeDist = ai.game.HandyFunctionsObj.Distance(x, y, 0, mz, ny, 0, 9999)
+                                        relativeDist = ai.game.HandyFunctionsObj.Distance(x, y, 0, wrappedX, ny, 0, 9999)
                                         If relativeDist > 0 AndAlso relativeDist <= range Then
-                                            facing = ai.game.HandyFunctionsObj.HexFacing(x, y, 0, mz, ny, 0)
+                                            facing = ai.game.HandyFunctionsObj.HexFacing(x, y, 0, wrappedX, ny, 0)
 
                                             If facing > 0 Then
                                                 dirNr = facing - 1
-                                                relat = ai.map.HexObj(x, y).RiverType(dirNr)
+                                                riverType = ai.map.HexObj(x, y).RiverType(dirNr)
 
-                                                riverBypass = Not (relat < 0 OrElse ai.map.HexObj(x, y).Bridge(dirNr))
+                                                riverBypass = Not (riverType < 0 OrElse ai.map.HexObj(x, y).Bridge(dirNr))
                                                 If roadsOnly Then
                                                     If ai.map.HexObj(x, y).RoadType(dirNr) < 0 Then Continue For
                                                     If riverBypass Then Continue For
                                                 End If
 
                                                 If riverBypass Then
-                                                    riverName = ai.game.Data.RiverTypeObj(relat).Name.ToLowerInvariant()
+                                                    riverName = ai.game.Data.RiverTypeObj(riverType).Name.ToLowerInvariant()
                                                     riverLevel = 0
                                                     If InStr(riverName, "minor") > 0 Then riverLevel = 2
                                                     If InStr(riverName, "medium") > 0 Then riverLevel = 4
@@ -4622,14 +4622,14 @@ Public Class AIWorld
                                                 Continue For
                                             End If
 
-                                            targetTroops = CDbl(troops.Value(mz, ny)) + CDbl(workrelat.Value(mz, ny))
-                                            nxPress = orig_press(mz, ny)
-                                            npPoint2 = targetTroops / nxPress
+                                            targetTroops = CDbl(troops.Value(wrappedX, ny)) + CDbl(incoming.Value(wrappedX, ny))
+                                            targetPress = orig_press(wrappedX, ny)
+                                            targetRatio = targetTroops / targetPress
 
-                                            If npPoint2 >= bestPress Then Continue For
+                                            If targetRatio >= bestPress Then Continue For
 
-                                            balance = (press * nxPress - targetTroops * maxPress) / (maxPress + nxPress)
-                                            amount = Math.Min(CDbl(npNum), balance)
+                                            balance = (press * targetPress - targetTroops * maxPress) / (maxPress + targetPress)
+                                            amount = Math.Min(CDbl(movableTroops), balance)
                                             If amount < 1.0 Then Continue For
 
                                             neighbourSum = 0.0
@@ -4637,14 +4637,14 @@ Public Class AIWorld
                                             isNeighbour = False
 
                                             For cnt = 0 To 5
-                                                co = ai.TempHexNeighbour(mz, ny, cnt)
+                                                co = ai.TempHexNeighbour(wrappedX, ny, cnt)
                                                 If co.onmap = True Then
                                                     If co.x >= limX AndAlso co.x <= limX2 AndAlso co.y >= limY AndAlso co.y <= limY2 Then
-                                                        If co.x <> mz OrElse co.y <> ny Then
+                                                        If co.x <> wrappedX OrElse co.y <> ny Then
                                                             If orig_press(co.x, co.y) <= 0.0 Then Continue For
-                                                            If touchedByEnemy(co.x, co.y) OrElse troops.Value(co.x, co.y) > 0 OrElse workrelat.Value(co.x, co.y) > 0 Then
+                                                            If touchedByEnemy(co.x, co.y) OrElse troops.Value(co.x, co.y) > 0 OrElse incoming.Value(co.x, co.y) > 0 Then
                                                                 neighbourCount += 1
-                                                                neighbourSum += CDbl(troops.Value(co.x, co.y)) + CDbl(workrelat.Value(co.x, co.y))
+                                                                neighbourSum += CDbl(troops.Value(co.x, co.y)) + CDbl(incoming.Value(co.x, co.y))
                                                                 If co.x = x AndAlso co.y = y Then
                                                                     isNeighbour = True
                                                                 End If
@@ -4666,10 +4666,10 @@ Public Class AIWorld
 
                                             moveNum = CInt(Math.Floor(amount))
                                             If moveNum > 0 Then
-                                                bestPress = npPoint2
-                                                bestNx = mz
+                                                bestPress = targetRatio
+                                                bestNx = wrappedX
                                                 bestNy = ny
-                                                bestNpyNum = moveNum
+                                                bestMoveNum = moveNum
                                             End If
                                         End If
                                     End If
@@ -4678,9 +4678,9 @@ Public Class AIWorld
 
 
                             If bestNx >= 0 Then
-                                troops.Value(x, y) -= bestNpyNum
-                                workrelat.Value(bestNx, bestNy) += bestNpyNum
-                                orig_troops(x, y) -= bestNpyNum
+                                troops.Value(x, y) -= bestMoveNum
+                                incoming.Value(bestNx, bestNy) += bestMoveNum
+                                orig_troops(x, y) -= bestMoveNum
                                 changed = True
                             End If
                         End If
@@ -4695,7 +4695,7 @@ Public Class AIWorld
 
         For x = limX To limX2
             For y = limY To limY2
-                troops.Value(x, y) = troops.Value(x, y) + workrelat.Value(x, y)
+                troops.Value(x, y) = troops.Value(x, y) + incoming.Value(x, y)
             Next
         Next
 
