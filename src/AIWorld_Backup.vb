@@ -1059,7 +1059,7 @@ Public Class AIWorld_Backup
         'creates number, 0 = no encirclements, number = encirclement Id
         encircleId = New AIMatrix(ai)
 
-        Dim hi As Coordinate
+        Dim neighbour As Coordinate
         Dim cel As Integer
         Dim element As Integer
         Dim j As Integer
@@ -1077,10 +1077,10 @@ Public Class AIWorld_Backup
                 ' cannot spread from a pocket into the supplied area.
                 If friendlySupply.Value(cel, element) > 999 Then
                     For j = 1 To 6
-                        hi = ai.game.HandyFunctionsObj.HexNeighbour(cel, element, 0, j)
-                        If hi.onmap = True Then
-                            If friendlySupply.Value(hi.x, hi.y) <= 999 Then
-                                frontanddeeper.Value(hi.x, hi.y) = 0
+                        neighbour = ai.game.HandyFunctionsObj.HexNeighbour(cel, element, 0, j)
+                        If neighbour.onmap = True Then
+                            If friendlySupply.Value(neighbour.x, neighbour.y) <= 999 Then
+                                frontanddeeper.Value(neighbour.x, neighbour.y) = 0
                             End If
                         End If
                     Next j
@@ -1135,7 +1135,7 @@ Public Class AIWorld_Backup
         Dim cel, element As Integer
         Dim counter2 As Integer
         Dim sid As Integer
-        Dim sss As Integer
+        Dim reach As Integer
         Dim Best As Integer
         Dim s As Integer
         Dim tx As Integer
@@ -1146,7 +1146,7 @@ Public Class AIWorld_Backup
         Dim bestY As Integer
         Dim EncircleSizes As Integer
 
-        ' Mask of supplied friendly hexes outside pockets. Pocket hexes are tested against sss on
+        ' Mask of supplied friendly hexes outside pockets. Pocket hexes are tested against reach on
         ' its expanded values.
         frontanddeeper = owner.Clone
         frontanddeeper.SetAllValuesNotValueXTo(0, 1)
@@ -1177,40 +1177,40 @@ Public Class AIWorld_Backup
                 EncircleSizes = 2
             End If
 
-            sss = EncircleSizes
+            reach = EncircleSizes
 
             For cel = 0 To ai.map.MapWidth
                 For element = 0 To ai.map.MapHeight
 
-                    If encircleId.Value(cel, element) = sid And frontanddeeper.Value(cel, element) <= sss And troops.Value(cel, element) > 0 Then
+                    If encircleId.Value(cel, element) = sid And frontanddeeper.Value(cel, element) <= reach And troops.Value(cel, element) > 0 Then
                         bestX = -1
                         Best = 999999
 
                         'search for best place
-                        For tx = cel - (sss + 1) To cel + (sss + 1)
-                            For ty = element - (sss + 1) To element + (sss + 1)
+                        For tx = cel - (reach + 1) To cel + (reach + 1)
+                            For ty = element - (reach + 1) To element + (reach + 1)
                                 If tx >= 0 And ty >= 0 And tx <= ai.map.MapWidth And ty <= ai.map.MapHeight Then
                                     'can only move into supplied friendly hexes
                                     If friendlySupply.Value(tx, ty) < 999 And owner.Value(tx, ty) = 1 Then
                                         newMove = 0
-                                        Distance = ai.game.HandyFunctionsObj.Distance(cel, element, 0, tx, ty, 0, sss)
-                                        If Distance <= sss Then
-                                            ' sss is fixed within a pocket, so only four classes
+                                        Distance = ai.game.HandyFunctionsObj.Distance(cel, element, 0, tx, ty, 0, reach)
+                                        If Distance <= reach Then
+                                            ' reach is fixed within a pocket, so only four classes
                                             ' rank targets. Same front with supply better than the
-                                            ' 25% range scores 10*sss, same front otherwise
-                                            ' 20*sss, and other fronts 100*sss or 200*sss. Ties
+                                            ' 25% range scores 10*reach, same front otherwise
+                                            ' 20*reach, and other fronts 100*reach or 200*reach. Ties
                                             ' keep the first hex found, scanning tx then ty.
                                             If frontline.Value(tx, ty) = frontline.Value(cel, element) Then
                                                 If friendlySupply.Value(tx, ty) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                                    newMove = sss * 10
+                                                    newMove = reach * 10
                                                 Else
-                                                    newMove = sss * 20
+                                                    newMove = reach * 20
                                                 End If
                                             Else
                                                 If friendlySupply.Value(tx, ty) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                                    newMove = sss * 100
+                                                    newMove = reach * 100
                                                 Else
-                                                    newMove = sss * 200
+                                                    newMove = reach * 200
                                                 End If
 
                                             End If
