@@ -225,10 +225,10 @@ Public Class CombatResultWindowClass2
         Dim strL, strR As Coordinate
         Dim b As Graphics
         Dim msize As SizeF
-        Dim imoda, t1, t1o, imodx, imodxo, tot_a3, tot_d3, fnd, sft, v_cur, reinft As Integer
+        Dim sfSprite, t1, t1o, imodx, imodxo, tot_a3, tot_d3, fnd, sft, v_cur, reinft As Integer
         Dim imap, imap2, imgx_w, imod, icount, strT, s1, s2, cntAtt, cntDef As Integer
         Dim r_a2, g_a2, b_a2 As Integer
-        Dim boolpeople, boolpeople2 As Boolean
+        Dim defenderNoticeShown, attackerNoticeShown As Boolean
         Dim absfrom, absto, ipart As Single
         Dim bm As Bitmap
         Dim i7 As Drawing2D.Matrix
@@ -772,8 +772,8 @@ Public Class CombatResultWindowClass2
             If Me.showdetail = 0 Then
 
                 icount = 0
-                boolpeople2 = False
-                boolpeople = False
+                attackerNoticeShown = False
+                defenderNoticeShown = False
                 imodx = 92
                 strT = 0
                 ' With uncertainty on, status text moves up 10 px to leave room for the dice boxes
@@ -826,12 +826,12 @@ Public Class CombatResultWindowClass2
                             DrawMod.DrawSimple(b, bm, t1, imodx)
                         End If
 
-                        Dim droplef As String = ""
-                        Dim aptype As String = ""
+                        Dim attackMark As String = ""
+                        Dim attackMarkTip As String = ""
 
                         If game.TempCombat.UList(rowUnitListNr(1, uis)).UpartialAttack = True Then
-                            droplef = "%"
-                            aptype = "Unit is only partially attacking. (no free move into Hex on victory)"
+                            attackMark = "%"
+                            attackMarkTip = "Unit is only partially attacking. (no free move into Hex on victory)"
 
                             r_a2 = 0
                             g_a2 = 188
@@ -840,11 +840,11 @@ Public Class CombatResultWindowClass2
 
                         ' This check comes after the partial-attack marker. A unit that gained
                         ' free movement into the target hex shows this marker instead, since both
-                        ' write droplef and aptype.
+                        ' write attackMark and attackMarkTip.
                         If game.TempCombat.BattleEnded > 0 And game.TempCombat.CombatType = 1 Then
                             If game.Data.UnitObj(rowUnitNr(1, uis)).FreeCombatX > -1 Then
-                                droplef = ChrW(8618)
-                                aptype = "Unit now has free movement into target Hex"
+                                attackMark = ChrW(8618)
+                                attackMarkTip = "Unit now has free movement into target Hex"
 
                                 r_a2 = 200
                                 g_a2 = 188
@@ -856,12 +856,12 @@ Public Class CombatResultWindowClass2
                         imodxo = imodx
                         imodx = imodx - 5
                         t1 = t1 + 12
-                        If droplef.Length > 0 Then
+                        If attackMark.Length > 0 Then
                             DrawMod.DrawBlock(b, t1 + 18 - 9, imodx + 18 - 4, 19, 14, r_a2, g_a2, b_a2, 255)
                             DrawMod.DrawRectangle(b, t1 + 18 - 9, imodx + 18 - 4, 19, 14, 0, 0, 0, 200, 1)
 
-                            DrawMod.DrawTextColouredConsoleCenter(b, droplef, game.MarcFont4, t1 + 20, imodx + 13, Color.WhiteSmoke)
-                            AddMouse(New Rectangle(t1 + 18 - 9, imodx + 18 - 4, 19, 14), "", aptype, -1, -1)
+                            DrawMod.DrawTextColouredConsoleCenter(b, attackMark, game.MarcFont4, t1 + 20, imodx + 13, Color.WhiteSmoke)
+                            AddMouse(New Rectangle(t1 + 18 - 9, imodx + 18 - 4, 19, 14), "", attackMarkTip, -1, -1)
                         End If
 
                         t1 = 10
@@ -1010,7 +1010,7 @@ Public Class CombatResultWindowClass2
 
                                 estsize = -1
 
-                                imoda = GetSfNrBitmap(name, 1)
+                                sfSprite = GetSfNrBitmap(name, 1)
 
                                 If krachtr + krachtx > 0 Then
 
@@ -1032,7 +1032,7 @@ Public Class CombatResultWindowClass2
                                                 i7.Translate(-(2 * t1 + 34), 0)
                                                 b.Transform = i7
 
-                                                bm = BitmapStore.GetBitmap(imoda, 0)
+                                                bm = BitmapStore.GetBitmap(sfSprite, 0)
                                                 DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 4, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(1, uis)).UNr)
                                                 b.ResetTransform()
 
@@ -1052,7 +1052,7 @@ Public Class CombatResultWindowClass2
                                         ' OLD SYMBOL
 
                                         If krachtr + krachtx > 0 Then
-                                            bm = BitmapStore.GetBitmap(imoda, 0)
+                                            bm = BitmapStore.GetBitmap(sfSprite, 0)
                                             DrawMod.DrawSimple(b, bm, t1 - 10, imodx)
                                         End If
 
@@ -1112,7 +1112,7 @@ Public Class CombatResultWindowClass2
 
                                 End If
 
-                                imoda = GetSfNrBitmap(name, 1)
+                                sfSprite = GetSfNrBitmap(name, 1)
 
                                 If krachtr > 0 Then
 
@@ -1125,7 +1125,7 @@ Public Class CombatResultWindowClass2
                                             i7.Translate(-(2 * t1 + 34), 0)
                                             b.Transform = i7
 
-                                            bm = BitmapStore.GetBitmap(imoda, 0)
+                                            bm = BitmapStore.GetBitmap(sfSprite, 0)
                                             DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 4, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(1, uis)).UNr)
                                             b.ResetTransform()
 
@@ -1140,7 +1140,7 @@ Public Class CombatResultWindowClass2
                                     Else
 
                                         If krachtr > 0 Then
-                                            bm = BitmapStore.GetBitmap(imoda, 0)
+                                            bm = BitmapStore.GetBitmap(sfSprite, 0)
                                             DrawMod.DrawSimple(b, bm, t1 - 10, imodx)
                                         End If
 
@@ -1157,12 +1157,12 @@ Public Class CombatResultWindowClass2
                         Next tt
 
 
-                    ElseIf uis <= krachts And uis > nAtt And boolpeople2 = False Then
+                    ElseIf uis <= krachts And uis > nAtt And attackerNoticeShown = False Then
 
-                        ' boolpeople2 makes the "Unknown source" notice appear once, on the first
+                        ' attackerNoticeShown makes the "Unknown source" notice appear once, on the first
                         ' row after the last visible attacker. It appears only while that row is
                         ' still within krachts, i.e. hidden attackers exist.
-                        boolpeople2 = True
+                        attackerNoticeShown = True
 
                         If game.TempCombat.InterceptFire = True Then
                             text = "Intercept Fire from Unknown source"
@@ -1393,7 +1393,7 @@ Public Class CombatResultWindowClass2
 
                                 estsize = -1
 
-                                imoda = GetSfNrBitmap(name, 0)
+                                sfSprite = GetSfNrBitmap(name, 0)
 
                                 If game.Data.RuleVar(492) > 0 Then
 
@@ -1403,7 +1403,7 @@ Public Class CombatResultWindowClass2
 
                                         armyloss1(tt) += krachtr + krachtx
 
-                                        bm = BitmapStore.GetBitmap(imoda, 0)
+                                        bm = BitmapStore.GetBitmap(sfSprite, 0)
                                         DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 1, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(0, uis)).UNr)
 
                                         If krachtr + krachtx > 0 Then
@@ -1427,7 +1427,7 @@ Public Class CombatResultWindowClass2
 
                                         b.Transform = i7
                                         If krachtr + krachtx > 0 Then
-                                            bm = BitmapStore.GetBitmap(imoda, 0)
+                                            bm = BitmapStore.GetBitmap(sfSprite, 0)
                                             DrawMod.DrawSimple(b, bm, t1, imodx)
                                         End If
 
@@ -1495,7 +1495,7 @@ Public Class CombatResultWindowClass2
 
                                 End If
 
-                                imoda = GetSfNrBitmap(name, 0)
+                                sfSprite = GetSfNrBitmap(name, 0)
 
                                 If game.Data.RuleVar(492) > 0 Then
 
@@ -1503,7 +1503,7 @@ Public Class CombatResultWindowClass2
 
                                     If krachtr + krachtx > 0 Then
 
-                                        bm = BitmapStore.GetBitmap(imoda, 0)
+                                        bm = BitmapStore.GetBitmap(sfSprite, 0)
                                         DrawMod.DrawWithArtCode(b, bm, 34, 17, game.Data.SFObj(name).Type, game.Data.SFObj(name).People, t1 + 1, imodx + 3, -1, -1, game.TempCombat.UList(rowUnitListNr(0, uis)).UNr)
                                         DrawBlockies(krachtr, 0, Color.FromArgb(255, 255, 255, 255), Color.FromArgb(255, 255, 0, 0), b, t1 + 10, imodx + 25, krachtm)
                                         t1 = t1 + 23
@@ -1521,7 +1521,7 @@ Public Class CombatResultWindowClass2
                                         b.Transform = i7
 
                                         If krachtr > 0 Then
-                                            bm = BitmapStore.GetBitmap(imoda, 0)
+                                            bm = BitmapStore.GetBitmap(sfSprite, 0)
                                             DrawMod.DrawSimple(b, bm, t1, imodx)
                                         End If
 
@@ -1538,11 +1538,11 @@ Public Class CombatResultWindowClass2
                             End If
                         Next tt
 
-                    ElseIf uis <= krachtd And uis > nDef And boolpeople = False Then
+                    ElseIf uis <= krachtd And uis > nDef And defenderNoticeShown = False Then
 
                         t1 = 700
 
-                        boolpeople = True
+                        defenderNoticeShown = True
 
                         If game.TempCombat.UList(rowUnitListNr(0, uis)).USupportInterceptFire = True Then
                             text = "Supporting Intercept Fire from Unknown source"
