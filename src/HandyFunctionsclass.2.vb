@@ -128,11 +128,11 @@ Partial Public Class HandyFunctionsclass
     End Function
 
     ''' <summary>Fills TempValue with the regime's reach from (x, y).</summary>
-    Public Sub MakeMovePrediction2(ByVal regime As Integer, ByVal a As Integer, ByVal b As Integer, ByVal range As Integer, ByVal x As Integer, ByVal y As Integer, Optional ByVal map As Integer = 0, Optional ByVal f1 As Boolean = False, Optional ByVal f2 As Boolean = False, Optional ByVal f3 As Boolean = False, Optional ByVal f4 As Boolean = False, Optional ByVal f5 As Boolean = False, Optional ByVal f6 As Boolean = False, Optional ByVal f7 As Boolean = False)
-        ' a is the move type (the supply move type RuleVar(99) when out of range); hexes of hostile
+    Public Sub MakeMovePrediction2(ByVal regime As Integer, ByVal moveType As Integer, ByVal b As Integer, ByVal range As Integer, ByVal x As Integer, ByVal y As Integer, Optional ByVal map As Integer = 0, Optional ByVal f1 As Boolean = False, Optional ByVal f2 As Boolean = False, Optional ByVal f3 As Boolean = False, Optional ByVal f4 As Boolean = False, Optional ByVal f5 As Boolean = False, Optional ByVal f6 As Boolean = False, Optional ByVal f7 As Boolean = False)
+        ' A moveType outside 0 to 99 stands for the supply move type RuleVar(99); hexes of hostile
         ' regimes are closed. Costs above range are 9999.
         Dim d As DataClass = game.Data
-        Dim mt As Integer = a
+        Dim mt As Integer = moveType
         If mt < 0 Or mt > 99 Then mt = CInt(d.RuleVar(99))
         RedimTempValue(9999)
         RedimTempCameFrom()
@@ -242,14 +242,14 @@ Partial Public Class HandyFunctionsclass
         u.defLineModeHisID = If(GetDefensiveLineUnits(unr).counter > 0, u.defLineModeHisID, -2)
     End Sub
 
-    ''' <summary>Splits the unit into mode + 1 parts of its line: mode new units in its hex, appended to the units.</summary>
-    Public Sub DefensiveLineSplit(ByVal unr As Integer, ByVal mode As Integer)
-        If Not DefensiveLineCanSplit(unr, mode) Then Exit Sub
+    ''' <summary>Splits the unit into parts + 1 parts of its line: parts new units in its hex, appended to the units.</summary>
+    Public Sub DefensiveLineSplit(ByVal unr As Integer, ByVal parts As Integer)
+        If Not DefensiveLineCanSplit(unr, parts) Then Exit Sub
         Dim d As DataClass = game.Data
         Dim u As UnitClass = d.UnitObj(unr)
         u.defLineModeHisID = d.HistoricalUnitObj(u.Historical).ID
-        Dim share As Integer = mode + 1
-        For n As Integer = 1 To mode
+        Dim share As Integer = parts + 1
+        For n As Integer = 1 To parts
             Dim p As New UnitClass()
             p.X = u.X
             p.Y = u.Y

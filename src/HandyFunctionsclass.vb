@@ -114,11 +114,11 @@ Partial Public Class HandyFunctionsclass
         Return -1
     End Function
 
-    Public Sub CenterOnXY(ByVal x As Integer, ByVal y As Integer, ByVal instant As Boolean, ByVal screenX As Integer, ByVal screenY As Integer)
-        ' screenX, screenY: the view's size in pixels; -1 takes the map window's (the screen's
+    Public Sub CenterOnXY(ByVal x As Integer, ByVal y As Integer, ByVal instant As Boolean, ByVal viewWidth As Integer, ByVal viewHeight As Integer)
+        ' viewWidth, viewHeight: the view's size in pixels; -1 takes the map window's (the screen's
         ' without one). The view jumps whether instant or not.
-        Dim w As Integer = screenX
-        Dim h As Integer = screenY
+        Dim w As Integer = viewWidth
+        Dim h As Integer = viewHeight
         If w < 1 Or h < 1 Then
             w = game.ScreenWidth
             h = game.ScreenHeight
