@@ -98,8 +98,7 @@ Partial Public Class HandyFunctionsclass
         Dim cost As MapMatrix2 = Nothing
         Dim came As MapMatrix2Coordinate = Nothing
         Dim attack As MapMatrix2Plus6 = Nothing
-        Dim group As List(Of Integer) = GroupUnits(unr)
-        For Each gu As Integer In group
+        For Each gu As Integer In GroupUnits(unr)
             PredictUnit(gu, d.UnitObj(gu).X, d.UnitObj(gu).Y, d.UnitObj(gu).Map, attackMode, extraAP)
             Dim tv As MapMatrix2 = game.EditObj.TempValue(map)
             If IsNothing(cost) Then

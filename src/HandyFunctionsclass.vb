@@ -668,14 +668,13 @@ Partial Public Class HandyFunctionsclass
         ' of fuel keep OutOfFuelAttack of their strength.
         If rounds < 0 Then rounds = 10
         Dim u As UnitClass = game.Data.UnitObj(unr)
-        Dim art As Boolean = artillery
-        Dim needS As Integer = SumOfSF(unr, Function(sf As SFClass, t As SFTypeClass) If(art And t.ArtRange < 1, 0, sf.Qty * t.SupplyForAttack * rounds))
-        Dim needF As Integer = SumOfSF(unr, Function(sf As SFClass, t As SFTypeClass) If(art And t.ArtRange < 1, 0, sf.Qty * t.FuelForAttack * rounds))
+        Dim needS As Integer = SumOfSF(unr, Function(sf As SFClass, t As SFTypeClass) If(artillery And t.ArtRange < 1, 0, sf.Qty * t.SupplyForAttack * rounds))
+        Dim needF As Integer = SumOfSF(unr, Function(sf As SFClass, t As SFTypeClass) If(artillery And t.ArtRange < 1, 0, sf.Qty * t.FuelForAttack * rounds))
         Dim shortS As Single = 0
         Dim shortF As Single = 0
         If supply And needS > 0 Then shortS = Math.Max(0, 1 - u.Supply / needS)
         If withFuel And needF > 0 Then shortF = Math.Max(0, 1 - u.Fuel / needF)
-        Return CInt(AverageOfSFSingle(unr, Function(sf As SFClass, t As SFTypeClass) If(art And t.ArtRange < 1, 0, -100 * shortS - If(t.FuelForAttack > 0, 100 * shortF * (1 - t.OutOfFuelAttack), 0))))
+        Return CInt(AverageOfSFSingle(unr, Function(sf As SFClass, t As SFTypeClass) If(artillery And t.ArtRange < 1, 0, -100 * shortS - If(t.FuelForAttack > 0, 100 * shortF * (1 - t.OutOfFuelAttack), 0))))
     End Function
 
     Public Function GetAverageDefensiveMod(ByVal unr As Integer) As Integer
