@@ -523,7 +523,7 @@ Partial Public Class DC2AIClass
                 Dim f As New AIFront(nextId)
                 nextId += 1
                 f.FrontType = kind
-                f.Stance = 2
+                f.Stance = DC2Enumerations.FrontStance.Defensive
                 f.TargetFrontID = near
                 special(key) = f
                 frontList.AddFront(f)
@@ -580,7 +580,7 @@ Partial Public Class DC2AIClass
             f.AverageStrength = If(enemy > 0, CSng(own / enemy), 5.0F)
             f.OrigAverageStrength = f.AverageStrength
             f.UnitCountRatio = If(enemyCount > 0, CSng(ownCount / enemyCount), 5.0F)
-            f.Stance = If(f.AverageStrength >= 1.5, 3, If(f.AverageStrength >= 0.7, 2, 1))
+            f.Stance = If(f.AverageStrength >= 1.5, DC2Enumerations.FrontStance.Offensive, If(f.AverageStrength >= 0.7, DC2Enumerations.FrontStance.Defensive, 1))
             f.StartStance = f.Stance
             f.hasSupplySource = False
             For x As Integer = 0 To m.MapWidth
@@ -722,7 +722,7 @@ Partial Public Class DC2AIClass
         Dim tempPassList As New PassHexList
         Dim best As AITheater = Nothing
         Dim kinds As New List(Of Integer)
-        If front.Stance >= 2 Then kinds.Add(1)
+        If front.Stance >= DC2Enumerations.FrontStance.Defensive Then kinds.Add(1)
         kinds.Add(2)
         If front.artUnits.counter > -1 Then kinds.Add(3)
         If front.Stance = 1 Or front.Stance = 4 Then
