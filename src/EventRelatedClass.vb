@@ -45,12 +45,12 @@ Public Class EventRelatedClass
     End Function
 
     ''' <summary>Runs the scenario events of the given moment (5 = end of turn). The data holds no
-    ''' event scripts (the first commit has none), so there is none to run.</summary>
+    ''' event scripts, so there is none to run.</summary>
     Public Sub DoCheckEvents(ByVal moment As Integer)
     End Sub
 
-    ''' <summary>Runs scenario event eventId. The data holds no event scripts (the first commit has
-    ''' none), so no event has this id and nothing runs.</summary>
+    ''' <summary>Runs scenario event eventId. The data holds no event scripts, so no event has this
+    ''' id and nothing runs.</summary>
     Public Sub DoCheckSpecificEvent(ByVal eventId As Integer, ByVal v1 As Integer, ByVal v2 As Integer, ByVal unr As Integer, ByVal v4 As Integer, ByVal v5 As Integer, ByVal v6 As Integer, ByVal v7 As Integer, ByVal v8 As Integer, Optional ByVal flag As Boolean = False)
     End Sub
 

@@ -2,7 +2,7 @@
 Partial Public Class HandyFunctionsclass
 
     ''' <summary>Name of the scenario's UDS management tab tabNr; "" when the scenario defines none.
-    ''' The scenario event scripts that would define these tabs are not in the first commit.</summary>
+    ''' The scenario event scripts that would define these tabs are not part of this program.</summary>
     Public Function GetUDSmanagementTabName(ByVal tabNr As Integer, ByVal flag As Boolean) As String
         Return ""
     End Function

@@ -35,7 +35,7 @@ Public Class PlayScreenClass
     End Sub
 
     ''' <summary>Opens view nr in slot 9 over the map, between the bars and left of the sidebar.
-    ''' The top bar's views are 70 to 77; of them the first commit holds the card view (74).</summary>
+    ''' The top bar's views are 70 to 77; of them this program has the card view (74).</summary>
     Public Overrides Function MakeView(ByVal nr As Integer) As Boolean
         Dim r As New Rectangle(0, TopHeight, Game.ScreenWidth - SideWidth, Game.ScreenHeight - TopHeight - BottomHeight)
         Select Case nr

@@ -25,7 +25,7 @@ Public Class StartMenuScreenClass
                 AddWindow(win, (Game.ScreenWidth - win.OwnBitmap.Width) \ 2, (Game.ScreenHeight - win.OwnBitmap.Height) \ 2, 92)
                 Return True
             Case 91
-                ' The play-by-e-mail screen is not in the first commit: the menu comes back in its place.
+                ' This program has no play-by-e-mail screen: the menu comes back in its place.
                 If WindowCounter = -1 Then AddMenu()
                 Return False
         End Select
