@@ -124,15 +124,15 @@ Partial Public Class RightSideBar
                     If tempint2 > -1 Then
 
 
-                        Dim temphex As SandAreaClass
+                        Dim selectedArea As SandAreaClass
                         Dim curstate As SandStateClass
                         curstate = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
-                        temphex = curstate.FindArea(game.delegateAreaSelected)
-                        If Not IsNothing(temphex) Then
+                        selectedArea = curstate.FindArea(game.delegateAreaSelected)
+                        If Not IsNothing(selectedArea) Then
                             ' The index is not range-checked here. It must come from the selected
                             ' area's current objective list.
-                            game.SelectX = temphex.objective(tempint2).x
-                            game.SelectY = temphex.objective(tempint2).y
+                            game.SelectX = selectedArea.objective(tempint2).x
+                            game.SelectY = selectedArea.objective(tempint2).y
                             game.HandyFunctionsObj.SetcornerXY2(-1, -1, False)
                             game.EditObj.UnitSelected = -1
                             game.EditObj.TempCoordList = New CoordList
@@ -174,12 +174,12 @@ Partial Public Class RightSideBar
                         If orderFlag(i) = SubPartID(k) Then
                             'respond to subpart press
                             'set stance
-                            Dim temphex As SandAreaClass
+                            Dim selectedArea As SandAreaClass
                             Dim curstate As SandStateClass
                             curstate = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
-                            temphex = curstate.FindArea(game.delegateAreaSelected)
-                            If Not IsNothing(temphex) Then
-                                temphex.stance = j
+                            selectedArea = curstate.FindArea(game.delegateAreaSelected)
+                            If Not IsNothing(selectedArea) Then
+                                selectedArea.stance = j
                                 dostuff()
                                 retval.SetFlag(True)
                                 Return retval
@@ -194,14 +194,14 @@ Partial Public Class RightSideBar
                             'respond to subpart press
                             'set prio
 
-                            Dim temphex As SandAreaClass
+                            Dim selectedArea As SandAreaClass
                             Dim curstate As SandStateClass
                             curstate = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
-                            temphex = curstate.FindArea(game.delegateAreaSelected)
-                            If Not IsNothing(temphex) Then
-                                If j = 1 Then temphex.priority = 50
-                                If j = 2 Then temphex.priority = 100
-                                If j = 3 Then temphex.priority = 200
+                            selectedArea = curstate.FindArea(game.delegateAreaSelected)
+                            If Not IsNothing(selectedArea) Then
+                                If j = 1 Then selectedArea.priority = 50
+                                If j = 2 Then selectedArea.priority = 100
+                                If j = 3 Then selectedArea.priority = 200
                                 dostuff()
                                 retval.SetFlag(True)
                                 Return retval
@@ -517,13 +517,13 @@ Partial Public Class RightSideBar
                     End If
                     If SubPartID(k) = unitRemove Then
                         'UNITREMOVE
-                        Dim areah As Integer
-                        Dim AreaClass2 As SandAreaClass
-                        Dim debugcounter As Integer
+                        Dim areaNr As Integer
+                        Dim targetArea As SandAreaClass
+                        Dim unitNr As Integer
                         Dim targetu As Integer
                         Dim targetsubu As Integer
                         Dim targetareaid As Integer
-                        Dim tobj As Integer
+                        Dim listedUnit As Integer
 
                         targetareaid = -1
 
@@ -531,19 +531,19 @@ Partial Public Class RightSideBar
                         curstate = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
 
                         'find area to get unit from
-                        For areah = 0 To curstate.sandAreaCounter
-                            For debugcounter = 0 To curstate.sandArea(areah).unitCounter
+                        For areaNr = 0 To curstate.sandAreaCounter
+                            For unitNr = 0 To curstate.sandArea(areaNr).unitCounter
                                 ' Area lists store the historical ID and sub-part. These two
                                 ' lookups turn them into a live unit index, which is -1 when no
                                 ' unit matches. If a unit is listed in several areas, the last
                                 ' area scanned wins.
-                                targetu = curstate.sandArea(areah).unitListHisID(debugcounter)
-                                targetsubu = curstate.sandArea(areah).unitListHisSubPart(debugcounter)
+                                targetu = curstate.sandArea(areaNr).unitListHisID(unitNr)
+                                targetsubu = curstate.sandArea(areaNr).unitListHisSubPart(unitNr)
                                 targetu = game.HandyFunctionsObj.GetHistoricalUnitByID(targetu)
-                                tobj = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
-                                If tobj > -1 Then
-                                    If tobj = game.EditObj.UnitSelected Then
-                                        targetareaid = curstate.sandArea(areah).id
+                                listedUnit = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
+                                If listedUnit > -1 Then
+                                    If listedUnit = game.EditObj.UnitSelected Then
+                                        targetareaid = curstate.sandArea(areaNr).id
                                     End If
                                 End If
                             Next
@@ -560,11 +560,11 @@ Partial Public Class RightSideBar
                         ' Only area ids above 0 are looked up. -1 means not found, and a zero in
                         ' the area matrix marks cells that belong to no area.
                         If targetareaid > 0 Then
-                            AreaClass2 = curstate.FindArea(targetareaid)
+                            targetArea = curstate.FindArea(targetareaid)
 
-                            If Not IsNothing(AreaClass2) Then
+                            If Not IsNothing(targetArea) Then
 
-                                AreaClass2.removeUnr(targetu, targetsubu)
+                                targetArea.removeUnr(targetu, targetsubu)
                             End If
                         End If
 
@@ -613,25 +613,25 @@ Partial Public Class RightSideBar
                     End If
 
                     If SubPartID(k) = stance Then
-                        Dim temphex As SandAreaClass
+                        Dim selectedArea As SandAreaClass
                         Dim curstate As SandStateClass
                         curstate = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
-                        temphex = curstate.FindArea(game.delegateAreaSelected)
+                        selectedArea = curstate.FindArea(game.delegateAreaSelected)
 
                         ' Steps to the next stance, then wraps it into the set allowed for this
                         ' area's level. At level 5 or below the cycle is 1 to 8, then 21, then
                         ' back to 1 (8 becomes 9 and then 21; 21 becomes 22 and then 1). Above
                         ' level 5 only 21 and 31 are used (21 becomes 22 and then 31; 31 becomes
-                        ' 32 and then 21). temphex is not checked, so an area must be selected.
-                        temphex.stance += 1
-                        If temphex.level <= 5 Then
-                            If temphex.stance = 9 Then temphex.stance = 21
-                            If temphex.stance = 22 Then temphex.stance = 1
+                        ' 32 and then 21). selectedArea is not checked, so an area must be selected.
+                        selectedArea.stance += 1
+                        If selectedArea.level <= 5 Then
+                            If selectedArea.stance = 9 Then selectedArea.stance = 21
+                            If selectedArea.stance = 22 Then selectedArea.stance = 1
 
                         Else
-                            If temphex.stance < 21 Then temphex.stance = 21
-                            If temphex.stance > 21 And temphex.stance < 31 Then temphex.stance = 31
-                            If temphex.stance > 31 Then temphex.stance = 21
+                            If selectedArea.stance < 21 Then selectedArea.stance = 21
+                            If selectedArea.stance > 21 And selectedArea.stance < 31 Then selectedArea.stance = 31
+                            If selectedArea.stance > 31 Then selectedArea.stance = 21
                         End If
                         dostuff()
                         retval.SetFlag(True)
@@ -641,21 +641,21 @@ Partial Public Class RightSideBar
 
                     If SubPartID(k) = prio Then
                         Dim curstate As SandStateClass
-                        Dim temphex As SandAreaClass
+                        Dim selectedArea As SandAreaClass
                         curstate = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
 
-                        temphex = curstate.FindArea(game.delegateAreaSelected)
+                        selectedArea = curstate.FindArea(game.delegateAreaSelected)
 
                         ' Priority cycles 100 to 200 to 50 and back to 100. A zero counts as 100,
                         ' and any value outside the cycle resets to 100.
-                        If temphex.priority = 0 Or temphex.priority = 100 Then
-                            temphex.priority = 200
-                        ElseIf temphex.priority = 200 Then
-                            temphex.priority = 50
-                        ElseIf temphex.priority = 50 Then
-                            temphex.priority = 100
+                        If selectedArea.priority = 0 Or selectedArea.priority = 100 Then
+                            selectedArea.priority = 200
+                        ElseIf selectedArea.priority = 200 Then
+                            selectedArea.priority = 50
+                        ElseIf selectedArea.priority = 50 Then
+                            selectedArea.priority = 100
                         Else
-                            temphex.priority = 100
+                            selectedArea.priority = 100
                         End If
 
                         dostuff()
@@ -700,18 +700,18 @@ Partial Public Class RightSideBar
                         tempAr.green = RandyNumber.Next(100, 255)
                         tempAr.blue = RandyNumber.Next(100, 255)
 
-                        Dim areah As Integer
-                        ' Each pass scans every area for the candidate id. areah works here as a
-                        ' found-marker (1 means taken), not as an index.
+                        Dim idTaken As Integer
+                        ' Each pass scans every area for the candidate id. idTaken is 1 when
+                        ' an area already uses it.
                         While Not found
 
-                            areah = 0
+                            idTaken = 0
 
                             For i = 0 To tempA.sandAreaCounter
-                                If tempA.sandArea(i).id = Ar Then areah = 1
+                                If tempA.sandArea(i).id = Ar Then idTaken = 1
                             Next
-                            If areah = 0 Then found = True
-                            If areah = 1 Then found = False : Ar = Ar + 1
+                            If idTaken = 0 Then found = True
+                            If idTaken = 1 Then found = False : Ar = Ar + 1
                         End While
 
 
@@ -902,13 +902,13 @@ Partial Public Class RightSideBar
                         Dim tempA As SandStateClass
                         Dim tempArea As SandAreaClass
                         Dim tempint As Integer
-                        Dim areah As Integer
-                        Dim AreaClass2 As SandAreaClass
-                        Dim debugcounter As Integer
+                        Dim areaNr As Integer
+                        Dim targetArea As SandAreaClass
+                        Dim unitNr As Integer
                         Dim targetu As Integer
                         Dim targetsubu As Integer
                         Dim targetareaid As Integer
-                        Dim tobj As Integer
+                        Dim listedUnit As Integer
                         Dim targetareaid2 As Integer
 
                         tempA = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
@@ -924,16 +924,16 @@ Partial Public Class RightSideBar
                             If i = tempint Or game.HandyFunctionsObj.IsUnitInHQChain(i, tempint) = True Then
                                 targetareaid = -1
 
-                                For areah = 0 To tempA.sandAreaCounter
-                                    For debugcounter = 0 To tempA.sandArea(areah).unitCounter
-                                        targetu = tempA.sandArea(areah).unitListHisID(debugcounter)
-                                        targetsubu = tempA.sandArea(areah).unitListHisSubPart(debugcounter)
+                                For areaNr = 0 To tempA.sandAreaCounter
+                                    For unitNr = 0 To tempA.sandArea(areaNr).unitCounter
+                                        targetu = tempA.sandArea(areaNr).unitListHisID(unitNr)
+                                        targetsubu = tempA.sandArea(areaNr).unitListHisSubPart(unitNr)
                                         targetu = game.HandyFunctionsObj.GetHistoricalUnitByID(targetu)
-                                        tobj = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
-                                        If tobj > -1 Then
-                                            If tobj = i Then
+                                        listedUnit = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
+                                        If listedUnit > -1 Then
+                                            If listedUnit = i Then
 
-                                                targetareaid = tempA.sandArea(areah).id
+                                                targetareaid = tempA.sandArea(areaNr).id
                                                 If game.Data.UnitObj(i).IsHQ = True Then
                                                     targetareaid2 = targetareaid
                                                 End If
@@ -945,12 +945,12 @@ Partial Public Class RightSideBar
                             End If
                         Next
 
-                        AreaClass2 = tempA.FindArea(targetareaid2)
+                        targetArea = tempA.FindArea(targetareaid2)
 
                         ' If no HQ in the chain is listed in any area, no join happens. The click
                         ' still clears TempCoordList and queues (3, 11).
-                        If Not IsNothing(AreaClass2) Then
-                            game.Data.RegimeObj(game.Data.Turn).sandAI.JoinArea(tempArea, AreaClass2)
+                        If Not IsNothing(targetArea) Then
+                            game.Data.RegimeObj(game.Data.Turn).sandAI.JoinArea(tempArea, targetArea)
                             If game.EditObj.delegateMode = 0 Then
                                 game.FormRef.SuperImposeMessage("Re-Delegate", "Please hold on... analyzing...")
                                 game.Data.RegimeObj(game.Data.Turn).sandAI.ReSetup(False)
@@ -1083,13 +1083,13 @@ Partial Public Class RightSideBar
                     If SubPartID(k) = addHq Then
                         Dim tempA As SandStateClass
                         Dim tempAr As SandAreaClass
-                        Dim AreaClass2 As SandAreaClass
-                        Dim areah As Integer
-                        Dim debugcounter As Integer
+                        Dim targetArea As SandAreaClass
+                        Dim areaNr As Integer
+                        Dim unitNr As Integer
                         Dim targetu As Integer
                         Dim targetsubu As Integer
                         Dim targetareaid As Integer
-                        Dim tobj As Integer
+                        Dim listedUnit As Integer
                         Dim tempint As Integer
                         Dim found As Boolean
 
@@ -1107,16 +1107,16 @@ Partial Public Class RightSideBar
                             ' follows the move.
                             If i = tempint Or game.HandyFunctionsObj.IsUnitInHQChain(i, tempint) = True Then
 
-                                For areah = 0 To tempA.sandAreaCounter
-                                    For debugcounter = 0 To tempA.sandArea(areah).unitCounter
-                                        targetu = tempA.sandArea(areah).unitListHisID(debugcounter)
-                                        targetsubu = tempA.sandArea(areah).unitListHisSubPart(debugcounter)
+                                For areaNr = 0 To tempA.sandAreaCounter
+                                    For unitNr = 0 To tempA.sandArea(areaNr).unitCounter
+                                        targetu = tempA.sandArea(areaNr).unitListHisID(unitNr)
+                                        targetsubu = tempA.sandArea(areaNr).unitListHisSubPart(unitNr)
                                         targetu = game.HandyFunctionsObj.GetHistoricalUnitByID(targetu)
-                                        tobj = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
-                                        If tobj > -1 Then
-                                            If tobj = i Then
+                                        listedUnit = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
+                                        If listedUnit > -1 Then
+                                            If listedUnit = i Then
 
-                                                targetareaid = tempA.sandArea(areah).id
+                                                targetareaid = tempA.sandArea(areaNr).id
                                             End If
                                         End If
                                     Next
@@ -1125,11 +1125,11 @@ Partial Public Class RightSideBar
                                 targetsubu = game.Data.UnitObj(i).HistoricalSubPart
 
                                 If targetareaid > 0 Then
-                                    AreaClass2 = tempA.FindArea(targetareaid)
+                                    targetArea = tempA.FindArea(targetareaid)
 
-                                    If Not IsNothing(AreaClass2) Then
+                                    If Not IsNothing(targetArea) Then
 
-                                        AreaClass2.removeUnr(targetu, targetsubu)
+                                        targetArea.removeUnr(targetu, targetsubu)
                                         game.Data.UnitObj(i).sandAIGroup = -1
                                     End If
                                 End If
@@ -1183,13 +1183,13 @@ Partial Public Class RightSideBar
                     If SubPartID(k) = removeHq Then
                         Dim tempA As SandStateClass
                         Dim tempAr As SandAreaClass
-                        Dim AreaClass2 As SandAreaClass
-                        Dim areah As Integer
-                        Dim debugcounter As Integer
+                        Dim targetArea As SandAreaClass
+                        Dim areaNr As Integer
+                        Dim unitNr As Integer
                         Dim targetu As Integer
                         Dim targetsubu As Integer
                         Dim targetareaid As Integer
-                        Dim tobj As Integer
+                        Dim listedUnit As Integer
                         Dim i2 As Integer
 
 
@@ -1204,16 +1204,16 @@ Partial Public Class RightSideBar
                             ' this HQ directly, not the whole chain below it.
                             If i = i2 Or game.Data.UnitObj(i).HQ = i2 Then
 
-                                For areah = 0 To tempA.sandAreaCounter
-                                    For debugcounter = 0 To tempA.sandArea(areah).unitCounter
-                                        targetu = tempA.sandArea(areah).unitListHisID(debugcounter)
-                                        targetsubu = tempA.sandArea(areah).unitListHisSubPart(debugcounter)
+                                For areaNr = 0 To tempA.sandAreaCounter
+                                    For unitNr = 0 To tempA.sandArea(areaNr).unitCounter
+                                        targetu = tempA.sandArea(areaNr).unitListHisID(unitNr)
+                                        targetsubu = tempA.sandArea(areaNr).unitListHisSubPart(unitNr)
                                         targetu = game.HandyFunctionsObj.GetHistoricalUnitByID(targetu)
-                                        tobj = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
-                                        If tobj > -1 Then
-                                            If tobj = i Then
+                                        listedUnit = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
+                                        If listedUnit > -1 Then
+                                            If listedUnit = i Then
 
-                                                targetareaid = tempA.sandArea(areah).id
+                                                targetareaid = tempA.sandArea(areaNr).id
                                             End If
                                         End If
                                     Next
@@ -1225,10 +1225,10 @@ Partial Public Class RightSideBar
                                 game.Data.UnitObj(i).sandAIGroup = -1
 
                                 If targetareaid > 0 Then
-                                    AreaClass2 = tempA.FindArea(targetareaid)
+                                    targetArea = tempA.FindArea(targetareaid)
 
-                                    If Not IsNothing(AreaClass2) Then
-                                        AreaClass2.removeUnr(targetu, targetsubu)
+                                    If Not IsNothing(targetArea) Then
+                                        targetArea.removeUnr(targetu, targetsubu)
                                     End If
                                 End If
 
@@ -1254,28 +1254,28 @@ Partial Public Class RightSideBar
 
                     If SubPartID(k) = unitAdd Then
                         Dim tempA As SandStateClass
-                        Dim debugcounter As Integer
+                        Dim unitNr As Integer
                         Dim tempAr As SandAreaClass
-                        Dim areah As Integer
+                        Dim areaNr As Integer
                         Dim targetareaid As Integer
                         Dim targetu As Integer
                         Dim targetsubu As Integer
-                        Dim tobj As Integer
-                        Dim AreaClass2 As SandAreaClass
+                        Dim listedUnit As Integer
+                        Dim targetArea As SandAreaClass
 
                         targetareaid = -1
                         tempA = game.Data.RegimeObj(game.Data.Turn).sandAI.sandState
 
                         'find current area
-                        For areah = 0 To tempA.sandAreaCounter
-                            For debugcounter = 0 To tempA.sandArea(areah).unitCounter
-                                targetu = tempA.sandArea(areah).unitListHisID(debugcounter)
-                                targetsubu = tempA.sandArea(areah).unitListHisSubPart(debugcounter)
+                        For areaNr = 0 To tempA.sandAreaCounter
+                            For unitNr = 0 To tempA.sandArea(areaNr).unitCounter
+                                targetu = tempA.sandArea(areaNr).unitListHisID(unitNr)
+                                targetsubu = tempA.sandArea(areaNr).unitListHisSubPart(unitNr)
                                 targetu = game.HandyFunctionsObj.GetHistoricalUnitByID(targetu)
-                                tobj = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
-                                If tobj > -1 Then
-                                    If tobj = game.EditObj.UnitSelected Then
-                                        targetareaid = tempA.sandArea(areah).id
+                                listedUnit = game.HandyFunctionsObj.GetUnitByHistorical(targetu, targetsubu)
+                                If listedUnit > -1 Then
+                                    If listedUnit = game.EditObj.UnitSelected Then
+                                        targetareaid = tempA.sandArea(areaNr).id
 
                                     End If
                                 End If
@@ -1288,11 +1288,11 @@ Partial Public Class RightSideBar
                         ' The unit leaves its current area before joining the selected one, so it
                         ' is listed in at most the selected area afterwards.
                         If targetareaid > 0 Then
-                            AreaClass2 = tempA.FindArea(targetareaid)
+                            targetArea = tempA.FindArea(targetareaid)
 
-                            If Not IsNothing(AreaClass2) Then
+                            If Not IsNothing(targetArea) Then
 
-                                AreaClass2.removeUnr(targetu, targetsubu)
+                                targetArea.removeUnr(targetu, targetsubu)
                                 game.Data.UnitObj(game.EditObj.UnitSelected).sandAIGroup = -1
                             End If
                         End If
