@@ -8,12 +8,12 @@ Partial Public Class RightSideBar
         Return ret
     End Function
     ''' <summary>
-    ''' Draws a hex's status icons left to right. Each drawn icon advances utx by add, and the
+    ''' Draws a hex's status icons left to right. Each drawn icon advances iconX by add, and the
     ''' caller gets the advanced x back. locnr, loctype and hidden are returned as set by the last
     ''' location slot read (Location). hidden is true when the hex regime is not the regime whose
     ''' turn it is.
     ''' </summary>
-    Private Sub DrawHexOverlayIcons(ByVal g As Graphics, ByVal game As GameClass, ByRef utx As Integer, ByVal ty As Integer, ByVal scaleHeight As Integer, ByVal hexX As Integer, ByVal hexY As Integer, ByVal zoom As Integer, ByRef locnr As Integer, ByRef loctype As Integer, ByRef hidden As Boolean)
+    Private Sub DrawHexOverlayIcons(ByVal g As Graphics, ByVal game As GameClass, ByRef iconX As Integer, ByVal ty As Integer, ByVal scaleHeight As Integer, ByVal hexX As Integer, ByVal hexY As Integer, ByVal zoom As Integer, ByRef locnr As Integer, ByRef loctype As Integer, ByRef hidden As Boolean)
         ' Zoom 1 draws the 36-pixel sheet tiles at full size, and any other zoom at 18. add is the
         ' icon size plus a gap (38 or 19).
         Dim val As Integer = CType(IIf(zoom = 1, 36, 18), Integer)
@@ -35,7 +35,7 @@ Partial Public Class RightSideBar
         Dim dirtroad As Integer
         Dim riverfrozen As Integer
         Dim river As Integer
-        Dim boolv() As Boolean
+        Dim sideHasRoad() As Boolean
         Dim tmpRec As Rectangle
         Dim tmpRec2 As Rectangle
         Dim bmp As Bitmap
@@ -84,24 +84,24 @@ Partial Public Class RightSideBar
                 ' The sheet is one row of 36x36 tiles indexed by iconNr, so tile 5 starts at x =
                 ' 180.
                 tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec, str2, "There is an entry hex for a supply source in this hex.", -1, -1)
 
-                utx += add
+                iconX += add
             ElseIf game.Data.LocTypeObj(loctype).isSupplyBase = True Then
                 iconNr = 4
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 ' tmpRec and tmpRec2 swap roles here, but the source tile is still passed first,
                 ' and the tooltip area is the on-screen rectangle.
                 tmpRec = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec2 = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec2 = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec, tmpRec2)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec2, str2, "There is a supply base in this hex.", -1, -1)
 
-                utx += add
+                iconX += add
             End If
         End If
         locnr = game.Data.MapObj(0).HexObj(hexX, hexY).Location3
@@ -125,32 +125,32 @@ Partial Public Class RightSideBar
                 iconNr = 2
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 tmpRec = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec2 = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec2 = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec, tmpRec2)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec2, str2, "Industry present in hex. It increases entrenchment.", -1, -1)
 
-                utx += add
+                iconX += add
             ElseIf InStr(game.Data.LocTypeObj(loctype).Name.ToLower, "fortification") > 0 Then 'entrenchment
                 iconNr = 1
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 tmpRec = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec2 = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec2 = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec, tmpRec2)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec2, str2, "Fortification is present in hex. It increases entrenchment.", -1, -1)
 
-                utx += add
+                iconX += add
             ElseIf InStr(game.Data.LocTypeObj(loctype).Name.ToLower, "fieldworks") > 0 Then 'entrenchment
                 iconNr = 0
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 tmpRec = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec2 = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec2 = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec, tmpRec2)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec2, str2, "Fieldworks are present in hex. It increases entrenchment. Can eventually become fortification.", -1, -1)
 
-                utx += add
+                iconX += add
             End If
         End If
         locnr = game.Data.MapObj(0).HexObj(hexX, hexY).Location
@@ -173,22 +173,22 @@ Partial Public Class RightSideBar
                 iconNr = 3
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 tmpRec = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec2 = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec2 = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec, tmpRec2)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec2, str2, "Airfield present in hex. It makes the air supply card, if played on it, much stronger.", -1, -1)
 
-                utx += add
+                iconX += add
             ElseIf InStr(game.Data.LocTypeObj(loctype).Name.ToLower, "fortification") > 0 Then 'entrenchment
                 iconNr = 1
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 tmpRec = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec2 = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec2 = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec, tmpRec2)
                 str2 = game.Data.LocTypeObj(loctype).Name
                 AddMouse(tmpRec2, str2, "Fortification is present in hex. It increases entrenchment.", -1, -1)
 
-                utx += add
+                iconX += add
             End If
         End If
         tmpList = New SimpleList
@@ -219,7 +219,7 @@ Partial Public Class RightSideBar
             End If
             bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
             tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-            tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+            tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
             DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
             str1 = "Hex has the following rivers:" & vbNewLine
             i = 0
@@ -239,14 +239,14 @@ Partial Public Class RightSideBar
             Loop
             AddMouse(tmpRec, str2, str1, -1, -1)
 
-            utx += add
+            iconX += add
         End If
         tmpList = New SimpleList
         rail = 0
         sealedroad = 0
         dirtroad = 0
         locCongestion = 0
-        ReDim boolv(7)
+        ReDim sideHasRoad(7)
         i = 0
         Do While i <= 5
             If game.Data.MapObj(0).HexObj(hexX, hexY).RoadType(i) > -1 Then
@@ -260,26 +260,26 @@ Partial Public Class RightSideBar
                     ' road counts too, so it can also drive the road icon in pass 2.
                     If InStr(game.Data.RoadTypeObj(game.Data.MapObj(0).HexObj(hexX, hexY).RoadType(i)).Name.ToLower, "minor") > 0 Then
                         sealedroad += 1
-                        boolv(i) = True
+                        sideHasRoad(i) = True
                     End If
                     If InStr(game.Data.RoadTypeObj(game.Data.MapObj(0).HexObj(hexX, hexY).RoadType(i)).Name.ToLower, "major") > 0 Then
                         sealedroad += 1
-                        boolv(i) = True
+                        sideHasRoad(i) = True
                     End If
                     If InStr(game.Data.RoadTypeObj(game.Data.MapObj(0).HexObj(hexX, hexY).RoadType(i)).Name.ToLower, "dirt") > 0 Then
                         dirtroad += 1
-                        boolv(i) = True
+                        sideHasRoad(i) = True
                     End If
                 Else
                     If InStr(game.Data.RoadTypeObj(game.Data.MapObj(0).HexObj(hexX, hexY).RoadType(i)).Name.ToLower, "minor") > 0 Then
                         sealedroad += 1
-                        boolv(i) = True
+                        sideHasRoad(i) = True
                     ElseIf InStr(game.Data.RoadTypeObj(game.Data.MapObj(0).HexObj(hexX, hexY).RoadType(i)).Name.ToLower, "major") > 0 Then
                         sealedroad += 1
-                        boolv(i) = True
+                        sideHasRoad(i) = True
                     Else
                         dirtroad += 1
-                        boolv(i) = True
+                        sideHasRoad(i) = True
                     End If
                 End If
             End If
@@ -310,7 +310,7 @@ Partial Public Class RightSideBar
                 If iconInt = 1 And iconNr = 10 Or iconInt = 2 And iconNr > 0 Then
                     bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                     tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-                    tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+                    tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
                     DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
                     If iconInt = 1 Then str1 = "Hex has the following railroads:" & vbNewLine
                     If iconInt = 2 Then str1 = "Hex has the following roads:" & vbNewLine
@@ -351,7 +351,7 @@ Partial Public Class RightSideBar
                     Next
                     AddMouse(tmpRec, str2, str1, -1, -1)
 
-                    utx += add
+                    iconX += add
                 End If
             End If
         Next
@@ -373,23 +373,23 @@ Partial Public Class RightSideBar
                 traffic = game.TRAFFIC1
                 str1 = "Road overrule gets used 25% less."
             End If
-            ' A band with no bitmap (value 0) draws nothing and does not advance utx.
+            ' A band with no bitmap (value 0) draws nothing and does not advance iconX.
             If traffic > 0 Then
                 iconNr = 14
                 bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
                 tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-                tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+                tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
 
                 ' The band's 32x24 image is drawn scaled over the base icon 14, at full size when
                 ' zoom is 1 and at half size otherwise.
                 bmp = BitmapStore.GetBitmap(traffic, 1)
                 tmpRec2 = New Rectangle(0, 0, 32, 24)
-                tmpRec = New Rectangle(utx - adjUFImg + extraXR, ty2 + extraYR, extraXRS, extraYRS)
+                tmpRec = New Rectangle(iconX - adjUFImg + extraXR, ty2 + extraYR, extraXRS, extraYRS)
                 DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
                 str2 = "Traffic Congestion"
-                AddMouse(New Rectangle(utx - adjUFImg, ty2, val, val), str2, str1, -1, -1)
-                utx += add
+                AddMouse(New Rectangle(iconX - adjUFImg, ty2, val, val), str2, str1, -1, -1)
+                iconX += add
             End If
         End If
         tmpList = New SimpleList
@@ -426,7 +426,7 @@ Partial Public Class RightSideBar
             End If
             bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
             tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-            tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+            tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
             DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
             str1 = "Hex has the following bridges:" & vbNewLine
             For i = 0 To 5
@@ -447,23 +447,23 @@ Partial Public Class RightSideBar
             Next
             AddMouse(tmpRec, str2, str1, -1, -1)
 
-            utx += add
+            iconX += add
         End If
         If roadcount > 0 Then
             iconNr = 11
             str2 = "Broken bridge"
             bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
             tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-            tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+            tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
             DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
             ' A broken bridge reuses the normal bridge icon and marks it with an orange diagonal
             ' line and circle.
-            DrawMod.drawLine(g, utx - adjUFImg + extraX, ty2 + extraX, utx - adjUFImg + val - extraX, ty2 + val - extraX, 255, 128, 0, 255, extraOL)
-            DrawMod.DrawCircle(g, utx - adjUFImg + extraX, ty2 + extraX, extraY, extraY, 255, 128, 0, 255, extraOL)
+            DrawMod.drawLine(g, iconX - adjUFImg + extraX, ty2 + extraX, iconX - adjUFImg + val - extraX, ty2 + val - extraX, 255, 128, 0, 255, extraOL)
+            DrawMod.DrawCircle(g, iconX - adjUFImg + extraX, ty2 + extraX, extraY, extraY, 255, 128, 0, 255, extraOL)
             str1 = "Hex has at least one broken bridge. Use engineer or card to repair."
-            AddMouse(New Rectangle(utx - adjUFImg, ty2, val, val), str2, str1, -1, -1)
+            AddMouse(New Rectangle(iconX - adjUFImg, ty2, val, val), str2, str1, -1, -1)
 
-            utx += add
+            iconX += add
         End If
         ' brokenbridge and iconInt are reused here to hold the Snow library variable index and
         ' this hex's value of it.
@@ -475,12 +475,12 @@ Partial Public Class RightSideBar
             str2 = "Deep snow"
             bmp = BitmapStore.GetBitmap(game.HEXICONS, 1)
             tmpRec2 = New Rectangle(36 * iconNr, 0, 36, 36)
-            tmpRec = New Rectangle(utx - adjUFImg, ty2, val, val)
+            tmpRec = New Rectangle(iconX - adjUFImg, ty2, val, val)
             DrawMod.DrawSimplePart2(g, bmp, tmpRec2, tmpRec)
             str1 = "Over 40cm of snow in hex. Deep snow rules apply."
-            AddMouse(New Rectangle(utx - adjUFImg, ty2, val, val), str2, str1, -1, -1)
+            AddMouse(New Rectangle(iconX - adjUFImg, ty2, val, val), str2, str1, -1, -1)
 
-            utx += add
+            iconX += add
         End If
     End Sub
 End Class

@@ -174,10 +174,10 @@ Partial Public Class RightSideBar
         expand7id = Header(y, "HEX", game.EditObj.Dc4_RightWindow_Expand7)
         If game.EditObj.Dc4_RightWindow_Expand7 And Not IsNothing(hex) Then
             g = Graphics.FromImage(OwnBitmap)
-            Dim utx As Integer = 12
+            Dim iconX As Integer = 12
             Dim locnr, loctype As Integer
             Dim hidden As Boolean
-            DrawHexOverlayIcons(g, game, utx, y, 30, game.SelectX, game.SelectY, 0, locnr, loctype, hidden)
+            DrawHexOverlayIcons(g, game, iconX, y, 30, game.SelectX, game.SelectY, 0, locnr, loctype, hidden)
             y += 32
             g.Dispose()
         End If
