@@ -4,7 +4,7 @@ Partial Public Class PlayExtraWindowClass2
     Public Sub DrawLocInfo1280(ByVal g As Graphics)
         Dim Name, Txt As String
         Dim i, c, t, Add As Integer
-        Dim CanOr As Boolean
+        Dim canOrder As Boolean
         Dim FOW As Boolean
         Dim LocNr As Integer
         Dim SizeF As New SizeF
@@ -15,7 +15,7 @@ Partial Public Class PlayExtraWindowClass2
 
         LocNr = -1
         LocType = -1
-        CanOr = True
+        canOrder = True
         FOW = True
 
         ' Location2 of the selected hex is -1 when the hex has no location, and then nothing is
@@ -28,13 +28,13 @@ Partial Public Class PlayExtraWindowClass2
         ' Orders are allowed and values shown only when the hex belongs to the regime whose turn
         ' it is.
         If game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Regime = game.Data.Turn Then
-            CanOr = True
+            canOrder = True
             FOW = False
         Else
-            CanOr = False
+            canOrder = False
             FOW = True
         End If
-        ' With fog of war off, other regimes' values are shown, but CanOr stays False, so their
+        ' With fog of war off, other regimes' values are shown, but canOrder stays False, so their
         ' modes still cannot be changed.
         If Me.game.Data.FOWOn = False Then FOW = False
 
@@ -234,7 +234,7 @@ Partial Public Class PlayExtraWindowClass2
                     End If
                     ' Tooltips and clicks are registered only for the owner. Other regimes see the
                     ' buttons drawn but cannot act on them.
-                    If CanOr = True Then
+                    If canOrder = True Then
                         Me.AddMouse(New Rectangle(t, 110, 75, 100), Name.ToUpper, supply, Add, -1)
                     End If
                     t += 83

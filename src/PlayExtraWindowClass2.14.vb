@@ -11,7 +11,7 @@ Partial Public Class PlayExtraWindowClass2
         Dim i1 As Integer
         Dim i2 As Boolean
         Dim h As Integer
-        Dim stb As Bitmap
+        Dim hexBitmap As Bitmap
         Dim RedrawFlag As Boolean
         Dim HelpPosX As Integer
         Dim HelpWidth1 As Integer
@@ -39,9 +39,9 @@ Partial Public Class PlayExtraWindowClass2
         Dim hd As Boolean
         Dim cc As String
         Dim sx1 As String
-        Dim as1 As Integer
-        Dim as2 As Integer
-        Dim au As Boolean
+        Dim logRound As Integer
+        Dim logTurn As Integer
+        Dim hideEntry As Boolean
         Dim heading2 As Boolean
 
         objsize = New SizeF
@@ -137,11 +137,11 @@ Partial Public Class PlayExtraWindowClass2
         ab = game.EditObj.HideAS
         game.EditObj.HideAS = True
 
-        stb = game.CustomBitmapObj.DrawHex(game.SelectX, game.SelectY, 0, True, True, False,
+        hexBitmap = game.CustomBitmapObj.DrawHex(game.SelectX, game.SelectY, 0, True, True, False,
                                                    Nothing, 0, 0, 0, 1, False, True, False, Nothing, False) 'Hex ohne linke seitenpanel
         ' The preview is scaled into a 192 x 148 box, and the texts below are centred at its
         ' middle (HelpPosX + 30 + 96).
-        DrawScaled(g, stb, HelpPosX + 30, 53, 192, 148, True)
+        DrawScaled(g, hexBitmap, HelpPosX + 30, 53, 192, 148, True)
 
         game.EditObj.HideUnit = i1
         game.EditObj.HexRasterOn = i2
@@ -205,8 +205,8 @@ Partial Public Class PlayExtraWindowClass2
                                 a7 = Val(game.Data.StringListObj(ListID).Data(j1, 3))
                                 a3 = Val(game.Data.StringListObj(ListID).Data(j1, 4))
                                 a4 = Val(game.Data.StringListObj(ListID).Data(j1, 5))
-                                as1 = Val(game.Data.StringListObj(ListID).Data(j1, 7))
-                                as2 = Val(game.Data.StringListObj(ListID).Data(j1, 8))
+                                logRound = Val(game.Data.StringListObj(ListID).Data(j1, 7))
+                                logTurn = Val(game.Data.StringListObj(ListID).Data(j1, 8))
                                 a5 = game.Data.StringListObj(ListID).Data(j1, 9)
 
                                 a6 = game.Data.RegimeObj(a3).Name
@@ -217,7 +217,7 @@ Partial Public Class PlayExtraWindowClass2
                                 ' An entry counts as this turn only when both its round and its
                                 ' turn regime match the current ones; every other entry is
                                 ' labelled as previous turn.
-                                If as1 = game.Data.Round And as2 = game.Data.Turn Then
+                                If logRound = game.Data.Round And logTurn = game.Data.Turn Then
                                     heading2 = True
                                 End If
 
@@ -231,19 +231,19 @@ Partial Public Class PlayExtraWindowClass2
                                     cc = "ENEMY"
                                 End If
 
-                                au = False 'WENN EIGENE ANZEIGEN DES HEXES
+                                hideEntry = False 'WENN EIGENE ANZEIGEN DES HEXES
 
                                 If a7 = 1 Then
                                     ' When the firing regime is the one whose turn it was, the
                                     ' fire was ranged fire; otherwise it was intercept fire during
                                     ' another regime's turn.
-                                    If a3 = as2 Then
+                                    If a3 = logTurn Then
                                         st = "Hex is Source of " + cc + " Ranged Fire: " + a5
                                     Else
                                         st = "Hex is Source of " + cc + " Intercept Fire: " + a5
                                     End If
                                 ElseIf a7 = 2 Then
-                                    If a3 = as2 Then
+                                    If a3 = logTurn Then
                                         st = "Hex is Target of " + cc + " Ranged Fire: " + a5
                                     Else
                                         st = "Hex is Target of " + cc + " Intercept Fire: " + a5
@@ -259,10 +259,10 @@ Partial Public Class PlayExtraWindowClass2
                                 ' Our own fire from this turn is not listed, so only enemy fire
                                 ' this turn and all previous-turn entries appear.
                                 If heading2 And cc = "OUR" Then
-                                    au = True
+                                    hideEntry = True
                                 End If
 
-                                If Not au Then
+                                If Not hideEntry Then
                                     rlist6obj.add(st, -1, "", "", "", "", -1, Nothing, -1)
                                 End If
                             End If

@@ -14,9 +14,9 @@ Partial Public Class PlayExtraWindowClass2
                 End If
             End If
         End If
-        Dim D1 As Integer
-        Dim D2 As Integer
-        Dim D3 As Integer
+        Dim unitNr As Integer
+        Dim carriedUnit As Integer
+        Dim transportNr As Integer
 
         'specialaction call back
         If goToCombatMove = True Then
@@ -32,36 +32,36 @@ Partial Public Class PlayExtraWindowClass2
             If gofight = True Then
                 game.Data.UnitObj(game.EditObj.UnitSelected).moveMode = 0
                 ' TransportCounter is the last index, not a count. A value of -1 skips the loop.
-                For D3 = 0 To game.Data.UnitObj(game.EditObj.UnitSelected).TransportCounter
-                    D2 = game.Data.UnitObj(game.EditObj.UnitSelected).TransportList(D3)
-                    game.Data.UnitObj(D2).moveMode = 0
+                For transportNr = 0 To game.Data.UnitObj(game.EditObj.UnitSelected).TransportCounter
+                    carriedUnit = game.Data.UnitObj(game.EditObj.UnitSelected).TransportList(transportNr)
+                    game.Data.UnitObj(carriedUnit).moveMode = 0
                 Next
                 If [goSub] = True Then
-                    For D1 = 0 To game.Data.UnitCounter
+                    For unitNr = 0 To game.Data.UnitCounter
                         ' An HQ pulls in the units whose HQ points at it. A non-HQ unit pulls in
                         ' the other units of its historical, but only when that historical has
                         ' more than one sub unit.
                         If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True Then
-                            If game.Data.UnitObj(D1).HQ = game.EditObj.UnitSelected And D1 <> game.EditObj.UnitSelected Then
+                            If game.Data.UnitObj(unitNr).HQ = game.EditObj.UnitSelected And unitNr <> game.EditObj.UnitSelected Then
                                 ' Preset units (PreDef not -1) and units of other regimes are
                                 ' never switched.
-                                If game.Data.UnitObj(D1).PreDef = -1 And game.Data.UnitObj(D1).Regime = game.Data.Turn Then
-                                    game.Data.UnitObj(D1).moveMode = 0
-                                    For D3 = 0 To game.Data.UnitObj(D1).TransportCounter
-                                        D2 = game.Data.UnitObj(D1).TransportList(D3)
-                                        game.Data.UnitObj(D2).moveMode = 0
+                                If game.Data.UnitObj(unitNr).PreDef = -1 And game.Data.UnitObj(unitNr).Regime = game.Data.Turn Then
+                                    game.Data.UnitObj(unitNr).moveMode = 0
+                                    For transportNr = 0 To game.Data.UnitObj(unitNr).TransportCounter
+                                        carriedUnit = game.Data.UnitObj(unitNr).TransportList(transportNr)
+                                        game.Data.UnitObj(carriedUnit).moveMode = 0
                                     Next
                                 End If
                             End If
                         Else
                             If game.HandyFunctionsObj.GetHistoricalsSubUnitCount(game.Data.UnitObj(game.EditObj.UnitSelected).Historical) > 1 Then
-                                If game.Data.UnitObj(D1).Historical > -1 Then
-                                    If game.Data.UnitObj(D1).Historical = game.Data.UnitObj(game.EditObj.UnitSelected).Historical And D1 <> game.EditObj.UnitSelected Then
-                                        If game.Data.UnitObj(D1).PreDef = -1 And game.Data.UnitObj(D1).Regime = game.Data.Turn Then
-                                            game.Data.UnitObj(D1).moveMode = 0
-                                            For D3 = 0 To game.Data.UnitObj(D1).TransportCounter
-                                                D2 = game.Data.UnitObj(D1).TransportList(D3)
-                                                game.Data.UnitObj(D2).moveMode = 0
+                                If game.Data.UnitObj(unitNr).Historical > -1 Then
+                                    If game.Data.UnitObj(unitNr).Historical = game.Data.UnitObj(game.EditObj.UnitSelected).Historical And unitNr <> game.EditObj.UnitSelected Then
+                                        If game.Data.UnitObj(unitNr).PreDef = -1 And game.Data.UnitObj(unitNr).Regime = game.Data.Turn Then
+                                            game.Data.UnitObj(unitNr).moveMode = 0
+                                            For transportNr = 0 To game.Data.UnitObj(unitNr).TransportCounter
+                                                carriedUnit = game.Data.UnitObj(unitNr).TransportList(transportNr)
+                                                game.Data.UnitObj(carriedUnit).moveMode = 0
                                             Next
                                         End If
                                     End If
@@ -86,25 +86,25 @@ Partial Public Class PlayExtraWindowClass2
                 ' The unit itself goes through GoToMarchMode, but its transports only get moveMode
                 ' set to 1 directly.
                 game.ProcessingObj.GoToMarchMode(game.EditObj.UnitSelected)
-                For D3 = 0 To game.Data.UnitObj(game.EditObj.UnitSelected).TransportCounter
-                    D2 = game.Data.UnitObj(game.EditObj.UnitSelected).TransportList(D3)
-                    game.Data.UnitObj(D2).moveMode = 1
+                For transportNr = 0 To game.Data.UnitObj(game.EditObj.UnitSelected).TransportCounter
+                    carriedUnit = game.Data.UnitObj(game.EditObj.UnitSelected).TransportList(transportNr)
+                    game.Data.UnitObj(carriedUnit).moveMode = 1
                 Next
                 If [goSub] = True Then
-                    For D1 = 0 To game.Data.UnitCounter
+                    For unitNr = 0 To game.Data.UnitCounter
                         If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True Then
                             ' Only subordinates still in combat mode (moveMode 0) are considered
                             ' here. The non-HQ branch below has no such check.
-                            If game.Data.UnitObj(D1).HQ = game.EditObj.UnitSelected And game.Data.UnitObj(D1).moveMode = 0 Then
-                                If game.Data.UnitObj(D1).PreDef = -1 And game.Data.UnitObj(D1).Regime = game.Data.Turn Then
-                                    If D1 <> game.EditObj.UnitSelected Then
+                            If game.Data.UnitObj(unitNr).HQ = game.EditObj.UnitSelected And game.Data.UnitObj(unitNr).moveMode = 0 Then
+                                If game.Data.UnitObj(unitNr).PreDef = -1 And game.Data.UnitObj(unitNr).Regime = game.Data.Turn Then
+                                    If unitNr <> game.EditObj.UnitSelected Then
                                         ' Subordinates whose lowest AP is under 25 stay in their
                                         ' current mode.
-                                        If game.HandyFunctionsObj.GetLowestAp(D1, False) >= 25 Then
-                                            game.ProcessingObj.GoToMarchMode(D1)
-                                            For D3 = 0 To game.Data.UnitObj(D1).TransportCounter
-                                                D2 = game.Data.UnitObj(D1).TransportList(D3)
-                                                game.Data.UnitObj(D2).moveMode = 1
+                                        If game.HandyFunctionsObj.GetLowestAp(unitNr, False) >= 25 Then
+                                            game.ProcessingObj.GoToMarchMode(unitNr)
+                                            For transportNr = 0 To game.Data.UnitObj(unitNr).TransportCounter
+                                                carriedUnit = game.Data.UnitObj(unitNr).TransportList(transportNr)
+                                                game.Data.UnitObj(carriedUnit).moveMode = 1
                                             Next
                                         End If
                                     End If
@@ -113,14 +113,14 @@ Partial Public Class PlayExtraWindowClass2
                         Else
                             If game.HandyFunctionsObj.GetHistoricalsSubUnitCount(game.Data.UnitObj(game.EditObj.UnitSelected).Historical) > 1 Then
 
-                                If game.Data.UnitObj(D1).Historical > -1 Then
-                                    If game.Data.UnitObj(D1).Historical = game.Data.UnitObj(game.EditObj.UnitSelected).Historical And D1 <> game.EditObj.UnitSelected Then
-                                        If game.Data.UnitObj(D1).PreDef = -1 And game.Data.UnitObj(D1).Regime = game.Data.Turn Then
-                                            If game.HandyFunctionsObj.GetLowestAp(D1, False) >= 25 Then
-                                                game.ProcessingObj.GoToMarchMode(D1)
-                                                For D3 = 0 To game.Data.UnitObj(D1).TransportCounter
-                                                    D2 = game.Data.UnitObj(D1).TransportList(D3)
-                                                    game.Data.UnitObj(D2).moveMode = 1
+                                If game.Data.UnitObj(unitNr).Historical > -1 Then
+                                    If game.Data.UnitObj(unitNr).Historical = game.Data.UnitObj(game.EditObj.UnitSelected).Historical And unitNr <> game.EditObj.UnitSelected Then
+                                        If game.Data.UnitObj(unitNr).PreDef = -1 And game.Data.UnitObj(unitNr).Regime = game.Data.Turn Then
+                                            If game.HandyFunctionsObj.GetLowestAp(unitNr, False) >= 25 Then
+                                                game.ProcessingObj.GoToMarchMode(unitNr)
+                                                For transportNr = 0 To game.Data.UnitObj(unitNr).TransportCounter
+                                                    carriedUnit = game.Data.UnitObj(unitNr).TransportList(transportNr)
+                                                    game.Data.UnitObj(carriedUnit).moveMode = 1
                                                 Next
                                             End If
                                         End If

@@ -15,7 +15,7 @@ Partial Public Class PlayExtraWindowClass2
         End If
 
         Dim j, k, l, i, x, y, o, p, he, hg As Integer
-        Dim hf As Boolean
+        Dim isDeckCard As Boolean
         Dim z, z2 As Integer
         Dim t As String
         Dim size As New SizeF
@@ -411,21 +411,21 @@ Partial Public Class PlayExtraWindowClass2
                                             AddMouse(New Rectangle(x, y, 105, 147), "HAND CARD", "Click to zoom into card", cardsel + 4000, -1)
                                         End If
                                     End If
-                                    hf = False
+                                    isDeckCard = False
                                 Else
                                     Exit Sub
                                 End If
                             Else
                                 he = game.Data.HistoricalUnitObj(SelHisUnit).DeckCard(cardsel - 7000)
                                 AddMouse(New Rectangle(x, y, 105, 147), "DECK CARD", "This is a deck card. You cannot play it.", -1, -1)
-                                hf = True
+                                isDeckCard = True
                             End If
 
-                            ' hf tells the card renderer whether this is a deck card.
-                            bmp11 = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(SelUnit).Regime, he, -1, 2, hf, 0)
+                            ' isDeckCard tells the card renderer whether this is a deck card.
+                            bmp11 = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(SelUnit).Regime, he, -1, 2, isDeckCard, 0)
                             DrawMod.DrawSimple(g, bmp11, x, y)
 
-                            If hf = False Then
+                            If isDeckCard = False Then
                                 'play button
                                 If (game.Data.RegimeObj(game.Data.Turn).ResPts >= game.Data.ActionCardObj(he).PPCost Or game.Data.ActionCardObj(he).PPCost = 0) And (game.Data.ActionCardObj(he).HisVarCostType = -1 Or game.Data.HistoricalUnitObj(SelHisUnit).GiveHisVarValue(game.Data.ActionCardObj(he).HisVarCostType) >= game.Data.ActionCardObj(he).HisVarCostQty) Then
                                     playcardid = AddSubPart(New TextButtonPartClass("VIEW CARD", 105, "Click to play this actioncard", OwnBitmap, x, y + 152, False, False, 40, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0, ""), x, y + 152, 105, 40, 1)
@@ -464,15 +464,15 @@ Partial Public Class PlayExtraWindowClass2
                                                 AddMouse(New Rectangle(x, y, 105, 147), "DECK CARD", "", -1, -1)
                                             End If
                                         End If
-                                        hf = False
+                                        isDeckCard = False
                                     End If
                                 Else
                                     hg = game.Data.HistoricalUnitObj(SelHisUnit).DeckCard(cardhover - 7000)
                                     AddMouse(New Rectangle(x, y, 105, 147), "DECK CARD", "This is a deck card. You cannot play it.", -1, -1)
-                                    hf = True
+                                    isDeckCard = True
                                 End If
 
-                                bmp11 = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(SelUnit).Regime, hg, -1, 2, hf, 0)
+                                bmp11 = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(SelUnit).Regime, hg, -1, 2, isDeckCard, 0)
                                 DrawMod.DrawSimple(g, bmp11, x, y)
                             End If
                         End If

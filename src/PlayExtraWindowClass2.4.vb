@@ -32,7 +32,7 @@ Inherits WindowClass
         unr = game.EditObj.UnitSelected
         l = -1
         If unr > -1 Then l = game.Data.UnitObj(unr).Historical
-        Dim hisvartest2u As Coordinate
+        Dim reconMinusHide As Coordinate
         Dim recon2 As Int32
         If unr > -1 Then
             ' Full detail (recon 3) applies to own units, to round 0, and to games with fog of war
@@ -40,8 +40,8 @@ Inherits WindowClass
             If game.Data.UnitObj(unr).Regime = game.Data.Turn Or (game.Data.Round = 0 Or game.Data.FOWOn = False) Then
                 recon2 = 3
             Else
-                hisvartest2u = game.HandyFunctionsObj.GetReconMinusHide(unr, game.Data.Turn, False)
-                recon2 = hisvartest2u.x
+                reconMinusHide = game.HandyFunctionsObj.GetReconMinusHide(unr, game.Data.Turn, False)
+                recon2 = reconMinusHide.x
             End If
         Else
             recon2 = 3

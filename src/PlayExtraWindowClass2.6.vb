@@ -25,7 +25,7 @@ Partial Public Class PlayExtraWindowClass2
         Dim n As Integer
         Dim v As Integer
         Dim s As String
-        Dim bh As Integer
+        Dim nationalSprite As Integer
         Dim t As String
         Dim apuu As Single
         Dim classnr As Integer
@@ -39,7 +39,7 @@ Partial Public Class PlayExtraWindowClass2
         Dim randomfactor As Single
         Dim fraction As Single
         Dim uo As Integer
-        Dim og As Integer
+        Dim slotNr As Integer
 
         Dim d As Integer
         Dim namount As Integer
@@ -630,16 +630,16 @@ Partial Public Class PlayExtraWindowClass2
                             ' back to the regime's icon. A historical unit with UsePeopleGfx set
                             ' overrides both choices.
                             If game.Data.PeopleObj(game.Data.SFObj(m).People).NationalFileName = "systemgraphics/trans.bmp" Then
-                                bh = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).NationalIconSprite
+                                nationalSprite = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).NationalIconSprite
                             Else
-                                bh = game.Data.PeopleObj(game.Data.SFObj(m).People).NationalSpriteID
+                                nationalSprite = game.Data.PeopleObj(game.Data.SFObj(m).People).NationalSpriteID
                             End If
                             If game.Data.UnitObj(checkvar).Historical > -1 Then
                                 If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                    bh = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).NationalSpriteID
+                                    nationalSprite = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).NationalSpriteID
                                 End If
                             End If
-                            picture = BitmapStore.GetBitmap(bh, 1)
+                            picture = BitmapStore.GetBitmap(nationalSprite, 1)
                             DrawMod.DrawSimple(g, picture, f + 124, k + 3)
 
                             ' The click value is 99000 plus the subformation id. Passenger cards
@@ -657,18 +657,18 @@ Partial Public Class PlayExtraWindowClass2
                             ' Passengers take the slots after the highest troop slot q. With no
                             ' troop drawn, q stays -1 and the first passenger takes slot 0.
                             ' Example: troops in slots 0 to 4 put three passengers in slots 5, 6
-                            ' and 7. og has no upper limit here, and values of 8 and above
+                            ' and 7. slotNr has no upper limit here, and values of 8 and above
                             ' continue the second row past the fourth column.
-                            og = j + q + 1
+                            slotNr = j + q + 1
                             uo2 = game.Data.UnitObj(checkvar).PassengerList(j)
 
                             f = CInt((w - 1024) / 2) ' x location of available troops in the correct row
                             f = f + 440 + deltaX
-                            If og <= 3 Then
-                                f = f + og * 145
+                            If slotNr <= 3 Then
+                                f = f + slotNr * 145
                                 k = 5 + deltaY
                             Else
-                                f = f + (og - 4) * 145
+                                f = f + (slotNr - 4) * 145
                                 k = 110 + deltaY
                             End If
 
@@ -678,9 +678,9 @@ Partial Public Class PlayExtraWindowClass2
 
                             DrawMod.DrawBlockGradient2(g, f + 88, k + 84, 52, 16, Color.FromArgb(0, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B), game.BradatroCol3)
 
-                            ' SFSelected is compared with the slot number og, the same number that
+                            ' SFSelected is compared with the slot number slotNr, the same number that
                             ' the passenger click value carries.
-                            If game.EditObj.SFSelected = og Then
+                            If game.EditObj.SFSelected = slotNr Then
                                 DrawMod.DrawBlockGradient2(g, f + 2, k + 22, 136, 74, Color.FromArgb(128, 255, 0, 0), Color.FromArgb(32, 255, 0, 0))
                                 DrawMod.DrawRectangle(g, f + 2, k + 22, 136, 74, 255, 0, 0, 200, 2)
                             End If
@@ -706,7 +706,7 @@ Partial Public Class PlayExtraWindowClass2
                             End If
                             tsize = g.MeasureString(s, game.BradatroFont5)
                             DrawMod.DrawTextColouredBradatro(g, s, game.BradatroFont5, CInt(f + 122 - tsize.Width), k + 5, Color.White, False)
-                            AddMouse(New Rectangle(f, k, 140, 100), "PASSENGER UNIT", "Select this unit to make the unloading button show up.", 9999000 + og, -1)
+                            AddMouse(New Rectangle(f, k, 140, 100), "PASSENGER UNIT", "Select this unit to make the unloading button show up.", 9999000 + slotNr, -1)
 
                         Next j
                     End If

@@ -30,7 +30,7 @@ Partial Public Class PlayExtraWindowClass2
         Dim ba As Integer
         Dim SmallR As Rectangle
         Dim cc As Integer
-        Dim ec As String
+        Dim buttonSymbol As String
         Dim temphexpos As Coordinate
         Dim tmpsubpart As SubPartClass
 
@@ -89,20 +89,20 @@ Partial Public Class PlayExtraWindowClass2
         Dim fullsize2scale As Single
         Dim Art2Use As Integer
         Dim NewWidth As Integer
-        Dim chw = game.EditObj.UnitSelected
+        Dim selectedUnit = game.EditObj.UnitSelected
         Dim eventpicx2 As Integer
         Dim eventpicy2 As Integer
         Dim missingtroops As Integer
 
-        Dim pmx As Integer
+        Dim hisNr As Integer
         Dim samemix As Boolean
         Dim landscapetype As Integer
         ' Full information (3) applies to own units, games without fog of war and round 0. Any
         ' other unit takes its level from recon minus hide.
-        If game.Data.UnitObj(chw).Regime = game.Data.Turn Or game.Data.FOWOn = False Or game.Data.Round = 0 Then
+        If game.Data.UnitObj(selectedUnit).Regime = game.Data.Turn Or game.Data.FOWOn = False Or game.Data.Round = 0 Then
             temphexpos.x = 3
         Else
-            temphexpos = game.HandyFunctionsObj.GetReconMinusHide(chw, game.Data.Turn, False)
+            temphexpos = game.HandyFunctionsObj.GetReconMinusHide(selectedUnit, game.Data.Turn, False)
         End If
 
         '------------MERGED / SPLIT MODE BUTTON------------------
@@ -110,14 +110,14 @@ Partial Public Class PlayExtraWindowClass2
         y = w - 40
         cc = 11
         If game.EditObj.SubformationListMode = False Then
-            ec = "◰"
+            buttonSymbol = "◰"
             tooltip = "Currently in merged mode. We can show multiple trooptypes as 1 illustration."
         Else
-            ec = "◻◻"
+            buttonSymbol = "◻◻"
             tooltip = "Currently in split mode. We show each trooptype in its own illustration. Even if this gives multiple pages."
         End If
 
-        tmpsubpart = New TextButtonPartClass2(2, ec, x, tooltip, BackBitmap, y, cc, False, False, 35, 13, Nothing)
+        tmpsubpart = New TextButtonPartClass2(2, buttonSymbol, x, tooltip, BackBitmap, y, cc, False, False, 35, 13, Nothing)
         sfid1 = AddSubPart(tmpsubpart, y, cc, x, 35, 1)
 
 
@@ -134,7 +134,7 @@ Partial Public Class PlayExtraWindowClass2
         g.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
 
-        SFselected = chw
+        SFselected = selectedUnit
         ' Below level 2 no troop tiles are drawn; only the merged/split toggle is added.
         If temphexpos.x >= 2 Then
 
@@ -447,11 +447,11 @@ Partial Public Class PlayExtraWindowClass2
 
                                     Art2Use = game.Data.PeopleObj(people).artCode
 
-                                    pmx = game.Data.UnitObj(SFselected).Historical
-                                    eventpicx2 = game.Data.HistoricalUnitObj(pmx).GiveHisVarValue(4502)
-                                    eventpicy2 = game.Data.HistoricalUnitObj(pmx).GiveHisVarValue(4505)
-                                    eventpicx = game.Data.HistoricalUnitObj(pmx).GiveHisVarValue(4503)
-                                    eventpicy = game.Data.HistoricalUnitObj(pmx).GiveHisVarValue(4504)
+                                    hisNr = game.Data.UnitObj(SFselected).Historical
+                                    eventpicx2 = game.Data.HistoricalUnitObj(hisNr).GiveHisVarValue(4502)
+                                    eventpicy2 = game.Data.HistoricalUnitObj(hisNr).GiveHisVarValue(4505)
+                                    eventpicx = game.Data.HistoricalUnitObj(hisNr).GiveHisVarValue(4503)
+                                    eventpicy = game.Data.HistoricalUnitObj(hisNr).GiveHisVarValue(4504)
                                     game.CustomBitmapObj.DrawDynamicGfx_Fast(scale, FigurinesCanvas, FigurinesGfx, 0, 0, -1, -1, trooptype, Art2Use, 0, eventpicx2, eventpicy2, eventpicx, eventpicy, -1, modelshowing, -1, False)
                                     ' High compositing quality is used only for this scaled blit
                                     ' and is restored to default afterwards.
@@ -792,11 +792,11 @@ Partial Public Class PlayExtraWindowClass2
                     y = w - 40
                     cc = 110
 
-                    ec = "▼"
+                    buttonSymbol = "▼"
                     b3 = True
                     tooltip = "Scroll down a page."
 
-                    tmpsubpart = New TextButtonPartClass2(2, ec, x, tooltip, BackBitmap, y, cc, False, False, 35, 13, Nothing)
+                    tmpsubpart = New TextButtonPartClass2(2, buttonSymbol, x, tooltip, BackBitmap, y, cc, False, False, 35, 13, Nothing)
                     sfid3 = AddSubPart(tmpsubpart, y, cc, x, 35, 1)
 
                     '-----------------------------
@@ -809,10 +809,10 @@ Partial Public Class PlayExtraWindowClass2
                     cc = 50
 
                     b3 = True
-                    ec = "▲"
+                    buttonSymbol = "▲"
                     tooltip = "Scroll up a page."
 
-                    tmpsubpart = New TextButtonPartClass2(2, ec, x, tooltip, BackBitmap, y, cc, False, False, 35, 13, Nothing)
+                    tmpsubpart = New TextButtonPartClass2(2, buttonSymbol, x, tooltip, BackBitmap, y, cc, False, False, 35, 13, Nothing)
                     sfid2 = AddSubPart(tmpsubpart, y, cc, x, 35, 1)
 
                     '-----------------------------
@@ -838,11 +838,11 @@ Partial Public Class PlayExtraWindowClass2
                         y = w - 40
                         cc = 110
 
-                        ec = "▼"
+                        buttonSymbol = "▼"
                         b3 = True
                         tooltip = "Scroll down a page."
 
-                        tmpsubpart = New TextButtonPartClass2(2, ec, x, tooltip, BackBitmap, y, cc, True, False, 35, 13, Nothing)
+                        tmpsubpart = New TextButtonPartClass2(2, buttonSymbol, x, tooltip, BackBitmap, y, cc, True, False, 35, 13, Nothing)
                         sfid3b = AddSubPart(tmpsubpart, y, cc, x, 35, 1)
 
                         '-----------------------------
@@ -854,10 +854,10 @@ Partial Public Class PlayExtraWindowClass2
                         cc = 50
 
                         b3 = True
-                        ec = "▲"
+                        buttonSymbol = "▲"
                         tooltip = "Scroll up a page."
 
-                        tmpsubpart = New TextButtonPartClass2(2, ec, x, tooltip, BackBitmap, y, cc, True, False, 35, 13, Nothing)
+                        tmpsubpart = New TextButtonPartClass2(2, buttonSymbol, x, tooltip, BackBitmap, y, cc, True, False, 35, 13, Nothing)
                         sfid2b = AddSubPart(tmpsubpart, y, cc, x, 35, 1)
 
                         '-----------------------------

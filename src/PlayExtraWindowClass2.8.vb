@@ -675,10 +675,10 @@ Partial Public Class PlayExtraWindowClass2
                     If IsNothing(game.Data.UnitObj(u).items) = True Then game.Data.UnitObj(u).items = New ItemList()
                     ' FindNr gives -1 when the unit holds none of this item, and PRESENT then
                     ' stays 0.
-                    Dim itn As Integer = game.Data.UnitObj(u).items.list.FindNr(itemId, -1, -1, -1, -1, -1)
-                    Dim ite As Integer = 0
-                    If itn > -1 Then
-                        ite = game.Data.UnitObj(u).items.list.Weight(itn)
+                    Dim itemIndex As Integer = game.Data.UnitObj(u).items.list.FindNr(itemId, -1, -1, -1, -1, -1)
+                    Dim presentQty As Integer = 0
+                    If itemIndex > -1 Then
+                        presentQty = game.Data.UnitObj(u).items.list.Weight(itemIndex)
                     End If
                     Dim zonereq As Integer = 0
                     Dim zonedeliver As Integer = 0
@@ -695,7 +695,7 @@ Partial Public Class PlayExtraWindowClass2
 
                     'Show in list
                     s = game.Data.StringListObj(strl).GetData(0, itemId, 1)
-                    toppnt = ite.ToString 'present
+                    toppnt = presentQty.ToString 'present
                     totin = zonereq.ToString
                     totout = zonedeliver.ToString
                     ' CONSUMED is always 0 here. A row therefore appears only when the unit holds
