@@ -54,17 +54,17 @@ Partial Public Class PlayExtraWindowClass2
         Dim reconunit As Coordinate
 
 
-        Dim checkvar As Integer
+        Dim selectedUnit As Integer
 
-        checkvar = game.EditObj.UnitSelected
+        selectedUnit = game.EditObj.UnitSelected
         ' reconunit.x 3 means full detail. It applies when the unit belongs to the side whose turn
         ' it is, when fog of war is off, or in round 0. Every other unit gets GetReconMinusHide.
         ' Below 2, no troop cards or passengers are drawn. At 2 the quantities are fogged, and
         ' only 3 shows EP, the modifiers and the airfield penalty.
-        If game.Data.UnitObj(checkvar).Regime = game.Data.Turn Or game.Data.FOWOn = False Or game.Data.Round = 0 Then
+        If game.Data.UnitObj(selectedUnit).Regime = game.Data.Turn Or game.Data.FOWOn = False Or game.Data.Round = 0 Then
             reconunit.x = 3
         Else
-            reconunit = game.HandyFunctionsObj.GetReconMinusHide(checkvar, game.Data.Turn, False)
+            reconunit = game.HandyFunctionsObj.GetReconMinusHide(selectedUnit, game.Data.Turn, False)
         End If
 
 
@@ -80,14 +80,14 @@ Partial Public Class PlayExtraWindowClass2
             q = 0
         Else
             Dim mylist As SimpleList
-            mylist = game.HandyFunctionsObj.Get8Subformations(checkvar, 0, False)
+            mylist = game.HandyFunctionsObj.Get8Subformations(selectedUnit, 0, False)
             q = -1 'the highest symbol position in 0-7 used so far
             ' The card grid has 8 slots in two rows of four. It is used whenever list mode is off.
             ' In list mode it is still used when subformations and passengers fit. SFCount + 1 is
             ' the number of subformations and PassengerCounter is one less than the passenger
             ' count, so the sum is the total number of cards minus one. Example: 5 subformations
             ' (SFCount 4) and 3 passengers (PassengerCounter 2) give 7, so all 8 cards fit.
-            If game.EditObj.SubformationListMode = False Or game.Data.UnitObj(checkvar).SFCount + 1 + game.Data.UnitObj(checkvar).PassengerCounter < 8 Then
+            If game.EditObj.SubformationListMode = False Or game.Data.UnitObj(selectedUnit).SFCount + 1 + game.Data.UnitObj(selectedUnit).PassengerCounter < 8 Then
                 f = CInt((w - 1024) / 2) 'f is used for x location of available troops
                 f = f + 440
                 f = f + deltaX
@@ -127,9 +127,9 @@ Partial Public Class PlayExtraWindowClass2
                             ' is above -1, and the people's value is checked only otherwise. Every
                             ' ExtraCode from 0 to ExtraCounter is tested without exiting the loop,
                             ' so the last match decides.
-                            If game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).ExtraGraphicUse > -1 Then
+                            If game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).ExtraGraphicUse > -1 Then
                                 For d = 0 To game.Data.SFTypeObj(v).ExtraCounter
-                                    If game.Data.SFTypeObj(v).ExtraCode(d) = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).ExtraGraphicUse Then
+                                    If game.Data.SFTypeObj(v).ExtraCode(d) = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).ExtraGraphicUse Then
                                         picnr = game.Data.SFTypeObj(v).ExtraPicSpriteID(d)
                                     End If
                                 Next
@@ -154,9 +154,9 @@ Partial Public Class PlayExtraWindowClass2
                                 ' is 0 or below. By this point the quantity has already been
                                 ' multiplied by Ratio, if Ratio is positive.
                                 If game.Data.SFTypeObj(v).ModelID <= 0 Then
-                                    If game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).ExtraGraphicUse > -1 Then
+                                    If game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).ExtraGraphicUse > -1 Then
                                         For d = 0 To game.Data.SFTypeObj(v).ExtraCounter
-                                            If game.Data.SFTypeObj(v).ExtraCode(d) = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).ExtraGraphicUse Then
+                                            If game.Data.SFTypeObj(v).ExtraCode(d) = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).ExtraGraphicUse Then
                                                 s = game.Data.SFTypeObj(v).ExtraName(d)
                                             End If
                                         Next
@@ -185,12 +185,12 @@ Partial Public Class PlayExtraWindowClass2
                             ' the partial recon case.
                             If reconunit.x < 3 Then
                                 'much more randomized
-                                If game.Data.FOWOn = True And game.Data.UnitObj(checkvar).Regime <> game.Data.Turn Then
-                                    game.HandyFunctionsObj.RandomizeForUnit(checkvar, n)
+                                If game.Data.FOWOn = True And game.Data.UnitObj(selectedUnit).Regime <> game.Data.Turn Then
+                                    game.HandyFunctionsObj.RandomizeForUnit(selectedUnit, n)
                                     'strenght calculations
                                     If reconunit.x = 2 Then
                                         'recon
-                                        game.HandyFunctionsObj.RandomizeForUnit(checkvar, n)
+                                        game.HandyFunctionsObj.RandomizeForUnit(selectedUnit, n)
                                         ' Fog scaling of quantities. fraction is reconunit.y
                                         ' divided by the span RuleVar(56) minus RuleVar(55). For a
                                         ' fraction between 0 and 1, scalefactor falls between
@@ -306,9 +306,9 @@ Partial Public Class PlayExtraWindowClass2
                                     End If
 
                                     picnr = game.Data.PeopleObj(people).SidewaysSpriteID
-                                    If game.Data.UnitObj(checkvar).Historical > -1 Then
-                                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                            picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).SidewaysSpriteID
+                                    If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx > -1 Then
+                                            picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx).SidewaysSpriteID
                                         End If
                                     End If
 
@@ -376,9 +376,9 @@ Partial Public Class PlayExtraWindowClass2
                                     ' that check.
                                     If picnr > 0 Then
 
-                                        If game.Data.UnitObj(checkvar).Historical > -1 Then
-                                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                                picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).SidewaysSpriteID2
+                                        If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx > -1 Then
+                                                picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx).SidewaysSpriteID2
                                             End If
                                         End If
 
@@ -388,9 +388,9 @@ Partial Public Class PlayExtraWindowClass2
                                             rect.Width = rect.Width - game.Data.RuleVar(846)
                                         End If
 
-                                        rd = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).Red / 255
-                                        gd = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).Green / 255
-                                        r = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).Blue / 255
+                                        rd = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Red / 255
+                                        gd = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Green / 255
+                                        r = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Blue / 255
                                         picture = BitmapStore.GetBitmap(picnr, 0)
                                         destrec = New Rectangle(f, k + 20, rect.Width, rect.Height)
                                         ' The three colour arguments are the regime's red, green
@@ -401,9 +401,9 @@ Partial Public Class PlayExtraWindowClass2
                                     End If
 
                                     picnr = game.Data.PeopleObj(people).SidewaysSpriteID
-                                    If game.Data.UnitObj(checkvar).Historical > -1 Then
-                                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                            picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).SidewaysSpriteID
+                                    If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx > -1 Then
+                                            picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx).SidewaysSpriteID
                                         End If
                                     End If
 
@@ -421,9 +421,9 @@ Partial Public Class PlayExtraWindowClass2
                                     picnr = game.Data.PeopleObj(people).SidewaysSpriteID3
                                     If picnr > 0 Then
 
-                                        If game.Data.UnitObj(checkvar).Historical > -1 Then
-                                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                                picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).SidewaysSpriteID3
+                                        If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx > -1 Then
+                                                picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx).SidewaysSpriteID3
                                             End If
                                         End If
 
@@ -433,9 +433,9 @@ Partial Public Class PlayExtraWindowClass2
                                             rect.Width = rect.Width - game.Data.RuleVar(846)
                                         End If
 
-                                        r = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).Red / 255
-                                        gr = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).Green / 255
-                                        rd = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).Blue / 255
+                                        r = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Red / 255
+                                        gr = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Green / 255
+                                        rd = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Blue / 255
                                         picture = BitmapStore.GetBitmap(picnr, 0)
                                         destrec = New Rectangle(f, k + 20, rect.Width, rect.Height)
                                         ' Passes the same red, green, blue order as the tinted
@@ -448,9 +448,9 @@ Partial Public Class PlayExtraWindowClass2
                                     picnr = game.Data.PeopleObj(people).SidewaysSpriteID4
                                     If picnr > 0 Then
 
-                                        If game.Data.UnitObj(checkvar).Historical > -1 Then
-                                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                                picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).SidewaysSpriteID4
+                                        If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx > -1 Then
+                                                picnr = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx).SidewaysSpriteID4
                                             End If
                                         End If
 
@@ -574,7 +574,7 @@ Partial Public Class PlayExtraWindowClass2
                             If reconunit.x = 3 Then
                                 ' GetUnitEP is for the whole unit, so every card whose type has EP
                                 ' above 0 shows the same figure.
-                                qpic = game.HandyFunctionsObj.GetUnitEP(checkvar)
+                                qpic = game.HandyFunctionsObj.GetUnitEP(selectedUnit)
                                 If game.Data.SFTypeObj(game.Data.SFObj(m).Type).EP > 0 Then
 
                                     DrawMod.DrawBlockGradient2(g, f, k + 84, 52, 16, Color.FromArgb(0, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B), game.BradatroCol3)
@@ -602,12 +602,12 @@ Partial Public Class PlayExtraWindowClass2
                                 End If
 
                                 If game.Data.SFTypeObj(game.Data.SFObj(m).Type).Theater = 2 Then
-                                    If game.HandyFunctionsObj.GetAirFieldStackModifier(game.Data.UnitObj(checkvar).X, game.Data.UnitObj(checkvar).Y, -1) < 1 Then
+                                    If game.HandyFunctionsObj.GetAirFieldStackModifier(game.Data.UnitObj(selectedUnit).X, game.Data.UnitObj(selectedUnit).Y, -1) < 1 Then
                                         ' Airfield stacking. A modifier below 1 is mapped to 0.33
                                         ' + 0.66 * modifier and shown as a negative percentage.
                                         ' Example: a modifier of 0.5 gives 0.66 and shows "-34%",
                                         ' and a modifier of 0 gives 0.33 and shows "-67%".
-                                        apuu = 0.33 + 0.66 * game.HandyFunctionsObj.GetAirFieldStackModifier(game.Data.UnitObj(checkvar).X, game.Data.UnitObj(checkvar).Y, -1)
+                                        apuu = 0.33 + 0.66 * game.HandyFunctionsObj.GetAirFieldStackModifier(game.Data.UnitObj(selectedUnit).X, game.Data.UnitObj(selectedUnit).Y, -1)
                                     Else
                                         apuu = 1
                                     End If
@@ -630,13 +630,13 @@ Partial Public Class PlayExtraWindowClass2
                             ' back to the regime's icon. A historical unit with UsePeopleGfx set
                             ' overrides both choices.
                             If game.Data.PeopleObj(game.Data.SFObj(m).People).NationalFileName = "systemgraphics/trans.bmp" Then
-                                nationalSprite = game.Data.RegimeObj(game.Data.UnitObj(checkvar).Regime).NationalIconSprite
+                                nationalSprite = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).NationalIconSprite
                             Else
                                 nationalSprite = game.Data.PeopleObj(game.Data.SFObj(m).People).NationalSpriteID
                             End If
-                            If game.Data.UnitObj(checkvar).Historical > -1 Then
-                                If game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx > -1 Then
-                                    nationalSprite = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(checkvar).Historical).UsePeopleGfx).NationalSpriteID
+                            If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                                If game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx > -1 Then
+                                    nationalSprite = game.Data.PeopleObj(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).UsePeopleGfx).NationalSpriteID
                                 End If
                             End If
                             picture = BitmapStore.GetBitmap(nationalSprite, 1)
@@ -651,16 +651,16 @@ Partial Public Class PlayExtraWindowClass2
 
                 ' Passengers are shown for allied units as well, while full troop detail above is
                 ' given only to the regime whose turn it is.
-                If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.Turn, game.Data.UnitObj(checkvar).Regime, False) Or game.Data.FOWOn = False Or game.Data.Round = 0 Then
-                    If game.Data.UnitObj(checkvar).PassengerCounter > -1 Then
-                        For j = 0 To game.Data.UnitObj(checkvar).PassengerCounter
+                If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.Turn, game.Data.UnitObj(selectedUnit).Regime, False) Or game.Data.FOWOn = False Or game.Data.Round = 0 Then
+                    If game.Data.UnitObj(selectedUnit).PassengerCounter > -1 Then
+                        For j = 0 To game.Data.UnitObj(selectedUnit).PassengerCounter
                             ' Passengers take the slots after the highest troop slot q. With no
                             ' troop drawn, q stays -1 and the first passenger takes slot 0.
                             ' Example: troops in slots 0 to 4 put three passengers in slots 5, 6
                             ' and 7. slotNr has no upper limit here, and values of 8 and above
                             ' continue the second row past the fourth column.
                             slotNr = j + q + 1
-                            uo2 = game.Data.UnitObj(checkvar).PassengerList(j)
+                            uo2 = game.Data.UnitObj(selectedUnit).PassengerList(j)
 
                             f = CInt((w - 1024) / 2) ' x location of available troops in the correct row
                             f = f + 440 + deltaX
@@ -722,8 +722,8 @@ Partial Public Class PlayExtraWindowClass2
 
                 Dim slist5 As SimpleList
                 slist5 = New SimpleList
-                For j = 0 To game.Data.UnitObj(checkvar).SFCount
-                    m = game.Data.UnitObj(checkvar).SFList(j)
+                For j = 0 To game.Data.UnitObj(selectedUnit).SFCount
+                    m = game.Data.UnitObj(selectedUnit).SFList(j)
                     v = game.Data.SFObj(m).Type
                     people = game.Data.SFObj(m).People
                     slist5.Add(game.Data.SFTypeObj(v).ReinforcementType, 1, 0, 0, 0, 0, 0, True, False)
@@ -745,8 +745,8 @@ Partial Public Class PlayExtraWindowClass2
 
 
                 slist5 = New SimpleList
-                For j = 0 To game.Data.UnitObj(checkvar).SFCount
-                    m = game.Data.UnitObj(checkvar).SFList(j)
+                For j = 0 To game.Data.UnitObj(selectedUnit).SFCount
+                    m = game.Data.UnitObj(selectedUnit).SFList(j)
                     v = game.Data.SFObj(m).Type
                     people = game.Data.SFObj(m).People
                     slist5.Add(people, 1, 0, 0, 0, 0, 0, True, False)
@@ -768,8 +768,8 @@ Partial Public Class PlayExtraWindowClass2
 
 
                 slist5 = New SimpleList
-                For j = 0 To game.Data.UnitObj(checkvar).SFCount
-                    m = game.Data.UnitObj(checkvar).SFList(j)
+                For j = 0 To game.Data.UnitObj(selectedUnit).SFCount
+                    m = game.Data.UnitObj(selectedUnit).SFList(j)
                     v = game.Data.SFObj(m).Type
                     people = game.Data.SFObj(m).People
 

@@ -54,7 +54,7 @@ Partial Public Class PlayExtraWindowClass2
             cplayer = 128
         End If
 
-        Dim usun As Integer = game.EditObj.UnitSelected
+        Dim selectedUnit As Integer = game.EditObj.UnitSelected
 
         Dim tx As Integer = 650
 
@@ -96,7 +96,7 @@ Partial Public Class PlayExtraWindowClass2
 
                 ' The sent-out tab is only for HQs. When RuleVar(887) = 1 it is further limited to
                 ' HQs without a parent HQ (HQ = -1).
-                If (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(usun).HQ = -1) Then
+                If (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(selectedUnit).HQ = -1) Then
                     DrawMod.Draw(g, BitmapStore.GetBitmap(game.MARCLARGETAB, 0), tx + 20 + 340, 11, -0.1F, -0.1F, -0.1F, 1.0F)
 
                     TempS2 = "REPL SENT OUT"
@@ -159,7 +159,7 @@ Partial Public Class PlayExtraWindowClass2
                 AddMouse(New Rectangle(tx + 20 + 170, ypos, 182, 24), "", "Click to inspect the replacement logs.", 102, -1)
 
 
-                If (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(usun).HQ = -1) Then
+                If (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(selectedUnit).HQ = -1) Then
                     DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.MARCLARGETAB, 0), tx + 20 + 340, 11)
 
                     TempS2 = "REPL SENT OUT"
@@ -199,7 +199,7 @@ Partial Public Class PlayExtraWindowClass2
 
 
             If game.Data.RuleVar(337) > 0 Then
-                If (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(usun).HQ = -1) Then
+                If (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(selectedUnit).HQ = -1) Then
 
                     DrawMod.Draw(g, BitmapStore.GetBitmap(game.MARCLARGETAB, 0), tx + 20 + 340, 11, -0.1F, -0.1F, -0.1F, 1.0F)
 
@@ -241,7 +241,7 @@ Partial Public Class PlayExtraWindowClass2
 
 
             If game.Data.RuleVar(337) > 0 Then
-                If (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(usun).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(usun).HQ = -1) Then
+                If (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 0) Or (game.Data.UnitObj(selectedUnit).IsHQ = True And game.Data.RuleVar(887) = 1 And game.Data.UnitObj(selectedUnit).HQ = -1) Then
 
                     DrawMod.Draw(g, BitmapStore.GetBitmap(game.MARCLARGETAB, 0), tx + 20 + 340, 11, -0.1F, -0.1F, -0.1F, 1.0F)
 
@@ -279,44 +279,44 @@ Partial Public Class PlayExtraWindowClass2
 
         End If
 
-        usun = game.EditObj.UnitSelected
+        selectedUnit = game.EditObj.UnitSelected
 
 
         ' Own units, round 0 and games without fog of war get recon level 3 without any recon or
         ' hide calculation.
-        If game.Data.UnitObj(usun).Regime = game.Data.Turn Or (game.Data.Round = 0 Or game.Data.FOWOn = False) Then
+        If game.Data.UnitObj(selectedUnit).Regime = game.Data.Turn Or (game.Data.Round = 0 Or game.Data.FOWOn = False) Then
             Reconlevel.x = 3
         Else
-            Reconlevel = game.HandyFunctionsObj.GetReconMinusHide(usun, game.Data.Turn, False)
+            Reconlevel = game.HandyFunctionsObj.GetReconMinusHide(selectedUnit, game.Data.Turn, False)
         End If
         ' Panel content starts 16 px right of the tab strip origin.
         tx = tx + 16
 
         ' Content is drawn only for allied or own units, or for any unit when fog of war is off.
         ' Otherwise only the tabs and background appear.
-        If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(usun).Regime, game.Data.Turn, False) = True Or game.Data.FOWOn = False Then
+        If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(selectedUnit).Regime, game.Data.Turn, False) = True Or game.Data.FOWOn = False Then
             If game.EditObj.SetSubViewMode = 0 Then 'Basic
 
                 ListObj = New ListClass
                 ' RuleVar(434) above zero selects the compact stock/capacity layout. Otherwise the
                 ' longer layout with stockpile and separate in/out rows is used.
                 If game.Data.RuleVar(434) > 0 Then
-                    If game.Data.UnitObj(usun).IsHQ Then
-                        TempS2 = Trim(Str(game.HandyFunctionsObj.GetRealHQSupplyPts(usun)))
+                    If game.Data.UnitObj(selectedUnit).IsHQ Then
+                        TempS2 = Trim(Str(game.HandyFunctionsObj.GetRealHQSupplyPts(selectedUnit)))
                     Else
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).Supply))
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).Supply))
                     End If
-                    TempS2 = Trim(Str(game.Data.UnitObj(usun).Supply))
-                    TempS3 = Trim(Str(game.HandyFunctionsObj.UnitSupplyStore(usun, -1)))
+                    TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).Supply))
+                    TempS3 = Trim(Str(game.HandyFunctionsObj.UnitSupplyStore(selectedUnit, -1)))
                     ListObj.add("Supply Stock", -1, TempS2 & "/" & TempS3, "", "", "", -1, Nothing, -1)
 
-                    If game.Data.UnitObj(usun).IsHQ = False Then
-                        If game.HandyFunctionsObj.UnitSupplyUse(usun, False, -1) > 0 Then
+                    If game.Data.UnitObj(selectedUnit).IsHQ = False Then
+                        If game.HandyFunctionsObj.UnitSupplyUse(selectedUnit, False, -1) > 0 Then
                             ' VB "/" divides in floating point, so the rounds are not truncated.
                             ' For example, Supply 250 with a use of 30 gives 8.33, shown as 8.3.
                             ' The result is capped at 99, and zero use shows ">99" instead of
                             ' dividing.
-                            StockRounds = CSng(game.Data.UnitObj(usun).Supply / game.HandyFunctionsObj.UnitSupplyUse(usun, False, -1))
+                            StockRounds = CSng(game.Data.UnitObj(selectedUnit).Supply / game.HandyFunctionsObj.UnitSupplyUse(selectedUnit, False, -1))
                             StockRounds = Math.Round(StockRounds, 1)
                             If StockRounds > 99 Then
                                 StockRounds = 99
@@ -327,38 +327,38 @@ Partial Public Class PlayExtraWindowClass2
                         End If
                         ListObj.add("Rounds of Upkeep", -1, TempS2, "", "", "", -1, Nothing, -1)
                     End If
-                    TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyIn)) & "/" & Trim(Str(game.Data.UnitObj(usun).SupplyInReq))
+                    TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyIn)) & "/" & Trim(Str(game.Data.UnitObj(selectedUnit).SupplyInReq))
                     ListObj.add("Supply In/Req", -1, TempS2, "", "", "", -1, Nothing, -1)
 
-                    If game.Data.UnitObj(usun).IsHQ Then
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyOut)) & "/" & Trim(Str(game.Data.UnitObj(usun).SupplyReq))
+                    If game.Data.UnitObj(selectedUnit).IsHQ Then
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyOut)) & "/" & Trim(Str(game.Data.UnitObj(selectedUnit).SupplyReq))
                         ListObj.add("Supply Out/Req", -1, TempS2, "", "", "", -1, Nothing, -1)
                     End If
 
                     If game.Data.RuleVar(435) > 0 Then
                         ' Fuel rows appear only when fuel rules are on and the unit can hold fuel
                         ' at all.
-                        If game.HandyFunctionsObj.UnitMaximumFuelReserve(usun) > 0 Then
+                        If game.HandyFunctionsObj.UnitMaximumFuelReserve(selectedUnit) > 0 Then
 
-                            TempS2 = Trim(Str(game.Data.UnitObj(usun).Fuel))
-                            TempS3 = Trim(Str(game.HandyFunctionsObj.UnitMaximumFuelReserve(usun)))
+                            TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).Fuel))
+                            TempS3 = Trim(Str(game.HandyFunctionsObj.UnitMaximumFuelReserve(selectedUnit)))
                             ListObj.add("Fuel Stock", -1, TempS2 & "/" & TempS3, "", "", "", -1, Nothing, -1)
 
-                            TempS2 = Trim(Str(game.Data.UnitObj(usun).FuelReceived)) & "/" & Trim(Str(game.Data.UnitObj(usun).FuelRequested))
+                            TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).FuelReceived)) & "/" & Trim(Str(game.Data.UnitObj(selectedUnit).FuelRequested))
                             ListObj.add("Fuel In/Req", -1, TempS2, "", "", "", -1, Nothing, -1)
                         End If
                     End If
 
                     If game.Data.RuleVar(462) > 0 Then
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).supplyBaseSupplyIn))
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).supplyBaseSupplyIn))
                         ListObj.add("SupBase Supply", -1, TempS2, "", "", "", -1, Nothing, -1)
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).supplyBaseFuelIn))
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).supplyBaseFuelIn))
                         ListObj.add("SupBase Fuel", -1, TempS2, "", "", "", -1, Nothing, -1)
 
                     End If
 
 
-                    If game.Data.UnitObj(usun).IsHQ = False Then
+                    If game.Data.UnitObj(selectedUnit).IsHQ = False Then
                         SupplyRequired = 0
                         FuelRequired = 0
                         rstaff = 0
@@ -371,7 +371,7 @@ Partial Public Class PlayExtraWindowClass2
                         ' lowestAp 45 gives 4, lowestAp 5 gives 0, which is raised to 1, and 100
                         ' or more keeps 10.
                         apFactor = 10
-                        lowestAp = game.HandyFunctionsObj.GetLowestAp(usun, False)
+                        lowestAp = game.HandyFunctionsObj.GetLowestAp(selectedUnit, False)
                         If lowestAp < 100 Then
                             apFactor = CInt(Math.Floor(lowestAp / 10))
                             If apFactor < 1 Then
@@ -380,8 +380,8 @@ Partial Public Class PlayExtraWindowClass2
                         End If
                         ' The loop includes SFCount itself, so SFList must hold SFCount + 1
                         ' entries. Every sum is multiplied by the subformation's Qty.
-                        For point = 0 To CInt(game.Data.UnitObj(usun).SFCount)
-                            TempInt = game.Data.UnitObj(usun).SFList(point)
+                        For point = 0 To CInt(game.Data.UnitObj(selectedUnit).SFCount)
+                            TempInt = game.Data.UnitObj(selectedUnit).SFList(point)
 
                             ' CInt rounds the running total on every pass, so the supply sum is
                             ' rounded per subformation, not once at the end.
@@ -398,17 +398,17 @@ Partial Public Class PlayExtraWindowClass2
 
                         listitem = 100
                         If hstaff > 0 Then
-                            listitem = CInt(100.0 * (Math.Min(1, (game.Data.UnitObj(usun).Supply / hstaff))))
+                            listitem = CInt(100.0 * (Math.Min(1, (game.Data.UnitObj(selectedUnit).Supply / hstaff))))
                         Else
                             hstaff = 100
                         End If
 
                         If game.Data.RuleVar(435) > 0 And mstaff > 0 Then
-                            listitem = listitem * CInt(100.0 * Math.Min(1, (game.Data.UnitObj(usun).Fuel / mstaff))) / 100.0
+                            listitem = listitem * CInt(100.0 * Math.Min(1, (game.Data.UnitObj(selectedUnit).Fuel / mstaff))) / 100.0
                         End If
                         ' The percentage shown in the row comes from
                         ' GetAverageOffensiveMod_SupplyOnly, with "%" appended.
-                        listitem = game.HandyFunctionsObj.GetAverageOffensiveMod_SupplyOnly(usun, True, True, -1, False)
+                        listitem = game.HandyFunctionsObj.GetAverageOffensiveMod_SupplyOnly(selectedUnit, True, True, -1, False)
 
                         TempS2 = listitem.ToString & "%"
                         ListObj.add("100 AP Att. Mod", -1, TempS2, "", "", "", -1, Nothing, -1)
@@ -417,18 +417,18 @@ Partial Public Class PlayExtraWindowClass2
                             ' Defence keeps a 33 floor and scales the other 67 by the supply
                             ' ratio. For example, rstaff 100 and Supply 50 give CInt(33.5) = 34,
                             ' plus 33 = 67. With zero supply the result is 33.
-                            listitem = CInt(67 * (Math.Min(1, (game.Data.UnitObj(usun).Supply / rstaff)))) + 33
+                            listitem = CInt(67 * (Math.Min(1, (game.Data.UnitObj(selectedUnit).Supply / rstaff)))) + 33
                         Else
                             listitem = 100
                         End If
 
                         If game.Data.RuleVar(435) > 0 And cexcess > 0 Then
-                            listitem = listitem * CInt(100.0 * Math.Min(1, (game.Data.UnitObj(usun).Fuel / cexcess))) / 100.0
+                            listitem = listitem * CInt(100.0 * Math.Min(1, (game.Data.UnitObj(selectedUnit).Fuel / cexcess))) / 100.0
                         End If
 
                         ' The percentage shown in the row comes from
                         ' GetAverageDefensiveMod_SupplyOnly.
-                        listitem = game.HandyFunctionsObj.GetAverageDefensiveMod_SupplyOnly(usun, False)
+                        listitem = game.HandyFunctionsObj.GetAverageDefensiveMod_SupplyOnly(selectedUnit, False)
                         TempS2 = listitem.ToString & "%"
                         ListObj.add("100 AP Def. Mod", -1, TempS2, "", "", "", -1, Nothing, -1)
 
@@ -437,20 +437,20 @@ Partial Public Class PlayExtraWindowClass2
                     tempsp = New ListSubPartClass(ListObj, 8, 150, -1, game, False, "", False, False, 0, True, 60, False,
                         OwnBitmap, tx, 59, True, Nothing, 16, False, False)
                 Else
-                    If game.Data.UnitObj(usun).IsHQ Then
-                        TempS2 = Trim(Str(game.HandyFunctionsObj.GetRealHQSupplyPts(usun)))
+                    If game.Data.UnitObj(selectedUnit).IsHQ Then
+                        TempS2 = Trim(Str(game.HandyFunctionsObj.GetRealHQSupplyPts(selectedUnit)))
                     Else
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).Supply))
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).Supply))
                     End If
-                    TempS2 = Trim(Str(game.Data.UnitObj(usun).Supply))
+                    TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).Supply))
                     ListObj.add("Supply Stock", -1, TempS2, "", "", "", -1, Nothing, -1)
 
-                    If game.Data.UnitObj(usun).IsHQ = False Then
+                    If game.Data.UnitObj(selectedUnit).IsHQ = False Then
 
-                        If game.HandyFunctionsObj.UnitSupplyUse(usun, False, -1) > 0 Then
+                        If game.HandyFunctionsObj.UnitSupplyUse(selectedUnit, False, -1) > 0 Then
                             ' Same rule as the other layout: floating division, one decimal,
                             ' capped at 99, and ">99" when use is zero.
-                            StockRounds = CSng(game.Data.UnitObj(usun).Supply / game.HandyFunctionsObj.UnitSupplyUse(usun, False, -1))
+                            StockRounds = CSng(game.Data.UnitObj(selectedUnit).Supply / game.HandyFunctionsObj.UnitSupplyUse(selectedUnit, False, -1))
                             StockRounds = Math.Round(StockRounds, 1)
                             If StockRounds > 99 Then
                                 StockRounds = 99
@@ -466,34 +466,34 @@ Partial Public Class PlayExtraWindowClass2
                     ' The row appears only when use per round is above zero, so the division below
                     ' never sees zero. Int truncates, so stockpile 130 with a use of 40 shows
                     ' "(3)".
-                    If game.HandyFunctionsObj.GetStockpileUsePerRound(usun) > 0 Then
-                        TempS2 = Trim(Str(Int(game.Data.UnitObj(usun).StockpileCurrent))) & "/" & game.HandyFunctionsObj.GetMaxStockpile(usun).ToString
+                    If game.HandyFunctionsObj.GetStockpileUsePerRound(selectedUnit) > 0 Then
+                        TempS2 = Trim(Str(Int(game.Data.UnitObj(selectedUnit).StockpileCurrent))) & "/" & game.HandyFunctionsObj.GetMaxStockpile(selectedUnit).ToString
                         TempS2 = TempS2 & " ("
-                        TempS2 = TempS2 & Trim(Str(Int(game.Data.UnitObj(usun).StockpileCurrent / game.HandyFunctionsObj.GetStockpileUsePerRound(usun))))
+                        TempS2 = TempS2 & Trim(Str(Int(game.Data.UnitObj(selectedUnit).StockpileCurrent / game.HandyFunctionsObj.GetStockpileUsePerRound(selectedUnit))))
                         TempS2 = TempS2 & ")"
                         ListObj.add("Stockpile", -1, TempS2, "", "", "", -1, Nothing, -1)
                     End If
 
 
-                    TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyInReq))
+                    TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyInReq))
                     ListObj.add("Supply In Req", -1, TempS2, "", "", "", -1, Nothing, -1)
-                    TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyIn))
+                    TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyIn))
                     ListObj.add("Supply In", -1, TempS2, "", "", "", -1, Nothing, -1)
-                    TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyLost))
+                    TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyLost))
                     ListObj.add("Supply Lost", -1, TempS2, "", "", "", -1, Nothing, -1)
-                    If game.Data.UnitObj(usun).IsHQ Then
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyReq))
+                    If game.Data.UnitObj(selectedUnit).IsHQ Then
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyReq))
                         ListObj.add("Supply Out Req", -1, TempS2, "", "", "", -1, Nothing, -1)
-                        TempS2 = Trim(Str(game.Data.UnitObj(usun).SupplyOut))
+                        TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).SupplyOut))
                         ListObj.add("Supply Out", -1, TempS2, "", "", "", -1, Nothing, -1)
                     End If
                     If game.Data.RuleVar(435) > 0 Then
-                        If game.HandyFunctionsObj.UnitMaximumFuelReserve(usun) > 0 Then
-                            TempS2 = Trim(Str(game.Data.UnitObj(usun).Fuel))
+                        If game.HandyFunctionsObj.UnitMaximumFuelReserve(selectedUnit) > 0 Then
+                            TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).Fuel))
                             ListObj.add("Fuel Stock", -1, TempS2, "", "", "", -1, Nothing, -1)
-                            TempS2 = Trim(Str(game.Data.UnitObj(usun).FuelRequested))
+                            TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).FuelRequested))
                             ListObj.add("Fuel In Req", -1, TempS2, "", "", "", -1, Nothing, -1)
-                            TempS2 = Trim(Str(game.Data.UnitObj(usun).FuelReceived))
+                            TempS2 = Trim(Str(game.Data.UnitObj(selectedUnit).FuelReceived))
                             ListObj.add("Fuel In", -1, TempS2, "", "", "", -1, Nothing, -1)
                         End If
                     End If
@@ -506,17 +506,17 @@ Partial Public Class PlayExtraWindowClass2
                 DrawMod.DrawSimple(g, tempsp.Paint(), tx, 59)
 
                 ListObj = New ListClass
-                TempS2 = Trim(Str(game.HandyFunctionsObj.GetPowerPtsAbsolute(usun, False, True)))
+                TempS2 = Trim(Str(game.HandyFunctionsObj.GetPowerPtsAbsolute(selectedUnit, False, True)))
                 ListObj.add("Power points", -1, TempS2, "", "", "", -1, Nothing, -1)
                 ' The weight shown is non-sea weight plus excess weight.
-                TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitNonSeaWeight(usun, True) + game.HandyFunctionsObj.GetUnitExcessWeight(usun)))
+                TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitNonSeaWeight(selectedUnit, True) + game.HandyFunctionsObj.GetUnitExcessWeight(selectedUnit)))
                 ListObj.add("Weight", -1, TempS2, "", "", "", -1, Nothing, -1)
-                TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitStackPts(usun)))
+                TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitStackPts(selectedUnit)))
                 ListObj.add("Stack points", -1, TempS2, "", "", "", -1, Nothing, -1)
 
-                If game.Data.UnitObj(usun).IsHQ = False Then
+                If game.Data.UnitObj(selectedUnit).IsHQ = False Then
 
-                    TempS2 = Trim(Str(game.HandyFunctionsObj.Gethqpow(usun, False))) & "%"
+                    TempS2 = Trim(Str(game.HandyFunctionsObj.Gethqpow(selectedUnit, False))) & "%"
                     ListObj.add("HQ Power", -1, TempS2, "", "", "", -1, Nothing, -1)
                     hq = game.Data.UnitObj(game.EditObj.UnitSelected).HQ
                     ' The two True results feed the combat and morale bases, and the two False
@@ -554,26 +554,26 @@ Partial Public Class PlayExtraWindowClass2
                     ListObj.add("HQ Morale mod", -1, TempS2, "", "", "", -1, Nothing, -1)
                 End If
                 ' Historical = -1 means no historical unit, so the subunit row is skipped.
-                If game.Data.UnitObj(usun).Historical > -1 Then
-                    TempS2 = Trim(Str(game.Data.HistoricalUnitObj(game.Data.UnitObj(usun).Historical).StartSize))
+                If game.Data.UnitObj(selectedUnit).Historical > -1 Then
+                    TempS2 = Trim(Str(game.Data.HistoricalUnitObj(game.Data.UnitObj(selectedUnit).Historical).StartSize))
                     ListObj.add("Div Subunits", -1, TempS2, "", "", "", -1, Nothing, -1)
                 End If
 
-                If game.HandyFunctionsObj.HasUnitNavySF(usun) Then
-                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitCarryCap(usun, 1, False)))
+                If game.HandyFunctionsObj.HasUnitNavySF(selectedUnit) Then
+                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitCarryCap(selectedUnit, 1, False)))
                     ListObj.add("Nav.carry", -1, TempS2, "", "", "", -1, Nothing, -1)
                     ' "Used" is shown as the difference between the results with the third
                     ' argument False and True.
-                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitCarryCap(usun, 1, False) - game.HandyFunctionsObj.GetUnitCarryCap(usun, 1, True)))
+                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetUnitCarryCap(selectedUnit, 1, False) - game.HandyFunctionsObj.GetUnitCarryCap(selectedUnit, 1, True)))
                     ListObj.add("Nav.carry used ", -1, TempS2, "", "", "", -1, Nothing, -1)
                 End If
 
                 ' Staff needed and staff points apply only to HQs. Non-HQ units get the HQ power
                 ' and modifier rows instead.
-                If game.Data.UnitObj(usun).IsHQ = True Then
-                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetStaffNeeded(usun)))
+                If game.Data.UnitObj(selectedUnit).IsHQ = True Then
+                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetStaffNeeded(selectedUnit)))
                     ListObj.add("Staff pts needed", -1, TempS2, "", "", "", -1, Nothing, -1)
-                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetStaffPoints(usun)))
+                    TempS2 = Trim(Str(game.HandyFunctionsObj.GetStaffPoints(selectedUnit)))
                     ListObj.add("Staff points", -1, TempS2, "", "", "", -1, Nothing, -1)
                 End If
 
@@ -585,9 +585,9 @@ Partial Public Class PlayExtraWindowClass2
 
                 ListObj = New ListClass
 
-                TempS2 = game.Data.RegimeObj(game.Data.UnitObj(usun).Regime).Name
+                TempS2 = game.Data.RegimeObj(game.Data.UnitObj(selectedUnit).Regime).Name
                 ListObj.add("Regime", -1, TempS2, "", "", "", -1, Nothing, -1)
-                TempS2 = game.Data.PeopleObj(game.HandyFunctionsObj.GetUnitPeople(usun)).Name
+                TempS2 = game.Data.PeopleObj(game.HandyFunctionsObj.GetUnitPeople(selectedUnit)).Name
                 ListObj.add("People", -1, TempS2, "", "", "", -1, Nothing, -1)
 
                 tempsp = New ListSubPartClass(ListObj, 1, 200, -1, game, False, "", False, False, 0, True, 130, False,
@@ -605,8 +605,8 @@ Partial Public Class PlayExtraWindowClass2
                 ListObj.add("MOVETYPE", -1, "WEIGHT", "CARRY", "", "", -1, Nothing, -1)
 
                 ' The loop runs 0 To SFCount inclusive, so SFList must hold SFCount + 1 entries.
-                For point = 0 To CInt(game.Data.UnitObj(usun).SFCount)
-                    sf = game.Data.UnitObj(usun).SFList(point)
+                For point = 0 To CInt(game.Data.UnitObj(selectedUnit).SFCount)
+                    sf = game.Data.UnitObj(selectedUnit).SFList(point)
                     listitem = game.Data.SFObj(sf).Type
                     tempSP2(game.Data.SFTypeObj(listitem).MoveType) += game.Data.SFObj(sf).Qty * game.Data.SFTypeObj(listitem).Weight
                     SPNr(game.Data.SFTypeObj(listitem).MoveType) += game.Data.SFObj(sf).Qty * game.Data.SFTypeObj(listitem).CarryCap
@@ -651,26 +651,26 @@ Partial Public Class PlayExtraWindowClass2
                         cexcess = 0
                         rstaff = 0
                         TempS2 = game.Data.ReinfName(e) & " (" & Left(game.Data.PeopleObj(c).Name, 3) & ")"
-                        For ii = 0 To game.Data.UnitObj(usun).LogCounter
-                            If game.Data.UnitObj(usun).LogData1(ii) = e And game.Data.UnitObj(usun).LogData2(ii) = c Then
+                        For ii = 0 To game.Data.UnitObj(selectedUnit).LogCounter
+                            If game.Data.UnitObj(selectedUnit).LogData1(ii) = e And game.Data.UnitObj(selectedUnit).LogData2(ii) = c Then
 
-                                If game.Data.UnitObj(usun).LogType(ii) = 1 Then
-                                    SupplyAvailable += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 1 Then
+                                    SupplyAvailable += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 2 Then
-                                    SupplyRequired += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 2 Then
+                                    SupplyRequired += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 3 Then
-                                    fuelAvailable += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 3 Then
+                                    fuelAvailable += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 4 Then
-                                    FuelRequired += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 4 Then
+                                    FuelRequired += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 9 Then
-                                    cexcess += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 9 Then
+                                    cexcess += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 10 Then
-                                    rstaff += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 10 Then
+                                    rstaff += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
 
                             End If
@@ -700,22 +700,22 @@ Partial Public Class PlayExtraWindowClass2
                         fuelAvailable = 0
                         FuelRequired = 0
                         TempS2 = game.Data.ReinfName(e) & " (" & Left(game.Data.PeopleObj(c).Name, 3) & ")"
-                        For ii = 0 To game.Data.UnitObj(usun).LogCounter
-                            If game.Data.UnitObj(usun).LogData1(ii) = e And game.Data.UnitObj(usun).LogData2(ii) = c Then
+                        For ii = 0 To game.Data.UnitObj(selectedUnit).LogCounter
+                            If game.Data.UnitObj(selectedUnit).LogData1(ii) = e And game.Data.UnitObj(selectedUnit).LogData2(ii) = c Then
 
                                 ' Types 5, 6, 7 and 8 fill the REQ, OUT, D-OUT and RET columns in
                                 ' that order. All-zero rows are left out.
-                                If game.Data.UnitObj(usun).LogType(ii) = 5 Then
-                                    SupplyAvailable += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 5 Then
+                                    SupplyAvailable += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 6 Then
-                                    SupplyRequired += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 6 Then
+                                    SupplyRequired += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 7 Then
-                                    fuelAvailable += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 7 Then
+                                    fuelAvailable += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
-                                If game.Data.UnitObj(usun).LogType(ii) = 8 Then
-                                    FuelRequired += game.Data.UnitObj(usun).LogData3(ii) * game.Data.ReinfRatio(e)
+                                If game.Data.UnitObj(selectedUnit).LogType(ii) = 8 Then
+                                    FuelRequired += game.Data.UnitObj(selectedUnit).LogData3(ii) * game.Data.ReinfRatio(e)
                                 End If
 
                             End If
@@ -752,15 +752,15 @@ Partial Public Class PlayExtraWindowClass2
 
                     ' Painting writes to the game data here: a unit with no item list gets an
                     ' empty ItemList before it is searched.
-                    If game.Data.UnitObj(usun).items Is Nothing Then game.Data.UnitObj(usun).items = New ItemList
+                    If game.Data.UnitObj(selectedUnit).items Is Nothing Then game.Data.UnitObj(selectedUnit).items = New ItemList
 
                     ' FindNr gives -1 when the unit holds none of this item, and the present
                     ' amount then stays 0.
-                    logitemid = game.Data.UnitObj(usun).items.list.FindNr(presentlogged, -1, -1, -1, -1, -1)
+                    logitemid = game.Data.UnitObj(selectedUnit).items.list.FindNr(presentlogged, -1, -1, -1, -1, -1)
 
                     thisitempresent = 0
                     If logitemid > -1 Then
-                        thisitempresent = game.Data.UnitObj(usun).items.list.Weight(logitemid)
+                        thisitempresent = game.Data.UnitObj(selectedUnit).items.list.Weight(logitemid)
                     End If
 
                     thisitemdelivered = 0
@@ -769,15 +769,15 @@ Partial Public Class PlayExtraWindowClass2
 
                     ' Log type 101 adds to delivered and 102 to consumed. Unlike the replacement
                     ' logs, these amounts are not scaled by any ratio.
-                    For ii = 0 To game.Data.UnitObj(usun).LogCounter
-                        If (game.Data.UnitObj(usun).LogType(ii) = 101 And
-                             game.Data.UnitObj(usun).LogData1(ii) = presentlogged) Then
-                            thisitemdelivered += game.Data.UnitObj(usun).LogData3(ii)
+                    For ii = 0 To game.Data.UnitObj(selectedUnit).LogCounter
+                        If (game.Data.UnitObj(selectedUnit).LogType(ii) = 101 And
+                             game.Data.UnitObj(selectedUnit).LogData1(ii) = presentlogged) Then
+                            thisitemdelivered += game.Data.UnitObj(selectedUnit).LogData3(ii)
 
                         End If
-                        If (game.Data.UnitObj(usun).LogType(ii) = 102 And
-                         game.Data.UnitObj(usun).LogData1(ii) = presentlogged) Then
-                            thisitemused += game.Data.UnitObj(usun).LogData3(ii)
+                        If (game.Data.UnitObj(selectedUnit).LogType(ii) = 102 And
+                         game.Data.UnitObj(selectedUnit).LogData1(ii) = presentlogged) Then
+                            thisitemused += game.Data.UnitObj(selectedUnit).LogData3(ii)
 
                         End If
                     Next
