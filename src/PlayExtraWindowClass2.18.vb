@@ -12,13 +12,12 @@ Partial Public Class PlayExtraWindowClass2
 		If game.EditObj.BattleTimerActive = True Then Exit Function
 
 		Dim a, b2, i, i2, tx As Integer
-		Dim co2 As Integer = 0
 		Dim tstr As String
 		Dim win As MapWindowClass2
 		Dim intx As Integer
 		' Only areas with positive MouseData react, and only to button 1. Bounds are strict, as
 		' for sub parts.
-		For i = co2 To MouseCounter
+		For i = 0 To MouseCounter
 			If MouseData(i) > 0 Then
 				If x > MouseRect(i).X And x < MouseRect(i).X + MouseRect(i).Width Then
 					If y > MouseRect(i).Y And y < MouseRect(i).Y + MouseRect(i).Height And b = 1 Then

@@ -27,7 +27,6 @@ Partial Public Class PlayExtraWindowClass2
         Dim trooptypenr As Integer
         Dim b1 As Integer
         Dim a As Integer
-        Dim ba As Integer
         Dim SmallR As Rectangle
         Dim cc As Integer
         Dim buttonSymbol As String
@@ -603,7 +602,6 @@ Partial Public Class PlayExtraWindowClass2
 
                         Next
 
-                        ba = QtyInUnit
                         ' A column with more than one entry shows "Mixed" with the summed count,
                         ' instead of a single name.
                         If QtyInUnit > 1 Then
@@ -623,7 +621,7 @@ Partial Public Class PlayExtraWindowClass2
                             w2 = g.MeasureString(qtystring, game.MarcFont6).Width
                             x2 = w2
                             If ShowMixed Then texttodraw &= " [D]"
-                            If ba > 1 Then
+                            If QtyInUnit > 1 Then
                                 texttodraw &= " ◰"
                             End If
                             w2 = g.MeasureString(texttodraw, game.MarcFont8).Width
