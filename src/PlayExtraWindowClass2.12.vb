@@ -63,17 +63,17 @@ Partial Public Class PlayExtraWindowClass2
             'base  name
 
             txt = game.Data.LocObj(id).Name
-            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, CInt(x + 20 + 108), 10, Color.White, False)
+            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, x + 20 + 108, 10, Color.White, False)
             'type name
             txt = game.Data.LocTypeObj(loctype).Name
-            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont13, CInt(x + 20 + 108), 30, Color.White, False)
+            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont13, x + 20 + 108, 30, Color.White, False)
             'lines, dividers
             i = 128
-            DrawMod.DrawBlock(g, CInt(x + i), 50, 300, 2, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B, 255)
+            DrawMod.DrawBlock(g, x + i, 50, 300, 2, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B, 255)
             ' Dividers are drawn at offsets 128, 203, 278 and 353, which bound 75-pixel stat
             ' cells.
             Do Until i >= 370
-                DrawMod.DrawBlockGradient2(g, CInt(x + i), 51, 2, 51, game.BradatroCol3, game.BradatroCol2)
+                DrawMod.DrawBlockGradient2(g, x + i, 51, 2, 51, game.BradatroCol3, game.BradatroCol2)
                 i += 75
             Loop
         End If
@@ -90,14 +90,14 @@ Partial Public Class PlayExtraWindowClass2
             ss = g.MeasureString(txt, game.BradatroFont8b)
             ' The value is centred on pixel 39 of its cell.
             i = CInt(j + 39 - ss.Width / 2)
-            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, CInt(i), 79, Color.White, False)
+            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, i, 79, Color.White, False)
             ' j moves 23 before the icon and 52 after it, 75 in total, so the hotspot at j - 23
             ' spans the whole cell.
             j += 23
 
             bm = BitmapStore.GetBitmap(game.ICONSUP2, 0)
-            DrawMod.DrawSimple(g, bm, CInt(j), 58)
-            AddMouse(New Rectangle(CInt(j - 23), 51, 75, 1 + 49), "SUPPLY POINTS", "This Supply Dump has " & txt & " of its ideal " & txt2 & " Supply reserves.", 0, -1)
+            DrawMod.DrawSimple(g, bm, j, 58)
+            AddMouse(New Rectangle(j - 23, 51, 75, 1 + 49), "SUPPLY POINTS", "This Supply Dump has " & txt & " of its ideal " & txt2 & " Supply reserves.", 0, -1)
             j += 52
 
 
@@ -106,12 +106,12 @@ Partial Public Class PlayExtraWindowClass2
             If extraWindow = False Then txt = "?" : txt2 = "?"
             ss = g.MeasureString(txt, game.BradatroFont8b)
             i = CInt(j + 39 - ss.Width / 2)
-            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, CInt(i), 79, Color.White, False)
+            DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, i, 79, Color.White, False)
             j += 23
 
             bm = BitmapStore.GetBitmap(game.ICONSU1, 0)
-            DrawMod.DrawSimple(g, bm, CInt(j), 58)
-            AddMouse(New Rectangle(CInt(j - 23), 51, 75, 1 + 49), "FUEL POINTS", "This Supply Dump has " & txt & " of its ideal " & txt2 & " Fuel reserves.", 0, -1)
+            DrawMod.DrawSimple(g, bm, j, 58)
+            AddMouse(New Rectangle(j - 23, 51, 75, 1 + 49), "FUEL POINTS", "This Supply Dump has " & txt & " of its ideal " & txt2 & " Fuel reserves.", 0, -1)
             j += 52
 
 
@@ -127,12 +127,12 @@ Partial Public Class PlayExtraWindowClass2
                 End If
                 ss = g.MeasureString(txt3, game.BradatroFont8b)
                 i = CInt(j + 39 - ss.Width / 2)
-                DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, CInt(i), 79, Color.White, False)
+                DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, i, 79, Color.White, False)
                 j += 23
 
                 bm = BitmapStore.GetBitmap(game.ICONSTR, 0)
-                DrawMod.DrawSimple(g, bm, CInt(j), 58)
-                AddMouse(New Rectangle(CInt(j - 23), 51, 75, 1 + 49), "STRUCTURAL POINTS", "This Supply Dump has " & txt & " of its ideal " & txt2 & " Structural points.", 0, -1)
+                DrawMod.DrawSimple(g, bm, j, 58)
+                AddMouse(New Rectangle(j - 23, 51, 75, 1 + 49), "STRUCTURAL POINTS", "This Supply Dump has " & txt & " of its ideal " & txt2 & " Structural points.", 0, -1)
                 j += 52
 
 
@@ -151,12 +151,12 @@ Partial Public Class PlayExtraWindowClass2
                 If extraWindow = False Then txt = "?" : txt2 = "?" : txt3 = "?" : txt4 = "?" : ideal = "?"
                 ss = g.MeasureString(txt3, game.BradatroFont8b)
                 i = CInt(j + 39 - ss.Width / 2)
-                DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, CInt(i), 79, Color.White, False)
+                DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, i, 79, Color.White, False)
                 j += 23
 
                 bm = BitmapStore.GetBitmap(game.ICONAP1, 0)
-                DrawMod.DrawSimple(g, bm, CInt(j), 58)
-                AddMouse(New Rectangle(CInt(j - 23), 51, 75, 1 + 49), "LOGISTICAL BONUS", "This Supply Dump gives " & txt3 & " of its ideal +" & ideal & " AP of Logistical Bonus. This is because the base has " & txt2 & " Supply reserves and " & txt & " Fuel reserves. Structural Points are at " & txt4 & ".", 0, -1)
+                DrawMod.DrawSimple(g, bm, j, 58)
+                AddMouse(New Rectangle(j - 23, 51, 75, 1 + 49), "LOGISTICAL BONUS", "This Supply Dump gives " & txt3 & " of its ideal +" & ideal & " AP of Logistical Bonus. This is because the base has " & txt2 & " Supply reserves and " & txt & " Fuel reserves. Structural Points are at " & txt4 & ".", 0, -1)
                 j += 52
             End If
             ' This is the left edge of the first mode button. Each later button is 83 to the
@@ -214,7 +214,7 @@ Partial Public Class PlayExtraWindowClass2
 
                     ss = g.MeasureString(txt, game.BradatroFont8b)
                     j = CInt(i + 37 - ss.Width / 2)
-                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, CInt(j), 120, col, False)
+                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont8b, j, 120, col, False)
 
                     If ii = game.Data.LocObj(id).supplyBaseMode Then
                         bm = BitmapStore.GetBitmap(game.ICONFLAG, 0) : DrawMod.DrawSimple(g, bm, i + 24, 140)
@@ -224,7 +224,7 @@ Partial Public Class PlayExtraWindowClass2
                         txt3 = "FIXED"
                         ss = g.MeasureString(txt3, game.BradatroFont8b)
                         j = CInt(i + 37 - ss.Width / 2)
-                        DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, CInt(j), 182, col, False)
+                        DrawMod.DrawTextColouredBradatro(g, txt3, game.BradatroFont8b, j, 182, col, False)
                     End If
 
 

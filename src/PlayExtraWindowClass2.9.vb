@@ -784,9 +784,9 @@ Partial Public Class PlayExtraWindowClass2
 
 
                     TempS2 = game.Data.StringListObj(istringlistid).GetData(0, presentlogged, 1)
-                    SupplyAvailable = CInt(thisitempresent.ToString)
-                    fuelAvailable = CInt(thisitemdelivered.ToString)
-                    cexcess = CInt(thisitemused.ToString)
+                    SupplyAvailable = thisitempresent
+                    fuelAvailable = thisitemdelivered
+                    cexcess = thisitemused
                     rstaff = 0
                     ' The values go out in the order present amount, type 102 sum, type 101 sum,
                     ' then 0. A row is shown only if one of them is above zero.
