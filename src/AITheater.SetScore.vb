@@ -1,1977 +1,2372 @@
+Imports System.Math
+Imports System.Web
+Imports Newtonsoft.Json
+
 Partial Public Class AITheater
 
     ''' <summary>
-    ''' Scores the current move list of the front. Kept as a backup of the score function.
+    ''' Scores the current MoveList for this front and adds the result to the Score field. It
+    ''' simulates the enemy reply on working copies and weighs supply, encirclement, held hexes,
+    ''' distance, stacking, protection, zones, vigor and entrenchment. The return value is the log
+    ''' text, which is reduced to "x" unless ai.VAR_DEBUG_ON is set. Side effects stay on the
+    ''' object: a simulated split rewrites allTroops and Owner, MoveList may be replaced by a
+    ''' filtered list, and EnemyMoveLimit, enemyDistance, the finalEncRatio fields, finalHexes,
+    ''' finalHexesTot and logString are overwritten. The early exits set Score to -9999999.
     ''' </summary>
-    ''' <param name="AttackX">value -2 is used for a generalized score</param>
-    Public Function SetScore_BACKUP(ByVal doLog As Boolean, Optional ByVal IsAttack As Boolean = False, Optional ByVal AttackX As Integer = -1, Optional ByVal AttackY As Integer = -1, Optional ByVal RetreatToEnmDist As Integer = -1, Optional ByVal dlmSplitUnitNr As Integer = -1, Optional ByVal slowEnemyAction As Boolean = False) As String
-        ' Scores the moves in MoveList and adds the result to the shared Score field. That
-        ' field is reset only on the Product 6 path or the early exit, so callers must set it
-        ' before the call. The returned breakdown is also stored in logString. Besides Score,
-        ' the call changes several fields. MoveList loses moves whose destination is outside
-        ' the matrix. When a split unit is given, allTroops and Owner are changed.
-        ' EnemyMoveLimit, enemyDistance, the finalEncRatio and finalHexes values and InitHexes
-        ' are overwritten too.
-        Dim maxAdvance As Integer
-        Dim doubleCheck As Boolean
-        Dim loc, loc2, tempCoord As Coordinate
-        Dim val2, val3, val8, val9, val4, val5 As Single
-        Dim val1 As Single = 0
-        Dim val1b As Single = 0
-        Dim doDefaultScore As Boolean
-        Dim tempOwnScoreCorrected As Single
-        Dim sumTroopsAfter, startHexes As Integer
-        Dim midHexes As Integer = 0
-        Dim initHexes2, finalHexes2 As Integer
-        Dim midHexesTot As Integer = 0
-        Dim initHexesTot2, sumFriendlyStrength As Integer
-        Dim tempMatrix3 As AIMatrix
-        Dim udr, unitListPass As Integer
-        Dim i As Integer = 0
-        Dim ScoreFriendlyAfterMove, ScoreFriendlyOutOfArea As Integer
-        Dim tempscoreFriendlyBeforeMove, encRat7, encRat8 As Single
-        Dim encRat As Single = 0
-        Dim encRat2 As Single = 0
-        Dim encRat3 As Single = 0
-        Dim encRat4 As Single = 0
-        Dim SchwerPuntAttUnits, SchwerPuntDefUnits As Integer
-        Dim realX, realY, j As Integer
-        Dim fullyArtOnly As Boolean
-        Dim artAttX, artAttY As Integer
-        Dim objectiveHexes As CoordList
-        Dim validFlag, FinalStandAttack As Integer
-        Dim retParameter As String = Nothing
-        Dim scoreMod As Single
-        Dim schwerpunktScore As Integer
-        Dim retreatDoOwnCheck As Boolean
-        Dim temp As Integer = 0
-        Dim temp2, temp3, temp4, temp5 As Integer
-        Dim val2BeforeProtection As Single
-        Dim tempMatrix2b As AIMatrix
-        Dim hexBase As Integer
-        Dim initialSupply, tempMatrix, tempMatrix2, weight2a As AIMatrix
-        Dim unitNr, tempWeight, origX, origY As Integer
-        Dim unitX As Integer = 0
-        Dim unitY As Integer = 0
-        Dim realX2 As Integer = 0
-        Dim realY2 As Integer = 0
-        Dim tempX2, tempY2, loopCounter As Integer
-        Dim enemySupportedDLM As SimpleList
-        Dim truePower, dlmX, dlmY As Integer
-        Dim attackBoolArt, attackBool As Boolean
-        Dim tempMoveList As AIMoveList
-        Dim tempDistance, tempDistanceV2, artScore, distWeight As Integer
-        Dim tempMatrix6, weight2a2 As AIMatrix
-        Dim fictiveWeight, hexDiff As Integer
-        Dim poolList As SimpleList
-        Dim tempCounter As Integer
-        Dim defZoneExtra As Single
-        Dim tempCounter2, slotWeight As Integer
-        Dim WeightDenominator() As Integer
-        Dim bestWeight As Integer
-        Dim val2BeforeDist, distMod, attackMod As Single
-        Dim divisor As Integer
-        Dim tempValue, artValue As Single
-        Dim checkIntercept As Boolean
-        Dim interceptHigh, interceptMid, interceptCount, interceptSum, interceptLow As Integer
-        Dim tempBool1 As Boolean
-        Dim reductor, ReducedByAttTaken As Single
-        Dim baUnitList As AIUnitList = Nothing
-        Dim needsProtectionScore, protectionBase As Single
-        Dim moveStep, dirIndex As Integer
-        Dim front2 As AIFront
-        Dim sandRatio As Single
-        Dim sandWeight, sandScore, spreadFull, spreadWeight, spreadLocal, spreadScore As Integer
-        Dim spreadValid As Boolean
-        Dim vigor, vigorBase, entrench, entrenchBase, defLineUnits, stackEntrench, stackPower, entrenchAtt, entrenchBaseAtt As Integer
+    Public Function SetScore(doLog As Boolean, Optional IsAttack As Boolean = False, Optional AttackX As Integer = -1, Optional AttackY As Integer = -1, Optional RetreatToEnmDist As Integer = -1, Optional dlmSplitUnitNr As Integer = -1, Optional slowEnemyAction As Boolean = False, Optional dlmDirectionType As Integer = 0) As String
 
-        Dim troopsExpanded As AIMatrix = allTroops.Clone
-        troopsExpanded.ExpandAndAddValueForSameOwner2(999999, Owner, 1)
-        ' tookNonFriendlyHex is only ever set to True here, so an earlier True carries over.
-        ' The size test admits maps of fewer than 10000 hexes. Example: 99 x 100 = 9900
-        ' qualifies.
+        Dim Log As String
+        Dim strctCoord As Coordinate
+        Dim tempCoord As Coordinate
+        Dim nb As Coordinate
+        Dim tCoord1, tCoord2, frontCenter As Coordinate
+        Dim i, j, k, X, Y As Integer
+        Dim tempInt, tempInt2, tempInt3, tempInt4, tempInt5 As Integer
+        Dim posX, posY, tX, tY, tX2, tY2, fromX, fromY As Integer
+        Dim nTWidth, tWidth As Integer
+        Dim enmAllOut, enmFrontOut As Single
+        Dim enmDistMod As Single
+        Dim unitList As AIUnitList
+        Dim maxDistGain As Integer
+        Dim tMoveLimit2, tMoveLimit3 As Boolean
+        Dim initialPower, initialPower2, initialPower3, initialPower4 As Single
+        Dim finalPower1, finalPower3 As Single
+        Dim considerDLMunstacking As Boolean
+        Dim splitTargets As CoordList
+        Dim tempMovCost As AIMatrix
+        Dim tempvolume As Boolean
+        Dim totWeight2 As Single
+        Dim counterJ As Integer
+        Dim tHexes, tHexesEnemy As Integer
+        Dim totWeight1 As Integer
+        Dim schwerpunktPowerAfter As Integer
+        Dim tempOwner2 As AIMatrix
+        Dim tempSupply As AIMatrix
+        Dim listPass As Integer
+        Dim counterE, counterF As Integer
+        Dim belowSchwerpunktTotPower As Single
+        Dim belowSchwerpunktPowerWithoutMod As Integer
+        Dim tempbArt As Boolean
+        Dim frontX, frontY As Integer
+        Dim considerStackChanges As Boolean
+        Dim defLineStackChangeWeight As Double
+        Dim counterUnits As Integer
+        Dim scoreStackChangeBonus As Integer
+        Dim frontCenterOfMass As CoordList
+        Dim doTheEnemyMove As Integer
+        Dim manChangeComponentsAbs, manChangeContactAbs, manChangeImmHexesAbs, manChangeManHexesAbs As Integer
+        Dim originalDimensionArea As Double
+        Dim lineDataValid As Boolean
+        Dim stanceFacingEnemyModifier As Integer
+        Dim enemyUnitHexTaken As Single
+        Dim pointScoreBonus As Integer
+        Dim ftempInt As Single
+        Dim initHexesTot2 As Integer
+        Dim supplyBeforeEnemyMove As AIMatrix
+        Dim tempUnr As Integer
+        Dim maxScore3 As Integer
+        Dim splitPower, currentUnrPos, candidateCount As Integer
+        Dim scoreList As SimpleList
+        Dim splitAvailable, splitCount, weightSegment, splitAmount As Integer
+        Dim foundArtMove, foundNonArtMove As Boolean
+        Dim move As AIMove
+        Dim moveObj As AIMove
+        Dim moveList1 As AIMoveList
+        Dim unr, nx, ny, nx2, ny2 As Integer
+        Dim stackChange, pairWeight, unstackChange, unstackC, unstackBonus As Integer
+        Dim areaWeight As Double
+        Dim startEnd() As Integer
+        Dim components(), lineHexes(), largestComponent(), mannedHexes() As Integer
+        Dim dimensionArea() As Double
+        Dim frontShapeChange, contactCount, pass, plainSize As Integer
+        Dim mannedBool(,) As Boolean
+        Dim visited(,) As Boolean
+        Dim toTransformMatrix As AIMatrix
+        Dim queue As Queue(Of Integer)
+        Dim gx, gy, contactNeighbours, dirctn, componentSize, coord, cx2, cy2 As Integer
+        Dim tInt, tInt2 As Integer
+        Dim manStackScore As Integer
+        Dim areaRatio As Single
+        Dim postComponents, postLargest, postLost, postManned, postShapeScore, postLineHexes As Integer
+        Dim postDimensionArea As Double
+        Dim distWeight As Integer
+        Dim tmatrixTo2, befMatrix As AIMatrix
+        Dim maxEnemyBonus, hexDifference As Integer
+        Dim singleList1 As SimpleList
+        Dim inZone, outZone, point1, hexWeight As Integer
+        Dim defZoneBonus As Single
+        Dim zoneHistogram() As Integer
+        Dim factorX As Integer
+        Dim distRatio, unitRatioFactor As Single
+        Dim attackDivisor As Integer
+        Dim scoreAtackBonus, artAttackBonus, scoreRetreatHexBonus As Single
+        Dim behindDLMsplit, behindDLM2 As Boolean
+        Dim penaltyNear, penaltyMid, penaltyFar, interceptCount, interceptSum As Integer
+        Dim interceptBase, pointScoreBonus2 As Single
+        Dim protWeight, protWeightFull, stackFactor As Single
+        Dim scorePass As Integer
+        Dim baseIsOutstacked As Boolean
+        Dim countedUnitIds As HashSet(Of Integer)
+        Dim x3, y3, stackPts, tempUnr2, overStackPenalty As Integer
+        Dim neighbourFront As AIFront
+        Dim outsideShare As Single
+        Dim sandBase, sandBonus As Integer
+        Dim spreadFull, pointWeight, spreadPart, specSpreadValue As Integer
+        Dim considerHex As Boolean
+        Dim vigor, vigorBase, entrench, entrBase, defLineCount, entrSum, powerSum As Integer
+
+        Dim transformedSupply As AIMatrix
+        Dim transformedSupplyEnm As AIMatrix
+        Dim ownerInitialBeforeAlgo As AIMatrix
+        Dim trInitialBeforeAlgo As AIMatrix
+        Dim finalEncRatio1a, finalEncRatio2a, finalEncRatio3a, finalEncRatio4a As Single
+        Dim finalEncRatio1b, finalEncRatio2b As Single
+        Dim tHexes2, tHexes2Tot, tHexes3, tHexes3Tot As Integer
+
+        Dim expandedTroops As AIMatrix = allTroops.Clone
+        expandedTroops.ExpandAndAddValueForSameOwner2(999999, Owner, 1)
+
         If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 250 Then
             tookNonFriendlyHex = True
-        ElseIf ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 AndAlso map.MapWidth * map.MapHeight < 10000 Then
+        ElseIf ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 AndAlso Map.MapWidth * Map.MapHeight < 10000 Then
             tookNonFriendlyHex = True
         End If
 
+        splitTargets = New CoordList
+
         If dlmSplitUnitNr > -1 Then
-            truePower = DrawMod.TGame.Data.UnitObj(dlmSplitUnitNr).TempUnitPowerWithoutMatrixAbs
-            truePower += CInt(truePower * (DrawMod.TGame.HandyFunctionsObj.GetAverageDefensiveMod(dlmSplitUnitNr) / 100))
-            ' 10% of the defensive-adjusted power always counts, and the other 90% scales with
-            ' SupplyConsume. Example: power 1000 with an average defensive mod of 20 gives
-            ' 1200. With SupplyConsume 50 that becomes CInt(1200*0.9*0.5) + CInt(120) = 540 +
-            ' 120 = 660.
-            truePower = CInt(truePower * 0.9 * (DrawMod.TGame.Data.UnitObj(dlmSplitUnitNr).SupplyConsume / 100)) + CInt(truePower * 0.1)
+            splitPower = 0
 
-            dlmX = ai.game.Data.UnitObj(dlmSplitUnitNr).X - Left
-            dlmY = ai.game.Data.UnitObj(dlmSplitUnitNr).Y - Top
+            ' Split strength is the unit's absolute power raised by its average defensive
+            ' modifier, with 90% scaled by SupplyConsume percent and 10% unscaled. Example: 1000
+            ' with modifier 20 gives 1200, and with SupplyConsume 50 that becomes 540 + 120 = 660.
+            splitPower = DrawMod.TGame.Data.UnitObj(dlmSplitUnitNr).TempUnitPowerWithoutMatrixAbs
+            splitPower += CInt(splitPower * (DrawMod.TGame.HandyFunctionsObj.GetAverageDefensiveMod(dlmSplitUnitNr) / 100))
+            splitPower = CInt(splitPower * 0.9 * (DrawMod.TGame.Data.UnitObj(dlmSplitUnitNr).SupplyConsume / 100)) + CInt(splitPower * 0.1)
 
-            loopCounter = 1
-            enemySupportedDLM = New SimpleList
+            currentUnrPos = front.units.FindUnrSlot(dlmSplitUnitNr)
+
+            X = ai.game.Data.UnitObj(dlmSplitUnitNr).X - Left
+            Y = ai.game.Data.UnitObj(dlmSplitUnitNr).Y - Top
+
+            ' Starts at 1, so a value above 1 means at least one candidate was added.
+            candidateCount = 1
+            scoreList = New SimpleList
 
             For i = 1 To 6
-                loc = ai.game.HandyFunctionsObj.HexNeighbour(dlmX, dlmY, 0, i)
+                ' Direction type 0 takes all six neighbours. Types 1, 2 and 3 take only the pairs
+                ' 1/4, 2/5 and 3/6.
+                If dlmDirectionType = 0 Or (dlmDirectionType = 1 And (i = 1 Or i = 4)) Or (dlmDirectionType = 2 And (i = 2 Or i = 5)) Or (dlmDirectionType = 3 And (i = 3 Or i = 6)) Then
 
-                ' Only the upper bounds are tested against the matrix size.
-                If loc.onmap = True AndAlso (loc.x <= Width And loc.y <= Height) Then
-                    If FrontArea.Value(loc.x, loc.y) = front.FrontID AndAlso Owner.Value(loc.x, loc.y) = 1 Then
+                    strctCoord = ai.game.HandyFunctionsObj.HexNeighbour(X, Y, 0, i)
+                    If strctCoord.onmap AndAlso (strctCoord.x <= Width And strctCoord.y <= Height) Then
+                        ' With a direction type given, the neighbour need not lie in this front's
+                        ' area.
+                        If FrontArea.Value(strctCoord.x, strctCoord.y) = front.FrontID Or dlmDirectionType > 0 Then
+                            nTWidth = 1
+                            ' At stance 2, a candidate next to a hex outside every front area gets
+                            ' nTWidth 10, which raises its weight by the factor 11/2 over the
+                            ' normal (1+1).
+                            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
+                                For j = 1 To 6
+                                    tempCoord = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(strctCoord.x, strctCoord.y, 0, j)
+                                    If (tempCoord.onmap And tempCoord.x <= Width And tempCoord.y <= Height) AndAlso FrontArea.Value(tempCoord.x, tempCoord.y) = 0 Then
+                                        nTWidth = 10
+                                    End If
+                                Next
+                            End If
 
-                        temp2 = 0
-                        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-                            For j = 1 To 6
-                                tempCoord = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(loc.x, loc.y, 0, j)
-                                If tempCoord.onmap = True And tempCoord.x <= Width And tempCoord.y <= Height AndAlso FrontArea.Value(tempCoord.x, tempCoord.y) = 0 Then
-                                    temp2 = 1
-                                End If
-                            Next
-                        End If
-
-                        If Owner.Value(loc.x, loc.y) = 1 And allTroops.Value(loc.x, loc.y) < truePower / 3 Then
-                            loopCounter += 1
-                            ' The key loc.x*1000+loc.y assumes y stays below 1000. Data3 keeps
-                            ' the direction i so the neighbour can be found again at the move
-                            ' step. For own hexes, the sort weight is the enemy pressure,
-                            ' doubled when the hex touches a hex outside every front area
-                            ' (temp2 = 1).
-                            enemySupportedDLM.Add(loc.x * 1000 + loc.y, enemyPressureFull.Value(loc.x, loc.y) * (temp2 + 1), loc.x, loc.y, i, 0, 0, True, False)
-                        ElseIf Owner.Value(loc.x, loc.y) = 2 And allTroops.Value(loc.x, loc.y) < truePower / 9 Then
-                            loopCounter += 1
-                            ' Enemy hexes get a weight of 999999 or more, so after the reverse
-                            ' sort they come before own hexes unless an own hex's pressure
-                            ' weight reaches that size.
-                            enemySupportedDLM.Add(loc.x * 1000 + loc.y, 999999 + temp2 * 1000, loc.x, loc.y, i, 0, 0, True, False)
+                            ' A friendly hex qualifies below a third of the split power and scores
+                            ' enemy pressure times bottleneck times (nTWidth+1). Example: 30*4*2 =
+                            ' 240. An enemy hex qualifies below a ninth and scores 999999 +
+                            ' 1000*nTWidth, so it outranks any friendly candidate scoring below
+                            ' about a million.
+                            If Owner.Value(strctCoord.x, strctCoord.y) = 1 And allTroops.Value(strctCoord.x, strctCoord.y) < splitPower / 3 Then
+                                candidateCount += 1
+                                tWidth = enemyPressureFull.Value(strctCoord.x, strctCoord.y) * FriendlyBottleneck.Value(strctCoord.x, strctCoord.y)
+                                ' The key x*1000+y identifies a hex uniquely only while y stays
+                                ' below 1000.
+                                scoreList.Add(strctCoord.x * 1000 + strctCoord.y, tWidth * (nTWidth + 1), strctCoord.x, strctCoord.y, i, 0, 0, True, False)
+                            ElseIf Owner.Value(strctCoord.x, strctCoord.y) = 2 And allTroops.Value(strctCoord.x, strctCoord.y) < splitPower / 9 Then
+                                candidateCount += 1
+                                scoreList.Add(strctCoord.x * 1000 + strctCoord.y, 999999 + (nTWidth * 1000), strctCoord.x, strctCoord.y, i, 0, 0, True, False)
+                            End If
                         End If
                     End If
                 End If
-            Next
+            Next i
 
-            ' loopCounter starts at 1 and counts the candidates, so a value above 1 means at
-            ' least one neighbour qualified. It is then reset to at most 3, and to no more
-            ' than the number of candidates.
-            If loopCounter > 1 Then
-                enemySupportedDLM.ReverseSortHighSpeed(False)
-                loopCounter = 3
-                If enemySupportedDLM.Counter + 1 < loopCounter Then
-                    loopCounter = enemySupportedDLM.Counter + 1
+            If candidateCount > 1 Then
+
+                ' This exit uses the same sentinel score as the no-move case, so the caller can
+                ' discard the option.
+                If scoreList.Counter < 0 Then
+                    Score = -9999999
+                    logString = "DLM split: no eligible neighbouring hex."
+                    Return logString
                 End If
-                ' The power is split evenly over the chosen targets, plus one. Example: 660
-                ' over 3 targets gives CInt(220)+1 = 221 per target hex.
-                truePower = CInt(truePower / loopCounter) + 1
-                ' The transfer needs at least two candidates (Counter >= 1). With a single
-                ' candidate, truePower is divided but nothing is moved.
-                If loopCounter >= 1 And enemySupportedDLM.Counter >= 1 Then
-                    For j = 0 To Math.Max(1, loopCounter) - 1
-                        i = enemySupportedDLM.Data3(j)
-                        loc = ai.game.HandyFunctionsObj.HexNeighbour(dlmX, dlmY, 0, i)
 
-                        If loc.onmap = True AndAlso (loc.x <= Width And loc.y <= Height) Then
-                            ' These writes go to the shared allTroops and Owner matrices, so
-                            ' the split stays in them after this call. Each target hex is
-                            ' marked own (1), so the later supply and hex counts treat it as
-                            ' held.
-                            allTroops.Value(dlmX, dlmY) -= truePower
-                            allTroops.Value(loc.x, loc.y) += truePower
+                ' Sorted by weight, highest first. The loop below takes targets from the front of
+                ' the list.
+                scoreList.ReverseSortHighSpeed(False)
 
-                            Owner.Value(loc.x, loc.y) = 1
-                        End If
-                    Next
+                ' With two segments one target receives half, and with three segments up to two
+                ' targets receive a third each. Example: 660 available over 3 segments gives 220
+                ' per target. If only one candidate exists, that target receives 220 and the
+                ' origin keeps 440.
+                weightSegment = 2
+                If ai.game.HandyFunctionsObj.DefensiveLineCanSplit(dlmSplitUnitNr, 2) Then weightSegment = 3
+                splitCount = System.Math.Min(weightSegment - 1, scoreList.Counter + 1)
+
+                ' Bounds the amount moved by the troops actually in the origin hex.
+                ' splitCount*floor(available/weightSegment) can never exceed the available amount,
+                ' so the origin hex cannot go below zero through this step.
+                splitAvailable = System.Math.Min(System.Math.Max(0, splitPower), System.Math.Max(0, allTroops.Value(X, Y)))
+                splitAmount = CInt(Math.Floor(splitAvailable / weightSegment))
+
+                If splitAmount <= 0 Then
+                    Score = -9999999
+                    logString = "DLM split: insufficient simulated power."
+                    Return logString
                 End If
+
+                ' These writes go to the allTroops and Owner fields and are not restored here, so
+                ' the simulated split stays in place for every later step and for the caller. Each
+                ' target is marked friendly even if it was enemy-held.
+                For j = 0 To splitCount - 1
+                    strctCoord.x = scoreList.Data1(j)
+                    strctCoord.y = scoreList.Data2(j)
+                    splitTargets.AddCoord(strctCoord.x, strctCoord.y, 0)
+
+                    allTroops.Value(X, Y) = allTroops.Value(X, Y) - splitAmount
+                    allTroops.Value(strctCoord.x, strctCoord.y) = allTroops.Value(strctCoord.x, strctCoord.y) + splitAmount
+                    Owner.Value(strctCoord.x, strctCoord.y) = 1
+                Next
+
             End If
         End If
 
-        ' Product 6 resets Score to a base. A non-artillery attack adds a root of the previous
-        ' Score. Example: a previous Score of 100 gives 600 + CInt(101^0.66) = 621 with zone
-        ' type 1 in stance 3, or 510 otherwise.
+        ' For Product 6, the incoming Score is replaced by a base of 500. A non-artillery attack
+        ' adds a compressed copy of the old score. Example: 10000 gives 500 + sqrt(10001) = 600,
+        ' or about 1037 at stance 3 with zones type 1 because 10001^0.66 is about 437. Max(1,
+        ' Score) keeps negative scores out of the root.
         If DrawMod.TGame.Data.Product = 6 Then
-            'Only attack priority if there are already units moving
-            attackBool = False
-            attackBoolArt = False
+            foundNonArtMove = False
+            foundArtMove = False
             For i = MoveList.Counter To 0 Step -1
-                With MoveList.Move(i)
-                    If .AttackOn.onmap = True Then
-                        If .IsArt = True Then
-                            attackBoolArt = True
-                        Else
-                            attackBool = True
-                        End If
+                move = MoveList.Move(i)
+                If move.AttackOn.onmap Then
+                    If move.IsArt Then
+                        foundArtMove = True
+                    Else
+                        foundNonArtMove = True
                     End If
-                End With
+                End If
             Next
 
-            If attackBool = True Then
+            If foundNonArtMove Then
                 If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 Then
-                        Score = 600 + CInt((Math.Max(1, Score) + 1) ^ 0.66)
+                        Score = 600 + CInt((System.Math.Max(1, Score) + 1) ^ 0.66)
                     Else
-                        Score = 550 + CInt(Math.Sqrt(Math.Max(1, Score) + 1))
+                        Score = 550 + CInt(System.Math.Sqrt(System.Math.Max(1, Score) + 1))
                     End If
                 Else
-                    Score = 500 + CInt(Math.Sqrt(Math.Max(1, Score) + 1))
+                    Score = 500 + CInt(System.Math.Sqrt(System.Math.Max(1, Score) + 1))
                 End If
-            ElseIf attackBoolArt = True Then
-                Score = 500 'ARTY LIKES to also move and not only attack
+
+            ElseIf foundArtMove Then
+                Score = 500
             ElseIf MoveList.Counter > -1 Then
-                'Units can or only move
                 Score = 500
             Else
                 Score = 500
             End If
         End If
 
-        ' An empty move list ends scoring at once, except for the generalized score (AttackX =
-        ' -2) or a split unit.
+        ' An empty move set scores the sentinel unless AttackX is -2 or a split is being
+        ' simulated. A value of -2 is turned back into -1 further down.
         If MoveList.Counter = -1 And AttackX <> -2 And dlmSplitUnitNr <= -1 Then
             Score = -9999999
             logString = "NO MOVES = NO SCORE"
             Return "NO MOVES = NO SCORE"
         End If
 
-        FinalStandAttack = 0
+        scoreStackChangeBonus = 0
 
-        ' For stance 3 the result is 1 to 3, or 1 when zone type is not 1. Other stances start
-        ' at 0. Each higher value skips one more of the enemy-reply passes below, which are
-        ' gated by < 1, < 2 and < 3.
-        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-            If ai.VAR_ZONES_TYPE = 1 Then
-                If front.AverageStrength >= 5 And front.UnitCountRatio > 1 And front.StatAvgPercentageOutOfSupply < 15 Then
-                    FinalStandAttack = 3
-                ElseIf front.AverageStrength >= 4.66 And front.UnitCountRatio > 0.75 And front.StatAvgPercentageOutOfSupply < 20 Then
-                    FinalStandAttack = 2
-                ElseIf front.AverageStrength >= 4.33 And front.UnitCountRatio > 0.66 And front.StatAvgPercentageOutOfSupply < 25 Then
-                    FinalStandAttack = 1
-                ElseIf front.AverageStrength >= 4 And front.UnitCountRatio > 1 And front.StatAvgPercentageOutOfSupply < 30 Then
-                    FinalStandAttack = 1
-                End If
-            End If
+        ' And binds tighter than Or here, so stack changes count only for FrontType 1 at stance 2
+        ' or 3 when the front is not in a real retreat.
+        considerStackChanges = CBool(If(front.FrontType <> 1 OrElse front.Stance <> DC2Enumerations.FrontStance.Defensive AndAlso front.Stance <> DC2Enumerations.FrontStance.Offensive OrElse front.RealRetreat, False, True))
 
-            FinalStandAttack -= 1
-            If 0 > FinalStandAttack Then FinalStandAttack = 0
-        End If
+        defLineStackChangeWeight = 1.0
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then defLineStackChangeWeight = 0.5
 
-        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-            FinalStandAttack += 1
-        End If
+        counterUnits = System.Math.Max(0, front.units.counter)
+        ' Arrays are sized counter+1. Max(0, ...) keeps them at least one slot long when the front
+        ' has no units.
+        Dim fUnrChangeStackFlag(counterUnits) As Boolean
+        Dim fUnrChangeStackLeadFlag(counterUnits) As Boolean
+        Dim fUnrHistorical(counterUnits) As Integer
+        ' Index 0 holds each unit's current matrix position and index 1 its position after this
+        ' move set.
+        Dim fUnrPosX(1, counterUnits) As Integer
+        Dim fUnrPosY(1, counterUnits) As Integer
 
-        If FinalStandAttack > 3 Then FinalStandAttack = 3
+        ' slotFinalOccupied(pass, x, y) marks the hexes holding a tracked unit before (0) and
+        ' after (1) the moves, and feeds the manned-hex counts.
+        Dim slotFinalOccupied(1, Width, Height) As Boolean
+        Dim lineHexAfterMove(Width, Height) As Boolean
+        originalDimensionArea = 0
+        manChangeImmHexesAbs = 0
+        manChangeManHexesAbs = 0
+        manChangeComponentsAbs = 0
+        manChangeContactAbs = 0
+        lineDataValid = False
 
-        If EnemyUnitCounter > -1 Then
-            EnemyMoveLimit = New AIMatrix(ai, Width, Height, Top, Left)
-            For i = 0 To EnemyUnitCounter
-                unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(EnemyUnitId(i))
-                origX = ai.game.Data.UnitObj(unitNr).X
-                origY = ai.game.Data.UnitObj(unitNr).Y
+        If considerStackChanges AndAlso front.units.counter >= 0 Then
 
-                ' Enemy units under a non-artillery attack in this list are left out of
-                ' EnemyMoveLimit, as they are treated as pinned.
-                validFlag = 1
+            For i = 0 To front.units.counter
 
-                For j = 0 To MoveList.Counter
-                    With MoveList.Move(j)
-                        If Not IsNothing(.AttackOn) Then
-                            If .AttackOn.onmap = True Then
-                                If .IsArt = False Then
-                                    If .AttackOn.x = origX And .AttackOn.y = origY Then
-                                        validFlag = 0
+                unr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(i))
+                If unr >= 0 Then
+                    If ai.game.Data.UnitObj(unr).IsHQ Then Continue For
+                    ' Units of category 4 and units that really need protection are never tracked
+                    ' for stacking or front shape.
+                    If ai.game.Data.UnitObj(unr).TempCategory <> 4 Then
+                        If isUnitThatReallyNeedsProtection(unr) Then Continue For
+
+                        If ai.game.Data.UnitObj(unr).TempUnitPowerWithoutMatrixAbs > 0 AndAlso ai.game.Data.UnitObj(unr).X >= 0 AndAlso ai.game.Data.UnitObj(unr).Y >= 0 Then
+                            nx = GetMatrixX(ai.game.Data.UnitObj(unr).X)
+                            ny = ai.game.Data.UnitObj(unr).Y - Top
+
+                            If nx >= 0 AndAlso nx <= Width AndAlso ny >= 0 AndAlso ny <= Height Then
+
+                                fUnrChangeStackFlag(i) = True
+                                fUnrChangeStackLeadFlag(i) = ai.game.Data.UnitObj(unr).defLineModeHisID > -1
+                                fUnrHistorical(i) = ai.game.Data.UnitObj(unr).Historical
+                                fUnrPosX(0, i) = nx
+                                fUnrPosY(0, i) = ny
+                                fUnrPosX(1, i) = nx
+                                fUnrPosY(1, i) = ny
+
+                                ' The scan starts from the end and stops at the first non-air move
+                                ' of the unit, so only its last move counts. An off-matrix
+                                ' destination ends the search and leaves the unit in place. So
+                                ' does a move costing more than the unit's lowest AP in
+                                ' MoveCostMove for this slot.
+                                For j = MoveList.Counter To 0 Step -1
+                                    move = MoveList.Move(j)
+                                    If move.UnitAIid = front.units.AIid(i) AndAlso Not move.IsAir Then
+                                        If Not move.MoveTo.onmap Then Continue For
+                                        nx2 = GetMatrixX(move.MoveTo.x)
+                                        ny2 = move.MoveTo.y - Top
+                                        If nx2 < 0 OrElse nx2 > Width OrElse ny2 < 0 OrElse ny2 > Height Then Exit For
+                                        If ai.game.HandyFunctionsObj.GetLowestAp(unr, False) >= MoveCostMove(i).Value(nx2, ny2) Then
+                                            fUnrPosX(1, i) = nx2
+                                            fUnrPosY(1, i) = ny2
+                                        End If
+                                        Exit For
                                     End If
-                                End If
+                                Next
+
+                                For k = 0 To 1
+                                    slotFinalOccupied(k, fUnrPosX(k, i), fUnrPosY(k, i)) = True
+                                Next
+
                             End If
                         End If
-                    End With
-                Next
+                    End If
+                End If
 
-                If validFlag = 1 Then
-                    For realX = 0 To Width
-                        For realY = 0 To Height
-                            If EnemyMoveCost(i).Value(realX, realY) < 999 Then
-                                temp = 100 - EnemyMoveCost(i).Value(realX, realY)
-                                ' Reach falls with move cost but never below 10%. Example:
-                                ' cost 30 gives 70% of power (600 gives 420), and cost 95
-                                ' gives 10%. A cost of 999 or more means unreachable.
-                                If 10 > temp Then
-                                    temp = 10
-                                End If
-                                EnemyMoveLimit.Value(realX, realY) += CInt(ai.game.Data.UnitObj(unitNr).TempUnitPower * temp / 100)
+            Next
+
+            ' Split targets count as occupied after the move even though no unit moves there.
+            For k = 0 To splitTargets.counter
+                slotFinalOccupied(1, splitTargets.coord(k).x, splitTargets.coord(k).y) = True
+            Next
+
+        End If
+
+        considerDLMunstacking = False
+
+        ' Cost of stacked pairs where both units carry a defensive-line history id. A co-located
+        ' pair costs 140, plus 300 if both share the same non-negative Historical. The result is
+        ' weighted before minus after, so it is positive when stacking drops. Example: a
+        ' same-Historical pair apart after the moves gives 440 at stance 2 and 220 at stance 3.
+        If considerStackChanges And dlmSplitUnitNr < 0 AndAlso front.units.counter >= 0 Then
+            startEnd = New Integer(1) {}
+
+            For i = 0 To front.units.counter - 1
+                If fUnrChangeStackFlag(i) Then
+                    If Not fUnrChangeStackLeadFlag(i) Then Continue For
+                    For j = i + 1 To front.units.counter
+
+                        If fUnrChangeStackFlag(j) Then
+                            If Not fUnrChangeStackLeadFlag(j) Then Continue For
+
+                            pairWeight = 140
+                            If fUnrHistorical(i) >= 0 AndAlso fUnrHistorical(i) = fUnrHistorical(j) Then
+                                pairWeight += 300
                             End If
-                        Next
+
+                            For k = 0 To 1
+                                If fUnrPosX(k, i) = fUnrPosX(k, j) AndAlso fUnrPosY(k, i) = fUnrPosY(k, j) Then
+                                    startEnd(k) += pairWeight
+                                End If
+                            Next
+                        End If
                     Next
                 End If
             Next
-            EnemyMoveLimit.Percentify()
+
+            stackChange = CInt(defLineStackChangeWeight * (startEnd(0) - startEnd(1)))
+            scoreStackChangeBonus += stackChange
+            Log = Log & " ,DLMStackChange:" & stackChange.ToString & " [cost " & startEnd(0).ToString & "->" & startEnd(1).ToString & "]"
+
+            ' The unstacking bonus below runs only when the stacking cost actually falls.
+            considerDLMunstacking = startEnd(1) < startEnd(0)
         End If
 
-        If AttackX = -2 Then
-            ' The -2 marker matters only for the early exit above. After this point AttackX is
-            ' read as no attack.
-            AttackX = -1
-        End If
+        ' Rewards each lead pair that shared a hex before and is apart after with 150, plus 300
+        ' for the same Historical. Pairs that newly stack are not charged here, since the cost
+        ' above already covers them.
+        If considerStackChanges And considerDLMunstacking And dlmSplitUnitNr < 0 AndAlso front.units.counter >= 0 Then
+            unstackBonus = 0
+            unstackC = 0
 
-        enemyDistance = enemyUnitDistance.Clone
+            For i = 0 To front.units.counter - 1
+                If fUnrChangeStackFlag(i) Then
+                    If Not fUnrChangeStackLeadFlag(i) Then Continue For
 
-        tempMatrix3 = Owner.Clone
+                    For j = i + 1 To front.units.counter
+                        If fUnrChangeStackFlag(j) Then
+                            If Not fUnrChangeStackLeadFlag(j) Then Continue For
 
-        tempMatrix3.RemoveValuesByMask(Owner, 2, -1)
-        tempMatrix3.ExpandAndAddValueForAnyRegime(99, False, 9999, False)
-        tempMatrix3.SetAllValuesSubtractWith(1)
+                            If fUnrPosX(0, i) = fUnrPosX(0, j) AndAlso fUnrPosY(0, i) = fUnrPosY(0, j) Then
 
-        tempMatrix2 = New AIMatrix(ai, Width, Height, Top, Left)
-        tempMatrix2b = New AIMatrix(ai, Width, Height, Top, Left)
-
-        maxAdvance = 0
-        SchwerPuntDefUnits = 0
-        SchwerPuntAttUnits = 0
-        ScoreFriendlyAfterMove = 0
-        ScoreFriendlyOutOfArea = 0
-        objectiveHexes = New CoordList
-        tempscoreFriendlyBeforeMove = 0
-        tempOwnScoreCorrected = 0
-
-        doDefaultScore = False
-
-        If ai.VAR_ZONES_TYPE = 2 Then
-            ' Weak defensive fronts use default scoring early on. The strength threshold falls
-            ' as rounds pass, from 2.3 in round 1 to 1.9 at any round.
-            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.3 And ai.game.Data.Round <= 1 Then
-                doDefaultScore = True
-            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.2 And ai.game.Data.Round <= 2 Then
-                doDefaultScore = True
-            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.1 And ai.game.Data.Round <= 4 Then
-                doDefaultScore = True
-            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2 And ai.game.Data.Round <= 8 Then
-                doDefaultScore = True
-            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 1.9 Then
-                doDefaultScore = True
-            End If
-        End If
-
-        Setsupplymatrix(tempMatrix2, Owner, 1, False, 0, -1, True)
-        ' initialSupply keeps own supply before any simulated reply. The intercept check
-        ' compares against it.
-        initialSupply = tempMatrix2.Clone
-
-        For i = MoveList.Counter To 0 Step -1
-            If MoveList.Move(i).MoveTo.onmap = True Then
-
-                unitX = MoveList.Move(i).MoveTo.x
-                unitY = MoveList.Move(i).MoveTo.y
-
-                ' A move whose destination lies outside the matrix is dropped. Counting down
-                ' while rebuilding the list leaves the lower indices still to visit unchanged.
-                ' MoveList itself is replaced.
-                If GetMatrixX(unitX) <= Width And unitY - Top <= Height And unitX >= 0 And unitY >= 0 Then
-                    Continue For
-                End If
-
-                tempMoveList = New AIMoveList
-                For j = 0 To MoveList.Counter
-                    If j <> i Then
-                        tempMoveList.AddMove(MoveList.Move(j))
-                    End If
-                Next
-
-                MoveList = tempMoveList
-            End If
-        Next
-
-        fullyArtOnly = True
-        artAttX = -1
-        artAttY = -1
-
-        ' fullyArtOnly stays True only if the list has moves and every one is artillery.
-        ' artAttX holds the last artillery attack target with x above 0.
-        If MoveList.Counter = -1 Then
-            fullyArtOnly = False
-        End If
-
-        For i = 0 To front.units.counter
-
-            temp2 = front.units.AIid(i)
-            temp = ai.game.HandyFunctionsObj.GetUnitByAIid(temp2)
-
-            unitX = ai.game.Data.UnitObj(temp).X - Left
-            unitY = ai.game.Data.UnitObj(temp).Y - Top
-
-            'DEFAULT TO CURRENT LOCATION
-            realX2 = unitX
-            realY2 = unitY
-
-            tempX2 = unitX
-            tempY2 = unitY
-
-            For j = 0 To MoveList.Counter
-                With MoveList.Move(j)
-                    If .IsArt = False Then
-                        fullyArtOnly = False
-                    End If
-
-                    If .IsArt = True And .AttackOn.x > 0 Then
-                        artAttX = .AttackOn.x - Left
-                        artAttY = .AttackOn.y - Top
-                    End If
-
-                    If .UnitAIid = temp2 Then
-                        ' finalTo wins over MoveTo. An attack-only entry leaves realX2 at the
-                        ' current hex and stores the attack hex in tempX2.
-                        If .finalTo.onmap = True Then
-                            realX2 = .finalTo.x - Left
-                            realY2 = .finalTo.y - Top
-                        ElseIf .MoveTo.onmap = True Then
-                            realX2 = .MoveTo.x - Left
-                            realY2 = .MoveTo.y - Top
-                        ElseIf .AttackOn.onmap = True Then
-                            tempX2 = .AttackOn.x - Left
-                            tempY2 = .AttackOn.y - Top
-                        End If
-                    End If
-                End With
-            Next
-
-            If realX2 = -1 Then
-                realX2 = unitX
-                realY2 = unitY
-            End If
-
-            If realX2 <= -1 Then
-                realX2 = unitX
-                realY2 = unitY
-            End If
-            If realY2 <= -1 Then
-                realX2 = unitX
-                realY2 = unitY
-            End If
-
-            ' Only units within 25% supply range add to the distance sums.
-            If tempMatrix2.Value(unitX, unitY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-
-                tempDistance = enemyDistance.Value(unitX, unitY)
-                tempDistanceV2 = enemyDistance.Value(realX2, realY2)
-
-                If Advance.Value(unitX, unitY) < 1 Then
-                    tempDistance += 20
-                End If
-                If Advance.Value(realX2, realY2) < 1 Then
-                    tempDistanceV2 += 30
-                End If
-
-                If Advance.Value(unitX, unitY) < 3 Then
-                    tempDistance += 10
-                End If
-                If Advance.Value(realX2, realY2) < 3 Then
-                    tempDistanceV2 += 20
-                End If
-
-                If FrontAreaForAttack.Value(unitX, unitY) <> front.FrontID Then
-                    tempDistance += 15
-                End If
-
-                If FrontAreaForAttack.Value(realX2, realY2) <> front.FrontID Then
-                    tempDistanceV2 += 25
-                End If
-
-                ' Each side is clamped to within 15 of the other, so one unit's gain or loss
-                ' counts at most 15. Example: 47 before and 1 after gives 16 and 1. Penalties
-                ' weigh more at the destination (30, 20, 25) than at the origin (20, 10, 15).
-                If tempDistance > tempDistanceV2 + 15 Then
-                    tempDistance = tempDistanceV2 + 15
-                End If
-                If tempDistanceV2 > tempDistance + 15 Then
-                    tempDistanceV2 = tempDistance + 15
-                End If
-
-                If doDefaultScore = False Or enemyDistance.Value(unitX, unitY) >= 3 Or front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                    'hindrance is hindrance, being there doesn't improve enemy hindrance
-                    If Not (unitX = realX2 And unitY = realY2) Then
-
-                        temp3 = tempDistance - tempDistanceV2
-
-                        If temp3 > maxAdvance Then
-                            maxAdvance = temp3
+                                If fUnrPosX(1, i) <> fUnrPosX(1, j) OrElse fUnrPosY(1, i) <> fUnrPosY(1, j) Then
+                                    pairWeight = 150
+                                    If fUnrHistorical(i) >= 0 AndAlso fUnrHistorical(i) = fUnrHistorical(j) Then
+                                        pairWeight += 300
+                                    End If
+                                    unstackBonus += pairWeight
+                                    unstackC += 1
+                                End If
+                            End If
                         End If
 
-                        If front.FrontType = 3 Then
-                            ' FrontType 3 weights distance by (100 - Advance)%. Example:
-                            ' distance 5 and Advance 40 give 6 * 100 * 0.6 = 360. Hexes with
-                            ' Advance of 100 or more add 0.
-                            tempscoreFriendlyBeforeMove += CInt((1 + tempDistance) * 100 * Math.Max(0, 100 - Advance.Value(unitX, unitY)) / 100)
-                            tempOwnScoreCorrected += CInt((1 + tempDistanceV2) * 100 * Math.Max(0, 100 - Advance.Value(realX2, realY2)) / 100)
-                        Else
-                            tempscoreFriendlyBeforeMove += (1 + tempDistance) * 100
-                            tempOwnScoreCorrected += (1 + tempDistanceV2) * 100
-                        End If
-                    End If
-                End If
-
-                If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength >= 2.75 Then
-                    ' This also runs for units that do not move, adding the same amount to
-                    ' both sums, so only the ratio below is diluted.
-                    tempscoreFriendlyBeforeMove += tempDistance * 100
-                    tempOwnScoreCorrected += tempDistanceV2 * 100
-                End If
-
-            End If
-        Next
-
-        finalOrigEnemyUnits = 0
-        sumFriendlyStrength = 0
-
-        For realX = 0 To Width
-            For realY = 0 To Height
-                If ai.game.Data.MapObj(0).HexObj(GetRealX(realX), Top + realY).UnitCounter > -1 Then
-                    If FrontArea.Value(realX, realY) = front.FrontID And Owner.Value(realX, realY) = 2 Then
-                        ' This counts units in hexes that Owner marks as enemy within this
-                        ' front's area, as Owner stands before the simulated reply.
-                        finalOrigEnemyUnits += ai.game.Data.MapObj(0).HexObj(GetRealX(realX), Top + realY).UnitCounter + 1
-                    End If
-                End If
-                If FrontArea.Value(realX, realY) = front.FrontID And Owner.Value(realX, realY) = 1 Then
-                    sumFriendlyStrength += allTroops.Value(realX, realY)
+                    Next
                 End If
             Next
-        Next
 
-        ' These ratios are taken right after the own move, before any enemy reply. They are
-        ' compared with initEncRatio5 and initEncRatio6.
-        finalEncRatio5 = GetTroopsRatioOutOfSupply(tempMatrix2, allTroops, Owner, 1)
-        finalEncRatio6 = GetTroopsFrontRatioOutOfSupply(tempMatrix2, allTroops, Owner, 1)
-
-        ' The enemy-reply passes below work on tempMatrix and weight2a, not on Owner and
-        ' allTroops.
-        tempMatrix = Owner.Clone
-        weight2a = allTroops.Clone
-
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
-            If ai.game.Data.RuleVar(455) > 0 Then
-                If tookNonFriendlyHex = True Then
-                    ResetOwner(tempMatrix, weight2a, False)
-                End If
-            End If
+            unstackChange = CInt(defLineStackChangeWeight * unstackBonus)
+            scoreStackChangeBonus += unstackChange
+            Log = Log & " ,DLMUnstackBonus:" & unstackChange.ToString & " [separated pairs " & unstackC.ToString & "]"
         End If
 
-        If fullyArtOnly And artAttX > 0 And artAttY > 0 Then
+        If considerStackChanges And front.units.counter >= 0 Then
 
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, True, 1, 3, -1, -1, False, artAttX, artAttY, False)
+            areaWeight = 150
 
-            'GET EFFECTIVENESS FACTOR
-            temp = DrawMod.TGame.HandyFunctionsObj.GetHexStackPts(artAttX + Left, artAttY + Top, 0)
-            temp2 = 0
-            temp3 = 0
-            temp4 = 0
-            artScore = 0
-            For i = 0 To DrawMod.TGame.Data.MapObj(0).HexObj(artAttX + Left, artAttY + Top).UnitCounter
-                j = DrawMod.TGame.Data.MapObj(0).HexObj(artAttX + Left, artAttY + Top).UnitList(i)
+            dimensionArea = New Double(1) {}
+            lineHexes = New Integer(1) {}
+            mannedHexes = New Integer(1) {}
+            largestComponent = New Integer(1) {}
+            components = New Integer(1) {}
 
-                If DrawMod.TGame.Data.UnitObj(j).IsHQ = True Then
-                    temp2 += 1
-                End If
+            ' Two passes over the same measure: pass 0 uses origOwner and pass 1 uses the
+            ' post-move Owner. Their difference becomes the front-shape term.
+            For pass = 0 To 1
+                '1 = post movement, 0 = initial
 
-                temp3 += DrawMod.TGame.HandyFunctionsObj.GetAverageEntrench(j) * DrawMod.TGame.Data.UnitObj(j).TempUnitPowerAbs
+                toTransformMatrix = origOwner
+                If pass = 1 Then toTransformMatrix = Owner
+                mannedBool = New Boolean(Width, Height) {}
+                visited = New Boolean(Width, Height) {}
+                contactCount = 0
+                queue = New Queue(Of Integer)
+                plainSize = Height + 1
 
-                temp4 += DrawMod.TGame.Data.UnitObj(j).TempUnitPowerAbs
-            Next
+                For gx = 0 To Width
+                    For gy = 0 To Height
+                        If FrontArea.Value(gx, gy) = front.FrontID OrElse frontAreaForExtraDefend.Value(gx, gy) = front.FrontID Then
+                            If toTransformMatrix.Value(gx, gy) = 1 Then
+                                If ai.game.Data.LandscapeTypeObj(Map.HexObj(GetRealX(gx), gy + Top).LandscapeType).IsSea Then Continue For
 
-            temp5 = tempMatrix3.Value(artAttX, artAttY)
-            temp3 = CInt(temp3 / temp4)
-
-            If temp3 < 25 Then
-                ' Lightly entrenched targets score most, and heavily entrenched ones score
-                ' only when temp5 is 1 or less. Example: entrenchment 120 with temp5 1 gives
-                ' 75. With temp5 2 it gives 25, halved to 12.
-                artScore = 150
-            ElseIf temp3 < 50 Then
-                artScore = 75
-            ElseIf temp3 < 100 Then
-                artScore = 50
-            ElseIf temp3 < 150 And temp5 <= 1 Then
-                artScore = 75
-            ElseIf temp3 < 200 And temp5 <= 1 Then
-                artScore = 100
-            ElseIf temp5 <= 1 Then
-                artScore = 125
-            Else
-                artScore = 25
-            End If
-
-            artScore = CInt(artScore / Math.Max(1, temp5))
-
-            If temp2 > 0 Then
-                ' The multipliers stack. Example: 75 at a stack of 450 points becomes 112,
-                ' 336, 2016 and then 20160.
-                artScore *= 3
-            End If
-            If temp2 > 1 Then
-                artScore *= 2
-            End If
-            If temp > 100 Then
-                artScore = CInt(artScore * 1.5)
-            End If
-            If temp > 200 Then
-                artScore = CInt(artScore * 3)
-            End If
-            If temp > 300 Then
-                artScore *= 6
-            End If
-            If temp > 400 Then
-                artScore *= 10
-            End If
-
-            For i = 0 To MoveList.Counter
-                j = DrawMod.TGame.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
-                temp5 = DrawMod.TGame.HandyFunctionsObj.GetArtPercent(j, False)
-                ' This is multiplied once per move, so several artillery units compound.
-                ' Example: two at 50% give 25%.
-                artScore = CInt(artScore * temp5 / 100)
-            Next
-
-            Score += artScore
-        End If
-
-        If FinalStandAttack < 3 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 3, True, -1, -1, False)
-        End If
-
-        If FinalStandAttack < 2 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 2, True, -1, -1, False)
-        End If
-
-        startHexes = GetInitialFrontAreaHexes(weight2a, tempMatrix, 1, Nothing)
-
-        doubleCheck = False
-        retreatDoOwnCheck = False
-        ' doubleCheck and retreatDoOwnCheck are cleared by a supply source, a VP average of 66
-        ' or more, or a unit-count ratio above 1.66. Each flag set later strengthens the
-        ' encirclement, distance and gain weights.
-        If front.Strength >= 3.9 Then
-            doubleCheck = True
-        End If
-
-        If front.AverageStrength >= 4.55 Then
-            retreatDoOwnCheck = True
-        End If
-
-        If front.hasSupplySource = True Or front.vpScoreAveragePercent >= 66 Then
-            doubleCheck = False
-            retreatDoOwnCheck = False
-        ElseIf front.vpScoreAveragePercent >= 50 Then
-            retreatDoOwnCheck = False
-        End If
-
-        If front.UnitCountRatio > 1.66 Then
-            doubleCheck = False
-            retreatDoOwnCheck = False
-        ElseIf front.UnitCountRatio > 2.5 Then
-            retreatDoOwnCheck = False
-        End If
-
-        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE >= 1 And FinalStandAttack < 4 Then
-            ' A prognosis mode of 1 or 2 can raise FinalStandAttack to 4, which skips all
-            ' gated passes.
-            FinalStandAttack += 1
-        End If
-        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE >= 2 And FinalStandAttack < 4 Then
-            FinalStandAttack += 1
-        End If
-
-        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE <= -1 And FinalStandAttack > 0 Then
-            FinalStandAttack -= 1
-            retreatDoOwnCheck = False
-        End If
-        ' doubleCheck is cleared only if FinalStandAttack is still above 0 after the decrement
-        ' above.
-        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE = -2 And FinalStandAttack > 0 Then
-            FinalStandAttack -= 1
-            doubleCheck = False
-        End If
-
-        If slowEnemyAction = True Then
-            ' This +1 applies only to the middle passes and is undone after the second
-            ' snapshot. slowEnemyAction also skips the two unconditional passes.
-            FinalStandAttack += 1
-        End If
-
-        If slowEnemyAction = False Then
-            Call GetEnemyMove(3, True, tempMatrix, weight2a, 1, False, False, False, 1)
-        End If
-        If FinalStandAttack < 3 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 3, True, -1, -1, False)
-        End If
-
-        If slowEnemyAction = False Then
-            Call GetEnemyMove(40, True, tempMatrix, weight2a, 1, False, False, False, 1)
-        End If
-
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
-            If ai.game.Data.RuleVar(455) > 0 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 AndAlso tookNonFriendlyHex = True Then
-                ResetOwner(tempMatrix, weight2a, False)
-            End If
-
-            ' With ProdBonus of 100 or more, the mid-stage snapshot is taken here. Otherwise
-            ' it is copied from the second snapshot. tempMatrix2 stays as set here until the
-            ' next supply update.
-            Setsupplymatrix(tempMatrix2, tempMatrix, 1, False, 0, -1, True)
-
-            encRat = GetTroopsRatioOutOfSupply(tempMatrix2, allTroops, tempMatrix, 1)
-            encRat2 = GetTroopsFrontRatioOutOfSupply(tempMatrix2, allTroops, tempMatrix, 1)
-
-            midHexes = GetInitialFrontAreaHexes(weight2a, tempMatrix, 1, Nothing)
-            midHexesTot = GetInitialHexes(weight2a, tempMatrix, 1, Nothing)
-
-            Setsupplymatrix(tempMatrix2b, tempMatrix, 2, False, 0, -1, True)
-
-            encRat3 = GetTroopsRatioOutOfSupply(tempMatrix2b, troopsstrength, tempMatrix, 2)
-            encRat4 = GetTroopsFrontRatioOutOfSupply(tempMatrix2b, troopsstrength, tempMatrix, 2)
-        End If
-
-        If fullyArtOnly And artAttX > 0 And artAttY > 0 Then
-            'soften the weights
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, True, 1, 1, -1, -1, False, artAttX, artAttY, False)
-        End If
-
-        weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 1, 10, -1, -1, True, -1, -1, False)
-
-        If FinalStandAttack < 2 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 2, True, -1, -1, False)
-        End If
-
-        If FinalStandAttack < 1 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 1, True, -1, -1, False)
-        End If
-
-        If FinalStandAttack < 3 Then
-            'First assume least effective move by enemy and create likely front
-            GetEnemyMove(10, True, tempMatrix, weight2a, 1, False, False, False, 1)
-
-            If doubleCheck = False Then
-                GetEnemyMove(4, True, tempMatrix, weight2a, 1, True, True, True, 1)
-            End If
-        End If
-
-        weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 1, 10, -1, -1, True, -1, -1, False)
-
-        If slowEnemyAction = True Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 1, 6, -1, -1, True, -1, -1, False)
-        End If
-
-        If FinalStandAttack < 3 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 4, True, -1, -1, False)
-        End If
-        If FinalStandAttack < 2 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 3, True, -1, -1, False)
-        End If
-        If FinalStandAttack < 1 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 2, True, -1, -1, False)
-        End If
-
-        If ai.game.Data.RuleVar(455) > 0 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 250 AndAlso tookNonFriendlyHex = True Then
-            ResetOwner(tempMatrix, weight2a, False)
-        End If
-
-        For i = 0 To front.units.counter
-
-            temp2 = front.units.AIid(i)
-            temp = ai.game.HandyFunctionsObj.GetUnitByAIid(temp2)
-
-            unitX = ai.game.Data.UnitObj(temp).X - Left
-            unitY = ai.game.Data.UnitObj(temp).Y - Top
-
-            'DEFAULT TO CURRENT LOCATION
-            realX2 = unitX
-            realY2 = unitY
-
-            tempX2 = unitX
-            tempY2 = unitY
-
-            For j = 0 To MoveList.Counter
-                With MoveList.Move(j)
-                    If .UnitAIid = temp2 Then
-                        If .finalTo.onmap = True Then
-                            realX2 = .finalTo.x - Left
-                            realY2 = .finalTo.y - Top
-                        ElseIf .MoveTo.onmap = True Then
-                            realX2 = .MoveTo.x - Left
-                            realY2 = .MoveTo.y - Top
-                        ElseIf .AttackOn.onmap = True Then
-                            tempX2 = .AttackOn.x - Left
-                            tempY2 = .AttackOn.y - Top
-                        End If
-                    End If
-                End With
-            Next
-
-            If realX2 = -1 Then
-                realX2 = unitX
-                realY2 = unitY
-            End If
-
-            ' Power is sorted by where each unit ends. Full power counts in a supplied, held
-            ' front hex; 1/10 in the attack area in stance 3; 0.66 or 0.5 in the extra-defend
-            ' area; otherwise full power counts as lost. The sand ratio uses these sums.
-            If FrontArea.Value(realX2, realY2) = front.FrontID And tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE And Owner.Value(realX2, realY2) = 1 Then
-                ScoreFriendlyAfterMove += DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs
-            ElseIf FrontAreaForAttack.Value(realX2, realY2) = front.FrontID And front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                ScoreFriendlyOutOfArea += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs / 10)
-            ElseIf frontAreaForExtraDefend.Value(realX2, realY2) = front.FrontID Then
-                'not too bad, it is defensible for further action
-                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-                    ScoreFriendlyOutOfArea += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs * 0.66)
-                Else
-                    ScoreFriendlyOutOfArea += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs / 2)
-                End If
-            Else
-                'it's entirely lost!
-                ScoreFriendlyOutOfArea += DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs
-            End If
-
-            tempX2 = realX2
-            tempY2 = realY2
-
-            If DrawMod.TGame.Data.UnitObj(temp).TempTopUnit = False Then
-
-                ' The loop variables reuse realX2 and realY2. The unit's destination is kept
-                ' in tempX2 and tempY2, and the scan covers a 5x5 square around it.
-                For realX2 = tempX2 - 2 To tempX2 + 2
-                    For realY2 = tempY2 - 2 To tempY2 + 2
-                        If realX2 >= 0 And realY2 >= 0 And realX2 <= Width And realY2 <= Height Then
-                            If ai.frontMatrix.Value(realX2 + Left, realY2 + Top) = front.FrontID And tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE And Owner.Value(realX2, realY2) = 1 Then
-                                For j = 0 To front.objectiveCounter
-                                    ' An objective with data1 = 0 counts only when the unit
-                                    ' ends on it. One with data1 = 1 counts anywhere in the
-                                    ' square.
-                                    If ((front.objective(j).data1 = 0 And realX2 = tempX2 And realY2 = tempY2) Or front.objective(j).data1 = 1) AndAlso front.objective(j).x = realX2 + Left AndAlso front.objective(j).y = realY2 + Top Then
-
-                                        distWeight = DrawMod.TGame.HandyFunctionsObj.Distance(realX2, realY2, 0, tempX2, tempY2, 0, 9999) + 1
-                                        ' Power reaching an objective is divided by (distance
-                                        ' + 1)^4. Example: 400 power gives 400 at distance 0,
-                                        ' 25 at distance 1 and 4 at distance 2.
-                                        distWeight = distWeight * distWeight * distWeight * distWeight
-
-                                        If distWeight < 1 Then
-                                            distWeight = 1
-                                        End If
-
-                                        temp3 = objectiveHexes.FindSlot(realX2 + Left, realY2 + Top, 0)
-                                        If temp3 = -1 Then
-                                            objectiveHexes.AddCoord(realX2 + Left, realY2 + Top, 0, CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs / distWeight), front.objective(j).data1)
-                                        Else
-                                            objectiveHexes.coord(temp3).data1 += CInt(DrawMod.TGame.Data.UnitObj(temp).TempUnitPowerAbs / distWeight)
-                                            objectiveHexes.coord(temp3).data2 = Math.Max(objectiveHexes.coord(temp3).data2, front.objective(j).data1)
+                                contactNeighbours = 0
+                                For dirctn = 1 To 6
+                                    nb = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(gx), gy + Top, 0, dirctn)
+                                    If nb.onmap Then
+                                        nx2 = GetMatrixX(nb.x)
+                                        ny2 = nb.y - Top
+                                        If nx2 >= 0 AndAlso nx2 <= Width AndAlso ny2 >= 0 AndAlso ny2 <= Height Then
+                                            If ai.game.Data.LandscapeTypeObj(Map.HexObj(nb.x, nb.y).LandscapeType).IsSea Then Continue For
+                                            ' A line hex is a friendly, non-sea hex of this front
+                                            ' with at least one in-matrix, non-sea neighbour that
+                                            ' is enemy in this pass, outside every front area, or
+                                            ' enemy-owned now within 4 of the original enemy. The
+                                            ' last test reads Owner in both passes.
+                                            If toTransformMatrix.Value(nx2, ny2) = 2 OrElse FrontArea.Value(nx2, ny2) = 0 OrElse (Owner.Value(nx2, ny2) = 2 And origEnemyDistance.Value(nx2, ny2) < 4) Then
+                                                contactNeighbours += 1
+                                            End If
                                         End If
                                     End If
                                 Next
+                                If contactNeighbours <> 0 Then
+                                    lineHexes(pass) += 1
+                                    contactCount += contactNeighbours
+                                    If pass = 1 Then lineHexAfterMove(gx, gy) = True
+
+                                    If slotFinalOccupied(pass, gx, gy) Then
+                                        mannedBool(gx, gy) = True
+                                        mannedHexes(pass) += 1
+                                    End If
+                                End If
                             End If
                         End If
                     Next
                 Next
 
-            End If
+                ' Breadth-first flood fill over manned line hexes, counting connected groups and
+                ' the largest group.
+                For gx = 0 To Width
+                    For gy = 0 To Height
+                        If mannedBool(gx, gy) Then
+                            If visited(gx, gy) Then Continue For
+                            components(pass) += 1
+                            componentSize = 0
+                            visited(gx, gy) = True
+                            ' Coordinates are packed as x*(Height+1)+y so that \ and Mod recover
+                            ' them. Example: Height 40 and hex (3,7) give 130, and 130\41 = 3 and
+                            ' 130 Mod 41 = 7.
+                            queue.Enqueue(gx * plainSize + gy)
 
-        Next
+                            Do While queue.Count > 0
+                                coord = queue.Dequeue
+                                cx2 = coord \ plainSize
+                                cy2 = coord Mod plainSize
+                                componentSize += 1
 
-        For j = 0 To front.objectiveCounter
-            ' Objectives with data1 below 1 that nobody reached are added with weight 0. They
-            ' still count in the per-objective share of the sand score.
-            If front.objective(j).data1 < 1 Then
-                temp3 = objectiveHexes.FindSlot(front.objective(j).x, front.objective(j).y, 0)
-                If temp3 = -1 Then
-                    objectiveHexes.AddCoord(front.objective(j).x, front.objective(j).y, 0, 0, front.objective(j).data1)
-                End If
-            End If
-        Next
-
-        If front.Stance = DC2Enumerations.FrontStance.Defensive And EnemyUnitCounter > -1 Then
-            For j = objectiveHexes.counter To 0 Step -1
-                temp = objectiveHexes.coord(j).x - Left
-                temp2 = objectiveHexes.coord(j).y - Top
-
-                If temp >= 0 And temp2 >= 0 And temp <= Width And temp2 <= Height Then
-                    ' Stance 2 drops objectives the enemy can barely reach. The list is walked
-                    ' from the end because entries are removed during the walk.
-                    If BaseEnemyMoveLimit.Value(temp, temp2) < 2 Then
-                        objectiveHexes.RemoveCoord(j)
-                    End If
-                End If
-            Next
-        End If
-
-        'Addition for checking valid encirclement
-        Setsupplymatrix(tempMatrix2, tempMatrix, 1, False, 0, -1, True)
-        encRat7 = GetTroopsRatioOutOfSupply(tempMatrix2, allTroops, tempMatrix, 1)
-        encRat8 = GetTroopsFrontRatioOutOfSupply(tempMatrix2, allTroops, tempMatrix, 1)
-
-        initHexes2 = GetInitialFrontAreaHexes(weight2a, tempMatrix, 1, Nothing)
-        initHexesTot2 = GetInitialHexes(weight2a, tempMatrix, 1, Nothing)
-
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus < 100 Then
-            encRat = encRat7
-            encRat2 = encRat8
-            midHexes = initHexes2
-            midHexesTot = initHexesTot2
-        End If
-
-        If front.Stance = 1 Then
-            ' Stance 1 stores supply after the middle reply in a shared field for later use.
-            FriendlySupplyAfterEnemyMove = tempMatrix2.Clone
-        End If
-
-        If slowEnemyAction = True Then
-            FinalStandAttack -= 1
-        End If
-
-        If FinalStandAttack < 2 Then
-            If doubleCheck = False Then
-                Call GetEnemyMove(3, True, tempMatrix, weight2a, 1, False, False, False, 0.66)
-            End If
-
-            Call GetEnemyMove(4, True, tempMatrix, weight2a, 1, True, False, False, 0.66)
-        End If
-
-        weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 1, 5, -1, -1, True, -1, -1, False)
-
-        If FinalStandAttack < 2 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 12, -1, 3, True, -1, -1, False)
-        End If
-
-        If FinalStandAttack < 1 Then
-            weight2a = weight2a.AverageAndDivideValuesForSameRegime(1, tempMatrix, False, 2, 6, -1, 2, True, -1, -1, False)
-        End If
-
-        If FinalStandAttack < 1 Then
-            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
-                Call GetEnemyMove(25, True, tempMatrix, weight2a, 1, False, False, False, 0.5)
-
-                If doubleCheck = False Then
-                    Call GetEnemyMove(30, True, tempMatrix, weight2a, 1, True, False, False, 0.5)
-                End If
-
-                If doubleCheck = False Then
-                    Call GetEnemyMove(35, True, tempMatrix, weight2a, 1, False, False, False, 0.5)
-                End If
-                If retreatDoOwnCheck = False Then
-                    Call GetEnemyMove(40, True, tempMatrix, weight2a, 1, True, False, False, 0.5)
-                End If
-            End If
-        ElseIf FinalStandAttack < 2 Then
-            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
-                Call GetEnemyMove(25, True, tempMatrix, weight2a, 1, False, False, False, 1)
-
-                If doubleCheck = False Then
-                    Call GetEnemyMove(35, True, tempMatrix, weight2a, 1, False, False, False, 0.5)
-                End If
-            End If
-        ElseIf FinalStandAttack < 3 AndAlso ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
-            Call GetEnemyMove(25, True, tempMatrix, weight2a, 1, False, False, False, 0.5)
-        End If
-
-        'Find hexes not used which are close around the war zone, if there is a pool of forces
-        For realX = 0 To Width
-            For realY = 0 To Height
-                ' Where a strong enemy stack borders an own hex that the simulated reply left
-                ' own, the enemy also takes that hex. The enemy's weight and troops are split
-                ' in half between the two hexes. The stack must exceed the neighbour's troops
-                ' 4 times when the bottleneck value is over 75, 8 times when it is over 32,
-                ' and 12 times otherwise. Example: 900 against 200 is enough at bottleneck 80
-                ' (900 > 800), and both hexes end with 450.
-                If Owner.Value(realX, realY) = 2 And troopsExpanded.Value(realX, realY) > 0 And tempMatrix.Value(realX, realY) = 2 Then
-                    For udr = 0 To 5
-                        loc = ai.TempHexNeighbour(realX, realY, udr)
-                        If loc.onmap = True AndAlso (loc.x >= 0 And loc.y >= 0 And loc.x <= Width And loc.y <= Height) Then
-
-                            If FriendlyBottleneckIdealOwnFrontOnly.Value(loc.x, loc.y) > 75 Then
-                                If Owner.Value(loc.x, loc.y) = 1 And tempMatrix.Value(loc.x, loc.y) = 1 Then
-                                    If troopsExpanded.Value(realX, realY) > troopsExpanded.Value(loc.x, loc.y) * 4 Then
-                                        tempMatrix.Value(loc.x, loc.y) = 2
-                                        weight2a.Value(loc.x, loc.y) += CInt(weight2a.Value(realX, realY) / 2)
-                                        ' The source hex is halved on each takeover. A second
-                                        ' neighbour is therefore tested against the reduced
-                                        ' stack, and hexes scanned later see the takeovers
-                                        ' made earlier in the scan.
-                                        weight2a.Value(realX, realY) = CInt(weight2a.Value(realX, realY) / 2)
-                                        troopsExpanded.Value(loc.x, loc.y) = CInt(troopsExpanded.Value(realX, realY) / 2)
-                                        troopsExpanded.Value(realX, realY) = CInt(troopsExpanded.Value(realX, realY) / 2)
+                                For dirctn = 1 To 6
+                                    nb = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(cx2), cy2 + Top, 0, dirctn)
+                                    If nb.onmap Then
+                                        nx2 = GetMatrixX(nb.x)
+                                        ny2 = nb.y - Top
+                                        If nx2 >= 0 AndAlso nx2 <= Width AndAlso ny2 >= 0 AndAlso ny2 <= Height AndAlso mannedBool(nx2, ny2) Then
+                                            If visited(nx2, ny2) Then Continue For
+                                            visited(nx2, ny2) = True
+                                            queue.Enqueue(nx2 * plainSize + ny2)
+                                        End If
                                     End If
-                                End If
-                            ElseIf FriendlyBottleneckIdealOwnFrontOnly.Value(loc.x, loc.y) > 32 Then
-                                If Owner.Value(loc.x, loc.y) = 1 And tempMatrix.Value(loc.x, loc.y) = 1 Then
-                                    If troopsExpanded.Value(realX, realY) > troopsExpanded.Value(loc.x, loc.y) * 8 Then
-                                        tempMatrix.Value(loc.x, loc.y) = 2
-                                        weight2a.Value(loc.x, loc.y) += CInt(weight2a.Value(realX, realY) / 2)
-                                        weight2a.Value(realX, realY) = CInt(weight2a.Value(realX, realY) / 2)
-                                        troopsExpanded.Value(loc.x, loc.y) = CInt(troopsExpanded.Value(realX, realY) / 2)
-                                        troopsExpanded.Value(realX, realY) = CInt(troopsExpanded.Value(realX, realY) / 2)
-                                    End If
-                                End If
-                            ElseIf (Owner.Value(loc.x, loc.y) = 1 And tempMatrix.Value(loc.x, loc.y) = 1) AndAlso troopsExpanded.Value(realX, realY) > troopsExpanded.Value(loc.x, loc.y) * 12 Then
-                                tempMatrix.Value(loc.x, loc.y) = 2
-                                weight2a.Value(loc.x, loc.y) += CInt(weight2a.Value(realX, realY) / 2)
-                                weight2a.Value(realX, realY) = CInt(weight2a.Value(realX, realY) / 2)
-                                troopsExpanded.Value(loc.x, loc.y) = CInt(troopsExpanded.Value(realX, realY) / 2)
-                                troopsExpanded.Value(realX, realY) = CInt(troopsExpanded.Value(realX, realY) / 2)
-                            End If
+                                Next
+                            Loop
+
+                            largestComponent(pass) = System.Math.Max(largestComponent(pass), componentSize)
                         End If
                     Next
+                Next
+
+                If lineHexes(pass) > 0 Then
+                    ' Example: 10 line hexes, 6 manned in 2 groups and 14 contacts give 720 + 600
+                    ' - 150 - 56 = 1114. Manning share and connectedness raise the value, while
+                    ' line length and contacts lower it. "/" is floating division here.
+                    dimensionArea(pass) = 1200.0 * mannedHexes(pass) / lineHexes(pass) + areaWeight * System.Math.Max(0, mannedHexes(pass) - components(pass)) - 15.0 * lineHexes(pass) - 4.0 * contactCount
                 End If
+
+                If pass = 1 Then manChangeContactAbs = contactCount
             Next
-        Next
 
-        If tookNonFriendlyHex = True Then
-            ResetOwner(tempMatrix, weight2a, False)
+            ' The post-move figures become the baseline for the post-enemy comparison. With no
+            ' line hexes after the move, lineDataValid stays False and that comparison is skipped.
+            If lineHexes(1) > 0 Then
+                originalDimensionArea = dimensionArea(1)
+                manChangeImmHexesAbs = lineHexes(1)
+                manChangeManHexesAbs = mannedHexes(1)
+                manChangeComponentsAbs = components(1)
+                lineDataValid = True
+            End If
+
+            frontShapeChange = 0
+            ' Tripled at stance 2 and multiplied by 1.5 at stance 3. With the 0.5 weight, stance 3
+            ' nets 0.75 of the raw change.
+            If lineHexes(0) > 0 AndAlso lineHexes(1) > 0 Then frontShapeChange = CInt(defLineStackChangeWeight * (dimensionArea(1) - dimensionArea(0)))
+
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
+                frontShapeChange *= 3
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
+                frontShapeChange = CInt(frontShapeChange * 1.5)
+            End If
+
+            scoreStackChangeBonus += frontShapeChange
+            Log = Log & " ,FrontShapeChange:" & frontShapeChange.ToString & " [hexes " & lineHexes(0).ToString & "->" & lineHexes(1).ToString & "; manned " & mannedHexes(0).ToString & "->" & mannedHexes(1).ToString & "; largest " & largestComponent(0).ToString & "->" & largestComponent(1).ToString & "; components " & components(0).ToString & "->" & components(1).ToString & "]"
+
         End If
 
-        Setsupplymatrix(tempMatrix2, tempMatrix, 1, False, 0, -1, True)
-        Setsupplymatrix(tempMatrix2b, tempMatrix, 2, False, 0, -1, True)
+        ' A higher modifier skips more of the simulated enemy steps, because every step is gated
+        ' by "modifier < n". Stance 3 ends at 1 to 3 after the tier, the minus one and the plus
+        ' one. Other stances start at 0.
+        stanceFacingEnemyModifier = 0
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
+            If ai.VAR_ZONES_TYPE = 1 Then
+                If front.AverageStrength >= 5 And front.UnitCountRatio > 1 And front.StatAvgPercentageOutOfSupply < 15 Then
+                    stanceFacingEnemyModifier = 3
+                ElseIf front.AverageStrength >= 4.66 And front.UnitCountRatio > 0.75 And front.StatAvgPercentageOutOfSupply < 20 Then
+                    stanceFacingEnemyModifier = 2
+                ElseIf front.AverageStrength >= 4.33 And front.UnitCountRatio > 0.66 And front.StatAvgPercentageOutOfSupply < 25 Then
+                    stanceFacingEnemyModifier = 1
+                ElseIf front.AverageStrength >= 4 And front.UnitCountRatio > 1 And front.StatAvgPercentageOutOfSupply < 30 Then
+                    stanceFacingEnemyModifier = 1
+                End If
+            End If
 
-        finalEncRatio1 = GetTroopsRatioOutOfSupply(tempMatrix2, allTroops, tempMatrix, 1)
-        finalEncRatio2 = GetTroopsFrontRatioOutOfSupply(tempMatrix2, allTroops, tempMatrix, 1)
-
-        ' Own out-of-supply ratios blend three stages: after the first enemy passes (encRat),
-        ' after the middle passes (encRat7) and after the last (final). Example with ProdBonus
-        ' >= 100 and values 0.3, 0.2, 0.1: (0.9 + 0.4 + 0.1) / 6 = 0.233.
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
-            finalEncRatio1 = (encRat * 3 + encRat7 * 2 + finalEncRatio1) / 6
-            finalEncRatio2 = (encRat2 * 3 + encRat8 * 2 + finalEncRatio2) / 6
-        Else
-            ' When ProdBonus is below 100, encRat was set equal to encRat7 at the earlier copy
-            ' step. The blend is then (2 * mid + final) / 3.
-            finalEncRatio1 = (encRat * 2 + encRat7 * 2 + finalEncRatio1 * 2) / 6
-            finalEncRatio2 = (encRat2 * 2 + encRat8 * 2 + finalEncRatio2 * 2) / 6
+            stanceFacingEnemyModifier = System.Math.Max(stanceFacingEnemyModifier - 1, 0)
         End If
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then stanceFacingEnemyModifier += 1
 
-        finalEncRatio3 = GetTroopsRatioOutOfSupply(tempMatrix2b, troopsstrength, tempMatrix, 2)
-        finalEncRatio4 = GetTroopsFrontRatioOutOfSupply(tempMatrix2b, troopsstrength, tempMatrix, 2)
+        stanceFacingEnemyModifier = System.Math.Min(stanceFacingEnemyModifier, 3)
 
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus < 100 Then
-            encRat3 = finalEncRatio3
-            encRat4 = finalEncRatio4
-        End If
+        ' EnemyMoveLimit sums, per hex, each enemy unit's TempUnitPower weighted by the movement
+        ' it has left. The weight is 100 minus the move cost, floored at 10. Example: cost 30
+        ' gives 70% and cost 95 gives 10%. Hexes costing 999 or more are skipped.
+        If EnemyUnitCounter > -1 Then
 
-        ' The result is never below the mid-stage enemy ratio. The weighted part has weights
-        ' adding to 4 but is divided by 5, so it only wins when the final ratio is far higher.
-        ' Example: mid 0.2 and final 0.9 give max(0.2, 0.3) = 0.3. Mid 0.4 and final 0.6 give
-        ' 0.4.
-        finalEncRatio3 = Math.Max(encRat3, (encRat3 * 3 + finalEncRatio3) / 5)
-        finalEncRatio4 = Math.Max(encRat4, (encRat4 * 3 + finalEncRatio4) / 5)
+            ' Rebuilt only when enemies exist. Otherwise the field keeps whatever it held, which
+            ' is why later reads check EnemyUnitCounter or IsNothing first.
+            EnemyMoveLimit = New AIMatrix(ai, Width, Height, Top, Left)
 
-        finalHexes = GetInitialFrontAreaHexes(weight2a, tempMatrix, 1, Nothing)
-        finalHexesTot = GetInitialHexes(weight2a, tempMatrix, 1, Nothing)
+            For i = 0 To EnemyUnitCounter
+                tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(EnemyUnitId(i))
+                fromX = ai.game.Data.UnitObj(tempUnr).X
+                fromY = ai.game.Data.UnitObj(tempUnr).Y
 
-        finalHexes2 = finalHexes
-
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 And front.FrontType = 1 Then
-
-            weight2a2 = weight2a.Clone
-            tempMatrix6 = tempMatrix.Clone
-
-            If front.addedFictivePower > 0 Then
-                For j = 1 To 3
-                    ' The fictive enemy power is spread per front hex, and divided by 5 again
-                    ' unless the stance is 2. Example: 5000 over 50 hexes gives 20, or 100 for
-                    ' stance 2. The weight is added three times, with a simulated reply after
-                    ' each addition.
-                    fictiveWeight = CInt(front.addedFictivePower / front.FrontHexes / 5)
-                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-                        fictiveWeight = CInt(front.addedFictivePower / front.FrontHexes)
+                doTheEnemyMove = 1
+                For j = 0 To MoveList.Counter
+                    move = MoveList.Move(j)
+                    ' An enemy unit attacked by a non-artillery move in this set is left out, as
+                    ' if pinned in place.
+                    If Not IsNothing(move.AttackOn) AndAlso move.AttackOn.onmap AndAlso Not move.IsArt AndAlso (move.AttackOn.x = fromX And move.AttackOn.y = fromY) Then
+                        doTheEnemyMove = 0
                     End If
-                    For realX = 0 To Width
-                        For realY = 0 To Height
-                            If (ai.extendedMatrix.Value(realX + Left, realY + Top) = front.FrontID Or frontAreaForExtraDefend.Value(realX, realY) = front.FrontID Or FrontAreaForAttack.Value(realX, realY) = front.FrontID) AndAlso tempMatrix6.Value(realX, realY) = 2 Then
-                                If Not IsNothing(EnemyMoveLimit) Then
-                                    If EnemyMoveLimit.Value(realX, realY) > 0 Then
-                                        weight2a2.Value(realX, realY) += CInt(fictiveWeight * EnemyMoveLimit.Value(realX, realY) / 100)
-                                    End If
-                                End If
-                                ' Each enemy-held hex gets half the fictive weight. Where
-                                ' EnemyMoveLimit exists and is positive, it also gets the
-                                ' fictive weight scaled by that percentage.
-                                weight2a2.Value(realX, realY) += CInt(fictiveWeight * 0.5)
+                Next
+
+                If doTheEnemyMove = 1 Then
+
+                    For X = 0 To Width
+                        For Y = 0 To Height
+                            If EnemyMoveCost(i).Value(X, Y) < 999 Then
+                                tempInt = 100 - EnemyMoveCost(i).Value(X, Y)
+                                If 10 > tempInt Then tempInt = 10
+                                EnemyMoveLimit.Value(X, Y) = EnemyMoveLimit.Value(X, Y) + CInt(ai.game.Data.UnitObj(tempUnr).TempUnitPower * tempInt / 100)
                             End If
                         Next
                     Next
 
-                    Call GetEnemyMove(3, False, tempMatrix6, weight2a2, 1, False, True, True, 0.25)
-                Next
-            Else
-                weight2a2 = weight2a2.AverageValuesForAnyRegimeWithSpecificMask(3, tempMatrix6, 2, False, False)
-
-                weight2a2 = weight2a2.AverageValuesForAnyRegimeWithSpecificMask(1, tempMatrix6, 1, False, False)
-                Call GetEnemyMove(3, True, tempMatrix6, weight2a2, 1, False, True, False, 0.25)
-
-                weight2a2 = weight2a2.AverageValuesForAnyRegimeWithSpecificMask(1, tempMatrix6, 1, False, False)
-                Call GetEnemyMove(7, True, tempMatrix6, weight2a2, 1, False, True, False, 0.25)
-
-                Call GetEnemyMove(2, False, tempMatrix6, weight2a2, 1, False, True, False, 0.25)
-
-                weight2a2 = weight2a2.AverageValuesForAnyRegimeWithSpecificMask(4, tempMatrix6, 2, False, False)
-
-                Call GetEnemyMove(3, False, tempMatrix6, weight2a2, 1, False, True, False, 0.25)
-
-                weight2a2 = weight2a2.AverageValuesForAnyRegimeWithSpecificMask(5, tempMatrix6, 2, False, False)
-                Call GetEnemyMove(8, False, tempMatrix6, weight2a2, 1, False, True, False, 0.25)
-            End If
-
-            Call ResetOwner(tempMatrix6, weight2a2, False)
-
-            finalHexes2 = GetInitialFrontAreaHexes(weight2a2, tempMatrix6, 1, Nothing)
-        End If
-
-        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 And finalHexes2 <> finalHexes And finalHexes > 0 Then
-            ' hexDiff is the extra loss of front-area hexes under fictive pressure.
-            ' Subtracting it again at the line below extends the loss. Example: finalHexes 40,
-            ' fictive result 30, stance 2, ratio 0.8. hexDiff 10 becomes 20, so finalHexes2
-            ' becomes 10.
-            hexDiff = finalHexes - finalHexes2
-
-            'First check for superior situation AFTER expansive move
-            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-
-                If front.UnitCountRatio < 0.43F Then
-                    'keep as it is
-                ElseIf front.UnitCountRatio < 0.7F Then
-                    hexDiff = CInt(hexDiff * 1.5)
-                ElseIf front.UnitCountRatio < 1 Then
-                    hexDiff *= 2
-                Else
-                    hexDiff *= 3
                 End If
-
-                ' A gain under fictive pressure (negative hexDiff) counts only a sixth as much
-                ' for stance 2. Example: -12 becomes -2.
-                If hexDiff < 0 Then
-                    hexDiff = CInt(hexDiff / 6)
-                End If
-
-            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = DC2Enumerations.FrontStance.Sandbag Then
-
-                If front.UnitCountRatio < 0.43F Then
-                    hexDiff = CInt(hexDiff / 3)
-                ElseIf front.UnitCountRatio < 0.7F Then
-                    hexDiff = CInt(hexDiff / 2)
-                ElseIf front.UnitCountRatio < 1 Then
-                    hexDiff = CInt(hexDiff / 1.5)
-                End If
-
-                If hexDiff < 0 Then
-                    hexDiff = CInt(hexDiff / 2)
-                End If
-
-            End If
-
-            finalHexes2 -= hexDiff
-
-            If 0 > finalHexes2 Then
-                finalHexes2 = 0
-            End If
-
-            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.sandUsage = True Then
-                ' The start state carries weight 8, so the pre-reply hex count dominates the
-                ' blend. Example with start 40, mid 38, second 36, final 35 and fictive 10 on
-                ' the /20 line: 629 / 20 = 31.
-                finalHexes = CInt((startHexes * 8 + midHexes * 4 + initHexes2 * 2 + finalHexes + finalHexes2 * 10) / 25)
-            Else
-                finalHexes = CInt((startHexes * 8 + midHexes * 4 + initHexes2 * 2 + finalHexes + finalHexes2 * 5) / 20)
-            End If
-
-            finalHexesTot = CInt((midHexesTot * 4 + initHexesTot2 * 2 + finalHexesTot) / 7)
-        Else
-            ' Without a fictive run the weights are 8, 4, 2 and 1 over 15.
-            finalHexes = CInt((startHexes * 8 + midHexes * 4 + initHexes2 * 2 + finalHexes) / 15)
-
-            finalHexesTot = CInt((midHexesTot * 4 + initHexesTot2 * 2 + finalHexesTot) / 7)
-        End If
-
-        'Schwerpunkt
-        For i = 0 To front.units.counter
-
-            temp2 = front.units.AIid(i)
-            temp = ai.game.HandyFunctionsObj.GetUnitByAIid(temp2)
-
-            unitX = ai.game.Data.UnitObj(temp).X - Left
-            unitY = ai.game.Data.UnitObj(temp).Y - Top
-
-            'DEFAULT TO CURRENT LOCATION
-            realX2 = unitX
-            realY2 = unitY
-
-            tempX2 = unitX
-            tempY2 = unitY
-
-            For j = 0 To MoveList.Counter
-                With MoveList.Move(j)
-                    If .UnitAIid = temp2 Then
-                        If .finalTo.onmap = True Then
-                            realX2 = .finalTo.x - Left
-                            realY2 = .finalTo.y - Top
-                        ElseIf .MoveTo.onmap = True Then
-                            realX2 = .MoveTo.x - Left
-                            realY2 = .MoveTo.y - Top
-                        ElseIf .AttackOn.onmap = True Then
-                            tempX2 = .AttackOn.x - Left
-                            tempY2 = .AttackOn.y - Top
-                        End If
-                    End If
-                End With
             Next
 
-            If doDefaultScore = False Or enemyDistance.Value(unitX, unitY) >= 3 Then
-                If Not (unitX = realX2 And unitY = realY2) Then
-                    ' Only top units, or all units on a strong attack front (stance 3,
-                    ' strength 4 or more), add to the Schwerpunkt sums.
-                    If ai.game.Data.UnitObj(temp).TempTopUnit = True Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4) Then
+            EnemyMoveLimit.Percentify()
+        End If
 
-                        If front.objectiveCounter < 0 Or FrontArea.Value(unitX, unitY) = front.FrontID Then
-                            SchwerPuntAttUnits += Math.Max(0, schwerpunktMatrix.Value(unitX, unitY))
+        If AttackX = -2 Then AttackX = -1
+
+        enemyDistance = enemyUnitDistance.Clone
+
+        tempOwner2 = Owner.Clone
+
+        tempOwner2.RemoveValuesByMask(Owner, 2, -1)
+        tempOwner2.ExpandAndAddValueForAnyRegime(99, False, 9999, False)
+        tempOwner2.SetAllValuesSubtractWith(1)
+
+        transformedSupply = New AIMatrix(ai, Width, Height, Top, Left)
+        transformedSupplyEnm = New AIMatrix(ai, Width, Height, Top, Left)
+        tempSupply = Nothing
+        tempMovCost = Nothing
+        maxDistGain = 0
+        schwerpunktPowerAfter = 0
+        belowSchwerpunktPowerWithoutMod = 0
+        counterE = 0
+        counterF = 0
+        frontCenterOfMass = New CoordList
+        belowSchwerpunktTotPower = 0
+        totWeight2 = 0
+        tempvolume = False
+
+        ' The tempvolume thresholds loosen over rounds: average strength 2.3 in round 1, 2.2 by
+        ' round 2, 2.1 by round 4, 2.0 by round 8, and 1.9 always. The flag later damps distance
+        ' and total-hex terms and boosts supply terms.
+        If ai.VAR_ZONES_TYPE = 2 Then
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.3 And ai.game.Data.Round <= 1 Then
+                tempvolume = True
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.2 And ai.game.Data.Round <= 2 Then
+                tempvolume = True
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2.1 And ai.game.Data.Round <= 4 Then
+                tempvolume = True
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 2 And ai.game.Data.Round <= 8 Then
+                tempvolume = True
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength <= 1.9 Then
+                tempvolume = True
+            End If
+        End If
+
+        ' Supply snapshot before any enemy reply, kept as supplyBeforeEnemyMove for the intercept
+        ' penalty.
+        EnsureSupplyMatrixFast(transformedSupply, Owner, 1, tempSupply)
+
+        supplyBeforeEnemyMove = transformedSupply.Clone
+
+        ' Drops every move whose MoveTo fails the bounds test below. Iterating downwards keeps the
+        ' lower indices valid while the list is rebuilt without entry i. The MoveList field then
+        ' refers to the new list, so callers see the filtered set afterwards.
+        For i = MoveList.Counter To 0 Step -1
+            move = MoveList.Move(i)
+
+            If move.MoveTo.onmap Then
+                posX = move.MoveTo.x
+                posY = move.MoveTo.y
+
+                If GetMatrixX(posX) <= Width And posY - Top <= Height And posX >= 0 And posY >= 0 Then
+                    Continue For
+                End If
+
+                moveList1 = New AIMoveList
+                For j = 0 To MoveList.Counter
+                    If j <> i Then moveList1.AddMove(MoveList.Move(j))
+                Next
+                MoveList = moveList1
+            End If
+        Next
+
+        ' tempbArt remains True only if the list is non-empty and every move is artillery.
+        ' frontX/frontY take the last artillery attack with x > 0.
+        tempbArt = True
+        frontX = -1
+        frontY = -1
+        If MoveList.Counter = -1 Then tempbArt = False
+
+        For i = 0 To front.units.counter
+            tempInt2 = front.units.AIid(i)
+            tempInt = ai.game.HandyFunctionsObj.GetUnitByAIid(tempInt2)
+
+            posX = ai.game.Data.UnitObj(tempInt).X - Left
+            posY = ai.game.Data.UnitObj(tempInt).Y - Top
+            tX = posX
+            tY = posY
+            tX2 = posX
+            tY2 = posY
+
+            For j = 0 To MoveList.Counter
+                move = MoveList.Move(j)
+
+                If Not move.IsArt Then tempbArt = False
+                If move.IsArt And move.AttackOn.x > 0 Then
+                    frontX = move.AttackOn.x - Left
+                    frontY = move.AttackOn.y - Top
+                End If
+                If move.UnitAIid = tempInt2 Then
+                    If move.finalTo.onmap Then
+                        tX = move.finalTo.x - Left
+                        tY = move.finalTo.y - Top
+                    ElseIf move.MoveTo.onmap Then
+                        tX = move.MoveTo.x - Left
+                        tY = move.MoveTo.y - Top
+                    ElseIf move.AttackOn.onmap Then
+                        tX2 = move.AttackOn.x - Left
+                        tY2 = move.AttackOn.y - Top
+                    End If
+                End If
+            Next
+
+            If tX = -1 Then
+                tX = posX
+                tY = posY
+            End If
+
+            If tX <= -1 Then
+                tX = posX
+                tY = posY
+            End If
+
+            If tY <= -1 Then
+                tX = posX
+                tY = posY
+            End If
+
+            ' The distance-gain terms count only units whose current hex is within 25% supply
+            ' range, whose target lies in this front's attack area and in this front or no front,
+            ' and that do not really need protection.
+            If transformedSupply.Value(posX, posY) < ai.VAR_SUPPLY_25PERCENT_RANGE And FrontAreaForAttack.Value(tX, tY) = front.FrontID And Not isUnitThatReallyNeedsProtection(tempInt) And (FrontArea.Value(tX, tY) = front.FrontID Or FrontArea.Value(tX, tY) = 0) Then
+
+                tInt = enemyDistance.Value(posX, posY)
+                tInt2 = enemyDistance.Value(tX, tY)
+
+                ' Penalties make non-advanced and out-of-area hexes look farther away, and the
+                ' target side is penalised harder. Each value is then clipped to within 15 of the
+                ' other. Example: origin distance 2 against target 4 with Advance 0 gives 2
+                ' against 54, clipped to 17.
+                If Advance.Value(posX, posY) < 1 Then tInt += 20
+                If Advance.Value(tX, tY) < 1 Then tInt2 += 30
+
+                If Advance.Value(posX, posY) < 3 Then tInt += 10
+                If Advance.Value(tX, tY) < 3 Then tInt2 += 20
+
+                If FrontAreaForAttack.Value(posX, posY) <> front.FrontID Then tInt += 15
+                If FrontAreaForAttack.Value(tX, tY) <> front.FrontID Then tInt2 += 25
+
+                If tInt > tInt2 + 15 Then
+                    tInt = tInt2 + 15
+                End If
+                If tInt2 > tInt + 15 Then
+                    tInt2 = tInt + 15
+                End If
+
+                If Not tempvolume Or enemyDistance.Value(posX, posY) >= 3 Or front.Stance = DC2Enumerations.FrontStance.Offensive Then
+
+                    If Not (posX = tX And posY = tY) Then
+                        tempInt3 = tInt - tInt2
+                        If tempInt3 > maxDistGain Then
+                            maxDistGain = tempInt3
                         End If
 
-                        If (tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_MAXIMUM_RANGE Or retreatDoOwnCheck) AndAlso (front.objectiveCounter < 0 Or FrontArea.Value(realX2, realY2) = front.FrontID) Then
-                            SchwerPuntDefUnits += Math.Max(0, schwerpunktMatrix.Value(realX2, realY2))
+                        ' The before sum goes into belowSchwerpunktTotPower and the after sum into
+                        ' totWeight2, each as (1+distance)*100. For FrontType 3 both are scaled by
+                        ' (100-Advance)%.
+                        If front.FrontType = 3 Then
+                            belowSchwerpunktTotPower += CInt((1 + tInt) * 100 * Max(0, 100 - Advance.Value(posX, posY)) / 100)
+                            totWeight2 += CInt((1 + tInt2) * 100 * Max(0, 100 - Advance.Value(tX, tY)) / 100)
+                        Else
+                            belowSchwerpunktTotPower += ((1 + tInt) * 100)
+                            totWeight2 += ((1 + tInt2) * 100)
                         End If
                     End If
                 End If
-            ElseIf Not (unitX = tempX2 And unitY = tempY2) AndAlso (ai.game.Data.UnitObj(temp).TempTopUnit = True Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4)) Then
 
-                If front.objectiveCounter < 0 Or FrontArea.Value(unitX, unitY) = front.FrontID Then
-                    SchwerPuntAttUnits += Math.Max(0, schwerpunktMatrix.Value(unitX, unitY))
-                End If
-
-                If (tempMatrix2.Value(tempX2, tempY2) < ai.VAR_SUPPLY_MAXIMUM_RANGE Or retreatDoOwnCheck) AndAlso (front.objectiveCounter < 0 Or FrontArea.Value(tempX2, tempY2) = front.FrontID) Then
-                    SchwerPuntDefUnits += Math.Max(0, schwerpunktMatrix.Value(tempX2, tempY2))
+                ' Strong stance 2 fronts add the plain distance again, without tempvolume or the
+                ' moved-unit test.
+                If front.Stance = DC2Enumerations.FrontStance.Defensive And front.AverageStrength >= 2.75 Then
+                    belowSchwerpunktTotPower += tInt * 100
+                    totWeight2 += tInt2 * 100
                 End If
             End If
+        Next
 
-        Next i
+        ' Counts enemy units in enemy-held front hexes after the moves, at UnitCounter+1 per hex,
+        ' for comparison with initOrigEnemyUnits.
+        finalOrigEnemyUnits = 0
+        totWeight1 = 0
+        For X = 0 To Width
+            For Y = 0 To Height
+                If ai.game.Data.MapObj(0).HexObj(GetRealX(X), Top + Y).UnitCounter > -1 AndAlso (FrontArea.Value(X, Y) = front.FrontID And Owner.Value(X, Y) = 2) Then
+                    finalOrigEnemyUnits = finalOrigEnemyUnits + ai.game.Data.MapObj(0).HexObj(GetRealX(X), Top + Y).UnitCounter + 1
+                End If
 
-        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-            If retreatDoOwnCheck = True Then
-                val2 = (initEncRatio1 - finalEncRatio1) * 0.2F 'value smaller if attack is used!
-                val3 = (initEncRatio2 - finalEncRatio2) * 0.2F
-            ElseIf doubleCheck = True Then
-                val2 = (initEncRatio1 - finalEncRatio1) * 0.5F
-                val3 = (initEncRatio2 - finalEncRatio2) * 0.5F
-            ElseIf front.UnitCountRatio > 1 Then
-                val2 = (initEncRatio1 - finalEncRatio1) * 1
-                val3 = (initEncRatio2 - finalEncRatio2) * (3 / front.UnitCountRatio)
-            Else
-                val2 = (initEncRatio1 - finalEncRatio1) * 2
-                val3 = (initEncRatio2 - finalEncRatio2) * 6 'Very important for bailing out during retreat to get the most unsupplied hexes of path to adjacent hex.
-            End If
-        Else
-            ' Outside stance 3 a front-troop supply loss weighs three times the overall one.
-            ' Example: init 0.1 and final 0.3 give val2 = -0.6 and val3 = -1.8 for a front
-            ' ratio with the same change.
-            val2 = (initEncRatio1 - finalEncRatio1) * 3 'Very important for bailing out during retreat to get the most unsupplied hexes of path to adjacent hex.
-            val3 = (initEncRatio2 - finalEncRatio2) * 9
+                ' Friendly troops in the front area after the moves. This is compared later with
+                ' what survives the simulated reply to measure losses.
+                If FrontArea.Value(X, Y) = front.FrontID And Owner.Value(X, Y) = 1 Then
+                    totWeight1 += allTroops.Value(X, Y)
+                End If
+            Next
+        Next
+
+        finalEncRatio5 = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, Owner, 1)
+        finalEncRatio6 = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, Owner, 1)
+
+        ' Working copies that the enemy-reply steps run on. Owner and allTroops keep the post-move
+        ' state for the comparisons.
+        ownerInitialBeforeAlgo = Owner.Clone
+        trInitialBeforeAlgo = allTroops.Clone
+
+        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 AndAlso ai.game.Data.RuleVar(455) > 0 AndAlso tookNonFriendlyHex Then
+            ResetOwner(ownerInitialBeforeAlgo, trInitialBeforeAlgo, False)
         End If
 
-        val4 = initEncRatio5 - finalEncRatio5
-        val5 = initEncRatio6 - finalEncRatio6
+        ' All-artillery sets: the defender's entrenchment at the target is weighted by power.
+        ' Example: 100 at 40 and 300 at 120 give (4000+36000)/400 = 100.
+        If tempbArt And frontX > 0 And frontY > 0 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, True, 1, 3, -1, -1, False, frontX, frontY, False)
 
-        val8 = 0
-        ' These clamps prevent division by zero below. They write to the shared InitHexes and
-        ' initHexesTot fields, so the clamped value persists.
+            tempInt = DrawMod.TGame.HandyFunctionsObj.GetHexStackPts(frontX + Left, frontY + Top, 0)
+            tempInt2 = 0
+            tempInt3 = 0
+            tempInt4 = 0
+            manStackScore = 0
+            For i = 0 To DrawMod.TGame.Data.MapObj(0).HexObj(frontX + Left, frontY + Top).UnitCounter
+                j = DrawMod.TGame.Data.MapObj(0).HexObj(frontX + Left, frontY + Top).UnitList(i)
+                If DrawMod.TGame.Data.UnitObj(j).IsHQ Then tempInt2 += 1
+                tempInt3 += DrawMod.TGame.HandyFunctionsObj.GetAverageEntrench(j) * DrawMod.TGame.Data.UnitObj(j).TempUnitPowerAbs
+                tempInt4 += DrawMod.TGame.Data.UnitObj(j).TempUnitPowerAbs
+            Next
+            tempInt5 = tempOwner2.Value(frontX, frontY)
+            tempInt3 = CInt(tempInt3 / tempInt4)
+
+            If tempInt3 < 25 Then
+                manStackScore = 150
+            ElseIf tempInt3 < 50 Then
+                manStackScore = 75
+            ElseIf tempInt3 < 100 Then
+                manStackScore = 50
+            ElseIf tempInt3 < 150 And tempInt5 <= 1 Then
+                manStackScore = 75
+            ElseIf tempInt3 < 200 And tempInt5 <= 1 Then
+                manStackScore = 100
+            ElseIf tempInt5 <= 1 Then
+                manStackScore = 125
+            Else
+                manStackScore = 25
+            End If
+            ' Divided by the tempOwner2 value at the target. One HQ multiplies by 3 and two or
+            ' more by 6. The stack-point multipliers compound, so above 400 the total factor is
+            ' 1.5*3*6*10 = 270.
+            manStackScore = CInt(manStackScore / Max(1, tempInt5))
+
+            If tempInt2 > 0 Then manStackScore = manStackScore * 3
+            If tempInt2 > 1 Then manStackScore = manStackScore * 2
+
+            If tempInt > 100 Then manStackScore = CInt(manStackScore * 1.5)
+            If tempInt > 200 Then manStackScore = CInt(manStackScore * 3.0)
+            If tempInt > 300 Then manStackScore = manStackScore * 6
+            If tempInt > 400 Then manStackScore = manStackScore * 10
+
+            For i = 0 To MoveList.Counter
+                j = DrawMod.TGame.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+
+                tempInt5 = DrawMod.TGame.HandyFunctionsObj.GetArtPercent(j, False)
+                ' Each moving unit's artillery percentage scales the score again. Example: 2025
+                ' with two units at 50% gives 1012, then 506.
+                manStackScore = CInt(manStackScore * tempInt5 / 100)
+            Next
+            Score += manStackScore
+        End If
+
+        ' Each averaging pass runs only while the modifier is below its threshold, so a higher
+        ' modifier leaves the enemy side less prepared.
+        If stanceFacingEnemyModifier < 3 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 3, True, -1, -1, True)
+        End If
+        If stanceFacingEnemyModifier < 2 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 2, True, -1, -1, True)
+        End If
+
+        ' Held front hexes after averaging but before any enemy step. This value carries the
+        ' highest weight, 8, in the hex blend.
+        tHexes = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+        tMoveLimit2 = False
+        tMoveLimit3 = False
+        ' tMoveLimit2 and tMoveLimit3 mark strong fronts. They skip some enemy steps and
+        ' strengthen several weights later. Both are cleared by a supply source, a VP share of 66%
+        ' or more, or a unit ratio above 1.66. A VP share of 50% or more clears only tMoveLimit3.
+        If front.Strength >= 3.9 Then tMoveLimit2 = True
+        If front.AverageStrength >= 4.55 Then tMoveLimit3 = True
+        If front.hasSupplySource Or front.vpScoreAveragePercent >= 66 Then
+            tMoveLimit2 = False
+            tMoveLimit3 = False
+        ElseIf front.vpScoreAveragePercent >= 50 Then
+            tMoveLimit3 = False
+        End If
+        If front.UnitCountRatio > 1.66 Then
+            tMoveLimit2 = False
+            tMoveLimit3 = False
+        ElseIf front.UnitCountRatio > 2.5 Then
+            tMoveLimit3 = False
+        End If
+
+        ' Prognosis mode 1 or 2 raises the modifier toward 4. Mode -1 lowers it by one and clears
+        ' tMoveLimit3. Mode -2 passes both tests, so it lowers by two and clears both flags.
+        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE >= 1 And stanceFacingEnemyModifier < 4 Then stanceFacingEnemyModifier += 1
+        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE >= 2 And stanceFacingEnemyModifier < 4 Then stanceFacingEnemyModifier += 1
+        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE <= -1 And stanceFacingEnemyModifier > 0 Then
+            stanceFacingEnemyModifier -= 1
+            tMoveLimit3 = False
+        End If
+
+        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE = -2 And stanceFacingEnemyModifier > 0 Then
+            stanceFacingEnemyModifier -= 1
+            tMoveLimit2 = False
+        End If
+
+        ' Slow enemy action counts as one more level until it is taken back before the later enemy
+        ' steps.
+        If slowEnemyAction Then stanceFacingEnemyModifier += 1
+
+        If ai.VAR_ENEMYMOVE_PROGNOSIS_MODE >= 1 Or ai.game.Data.RuleVar(711) <= 1 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 60, -1, -1, True, -1, -1, False)
+        End If
+
+        If Not slowEnemyAction Then
+            GetEnemyMove(7, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 1.0!)
+        End If
+
+        If stanceFacingEnemyModifier < 3 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 3, True, -1, -1, False)
+        End If
+        If Not slowEnemyAction And stanceFacingEnemyModifier < 1 Then
+            GetEnemyMove(40, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, True, False, False, 1.0!)
+        End If
+
+        If considerStackChanges Then
+
+            ' Compares the surviving line with the post-move baseline. Only hexes that were line
+            ' hexes after the move and are still friendly in the simulated map count.
+            If lineDataValid Then
+
+                mannedBool = New Boolean(Width, Height) {}
+                visited = New Boolean(Width, Height) {}
+                postLineHexes = 0
+                postManned = 0
+                postComponents = 0
+                postLargest = 0
+                queue = New Queue(Of Integer)
+                plainSize = Height + 1
+
+                For gx = 0 To Width
+                    For gy = 0 To Height
+                        If Not lineHexAfterMove(gx, gy) Then Continue For
+
+                        If ownerInitialBeforeAlgo.Value(gx, gy) = 1 Then
+                            postLineHexes += 1
+
+                            If slotFinalOccupied(1, gx, gy) Then
+                                mannedBool(gx, gy) = True
+                                postManned += 1
+                            End If
+                        End If
+                    Next
+                Next
+
+                For gx = 0 To Width
+                    For gy = 0 To Height
+                        If mannedBool(gx, gy) Then
+                            If visited(gx, gy) Then Continue For
+
+                            postComponents += 1
+                            componentSize = 0
+                            visited(gx, gy) = True
+                            queue.Enqueue(gx * plainSize + gy)
+
+                            Do While queue.Count > 0
+                                coord = queue.Dequeue
+                                cx2 = coord \ plainSize
+                                cy2 = coord Mod plainSize
+                                componentSize += 1
+
+                                For dirctn = 1 To 6
+                                    nb = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(cx2), cy2 + Top, 0, dirctn)
+                                    If nb.onmap Then
+                                        nx2 = GetMatrixX(nb.x)
+                                        ny2 = nb.y - Top
+                                        If nx2 >= 0 AndAlso nx2 <= Width AndAlso ny2 >= 0 AndAlso ny2 <= Height AndAlso mannedBool(nx2, ny2) Then
+                                            If visited(nx2, ny2) Then Continue For
+                                            visited(nx2, ny2) = True
+                                            queue.Enqueue(nx2 * plainSize + ny2)
+                                        End If
+                                    End If
+                                Next
+                            Loop
+
+                            postLargest = System.Math.Max(postLargest, componentSize)
+                        End If
+                    Next
+                Next
+
+                postLost = System.Math.Max(0, manChangeImmHexesAbs - postLineHexes)
+
+                ' Unlike the baseline, the divisor is the post-move line length, contacts weigh 5
+                ' instead of 4, and each lost line hex costs 30. Example: baseline 1114 with 8 of
+                ' 10 hexes surviving, 5 manned in 2 groups and 2 lost gives 600+450-150-70-60 =
+                ' 770, a change of -344.
+                postDimensionArea = 1200.0 * postManned / System.Math.Max(1, manChangeImmHexesAbs) + 150.0 * System.Math.Max(0, postManned - postComponents) - 15.0 * manChangeImmHexesAbs - 5.0 * manChangeContactAbs - 30.0 * postLost
+
+                postShapeScore = CInt(defLineStackChangeWeight * (postDimensionArea - originalDimensionArea))
+                ' Only losses count, so this term can only lower the score.
+                If postShapeScore > 0 Then postShapeScore = 0
+
+                ' Scaled by units per front hex, capped at 1. Example: stance 2 with 10 units on
+                ' 40 hexes gives 2*0.25 = 0.5.
+                areaRatio = 1.0!
+                If front.FrontHexes > 0 And front.units.counter > -1 Then
+                    areaRatio = CSng((front.units.counter + 1) / front.FrontHexes)
+                End If
+                If areaRatio > 1 Then areaRatio = 1.0!
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
+                    postShapeScore = CInt(CSng(postShapeScore * (2.0! * areaRatio)))
+                ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
+                    postShapeScore = CInt(CSng(postShapeScore * (1.0! * areaRatio)))
+                End If
+                ' Added to Score directly, outside the later x1000 scaling.
+                Score += postShapeScore
+
+                Log = Log & " ,PostEnemyFrontShape:" & postShapeScore.ToString & " [line survived " & postLineHexes.ToString & "/" & manChangeImmHexesAbs.ToString & "; manned " & manChangeManHexesAbs.ToString & "->" & postManned.ToString & "; components " & manChangeComponentsAbs.ToString & "->" & postComponents.ToString & "; lost " & postLost.ToString & "]"
+
+            End If
+
+        End If
+
+        ' The "a" snapshot of encirclement and held hexes, taken partway through the enemy reply,
+        ' exists only when ProdBonus is at least 100.
+        If ai.VAR_DC5_ALGO_ALLOWED < 1 Then
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
+                If ai.game.Data.RuleVar(455) > 0 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 AndAlso tookNonFriendlyHex Then
+                    ResetOwner(ownerInitialBeforeAlgo, trInitialBeforeAlgo, False)
+                End If
+
+                EnsureSupplyMatrixFast(transformedSupply, ownerInitialBeforeAlgo, 1, tempSupply)
+                EnsureSupplyMatrixFast(transformedSupplyEnm, ownerInitialBeforeAlgo, 2, tempMovCost)
+
+                finalEncRatio1a = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+                finalEncRatio2a = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+
+                tHexes2 = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+                tHexes2Tot = GetInitialHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+                finalEncRatio3a = GetTroopsRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+                finalEncRatio4a = GetTroopsFrontRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+            End If
+        ElseIf ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
+            If ai.game.Data.RuleVar(455) > 0 AndAlso ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 AndAlso tookNonFriendlyHex Then
+                ResetOwner(ownerInitialBeforeAlgo, trInitialBeforeAlgo, False)
+            End If
+            EnsureSupplyMatrixFast(transformedSupply, ownerInitialBeforeAlgo, 1, tempSupply)
+            EnsureSupplyMatrixFast(transformedSupplyEnm, ownerInitialBeforeAlgo, 2, tempMovCost)
+            ' The same six measurements as the sequential branch. Parallel.Invoke returns only
+            ' after all six delegates finish, and each delegate writes its own variable.
+            Dim tsksa As System.Action() = New System.Action(5) {}
+            tsksa(0) = Sub() finalEncRatio1a = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tsksa(1) = Sub() finalEncRatio2a = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tsksa(2) = Sub() tHexes2 = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            tsksa(3) = Sub() tHexes2Tot = GetInitialHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            tsksa(4) = Sub() finalEncRatio3a = GetTroopsRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+            tsksa(5) = Sub() finalEncRatio4a = GetTroopsFrontRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+            Parallel.Invoke(tsksa)
+        End If
+
+        If tempbArt And frontX > 0 And frontY > 0 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, True, 1, 1, -1, -1, False, frontX, frontY, False)
+        End If
+
+        If front.Stance = DC2Enumerations.FrontStance.Defensive Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 40, -1, -1, True, -1, -1, False)
+        Else
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 10, -1, -1, True, -1, -1, False)
+        End If
+        If ai.game.Data.RuleVar(711) < 1 Then
+            If stanceFacingEnemyModifier < 2 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 10, -1, 2, True, -1, -1, False)
+            End If
+            If stanceFacingEnemyModifier < 1 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 12, -1, 1, True, -1, -1, False)
+            End If
+        Else
+            If stanceFacingEnemyModifier < 2 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 2, True, -1, -1, False)
+            End If
+            If stanceFacingEnemyModifier < 1 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 1, True, -1, -1, False)
+            End If
+        End If
+
+        If ai.game.Data.RuleVar(711) < 1 Then
+            If front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4.2 And ai.VAR_ZONES_TYPE = 1 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 90, Max(3, ai.VAR_GARRISON_RULE1_MIN_VP), -1, False, -1, -1, False)
+            Else
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 90, 1, -1, False, -1, -1, False)
+            End If
+        End If
+
+        If stanceFacingEnemyModifier < 3 Then
+            GetEnemyMove(10, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, True, False, False, 1.0!)
+            If Not tMoveLimit2 Then
+                GetEnemyMove(4, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, True, True, 1.0!)
+            End If
+        End If
+        trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 20, -1, -1, True, -1, -1, False)
+
+        If slowEnemyAction Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 6, -1, -1, True, -1, -1, False)
+        End If
+
+        If ai.game.Data.RuleVar(711) < 1 Then
+            If stanceFacingEnemyModifier < 3 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 8, -1, 4, True, -1, -1, False)
+            End If
+            If stanceFacingEnemyModifier < 2 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 10, -1, 3, True, -1, -1, False)
+            End If
+            If stanceFacingEnemyModifier < 1 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 12, -1, 2, True, -1, -1, False)
+            End If
+        Else
+            If stanceFacingEnemyModifier < 3 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 4, True, -1, -1, False)
+            End If
+            If stanceFacingEnemyModifier < 2 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 3, True, -1, -1, False)
+            End If
+            If stanceFacingEnemyModifier < 1 Then
+                trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 2, True, -1, -1, False)
+            End If
+        End If
+
+        If ai.game.Data.RuleVar(455) > 0 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 250 AndAlso tookNonFriendlyHex Then
+            ResetOwner(ownerInitialBeforeAlgo, trInitialBeforeAlgo, False)
+        End If
+
+        For i = 0 To front.units.counter
+            tempInt2 = front.units.AIid(i)
+            tempInt = ai.game.HandyFunctionsObj.GetUnitByAIid(tempInt2)
+
+            posX = ai.game.Data.UnitObj(tempInt).X - Left
+            posY = ai.game.Data.UnitObj(tempInt).Y - Top
+            tX = posX
+            tY = posY
+            tX2 = posX
+            tY2 = posY
+
+            For j = 0 To MoveList.Counter
+                move = MoveList.Move(j)
+
+                If move.UnitAIid = tempInt2 Then
+                    If move.finalTo.onmap Then
+                        tX = move.finalTo.x - Left
+                        tY = move.finalTo.y - Top
+                    ElseIf move.MoveTo.onmap Then
+                        tX = move.MoveTo.x - Left
+                        tY = move.MoveTo.y - Top
+                    ElseIf move.AttackOn.onmap Then
+                        tX2 = move.AttackOn.x - Left
+                        tY2 = move.AttackOn.y - Top
+                    End If
+                End If
+            Next
+
+            If tX = -1 Then
+                tX = posX
+                tY = posY
+            End If
+
+            If FrontAreaForAttack.Value(tX, tY) = front.FrontID Or FrontAreaForAttack.Value(tX, tY) = front.FrontID Or FrontArea.Value(tX, tY) = front.FrontID Then
+                counterE += DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs
+            ElseIf FrontAreaForAttack.Value(tX, tY) = front.FrontID And front.Stance = DC2Enumerations.FrontStance.Offensive Then
+                counterF += CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs / 10)
+            ElseIf FrontAreaForAttack.Value(tX, tY) = front.FrontID Then
+                If front.Stance = DC2Enumerations.FrontStance.Defensive Then
+                    counterF += CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs * 0.66)
+                Else
+                    counterF += CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs / 2)
+                End If
+            Else
+                counterF += DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs
+            End If
+
+            tX2 = tX
+            tY2 = tY
+
+            ' Objective mass comes only from units that are not top units. The loop below looks at
+            ' hexes within two steps of the unit's final hex.
+            If Not DrawMod.TGame.Data.UnitObj(tempInt).TempTopUnit Then
+
+                For tX = tX2 - 2 To tX2 + 2
+                    For tY = tY2 - 2 To tY2 + 2
+                        If (tX >= 0 And tY >= 0 And tX <= Width And tY <= Height) AndAlso (ai.frontMatrix.Value(tX + Left, tY + Top) = front.FrontID And transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE And Owner.Value(tX, tY) = 1) Then
+                            For j = 0 To front.objectiveCounter
+                                ' An objective with data1 = 0 counts only on the unit's own hex,
+                                ' while data1 = 1 counts anywhere within two steps. Only hexes of
+                                ' this front that are friendly and within 25% supply count.
+                                If ((front.objective(j).data1 = 0 And tX = tX2 And tY = tY2) Or front.objective(j).data1 = 1) AndAlso front.objective(j).x = tX + Left AndAlso front.objective(j).y = tY + Top Then
+                                    distWeight = DrawMod.TGame.HandyFunctionsObj.Distance(tX, tY, 0, tX2, tY2, 0, 9999) + 1
+                                    ' Weight falls with the fourth power of distance plus one.
+                                    ' Example: one hex away divides the unit's power by 16.
+                                    distWeight = distWeight * distWeight * distWeight * distWeight
+                                    If distWeight < 1 Then distWeight = 1
+                                    tempInt3 = frontCenterOfMass.FindSlot(tX + Left, tY + Top, 0)
+                                    If tempInt3 = -1 Then
+                                        frontCenterOfMass.AddCoord(tX + Left, tY + Top, 0, CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs / distWeight), front.objective(j).data1)
+                                    Else
+                                        frontCenterOfMass.coord(tempInt3).data1 = frontCenterOfMass.coord(tempInt3).data1 + CInt(DrawMod.TGame.Data.UnitObj(tempInt).TempUnitPowerAbs / distWeight)
+                                        frontCenterOfMass.coord(tempInt3).data2 = Max(frontCenterOfMass.coord(tempInt3).data2, front.objective(j).data1)
+                                    End If
+                                End If
+                            Next
+                        End If
+                    Next
+                Next
+
+            End If
+
+        Next
+
+        ' Objectives with data1 below 1 are listed with zero mass even when no unit covers them,
+        ' so they still count in the per-objective shares.
+        For j = 0 To front.objectiveCounter
+            If front.objective(j).data1 < 1 Then
+                tempInt3 = frontCenterOfMass.FindSlot(front.objective(j).x, front.objective(j).y, 0)
+
+                If tempInt3 = -1 Then
+                    frontCenterOfMass.AddCoord(front.objective(j).x, front.objective(j).y, 0, 0, front.objective(j).data1)
+                End If
+            End If
+        Next
+
+        ' At stance 2, objectives the enemy can barely reach are dropped.
+        If front.Stance = DC2Enumerations.FrontStance.Defensive And EnemyUnitCounter > -1 Then
+            For j = frontCenterOfMass.counter To 0 Step -1
+                tempInt = frontCenterOfMass.coord(j).x - Left
+                tempInt2 = frontCenterOfMass.coord(j).y - Top
+                If (tempInt >= 0 And tempInt2 >= 0 And tempInt <= Width And tempInt2 <= Height) AndAlso BaseEnemyMoveLimit.Value(tempInt, tempInt2) < 2 Then
+                    frontCenterOfMass.RemoveCoord(j)
+                End If
+            Next
+        End If
+
+        EnsureSupplyMatrixFast(transformedSupply, ownerInitialBeforeAlgo, 1, tempSupply)
+
+        If ai.VAR_DC5_ALGO_ALLOWED < 1 Then
+            finalEncRatio1b = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            finalEncRatio2b = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tHexes3 = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            tHexes3Tot = GetInitialHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+        Else
+            Dim tsks As System.Action() = New System.Action(3) {}
+            tsks(0) = Sub() finalEncRatio1b = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tsks(1) = Sub() finalEncRatio2b = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tsks(2) = Sub() tHexes3 = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            tsks(3) = Sub() tHexes3Tot = GetInitialHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            Parallel.Invoke(tsks)
+        End If
+        ' Without the "a" snapshot, those values are still zero, so they are set to the "b" values
+        ' before the blends below use them.
+        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus < 100 Then
+            finalEncRatio1a = finalEncRatio1b
+            finalEncRatio2a = finalEncRatio2b
+            tHexes2 = tHexes3
+            tHexes2Tot = tHexes3Tot
+        End If
+
+        ' Stance 1 fronts keep the supply after this part of the reply for later use.
+        If front.Stance = 1 Then
+            FriendlySupplyAfterEnemyMove = transformedSupply.Clone
+        End If
+
+        If slowEnemyAction Then stanceFacingEnemyModifier -= 1
+
+        If stanceFacingEnemyModifier < 2 Then
+            If Not tMoveLimit2 Then
+                GetEnemyMove(3, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 0.66!)
+            End If
+            GetEnemyMove(4, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, True, False, False, 0.66!)
+        End If
+        trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 1, 5, -1, -1, True, -1, -1, False)
+
+        If stanceFacingEnemyModifier < 2 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 12, -1, 3, True, -1, -1, False)
+        End If
+        If stanceFacingEnemyModifier < 1 Then
+            trInitialBeforeAlgo = trInitialBeforeAlgo.AverageAndDivideValuesForSameRegime(1, ownerInitialBeforeAlgo, False, 2, 6, -1, 2, True, -1, -1, False)
+        End If
+
+        If stanceFacingEnemyModifier < 1 Then
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
+                GetEnemyMove(25, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 0.5!)
+                If Not tMoveLimit2 Then
+                    GetEnemyMove(30, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, True, False, False, 0.5!)
+                End If
+                If Not tMoveLimit2 Then
+                    GetEnemyMove(35, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 0.5!)
+                End If
+                If Not tMoveLimit3 Then
+                    GetEnemyMove(40, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, True, False, False, 0.5!)
+                End If
+            End If
+        ElseIf stanceFacingEnemyModifier < 2 Then
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
+                GetEnemyMove(25, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 1.0!)
+
+                If Not tMoveLimit2 Then
+                    GetEnemyMove(35, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 0.5!)
+                End If
+            End If
+        ElseIf stanceFacingEnemyModifier < 3 AndAlso ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
+            GetEnemyMove(25, True, ownerInitialBeforeAlgo, trInitialBeforeAlgo, 1, False, False, False, 0.5!)
+        End If
+
+        ' Simulated breakthrough. An enemy hex that holds troops in both owner maps can take a
+        ' neighbouring friendly hex when its expanded troops outnumber the neighbour's. The
+        ' required factor depends on the neighbour's bottleneck value: above 75 it is 4x, above 32
+        ' it is 8x, and otherwise 12x. When the hex flips, the enemy value is halved and half is
+        ' added to the neighbour. Example: enemy 900 against friendly 200 at bottleneck 80 gives
+        ' 900 > 800, so the hex flips and both expanded values become 450. Later neighbours of the
+        ' same hex then have to beat the halved value.
+        For X = 0 To Width
+            For Y = 0 To Height
+                ' Because Owner must also read 2, a hex flipped in this scan never spreads further
+                ' within the same scan, since only ownerInitialBeforeAlgo was changed.
+                If Owner.Value(X, Y) = 2 And expandedTroops.Value(X, Y) > 0 And ownerInitialBeforeAlgo.Value(X, Y) = 2 Then
+                    For k = 0 To 5
+                        nb = ai.TempHexNeighbour(X, Y, k)
+                        If nb.onmap AndAlso (nb.x >= 0 And nb.y >= 0 And nb.x <= Width And nb.y <= Height) Then
+                            If FriendlyBottleneckIdealOwnFrontOnly.Value(nb.x, nb.y) > 75 Then
+                                If Owner.Value(nb.x, nb.y) = 1 And ownerInitialBeforeAlgo.Value(nb.x, nb.y) = 1 Then
+                                    If expandedTroops.Value(X, Y) > expandedTroops.Value(nb.x, nb.y) * 4 Then
+                                        ownerInitialBeforeAlgo.Value(nb.x, nb.y) = 2
+                                        trInitialBeforeAlgo.Value(nb.x, nb.y) = trInitialBeforeAlgo.Value(nb.x, nb.y) + CInt(trInitialBeforeAlgo.Value(X, Y) / 2)
+                                        trInitialBeforeAlgo.Value(X, Y) = CInt(trInitialBeforeAlgo.Value(X, Y) / 2)
+                                        expandedTroops.Value(nb.x, nb.y) = CInt(expandedTroops.Value(X, Y) / 2)
+                                        expandedTroops.Value(X, Y) = CInt(expandedTroops.Value(X, Y) / 2)
+                                    End If
+                                End If
+                            ElseIf FriendlyBottleneckIdealOwnFrontOnly.Value(nb.x, nb.y) > 32 Then
+                                If Owner.Value(nb.x, nb.y) = 1 And ownerInitialBeforeAlgo.Value(nb.x, nb.y) = 1 Then
+                                    If expandedTroops.Value(X, Y) > expandedTroops.Value(nb.x, nb.y) * 8 Then
+                                        ownerInitialBeforeAlgo.Value(nb.x, nb.y) = 2
+                                        trInitialBeforeAlgo.Value(nb.x, nb.y) = trInitialBeforeAlgo.Value(nb.x, nb.y) + CInt(trInitialBeforeAlgo.Value(X, Y) / 2)
+                                        trInitialBeforeAlgo.Value(X, Y) = CInt(trInitialBeforeAlgo.Value(X, Y) / 2)
+                                        expandedTroops.Value(nb.x, nb.y) = CInt(expandedTroops.Value(X, Y) / 2)
+                                        expandedTroops.Value(X, Y) = CInt(expandedTroops.Value(X, Y) / 2)
+                                    End If
+                                End If
+                            ElseIf (Owner.Value(nb.x, nb.y) = 1 And ownerInitialBeforeAlgo.Value(nb.x, nb.y) = 1) AndAlso expandedTroops.Value(X, Y) > expandedTroops.Value(nb.x, nb.y) * 12 Then
+                                ownerInitialBeforeAlgo.Value(nb.x, nb.y) = 2
+                                trInitialBeforeAlgo.Value(nb.x, nb.y) = trInitialBeforeAlgo.Value(nb.x, nb.y) + CInt(trInitialBeforeAlgo.Value(X, Y) / 2)
+                                trInitialBeforeAlgo.Value(X, Y) = CInt(trInitialBeforeAlgo.Value(X, Y) / 2)
+                                expandedTroops.Value(nb.x, nb.y) = CInt(expandedTroops.Value(X, Y) / 2)
+                                expandedTroops.Value(X, Y) = CInt(expandedTroops.Value(X, Y) / 2)
+                            End If
+                        End If
+                    Next
+                End If
+            Next
+        Next
+
+        If tookNonFriendlyHex Then
+            ResetOwner(ownerInitialBeforeAlgo, trInitialBeforeAlgo, False)
+        End If
+
+        EnsureSupplyMatrixFast(transformedSupply, ownerInitialBeforeAlgo, 1, tempSupply)
+        EnsureSupplyMatrixFast(transformedSupplyEnm, ownerInitialBeforeAlgo, 2, tempMovCost)
+
+        If DrawMod.TGame.Data.Product < 1 Then
+            finalEncRatio1 = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            finalEncRatio2 = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
+                ' With ProdBonus at least 100 the stages weigh 3:2:1, and otherwise they weigh
+                ' equally. Example: 0.3, 0.2 and 0.1 give (0.9+0.4+0.1)/6, about 0.233.
+                finalEncRatio1 = ((finalEncRatio1a * 3) + (finalEncRatio1b * 2) + finalEncRatio1) / 6
+                finalEncRatio2 = ((finalEncRatio2a * 3) + (finalEncRatio2b * 2) + finalEncRatio2) / 6
+            Else
+                finalEncRatio1 = ((finalEncRatio1a * 2) + (finalEncRatio1b * 2) + finalEncRatio1 * 2) / 6
+                finalEncRatio2 = ((finalEncRatio2a * 2) + (finalEncRatio2b * 2) + finalEncRatio2 * 2) / 6
+            End If
+
+            finalEncRatio3 = GetTroopsRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+            finalEncRatio4 = GetTroopsFrontRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus < 100 Then
+                finalEncRatio3a = finalEncRatio3
+                finalEncRatio4a = finalEncRatio4
+            End If
+
+            ' The final enemy value raises the result only when it exceeds twice the "a" value.
+            ' Example: a 0.2 and final 0.5 give 1.1/5 = 0.22.
+            finalEncRatio3 = Max(finalEncRatio3a, ((finalEncRatio3a * 3) + finalEncRatio3) / 5)
+            finalEncRatio4 = Max(finalEncRatio4a, ((finalEncRatio4a * 3) + finalEncRatio4) / 5)
+
+            finalHexes = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            finalHexesTot = GetInitialHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+        Else
+            Dim tsksb As System.Action() = New System.Action(5) {}
+            tsksb(0) = Sub() finalEncRatio1 = GetTroopsRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tsksb(1) = Sub() finalEncRatio2 = GetTroopsFrontRatioOutOfSupply(transformedSupply, allTroops, ownerInitialBeforeAlgo, 1)
+            tsksb(2) = Sub() finalEncRatio3 = GetTroopsRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+            tsksb(3) = Sub() finalEncRatio4 = GetTroopsFrontRatioOutOfSupply(transformedSupplyEnm, troopsstrength, ownerInitialBeforeAlgo, 2)
+            tsksb(4) = Sub() finalHexes = GetInitialFrontAreaHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            tsksb(5) = Sub() finalHexesTot = GetInitialHexes(trInitialBeforeAlgo, ownerInitialBeforeAlgo, 1, transformedSupply)
+            Parallel.Invoke(tsksb)
+
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
+                finalEncRatio1 = ((finalEncRatio1a * 3) + (finalEncRatio1b * 2) + finalEncRatio1) / 6
+                finalEncRatio2 = ((finalEncRatio2a * 3) + (finalEncRatio2b * 2) + finalEncRatio2) / 6
+            Else
+                finalEncRatio1 = ((finalEncRatio1a * 2) + (finalEncRatio1b * 2) + finalEncRatio1 * 2) / 6
+                finalEncRatio2 = ((finalEncRatio2a * 2) + (finalEncRatio2b * 2) + finalEncRatio2 * 2) / 6
+            End If
+
+            If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus < 100 Then
+                finalEncRatio3a = finalEncRatio3
+                finalEncRatio4a = finalEncRatio4
+            End If
+
+            finalEncRatio3 = Max(finalEncRatio3a, ((finalEncRatio3a * 3) + finalEncRatio3) / 5)
+            finalEncRatio4 = Max(finalEncRatio4a, ((finalEncRatio4a * 3) + finalEncRatio4) / 5)
+        End If
+
+        tHexesEnemy = finalHexes
+
+        ' An extra pessimistic run on clones, so the main simulated maps are not touched.
+        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 And front.FrontType = 1 Then
+
+            befMatrix = trInitialBeforeAlgo.Clone
+            tmatrixTo2 = ownerInitialBeforeAlgo.Clone
+
+            ' "1 And" a Boolean behaves like the Boolean alone: True converts to -1, and 1 And -1
+            ' is 1.
+            If 1 And front.addedFictivePower > 0 Then
+                For j = 1 To 3
+
+                    ' Example: added power 5000 over 50 front hexes gives 20 per hex, or 100 at
+                    ' stance 2. Each enemy hex in the areas gets half of that, plus that bonus
+                    ' times its EnemyMoveLimit percentage. The three rounds accumulate.
+                    maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes / 5)
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes)
+                    For X = 0 To Width
+                        For Y = 0 To Height
+                            If (ai.extendedMatrix.Value(X + Left, Y + Top) = front.FrontID Or frontAreaForExtraDefend.Value(X, Y) = front.FrontID Or FrontAreaForAttack.Value(X, Y) = front.FrontID) AndAlso tmatrixTo2.Value(X, Y) = 2 Then
+                                If Not IsNothing(EnemyMoveLimit) AndAlso EnemyMoveLimit.Value(X, Y) > 0 Then
+                                    befMatrix.Value(X, Y) += CInt(maxEnemyBonus * EnemyMoveLimit.Value(X, Y) / 100)
+                                End If
+                                befMatrix.Value(X, Y) += CInt(maxEnemyBonus * 0.5)
+                            End If
+                        Next
+                    Next
+
+                    GetEnemyMove(3, False, tmatrixTo2, befMatrix, 1, False, True, True, 0.25!)
+                Next
+
+            Else
+
+                befMatrix = befMatrix.AverageValuesForAnyRegimeWithSpecificMask(3, tmatrixTo2, 2, False, False)
+                befMatrix = befMatrix.AverageValuesForAnyRegimeWithSpecificMask(1, tmatrixTo2, 1, False, False)
+                GetEnemyMove(3, True, tmatrixTo2, befMatrix, 1, False, True, False, 0.25!)
+
+                befMatrix = befMatrix.AverageValuesForAnyRegimeWithSpecificMask(1, tmatrixTo2, 1, False, False)
+                GetEnemyMove(7, True, tmatrixTo2, befMatrix, 1, False, True, False, 0.25!)
+                If front.addedFictivePower > 0 Then
+                    maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes / 5)
+                    If front.Stance = DC2Enumerations.FrontStance.Defensive Then maxEnemyBonus = CInt(front.addedFictivePower / front.FrontHexes)
+                    For X = 0 To Width
+                        For Y = 0 To Height
+                            If (ai.extendedMatrix.Value(X + Left, Y + Top) = front.FrontID Or frontAreaForExtraDefend.Value(X, Y) = front.FrontID Or FrontAreaForAttack.Value(X, Y) = front.FrontID) AndAlso tmatrixTo2.Value(X, Y) = 2 Then
+                                If Not IsNothing(EnemyMoveLimit) AndAlso EnemyMoveLimit.Value(X, Y) > 0 Then
+                                    befMatrix.Value(X, Y) += CInt(maxEnemyBonus * EnemyMoveLimit.Value(X, Y) / 100)
+                                End If
+                                befMatrix.Value(X, Y) += CInt(maxEnemyBonus * 0.5)
+                            End If
+                        Next
+                    Next
+                End If
+                GetEnemyMove(2, False, tmatrixTo2, befMatrix, 1, False, True, False, 0.25!)
+                befMatrix = befMatrix.AverageValuesForAnyRegimeWithSpecificMask(4, tmatrixTo2, 2, False, False)
+                GetEnemyMove(3, False, tmatrixTo2, befMatrix, 1, False, True, False, 0.25!)
+
+                befMatrix = befMatrix.AverageValuesForAnyRegimeWithSpecificMask(5, tmatrixTo2, 2, False, False)
+                GetEnemyMove(8, False, tmatrixTo2, befMatrix, 1, False, True, False, 0.25!)
+            End If
+
+            ResetOwner(tmatrixTo2, befMatrix, False)
+            tHexesEnemy = GetInitialFrontAreaHexes(befMatrix, tmatrixTo2, 1, Nothing)
+
+        End If
+
+        ' Pushes tHexesEnemy further from finalHexes by a stance- and ratio-scaled copy of their
+        ' gap. Example: stance 2 with UnitCountRatio 0.8, finalHexes 40 and tHexesEnemy 34 gives a
+        ' gap of 6, doubled to 12, so tHexesEnemy becomes 22. A negative gap, where the
+        ' pessimistic run held more, is cut to a sixth at stance 2 and to a half at stances 3 and
+        ' 5. Other stances use the gap unscaled.
+        If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 And tHexesEnemy <> finalHexes And finalHexes > 0 Then
+
+            hexDifference = finalHexes - tHexesEnemy
+
+            If front.Stance = DC2Enumerations.FrontStance.Defensive Then
+                If front.UnitCountRatio < 0.43 Then
+                    hexDifference = hexDifference
+                ElseIf front.UnitCountRatio < 0.7 Then
+                    hexDifference = CInt(hexDifference * 1.5)
+                ElseIf front.UnitCountRatio < 1 Then
+                    hexDifference *= 2
+                Else
+                    hexDifference *= 3
+                End If
+                If hexDifference < 0 Then hexDifference = CInt(hexDifference / 6)
+            ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = DC2Enumerations.FrontStance.Sandbag Then
+                If front.UnitCountRatio < 0.43 Then
+                    hexDifference = CInt(hexDifference / 3)
+                ElseIf front.UnitCountRatio < 0.7 Then
+                    hexDifference = CInt(hexDifference / 2)
+                ElseIf front.UnitCountRatio < 1 Then
+                    hexDifference = CInt(hexDifference / 1.5)
+                Else
+                    hexDifference = hexDifference
+                End If
+                If hexDifference < 0 Then hexDifference = CInt(hexDifference / 2)
+            End If
+
+            tHexesEnemy -= hexDifference
+            If 0 > tHexesEnemy Then tHexesEnemy = 0
+
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And front.sandUsage Then
+                ' Weighted blend of the held-hex counts from each stage. Example with weight 5:
+                ' tHexes 50, tHexes2 48, tHexes3 45, finalHexes 40 and tHexesEnemy 22 give
+                ' (400+192+90+40+110)/20, which is about 42. The divisor always equals the sum of
+                ' the weights.
+                finalHexes = CInt((tHexes * 8 + tHexes2 * 4 + tHexes3 * 2 + finalHexes + (tHexesEnemy * 10)) / 25)
+            Else
+                finalHexes = CInt((tHexes * 8 + tHexes2 * 4 + tHexes3 * 2 + finalHexes + (tHexesEnemy * 5)) / 20)
+            End If
+
+            finalHexesTot = CInt((tHexes2Tot * 4 + tHexes3Tot * 2 + finalHexesTot) / 7)
+
+        Else
+            ' Without the pessimistic run, the blend is 8:4:2:1 over 15. When ProdBonus < 100,
+            ' tHexes2 already equals tHexes3.
+            finalHexes = CInt((tHexes * 8 + tHexes2 * 4 + tHexes3 * 2 + finalHexes) / 15)
+            finalHexesTot = CInt((tHexes2Tot * 4 + tHexes3Tot * 2 + finalHexesTot) / 7)
+        End If
+
+        ' Schwerpunkt values are summed at the origin and at the destination for top units, or for
+        ' every unit on strong stance 3 fronts. The destination counts only within maximum supply
+        ' range or when tMoveLimit3 is set.
+        For i = 0 To front.units.counter
+            tempInt2 = front.units.AIid(i)
+            tempInt = ai.game.HandyFunctionsObj.GetUnitByAIid(tempInt2)
+
+            posX = ai.game.Data.UnitObj(tempInt).X - Left
+            posY = ai.game.Data.UnitObj(tempInt).Y - Top
+            tX = posX
+            tY = posY
+            tX2 = posX
+            tY2 = posY
+
+            For j = 0 To MoveList.Counter
+                move = MoveList.Move(j)
+
+                If move.UnitAIid = tempInt2 Then
+                    If move.finalTo.onmap Then
+                        tX = move.finalTo.x - Left
+                        tY = move.finalTo.y - Top
+                    ElseIf move.MoveTo.onmap Then
+                        tX = move.MoveTo.x - Left
+                        tY = move.MoveTo.y - Top
+                    ElseIf move.AttackOn.onmap Then
+                        tX2 = move.AttackOn.x - Left
+                        tY2 = move.AttackOn.y - Top
+                    End If
+                End If
+            Next
+
+            If Not tempvolume Or enemyDistance.Value(posX, posY) >= 3 Then
+
+                If Not (posX = tX And posY = tY) Then
+                    If ai.game.Data.UnitObj(tempInt).TempTopUnit Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4) Then
+
+                        If front.objectiveCounter < 0 Or FrontArea.Value(posX, posY) = front.FrontID Then
+                            belowSchwerpunktPowerWithoutMod += Max(0, schwerpunktMatrix.Value(posX, posY))
+                        End If
+                        If (transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_MAXIMUM_RANGE Or tMoveLimit3) AndAlso (front.objectiveCounter < 0 Or FrontArea.Value(tX, tY) = front.FrontID) Then
+                            schwerpunktPowerAfter += Max(0, schwerpunktMatrix.Value(tX, tY))
+                        End If
+                    End If
+                End If
+            ElseIf Not (posX = tX2 And posY = tY2) AndAlso (ai.game.Data.UnitObj(tempInt).TempTopUnit Or (front.Stance = DC2Enumerations.FrontStance.Offensive And front.AverageStrength >= 4)) Then
+                If front.objectiveCounter < 0 Or FrontArea.Value(posX, posY) = front.FrontID Then
+                    belowSchwerpunktPowerWithoutMod += Max(0, schwerpunktMatrix.Value(posX, posY))
+                End If
+                If (transformedSupply.Value(tX2, tY2) < ai.VAR_SUPPLY_MAXIMUM_RANGE Or tMoveLimit3) AndAlso (front.objectiveCounter < 0 Or FrontArea.Value(tX2, tY2) = front.FrontID) Then
+                    schwerpunktPowerAfter += Max(0, schwerpunktMatrix.Value(tX2, tY2))
+                End If
+            End If
+
+        Next
+
+        ' Each term is before minus after, so a positive value means fewer troops cut off.
+        ' Example: stance 3 at unit ratio 1.5 weights the front term by 3/1.5 = 2.
+        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
+
+            'zones stance3
+            If tMoveLimit3 Then
+                initialPower = (initEncRatio1 - finalEncRatio1) * 0.2!
+                initialPower2 = (initEncRatio2 - finalEncRatio2) * 0.2!
+            ElseIf tMoveLimit2 Then
+                initialPower = (initEncRatio1 - finalEncRatio1) * 0.5!
+                initialPower2 = (initEncRatio2 - finalEncRatio2) * 0.5!
+            ElseIf front.UnitCountRatio > 1 Then
+                initialPower = (initEncRatio1 - finalEncRatio1) * 1
+                initialPower2 = (initEncRatio2 - finalEncRatio2) * (3 / front.UnitCountRatio)
+            Else
+                initialPower = (initEncRatio1 - finalEncRatio1) * 2
+                initialPower2 = (initEncRatio2 - finalEncRatio2) * 6
+            End If
+        Else
+
+            'zones stance2
+            initialPower = (initEncRatio1 - finalEncRatio1) * 3
+            initialPower2 = (initEncRatio2 - finalEncRatio2) * 9
+        End If
+        initialPower3 = initEncRatio5 - finalEncRatio5
+        initialPower4 = initEncRatio6 - finalEncRatio6
+
+        finalPower1 = 0
+
+        ' Clamps the stored initial counts to at least 1 so the ratios below never divide by zero.
+        ' The clamp persists on the fields.
         If InitHexes < 1 Then InitHexes = 1
         If initHexesTot < 1 Then initHexesTot = 1
+        ' Relative gain of held front hexes. Example: 44 after against 40 before gives 0.1. Gains
+        ' above 3 grow only by a square root, so 6 becomes 2+sqrt(4) = 4.
+        finalPower1 += CSng(finalHexes / InitHexes) - 1
 
-        ' val8 is the relative change in front-area hexes. Values above 3 are compressed.
-        ' Example: 5 becomes 2 + sqrt(3) = 3.73.
-        val8 += CSng(finalHexes / InitHexes) - 1
-        If val8 > 3 Then
-            val8 = 2 + CSng(Math.Sqrt(val8 - 2))
-        End If
+        If finalPower1 > 3 Then finalPower1 = 2 + CSng(Math.Sqrt(finalPower1 - 2))
 
-        'Add score for expansion of force!
-        temp = Math.Min(initHexesTot, finalHexesTot) - 100
-        If temp < 0 Then temp = 0 'This variable is to make sure that water, void, ... hexes which are not worth + or - score are not taken into account.
-        temp = CInt(temp * 0.95)
+        ' Removes 95% of the part above 100 shared by both totals, so that a large rear area does
+        ' not dilute the change. Example: 1000 before and 990 after gives CInt(890*0.95) = 846
+        ' removed, leaving 154 and 144, so finalPower3 = 5*(144/154-1), about -0.32, instead of
+        ' -0.05.
+        tempInt = Min(initHexesTot, finalHexesTot) - 100
+        If tempInt < 0 Then tempInt = 0
+        tempInt = CInt(tempInt * 0.95)
 
-        hexBase = initHexesTot - temp
-        finalHexesTot -= temp
-        val9 = 5 * (CSng(finalHexesTot / hexBase) - 1)
-        If val9 > 3 Then
-            val9 = 2 + CSng(Math.Sqrt(val9 - 2))
-        End If
+        initHexesTot2 = initHexesTot - tempInt
+        finalHexesTot -= tempInt
 
-        If doDefaultScore = True Then
-            val8 = val8 * 1
-            val9 = val9 * 0.25
-            val2 = val2 * 3
-            val3 = val3 * 3
-            val4 = val4 * 2
-            val5 = val5 * 2
+        finalPower3 = 5 * (CSng(finalHexesTot / initHexesTot2) - 1)
+
+        If finalPower3 > 3 Then finalPower3 = 2 + CSng(Math.Sqrt(finalPower3 - 2))
+
+        If tempvolume Then
+
+            finalPower1 = finalPower1 * 1
+            finalPower3 = finalPower3 * 0.25
+
+            initialPower = initialPower * 3
+            initialPower2 = initialPower2 * 3
+
+            initialPower3 = initialPower3 * 2
+            initialPower4 = initialPower4 * 2
+
         ElseIf front.strengthModifier < 100 And front.strengthModifier > 0 Then
-            ' Each scaling here is applied twice, so the strength factor acts squared.
-            ' Example: a modifier of 50 multiplies val8 and val9 by 4 and val2 to val5 by
-            ' 0.25.
-            val8 = val8 * 100 / front.strengthModifier
-            val9 = val9 * 100 / front.strengthModifier
-            val8 = val8 * 100 / front.strengthModifier
-            val9 = val9 * 100 / front.strengthModifier
-            val2 = val2 * front.strengthModifier / 100
-            val3 = val3 * front.strengthModifier / 100
-            val4 = val4 * front.strengthModifier / 100
-            val5 = val5 * front.strengthModifier / 100
-            val2 = val2 * front.strengthModifier / 100
-            val3 = val3 * front.strengthModifier / 100
-            val4 = val4 * front.strengthModifier / 100
-            val5 = val5 * front.strengthModifier / 100
+
+            finalPower1 = finalPower1 * 100 / front.strengthModifier
+            finalPower3 = finalPower3 * 100 / front.strengthModifier
+            finalPower1 = finalPower1 * 100 / front.strengthModifier
+            finalPower3 = finalPower3 * 100 / front.strengthModifier
+
+            initialPower = initialPower * front.strengthModifier / 100
+            initialPower2 = initialPower2 * front.strengthModifier / 100
+
+            initialPower3 = initialPower3 * front.strengthModifier / 100
+            initialPower4 = initialPower4 * front.strengthModifier / 100
+
         ElseIf front.strengthModifier > 100 Then
-            val8 = val8 * 100 / front.strengthModifier
-            val9 = val9 * 100 / front.strengthModifier
-            val8 = val8 * 100 / front.strengthModifier
-            val9 = val9 * 100 / front.strengthModifier
-            val2 = val2 * front.strengthModifier / 100
-            val3 = val3 * front.strengthModifier / 100
-            val4 = val4 * front.strengthModifier / 100
-            val5 = val5 * front.strengthModifier / 100
-            val2 = val2 * front.strengthModifier / 100
-            val3 = val3 * front.strengthModifier / 100
-            val4 = val4 * front.strengthModifier / 100
-            val5 = val5 * front.strengthModifier / 100
+
+            finalPower1 = finalPower1 * 100 / front.strengthModifier
+            finalPower3 = finalPower3 * 100 / front.strengthModifier
+            finalPower1 = finalPower1 * 100 / front.strengthModifier
+            finalPower3 = finalPower3 * 100 / front.strengthModifier
+
+            initialPower = initialPower * front.strengthModifier / 100
+            initialPower2 = initialPower2 * front.strengthModifier / 100
+
+            initialPower3 = initialPower3 * front.strengthModifier / 100
+            initialPower4 = initialPower4 * front.strengthModifier / 100
         End If
 
         If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-            If retreatDoOwnCheck And val8 > 0 Then
-                val8 *= 3
-            ElseIf doubleCheck And val8 > 0 Then
-                val8 *= 2
-            ElseIf val8 > 0 Then
-                val8 *= 2
+            If tMoveLimit3 And finalPower1 > 0 Then
+                finalPower1 = finalPower1 * 3
+            ElseIf tMoveLimit2 And finalPower1 > 0 Then
+                finalPower1 = finalPower1 * 2
+            ElseIf finalPower1 > 0 Then
+                finalPower1 = finalPower1 * 2
             End If
         End If
 
-        'DIFF COLUMN
-        val9 *= 0.25F
-
-        If val2 < 0 Then
-            ' An own supply loss damps the hex-total gain twice. Example: val2 = -0.5 leaves
-            ' 25% of val9. The damping stops at 90% per step, so 1% is the floor.
-            val9 = val9 * (1 - Math.Min(0.9, Math.Abs(val2)))
-            val9 = val9 * (1 - Math.Min(0.9, Math.Abs(val2)))
+        ' When more own troops end up cut off, the total-hex gain is damped twice by (1 - min(0.9,
+        ' |loss|)). Example: -0.5 leaves 0.25 of it.
+        finalPower3 = finalPower3 * 0.25!
+        If initialPower < 0 Then
+            finalPower3 = finalPower3 * (1 - Min(0.9, Abs(initialPower)))
+            finalPower3 = finalPower3 * (1 - Min(0.9, Abs(initialPower)))
         End If
 
-        If val3 < 0 Then
-            ' A worse front-troop supply ratio damps val8 by |val3|/4, twice. Any positive
-            ' val8 is then set to 0, so a supply loss rules out credit for gaining front
-            ' hexes.
-            val8 = val8 * (1 - Math.Min(0.9, Math.Abs(val3 / 4)))
-            val8 = val8 * (1 - Math.Min(0.9, Math.Abs(val3 / 4)))
-            If val8 > 0 Then
-                val8 = 0
+        ' A worse front cut-off also damps front-hex changes and removes any remaining front-hex
+        ' gain, so only losses stay.
+        If initialPower2 < 0 Then
+            finalPower1 = finalPower1 * (1 - Min(0.9, Abs(initialPower2 / 4)))
+            finalPower1 = finalPower1 * (1 - Min(0.9, Abs(initialPower2 / 4)))
+            If finalPower1 > 0 Then
+                finalPower1 = 0
             End If
         End If
 
         If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-            val4 *= 1
-            val5 *= 1
-            val8 *= 4
-            val9 *= 4
+            initialPower3 = initialPower3 * 1
+            initialPower4 = initialPower4 * 1
+
+            finalPower1 = finalPower1 * 4
+            finalPower3 = finalPower3 * 4
         ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
-            val4 *= 2
-            val5 *= 2
-            ' Only stance 2 rounds val8 to an integer here. Example: 0.3 * 4 = 1.2 becomes 1.
-            val8 = CInt(val8 * 4)
-            val9 *= 2
+            initialPower3 = initialPower3 * 2
+            initialPower4 = initialPower4 * 2
+
+            finalPower1 = finalPower1 * 4
+            finalPower3 = finalPower3 * 4
         End If
 
+        ' The after-move own supply terms are x4, or x3 when ProdBonus is at least 100 and RuleVar
+        ' 711 is at least 1.
         If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus < 100 Then
-            val2 *= 3
-            val3 *= 3
+            initialPower *= 4
+            initialPower2 *= 4
+        ElseIf ai.game.Data.RuleVar(711) < 1 Then
+            initialPower *= 4
+            initialPower2 *= 4
         Else
-            val2 *= 2
-            val3 *= 2
+            initialPower *= 3
+            initialPower2 *= 3
         End If
 
-        validFlag = 1
-        ' An attack on a hex beyond the enemy's maximum supply range gets no credit for
-        ' cutting enemy supply.
-        If IsAttack = True Then
-            If enemySupply.Value(AttackX, AttackY) > ai.VAR_SUPPLY_MAXIMUM_RANGE Then
-                validFlag = 0
-            End If
+        ' Enemy cut-off terms are skipped when the attacked hex is already beyond the enemy's
+        ' maximum supply range. A rise in enemy troops out of supply makes them positive. Example
+        ' with tMoveLimit2: 0.1 to 0.3 gives +1.2.
+        doTheEnemyMove = 1
+        If IsAttack AndAlso enemySupply.Value(AttackX, AttackY) > ai.VAR_SUPPLY_MAXIMUM_RANGE Then
+            doTheEnemyMove = 0
         End If
-
-        If validFlag = 1 Then
-            If retreatDoOwnCheck = True Then
-                ' The sign is flipped because a rising enemy out-of-supply ratio (final above
-                ' init) is good. Example: init 0.1 and final 0.3 give +2.4 here.
-                val1 -= 12 * (initEncRatio3 - finalEncRatio3)
-                val1b -= 12 * (initEncRatio4 - finalEncRatio4)
-            ElseIf doubleCheck = True Then
-                val1 -= 6 * (initEncRatio3 - finalEncRatio3)
-                val1b -= 6 * (initEncRatio4 - finalEncRatio4)
+        If doTheEnemyMove = 1 Then
+            If tMoveLimit3 Then
+                enmAllOut -= 12 * (initEncRatio3 - finalEncRatio3)
+                enmFrontOut -= 12 * (initEncRatio4 - finalEncRatio4)
+            ElseIf tMoveLimit2 Then
+                enmAllOut -= 6 * (initEncRatio3 - finalEncRatio3)
+                enmFrontOut -= 6 * (initEncRatio4 - finalEncRatio4)
             Else
-                val1 -= 3 * (initEncRatio3 - finalEncRatio3)
-                val1b -= 3 * (initEncRatio4 - finalEncRatio4)
+                enmAllOut -= 3 * (initEncRatio3 - finalEncRatio3)
+                enmFrontOut -= 3 * (initEncRatio4 - finalEncRatio4)
             End If
         End If
 
-        If front.Stance = DC2Enumerations.FrontStance.Offensive And val1 > 0 Then
-            val1 *= 2
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And enmAllOut > 0 Then
+            enmAllOut *= 2
+        End If
+        If front.Stance = DC2Enumerations.FrontStance.Offensive And finalPower3 > 0 Then
+            finalPower3 *= 2
         End If
 
-        If front.Stance = DC2Enumerations.FrontStance.Offensive And val9 > 0 Then
-            val9 *= 2
-        End If
+        Log = Log & "BefMoveOwnAllOut: " & initialPower3.ToString & ", BefMoveOwnFrTrOut: " & initialPower4.ToString
+        Log = Log & "AftMoveOwnAllOut: " & initialPower.ToString & ", AftMoveOwnFrTrOut: " & initialPower2.ToString
+        Log = Log & ", EnmAllOut: " & enmAllOut.ToString & ", EnmFrOut: " & enmFrontOut.ToString
+        Log = Log & ", HexTot: " & finalPower3.ToString & ", HexFr: " & finalPower1.ToString & ". "
 
-        retParameter = retParameter & "BefMoveOwnAllOut: " & val4.ToString & ", BefMoveOwnFrTrOut: " & val5.ToString
+        ' All terms so far are ratio-sized and are scaled by 1000 further down.
+        initialPower += initialPower2
+        initialPower += finalPower1
+        initialPower += finalPower3
+        initialPower += enmAllOut
+        initialPower += enmFrontOut
 
-        retParameter = retParameter & "AftMoveOwnAllOut: " & val2.ToString & ", AftMoveOwnFrTrOut: " & val3.ToString
+        Log = Log & "*" & initOrigEnemyUnits.ToString & "/" & finalOrigEnemyUnits.ToString
 
-        retParameter = retParameter & ", EnmAllOut: " & val1.ToString & ", EnmFrOut: " & val1b.ToString
-
-        retParameter = retParameter & ", HexTot: " & val9.ToString & ", HexFr: " & val8.ToString & ". "
-
-        val2 += val3
-        val2 += val8
-        val2 += val9
-        val2 += val1
-        val2 += val1b
-        val2 += val4
-        val2 += val5
-
-        'enemy priority before/after-move friendly kill rate!
-        retParameter = retParameter & "*" & initOrigEnemyUnits.ToString & "/" & finalOrigEnemyUnits.ToString
-        If initOrigEnemyUnits > finalOrigEnemyUnits And doDefaultScore = False Then
+        If initOrigEnemyUnits > finalOrigEnemyUnits And Not tempvolume Then
             If finalOrigEnemyUnits >= 1 Then
-                ' The bonus grows with the share of enemy units removed from the front area.
-                ' It is squared once for each of stance 3, doubleCheck and retreatDoOwnCheck,
-                ' and capped at 3. Example: init 8 and final 2 give sqrt(4) = 2, then 4 for
-                ' stance 3, capped to 3.
-                scoreMod = Math.Sqrt(initOrigEnemyUnits / finalOrigEnemyUnits)
-                If front.Stance = DC2Enumerations.FrontStance.Offensive Then scoreMod *= scoreMod
-                If doubleCheck = True Then scoreMod *= scoreMod
-                If retreatDoOwnCheck = True Then scoreMod *= scoreMod
-
-                retParameter = retParameter & " * EnmUnitHexTaken: *" & scoreMod.ToString
-
-                If scoreMod > 3 Then scoreMod = 3
-                ' The bonus adds 6 * |val2| at cap 3. It adds even when val2 is negative, so
-                ' -2 becomes +10.
-                val2 += 3 * (Math.Abs(val2 * scoreMod) - Math.Abs(val2))
+                ' Fewer enemy units in enemy front hexes gives a multiplier of sqrt(before/after).
+                ' It is squared once for each of stance 3, tMoveLimit2 and tMoveLimit3, capped at
+                ' 3, and its excess is added at triple weight, limited to 0..1500. Example: 8 to 2
+                ' units gives 2, and 0.4 gains 3*(0.8-0.4) = 1.2.
+                enemyUnitHexTaken = CSng(Math.Sqrt(initOrigEnemyUnits / finalOrigEnemyUnits))
+                If front.Stance = DC2Enumerations.FrontStance.Offensive Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
+                If tMoveLimit2 Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
+                If tMoveLimit3 Then enemyUnitHexTaken = enemyUnitHexTaken * enemyUnitHexTaken
+                Log = Log & " * EnmUnitHexTaken: *" & enemyUnitHexTaken.ToString
+                If enemyUnitHexTaken > 3 Then enemyUnitHexTaken = 3
+                initialPower += Math.Max(0.0!, Math.Min(1500.0!, 3.0! * (Abs(initialPower * enemyUnitHexTaken) - Abs(initialPower))))
             Else
-                ' When no enemy units remain, scoreMod is at least 3*sqrt(2), so after the cap
-                ' it is always 3. This adds 2 * |val2|.
-                scoreMod = 3 * CSng(Math.Sqrt(1 + initOrigEnemyUnits))
-                If scoreMod > 3 Then scoreMod = 3
-                retParameter = retParameter & " * EnmUnitHexTaken: *" & scoreMod.ToString
-
-                val2 += 1 * (Math.Abs(val2 * scoreMod) - Math.Abs(val2))
+                ' With none left, the multiplier is always 3 because sqrt(1+n) is at least 1, so
+                ' the gain is twice |initialPower|.
+                enemyUnitHexTaken = 3 * CSng(Sqrt(1 + initOrigEnemyUnits))
+                If enemyUnitHexTaken > 3 Then enemyUnitHexTaken = 3
+                Log = Log & " * EnmUnitHexTaken: *" & enemyUnitHexTaken.ToString
+                initialPower += Math.Max(0.0!, Math.Min(1500.0!, 1.0! * (Abs(initialPower * enemyUnitHexTaken) - Abs(initialPower))))
             End If
         End If
 
         If front.Stance <> DC2Enumerations.FrontStance.Offensive Then
 
-            sumTroopsAfter = 0
-            For realX = 0 To Width
-                For realY = 0 To Height
-                    If FrontArea.Value(realX, realY) = front.FrontID And tempMatrix.Value(realX, realY) = 1 Then
-                        sumTroopsAfter += weight2a.Value(realX, realY)
+            counterJ = 0
+            For X = 0 To Width
+                For Y = 0 To Height
+                    If FrontArea.Value(X, Y) = front.FrontID And ownerInitialBeforeAlgo.Value(X, Y) = 1 Then
+                        counterJ += trInitialBeforeAlgo.Value(X, Y)
                     End If
                 Next
             Next
 
-            'subtract unit health of own
-            If sumFriendlyStrength > sumTroopsAfter And sumFriendlyStrength > 0 Then
-                ' The strength-loss penalty is small. Example: 1000 before and 800 after gives
-                ' 0.2 * 0.075 = 1.5% of |val2|, plus twice that share of any positive val8 and
-                ' val9.
-                scoreMod = 1 - CSng(sumTroopsAfter / sumFriendlyStrength)
-                retParameter = retParameter & " * FriendlyUnitsLost: *" & scoreMod.ToString
-                scoreMod *= 0.75
-                scoreMod *= 0.1
+            If totWeight1 > counterJ And totWeight1 > 0 Then
+                ' Share of front troops lost in the simulation, then multiplied by 0.75 twice.
+                ' Example: 1000 to 600 gives 0.4*0.5625 = 0.225, cutting 22.5% of |initialPower|
+                ' and twice that share of any positive hex terms.
+                enemyUnitHexTaken = 1.0! - CSng(counterJ / totWeight1)
+                Log = Log & " * FriendlyUnitsLost: *" & enemyUnitHexTaken.ToString
 
-                val2 -= Math.Abs(val2 * scoreMod)
+                enemyUnitHexTaken = enemyUnitHexTaken * 0.75
+                enemyUnitHexTaken = enemyUnitHexTaken * 0.75
 
-                If val8 > 0 Then val2 -= Math.Abs(val8 * 2 * scoreMod)
-                If val9 > 0 Then val2 -= Math.Abs(val9 * 2 * scoreMod)
+                initialPower -= System.Math.Abs(initialPower * enemyUnitHexTaken)
+
+                If finalPower1 > 0 Then
+                    initialPower -= System.Math.Abs(finalPower1 * 2 * enemyUnitHexTaken)
+                End If
+                If finalPower3 > 0 Then
+                    initialPower -= System.Math.Abs(finalPower3 * 2 * enemyUnitHexTaken)
+                End If
             End If
         End If
 
-        'Creating binding robustness for enemies in front area
         If front.DefensiveZone > 0 Then
-
-            poolList = New SimpleList
-            defZoneExtra = 0
-            tempCounter = 0
-            tempCounter2 = 0
+            singleList1 = New SimpleList
+            defZoneBonus = 0
+            inZone = 0
+            outZone = 0
 
             For j = 0 To front.units.counter
-                unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(j))
-                If unitNr > -1 Then
-
-                    realX2 = ai.game.Data.UnitObj(unitNr).X
-                    realY2 = ai.game.Data.UnitObj(unitNr).Y
-
+                tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(j))
+                If tempUnr > -1 Then
+                    tX = ai.game.Data.UnitObj(tempUnr).X
+                    tY = ai.game.Data.UnitObj(tempUnr).Y
                     For i = 0 To MoveList.Counter
-                        If MoveList.Move(i).UnitAIid = front.units.AIid(j) AndAlso MoveList.Move(i).MoveTo.onmap = True Then
-                            realX2 = MoveList.Move(i).MoveTo.x
-                            realY2 = MoveList.Move(i).MoveTo.y
+                        If MoveList.Move(i).UnitAIid = front.units.AIid(j) AndAlso MoveList.Move(i).MoveTo.onmap Then
+                            tX = MoveList.Move(i).MoveTo.x
+                            tY = MoveList.Move(i).MoveTo.y
                         End If
                     Next
-
-                    ' Zone front IDs are the VAR_MATRIX_ZONES value plus 1000000. This lookup
-                    ' uses real map coordinates, whether from the unit or from the move
-                    ' destination.
-                    If ai.VAR_MATRIX_ZONES.Value(realX2, realY2) + 1000000 = front.FrontID Then
-                        tempCounter += 1
-
-                        'POOLUNITS = UNITS AVAILABLE TO ENCIRCLE ENEMY AND PRESENT IN FRONTAREA.
-                        If poolList.FindNr(realX2, realY2, -1, -1, -1, -1) > -1 Then
-                            poolList.Weight(poolList.FindNr(realX2, realY2, -1, -1, -1, -1)) += 1
+                    ' A zone hex belongs to this front when its zone value plus 1000000 equals
+                    ' FrontID. Zones are read with real map coordinates.
+                    If ai.VAR_MATRIX_ZONES.Value(tX, tY) + 1000000 = front.FrontID Then
+                        inZone += 1
+                        If singleList1.FindNr(tX, tY, -1, -1, -1, -1) > -1 Then
+                            singleList1.Weight(singleList1.FindNr(tX, tY, -1, -1, -1, -1)) = singleList1.Weight(singleList1.FindNr(tX, tY, -1, -1, -1, -1)) + 1
                         Else
-                            ' Pool entries are keyed with Id = x and Data1 = y in real
-                            ' coordinates. Weight counts the units ending on that hex.
-                            poolList.Add(realX2, 1, realY2, 0, 0, 0, 0, False, False)
+                            singleList1.Add(tX, 1, tY, 0, 0, 0, 0, False, False)
                         End If
                     Else
-                        tempCounter2 += 1
+                        outZone += 1
                     End If
                 End If
             Next
 
-            If tempCounter + tempCounter2 > 0 Then
-                ' The base bonus is 6 times the share of units ending in the zone. Example: 3
-                ' of 4 units gives 4.5, before the scaling by 300.
-                defZoneExtra = 6 * (tempCounter / (tempCounter + tempCounter2))
+            If inZone + outZone > 0 Then
+                ' Example: 3 of 4 units in the zone give 6*0.75 = 4.5.
+                defZoneBonus = CSng(6 * (inZone / (inZone + outZone)))
             End If
 
-            If poolList.Counter > -1 Then
+            If singleList1.Counter > -1 Then
+                point1 = 9999
+                hexWeight = 0
+                ReDim zoneHistogram(21)
+                inZone = 0
+                outZone = 0
+                For X = 0 To Width
+                    For Y = 0 To Height
 
-                slotWeight = 9999
-                bestWeight = 0
-                ' WeightDenominator counts zone hexes by how many pool units end on them (0 to
-                ' 19). tempCounter counts the occupied zone hexes and tempCounter2 the empty
-                ' ones.
-                ReDim WeightDenominator(21)
-                tempCounter = 0
-                tempCounter2 = 0
+                        If ai.VAR_MATRIX_ZONES.Value(GetRealX(X), Y + Top) + 1000000 = front.FrontID Then
+                            hexWeight = 0
 
-                For realX = 0 To Width
-                    For realY = 0 To Height
+                            For j = 0 To singleList1.Counter
+                                tX = singleList1.Id(j)
+                                tY = singleList1.Data1(j)
 
-                        If ai.VAR_MATRIX_ZONES.Value(GetRealX(realX), realY + Top) + 1000000 = front.FrontID Then
-
-                            bestWeight = 0
-                            For j = 0 To poolList.Counter
-                                realX2 = poolList.Id(j)
-                                realY2 = poolList.Data1(j)
-
-                                If realX2 = realX + Left And realY2 = realY + Top Then
-                                    slotWeight = poolList.Weight(j)
-                                    bestWeight += poolList.Weight(j)
+                                If tX = X + Left And tY = Y + Top Then
+                                    ' point1 ends as the unit count of the last zone hex in scan
+                                    ' order, or 0 if that hex is empty. The histogram holds how
+                                    ' many zone hexes have each count.
+                                    point1 = singleList1.Weight(j)
+                                    hexWeight = hexWeight + singleList1.Weight(j)
                                 End If
                             Next
 
-                            If bestWeight = 0 Then
-                                slotWeight = 0
-                                tempCounter2 += 1
+                            If hexWeight = 0 Then
+                                point1 = 0
+                                outZone += 1
                             Else
-                                tempCounter += 1
+                                inZone += 1
                             End If
-
-                            If slotWeight < 20 Then
-                                WeightDenominator(slotWeight) += 1
+                            If point1 < 20 Then
+                                zoneHistogram(point1) = zoneHistogram(point1) + 1
                             End If
 
                         End If
                     Next
                 Next
 
-                If slotWeight < 20 Then
-                    defZoneExtra = CSng(defZoneExtra * 0.5 + defZoneExtra * 0.5 * (tempCounter / (tempCounter + tempCounter2)))
-
-                    For j = 1 To WeightDenominator(slotWeight)
-                        defZoneExtra = CSng(defZoneExtra * 0.8 + defZoneExtra * 0.2 * slotWeight)
+                If point1 < 20 Then
+                    defZoneBonus = CSng((defZoneBonus * 0.5) + ((defZoneBonus * 0.5) * (inZone / (inZone + outZone))))
+                    ' The bonus is scaled by (0.8 + 0.2*point1) once per zone hex with that count.
+                    ' Example: point1 0 with 5 empty zone hexes gives 0.8^5, about 0.33, while a
+                    ' count of 1 leaves it unchanged.
+                    For j = 1 To zoneHistogram(point1)
+                        defZoneBonus = CSng(defZoneBonus * 0.8 + defZoneBonus * 0.2 * point1)
                     Next
                 End If
             End If
 
-            retParameter = retParameter & " ,DefZ-Extra:+" & defZoneExtra.ToString
-            val2 += defZoneExtra
+            Log = Log & " ,DefZ-Extra:+" & defZoneBonus.ToString
+            initialPower += defZoneBonus
         End If
 
-        ' The preceding terms are fractions and ratios, so this scaling puts val2 in score
-        ' units. Example: 0.5 becomes 150. The fixed amounts added below (250, 1000 and so on)
-        ' assume this scale.
-        val2 = val2 * 300
+        ' Ratios to score scale. Example: 0.35 becomes 350.
+        initialPower *= 1000
 
-        'Extra function for minimizing enemy-player distance
-        If tempscoreFriendlyBeforeMove <> tempOwnScoreCorrected Then
-            ' The clamps prevent division by zero and a sign flip when either distance sum is
-            ' zero or negative.
-            If tempOwnScoreCorrected < 1 Then tempOwnScoreCorrected = 1
-            If tempscoreFriendlyBeforeMove < 1 Then tempscoreFriendlyBeforeMove = 1
+        If belowSchwerpunktTotPower <> totWeight2 Then
 
-            ' Example: 1600 before and 800 after gives 1. A maxAdvance of 5 adds (5-1)/4 =
-            ' 1, making 2. Stance 3 triples this to 6, and the compression gives 1 + sqrt(5) =
-            ' 3.24. With both check flags set, 24 would compress to 5.8.
-            distMod = tempscoreFriendlyBeforeMove / tempOwnScoreCorrected - 1
+            If totWeight2 < 1 Then totWeight2 = 1
+            If belowSchwerpunktTotPower < 1 Then belowSchwerpunktTotPower = 1
+            ' Before weight over after weight, minus one, is positive when units close on the
+            ' enemy. Example: 1200 over 800 is 0.5, maxDistGain 3 adds 0.5, stance 2 doubles it to
+            ' 2, tMoveLimit2 doubles it to 4, and compression gives 1+sqrt(3), about 2.73.
+            distRatio = belowSchwerpunktTotPower / totWeight2 - 1
 
-            If maxAdvance >= 2 Then
-                distMod += CSng((maxAdvance - 1) / 4)
+            If maxDistGain >= 2 Then
+                distRatio += CSng((maxDistGain - 1) / 4)
             End If
 
             If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                distMod *= 3
+                distRatio *= 3
             Else
-                distMod *= 2
+                distRatio *= 2
             End If
+            If tMoveLimit3 Then distRatio *= 2
+            If tMoveLimit2 Or tMoveLimit3 Then distRatio *= 2
 
-            If retreatDoOwnCheck = True Then
-                distMod *= 2
-            End If
-            If doubleCheck = True Or retreatDoOwnCheck = True Then
-                distMod *= 2
-            End If
+            If distRatio > 2 Then distRatio = 1 + CSng(Math.Sqrt(distRatio - 1))
+            If distRatio < -2 Then distRatio = -1 - CSng(Math.Sqrt(Math.Abs(distRatio) - 1))
+            If tempvolume Then distRatio = CSng(distRatio / 8)
 
-            If distMod > 2 Then
-                distMod = 1 + CSng(Math.Sqrt(distMod - 1))
-            End If
-            If distMod < -2 Then
-                ' The same compression mirrored. Example: -5 becomes -1 - sqrt(4) = -3.
-                distMod = -1 - CSng(Math.Sqrt(Math.Abs(distMod) - 1))
-            End If
-
-            If doDefaultScore = True Then
-                distMod = distMod / 8
-            End If
-
-            val2BeforeDist = val2
+            factorX = 1000
             If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                ' Only stances 2 and 3 apply distMod. For other stances it is computed and
-                ' left unused. Example: distMod 3.24 with val2 600 adds 810 + 680 = 1490.
-                val2 += 250 * distMod + distMod * Math.Abs(val2) * 0.35F
-                retParameter = retParameter & " ,enmDistMod: +" & (val2 - val2BeforeDist).ToString
+                ' At stance 3 this is 600 per unit of distRatio, then divided by 20, 14, 8, 4 or 2
+                ' as the unit ratio falls. Example: 2 at ratio 1.1 gives 600.
+                enmDistMod += 250 * distRatio + distRatio * Math.Abs(factorX) * 0.35!
+
+                If front.UnitCountRatio < 0.4 Then
+                    enmDistMod = CInt(enmDistMod / 20.0!)
+                ElseIf front.UnitCountRatio < 0.65 Then
+                    enmDistMod = CInt(enmDistMod / 14.0!)
+                ElseIf front.UnitCountRatio < 0.8 Then
+                    enmDistMod = CInt(enmDistMod / 8.0!)
+                ElseIf front.UnitCountRatio < 1 Then
+                    enmDistMod = CInt(enmDistMod / 4.0!)
+                ElseIf front.UnitCountRatio < 1.33 Then
+                    enmDistMod = CInt(enmDistMod / 2.0!)
+                End If
+
+                If ai.VAR_DC5_ALGO_ALLOWED >= 1 And enmDistMod > 0 Then
+                    ' The cap min(x, 750 + x^0.8) bites only above about 750.
+                    enmDistMod = Math.Min(enmDistMod, CSng(750 + CInt(enmDistMod ^ 0.8)))
+                End If
+                Log = Log & " ,enmDistMod: +" & enmDistMod.ToString
+
+                initialPower += enmDistMod
 
             ElseIf front.Stance = DC2Enumerations.FrontStance.Defensive Then
-                ' Larger single-unit gains (maxAdvance, at most 15 after the clamp) unlock
-                ' larger multipliers for stance 2.
-                If maxAdvance >= 4 Then
-                    val2 += 250 * distMod + distMod * Math.Abs(val2) * 0.25F
-                ElseIf maxAdvance >= 3 Then
-                    val2 += 170 * distMod + distMod * Math.Abs(val2) * 0.15F
-                ElseIf maxAdvance >= 2 Then
-                    val2 += 100 * distMod + distMod * Math.Abs(val2) * 0.07F
-                Else
-                    val2 += 60 * distMod + distMod * Math.Abs(val2) * 0.03F
-                End If
-                retParameter = retParameter & " ,enmDistMod: +" & (val2 - val2BeforeDist).ToString
-            End If
 
+                ' At stance 2 the rate per unit of distRatio is 500, 320, 170 or 90 as maxDistGain
+                ' falls from 4 or more to below 2.
+                If maxDistGain >= 4 Then
+                    enmDistMod += 250 * distRatio + distRatio * Math.Abs(factorX) * 0.25!
+                ElseIf maxDistGain >= 3 Then
+                    enmDistMod += 170 * distRatio + distRatio * Math.Abs(factorX) * 0.15!
+                ElseIf maxDistGain >= 2 Then
+                    enmDistMod += 100 * distRatio + distRatio * Math.Abs(factorX) * 0.07!
+                Else
+                    enmDistMod += 60 * distRatio + distRatio * Math.Abs(factorX) * 0.03!
+                End If
+
+                If front.UnitCountRatio < 0.5 Then
+                    enmDistMod = CInt(enmDistMod / 20.0!)
+                ElseIf front.UnitCountRatio < 0.75 Then
+                    enmDistMod = CInt(enmDistMod / 14.0!)
+                ElseIf front.UnitCountRatio < 1 Then
+                    enmDistMod = CInt(enmDistMod / 8.0!)
+                ElseIf front.UnitCountRatio < 1.5 Then
+                    enmDistMod = CInt(enmDistMod / 4.0!)
+                ElseIf front.UnitCountRatio < 2 Then
+                    enmDistMod = CInt(enmDistMod / 2.0!)
+                End If
+
+                If ai.VAR_DC5_ALGO_ALLOWED >= 1 And enmDistMod > 0 Then
+                    enmDistMod = Math.Min(enmDistMod, CSng(400 + CInt(enmDistMod ^ 0.7)))
+                End If
+                Log = Log & " ,enmDistMod: +" & enmDistMod.ToString
+
+                initialPower += enmDistMod
+            End If
         End If
 
-        'Making troops attack when moving into attack is taking place
-        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso ai.VAR_DC4_ATTACKUNIT_IS_IMPORTANT = True Then
-            attackMod = 1
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso ai.VAR_DC4_ATTACKUNIT_IS_IMPORTANT Then
+
+            unitRatioFactor = 1.0!
 
             For i = 0 To MoveList.Counter
-                If MoveList.Move(i).AttackOn.onmap = True And MoveList.Move(i).IsArt = False Then
-                    temp = MoveList.Move(i).UnitAIid
-                    divisor = 15
+                If MoveList.Move(i).AttackOn.onmap And Not MoveList.Move(i).IsArt Then
 
-                    temp3 = origAllTroops.Value(GetMatrixX(MoveList.Move(i).AttackOn.x), MoveList.Move(i).AttackOn.y - Top)
-                    ' The target strength is capped at the front's enemy power before the
-                    ' out-of-supply tripling. Its share can therefore reach 300%, which
-                    ' selects divisor 4 and lifts temp4 to (33+300)/2 = 166.
-                    If temp3 > front.enemyPower Then temp3 = front.enemyPower
-                    If enemySupply.Value(GetMatrixX(MoveList.Move(i).AttackOn.x), MoveList.Move(i).AttackOn.y - Top) >= ai.VAR_SUPPLY_MAXIMUM_RANGE Then
-                        temp3 *= 3
+                    tempInt = MoveList.Move(i).UnitAIid
+                    tempUnr = front.units.FindAiIDSlot(tempInt)
+
+                    attackDivisor = 15
+                    ' The target's troops are capped at the whole enemy front power and tripled
+                    ' when the target is out of enemy supply, so the share runs up to 300%.
+                    tempInt3 = origAllTroops.Value(GetMatrixX(MoveList.Move(i).AttackOn.x), MoveList.Move(i).AttackOn.y - Top)
+                    If tempInt3 > front.enemyPower Then
+                        tempInt3 = front.enemyPower
                     End If
+                    If enemySupply.Value(GetMatrixX(MoveList.Move(i).AttackOn.x), MoveList.Move(i).AttackOn.y - Top) >= ai.VAR_SUPPLY_MAXIMUM_RANGE Then tempInt3 = tempInt3 * 3
 
-                    temp4 = CInt(100 * temp3 / front.enemyPower)
+                    tempInt4 = CInt(100 * tempInt3 / front.enemyPower)
 
-                    If temp4 < 33 Then
-                        divisor = 15
-                    ElseIf temp4 < 66 Then
-                        divisor = 12
-                    ElseIf temp4 < 95 Then
-                        divisor = 9
-                    ElseIf temp4 < 130 Then
-                        divisor = 6
+                    If tempInt4 < 33 Then
+                        attackDivisor = 15
+                    ElseIf tempInt4 < 66 Then
+                        attackDivisor = 12
+                    ElseIf tempInt4 < 95 Then
+                        attackDivisor = 9
+                    ElseIf tempInt4 < 130 Then
+                        attackDivisor = 6
                     Else
-                        divisor = 4
+                        attackDivisor = 4
                     End If
 
-                    temp4 = CInt((33 + temp4) / 2)
+                    tempInt4 = CInt((33 + tempInt4) / 2)
 
-                    tempValue = Math.Max(50.0F, Math.Abs(val2 / divisor))
-                    tempValue += Math.Abs(Score)
-                    ' Example: target 500 of enemyPower 1000 is 50%, giving divisor 12 and
-                    ' temp4 = CInt(41.5) = 42. With val2 1200 and Score 500: (100 + 500) * 42
-                    ' / 50 = 504.
-                    tempValue = tempValue * temp4 / 50
+                    scoreAtackBonus = Math.Max(50.0!, Math.Abs(initialPower / attackDivisor))
+                    scoreAtackBonus += Abs(Score)
+                    ' The weight is (33+share)/2 over 50. Example: a share of 60 uses divisor 12
+                    ' and weight 46/50, so with initialPower 2400 and Score 0 the bonus is
+                    ' 200*0.92 = 184. Only the first non-artillery attack is rewarded.
+                    scoreAtackBonus = scoreAtackBonus * tempInt4 / 50.0!
 
                     If front.Stance = DC2Enumerations.FrontStance.Offensive And ai.VAR_ZONES_TYPE = 1 Then
                         If enemyUnitsInFrontArea > 0 Then
-                            attackMod = CSng((front.units.counter + 1) / enemyUnitsInFrontArea)
-                            ' attackMod is own units per enemy unit in the area.
-                            ' front.units.counter is a last index, hence the +1. Example: 6
-                            ' becomes 2 + sqrt(4) = 4.
-                            If attackMod > 3 Then attackMod = 2 + CSng(Math.Sqrt(attackMod - 2))
+                            ' Own units per enemy unit, compressed above 3, or 3 when no enemy
+                            ' unit is in the area.
+                            unitRatioFactor = CSng((front.units.counter + 1) / enemyUnitsInFrontArea)
+                            If unitRatioFactor > 3 Then unitRatioFactor = 2 + CSng(Math.Sqrt(unitRatioFactor - 2))
                         Else
-                            attackMod = 3
+                            unitRatioFactor = 3
                         End If
-
-                        If front.strengthModifier < 100 Then
-                            attackMod = attackMod * 100 / front.strengthModifier
-                        End If
-
-                        tempValue *= attackMod
-
+                        If front.strengthModifier < 100 And front.strengthModifier > 0 Then unitRatioFactor = unitRatioFactor * 100 / front.strengthModifier
+                        scoreAtackBonus *= unitRatioFactor
                         If front.AverageStrength >= 4.66 Then
-                            tempValue *= 3
+                            scoreAtackBonus *= 3
                         ElseIf front.AverageStrength >= 4.3 Then
-                            tempValue *= 2
+                            scoreAtackBonus *= 2
                         ElseIf front.AverageStrength >= 4.1 Then
-                            tempValue *= 1.5F
+                            scoreAtackBonus *= 1.5!
                         End If
-
                     End If
 
-                    retParameter = retParameter & " ,AttackTakingPlaceBonus: +" & tempValue.ToString
-                    val2 += tempValue
-                    ' Only the first non-artillery attack in the list earns this bonus.
+                    Log = Log & " ,AttackTakingPlaceBonus: +" & scoreAtackBonus.ToString
+                    initialPower += scoreAtackBonus
                     Exit For
                 End If
             Next
 
-            'Giving bonus to art
             For i = 0 To MoveList.Counter
-                If MoveList.Move(i).AttackOn.onmap = True Then
-                    temp = MoveList.Move(i).UnitAIid
-                    If front.artUnits.FindAiIDSlot(temp) > -1 Then
-                        temp4 = 25
-
-                        ' The artillery bonus is 25% of max(50, |val2|/20), paid once.
-                        ' Example: val2 2000 gives 25.
-                        artValue = Math.Max(50.0F, Math.Abs(val2 / 20))
-
-                        artValue = artValue * temp4 / 100
-
-                        retParameter = retParameter & " ,ArtilleryAttackTakingPlaceBonus: +" & artValue.ToString
-                        val2 += artValue
+                If MoveList.Move(i).AttackOn.onmap Then
+                    tempInt = MoveList.Move(i).UnitAIid
+                    If front.artUnits.FindAiIDSlot(tempInt) > -1 Then
+                        tempInt4 = 25
+                        ' Example: initialPower 4000 gives 25% of 200, which is 50. Only the first
+                        ' artillery attack counts.
+                        artAttackBonus = Math.Max(50.0!, Math.Abs(initialPower / 20.0!))
+                        artAttackBonus = artAttackBonus * tempInt4 / 100.0!
+                        Log = Log & " ,ArtilleryAttackTakingPlaceBonus: +" & artAttackBonus.ToString
+                        initialPower += artAttackBonus
                         Exit For
                     End If
                 End If
             Next
-
         End If
 
         If RetreatToEnmDist > -1 Then
+            scoreRetreatHexBonus = 0
             For j = 0 To front.units.counter
-
-                unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(j))
-
-                If unitNr > -1 Then
-                    realX2 = ai.game.Data.UnitObj(unitNr).X
-                    realY2 = ai.game.Data.UnitObj(unitNr).Y
-
+                tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(j))
+                If tempUnr > -1 Then
+                    tX = ai.game.Data.UnitObj(tempUnr).X
+                    tY = ai.game.Data.UnitObj(tempUnr).Y
                     For i = 0 To MoveList.Counter
-                        If MoveList.Move(i).UnitAIid = front.units.AIid(j) AndAlso MoveList.Move(i).MoveTo.onmap = True Then
-                            realX2 = MoveList.Move(i).MoveTo.x
-                            realY2 = MoveList.Move(i).MoveTo.y
+                        If MoveList.Move(i).UnitAIid = front.units.AIid(j) AndAlso MoveList.Move(i).MoveTo.onmap Then
+                            tX = MoveList.Move(i).MoveTo.x
+                            tY = MoveList.Move(i).MoveTo.y
                         End If
                     Next
 
-                    ' A retreat matrix value of 0, or of 100 and above, marks hexes where the
-                    ' retreat distance check applies. Hexes with values from 1 to 99 are
-                    ' skipped.
-                    If ai.VAR_MATRIX_RETREAT.Value(realX2, realY2) = 0 Or ai.VAR_MATRIX_RETREAT.Value(realX2, realY2) >= 100 Then
-                        temp = enemyDistance.Value(realX2 - Left, realY2 - Top) - RetreatToEnmDist
+                    If ai.VAR_MATRIX_RETREAT.Value(tX, tY) = 0 Or ai.VAR_MATRIX_RETREAT.Value(tX, tY) >= 100 Then
+                        ' The largest reward is for units ending exactly at the requested enemy
+                        ' distance. Hexes flagged in VAR_MATRIX_RETREAT between 1 and 99 are
+                        ' ignored.
+                        tempInt = enemyDistance.Value(tX - Left, tY - Top) - RetreatToEnmDist
 
-                        If temp = 0 Then
-                            ' Each unit's term is computed from val2 as already changed by
-                            ' earlier units, so the terms compound in list order. The divisor
-                            ' is the fourth root of the last index, taken as at least 1.
-                            ' Example: counter 8 and val2 400 give 1000 / 1.68 = 595 for an
-                            ' exact match.
-                            val2 += CInt(Math.Abs((100 + val2) * 2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        If tempInt = 0 Then
+                            ' Example: initialPower 900 and units.counter 15 give 2000/15^0.25,
+                            ' about 1016.
+                            scoreRetreatHexBonus += CInt(Math.Abs((100 + initialPower) * 2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        ElseIf tempInt = 1 Then
+                            scoreRetreatHexBonus += CInt(Math.Abs((100 + initialPower) * 0.5) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        ElseIf tempInt = -1 Then
+                            scoreRetreatHexBonus += CInt(Math.Abs((100 + initialPower) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        ElseIf tempInt >= 2 Then
+                            scoreRetreatHexBonus += CInt(Math.Abs((100 + initialPower) * 0.2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        ElseIf tempInt = -2 Then
+                            scoreRetreatHexBonus -= CInt(Math.Abs((100 + initialPower) * 0.05) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        ElseIf tempInt = -3 Then
+                            scoreRetreatHexBonus -= CInt(Math.Abs((100 + initialPower) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
+                        ElseIf tempInt <= -4 Then
+                            scoreRetreatHexBonus -= CInt(Math.Abs((100 + initialPower) * 0.25) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
-                        If temp = 1 Then
-                            val2 += CInt(Math.Abs((100 + val2) * 0.5) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
-                        End If
-                        If temp = -1 Then
-                            val2 += CInt(Math.Abs((100 + val2) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
-                        End If
-                        If temp >= 2 Then
-                            val2 += CInt(Math.Abs((100 + val2) * 0.2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
-                        End If
-                        If temp = -2 Then
-                            val2 -= CInt(Math.Abs((100 + val2) * 0.05) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
-                        End If
-                        If temp = -3 Then
-                            val2 -= CInt(Math.Abs((100 + val2) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
-                        End If
-                        If temp <= -4 Then
-                            val2 -= CInt(Math.Abs((100 + val2) * 0.25) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
-                        End If
-
-                        retParameter = retParameter & " ,DeltaRetreatHex: +" & temp.ToString
                     End If
                 End If
             Next
+
+            initialPower += scoreRetreatHexBonus
+            Log = Log & " ,DeltaRetreatHex: " & scoreRetreatHexBonus.ToString
         End If
 
-        'Making sure the AI is not making up attacks using hexes that are needed for the better core defense
         If ai.game.Data.RuleVar(428) > 0 Then
-            checkIntercept = False
-            ' Strong attack fronts skip the intercept check: stance 3 with a strength modifier
-            ' below 100, or an average strength of 4.1 or more (80 and 4.35 when zone type is
-            ' 2 or more).
-            If ai.VAR_ZONES_TYPE = 1 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 100 Or front.AverageStrength >= 4.1)) Then
-                checkIntercept = True
-            End If
-            If ai.VAR_ZONES_TYPE >= 2 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 80 Or front.AverageStrength >= 4.35)) Then
-                checkIntercept = True
-            End If
 
-            If checkIntercept = True Then
+            behindDLMsplit = False
+            ' Strong or weakened stance 3 fronts are exempt from the intercept penalty. The
+            ' thresholds are stricter under zones type 2.
+            If ai.VAR_ZONES_TYPE = 1 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 100 Or front.AverageStrength >= 4.1)) Then behindDLMsplit = True
+            If ai.VAR_ZONES_TYPE >= 2 And Not (front.Stance = DC2Enumerations.FrontStance.Offensive And (front.strengthModifier < 80 Or front.AverageStrength >= 4.35)) Then behindDLMsplit = True
 
-                interceptHigh = 0
-                interceptMid = 0
-                interceptLow = 0
+            If behindDLMsplit Then
+
+                penaltyNear = 0
+                penaltyMid = 0
+                penaltyFar = 0
                 interceptSum = 0
                 interceptCount = 0
 
                 For i = 0 To MoveList.Counter
-                    If MoveList.Move(i).MoveTo.onmap = True Then
 
-                        unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                    If MoveList.Move(i).MoveTo.onmap Then
 
-                        unitX = MoveList.Move(i).MoveTo.x
-                        unitY = MoveList.Move(i).MoveTo.y
+                        tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                        posX = MoveList.Move(i).MoveTo.x
+                        posY = MoveList.Move(i).MoveTo.y
 
-                        tempBool1 = False
-                        If unitX > -1 And unitY > -1 Then
-                            ' Destinations on assured-owner terrain, on a bridge, at a 3-road
-                            ' junction, or held by a defensive-line unit are exempt from the
-                            ' intercept penalty.
-                            If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(unitX, unitY).LandscapeType).FuzzyOwnerAssured = True Then
-                                tempBool1 = True
-                            End If
-                            If ai.game.HandyFunctionsObj.HasHexBridge(unitX, unitY, 0) = True Then
-                                tempBool1 = True
-                            End If
-                            If ai.game.HandyFunctionsObj.HexRoadCount(unitX, unitY, 0) >= 3 Then
-                                tempBool1 = True
-                            End If
+                        behindDLM2 = False
+                        If posX > -1 And posY > -1 Then
+                            ' Hexes with assured ownership, bridges or three or more roads,
+                            ' defensive-line units, and stance 2 hexes ringed by three or more
+                            ' enemy neighbours count as covered. An off-map neighbour adds 2 and
+                            ' always marks the hex covered.
+                            If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(posX, posY).LandscapeType).FuzzyOwnerAssured Then behindDLM2 = True
+                            If ai.game.HandyFunctionsObj.HasHexBridge(posX, posY, 0) Then behindDLM2 = True
+                            If ai.game.HandyFunctionsObj.HexRoadCount(posX, posY, 0) >= 3 Then behindDLM2 = True
                         End If
 
-                        If ai.game.Data.UnitObj(unitNr).defLineModeHisID <> -1 Then
-                            tempBool1 = True
+                        If ai.game.Data.UnitObj(tempUnr).defLineModeHisID <> -1 Then
+                            behindDLM2 = True
                         End If
 
                         If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 Then
-                            temp4 = 0
-                            temp5 = 0
-                            For udr = 1 To 6
-                                loc = ai.game.HandyFunctionsObj.HexNeighbour(unitX, unitY, 0, udr)
-                                If loc.onmap = True Then
-                                    If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).Regime <> ai.game.Data.Turn Then
-                                        If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).UnitCounter > -1 Then
-                                            temp4 += 1
+                            tempInt4 = 0
+                            tempInt5 = 0
+                            For k = 1 To 6
+                                nb = ai.game.HandyFunctionsObj.HexNeighbour(posX, posY, 0, k)
+                                If nb.onmap Then
+                                    If ai.game.Data.MapObj(0).HexObj(nb.x, nb.y).Regime <> ai.game.Data.Turn Then
+                                        If ai.game.Data.MapObj(0).HexObj(nb.x, nb.y).UnitCounter > -1 Then
+                                            tempInt4 += 1
                                         End If
                                     End If
                                 Else
-                                    ' In this count an off-map neighbour weighs 2 and exempts
-                                    ' the move by itself, as does having 3 or more occupied
-                                    ' hexes of another regime around it.
-                                    temp4 += 2
-                                    temp5 += 1
+                                    tempInt4 += 2
+                                    tempInt5 += 1
                                 End If
                             Next
-                            If temp4 >= 3 Or temp5 > 0 Then tempBool1 = True
+                            If tempInt4 >= 3 Or tempInt5 > 0 Then behindDLM2 = True
                         End If
 
-                        If tempBool1 = False Then
+                        If Not behindDLM2 Then
 
-                            ' Severity is 5 minus the enemy distance capped at 4. A distance
-                            ' of 1 gives 4 and a distance of 4 or more gives 1. A distance of
-                            ' 0 makes temp4 zero, and the move is skipped.
-                            temp4 = Math.Min(4, enemyDistance.Value(GetMatrixX(unitX), unitY - Top))
+                            ' Exposure is 5 minus the enemy distance capped at 4. Example:
+                            ' distance 1 gives 4 and distance 4 gives 1, and distance 0 gives no
+                            ' penalty.
+                            tempInt4 = Math.Min(4, enemyDistance.Value(GetMatrixX(posX), posY - Top))
 
                             If EnemyUnitCounter > -1 Then
-                                ' EnemyMoveLimit exists only when EnemyUnitCounter > -1, as it
-                                ' is built only then. Severity drops to 0 when the enemy can
-                                ' hardly reach the unit's current hex, or reaches it with less
-                                ' than a third of its reach at the destination.
-                                If EnemyMoveLimit.Value(ai.game.Data.UnitObj(unitNr).X - Left, ai.game.Data.UnitObj(unitNr).Y - Top) < 2 Then
-                                    temp4 = 0
-                                ElseIf EnemyMoveLimit.Value(ai.game.Data.UnitObj(unitNr).X - Left, ai.game.Data.UnitObj(unitNr).Y - Top) < EnemyMoveLimit.Value(unitX - Left, unitY - Top) / 3 Then
-                                    temp4 = 0
+                                ' No penalty when the enemy can barely reach the unit's origin, or
+                                ' reaches it far less than the destination.
+                                If EnemyMoveLimit.Value(ai.game.Data.UnitObj(tempUnr).X - Left, ai.game.Data.UnitObj(tempUnr).Y - Top) < 2 Then
+                                    tempInt4 = 0
+                                ElseIf EnemyMoveLimit.Value(ai.game.Data.UnitObj(tempUnr).X - Left, ai.game.Data.UnitObj(tempUnr).Y - Top) < EnemyMoveLimit.Value(posX - Left, posY - Top) / 3 Then
+                                    tempInt4 = 0
                                 End If
                             End If
 
-                            If temp4 > 0 And temp4 < 5 Then
-                                temp4 = 5 - temp4
+                            If tempInt4 > 0 And tempInt4 < 5 Then
 
-                                temp5 = GetAverageOffensiveMod2(unitNr)
+                                tempInt4 = 5 - tempInt4
+                                tempInt5 = GetAverageOffensiveMod2(tempUnr)
 
-                                ' The unit's current hex must still be within 25% supply range
-                                ' after the reply and must have been in range before it.
-                                ' Negative offensive mods multiply severity by up to 4.
-                                If tempMatrix2.Value(GetMatrixX(ai.game.Data.UnitObj(unitNr).X), ai.game.Data.UnitObj(unitNr).Y - Top) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                    temp4 = 0
-                                ElseIf initialSupply.Value(GetMatrixX(ai.game.Data.UnitObj(unitNr).X), ai.game.Data.UnitObj(unitNr).Y - Top) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                    If temp5 < -50 Then
-                                        temp4 *= 4
-                                    ElseIf temp5 < -25 Then
-                                        temp4 *= 2
-                                    ElseIf temp5 < -5 Then
-                                        temp4 = CInt(temp4 * 1.33)
+                                ' Exposure is zeroed for origins beyond 25% supply range after the
+                                ' simulation, and for origins that were already beyond it before
+                                ' the reply. Otherwise a weak offensive modifier multiplies it by
+                                ' up to 4.
+                                If transformedSupply.Value(GetMatrixX(ai.game.Data.UnitObj(tempUnr).X), ai.game.Data.UnitObj(tempUnr).Y - Top) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                                    tempInt4 = 0
+                                ElseIf supplyBeforeEnemyMove.Value(GetMatrixX(ai.game.Data.UnitObj(tempUnr).X), ai.game.Data.UnitObj(tempUnr).Y - Top) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                                    If tempInt5 < -50 Then
+                                        tempInt4 = tempInt4 * 4
+                                    ElseIf tempInt5 < -25 Then
+                                        tempInt4 = tempInt4 * 2
+                                    ElseIf tempInt5 < -5 Then
+                                        tempInt4 = CInt(tempInt4 * 1.33)
                                     End If
                                 Else
-                                    temp4 = 0
+                                    tempInt4 = 0
                                 End If
 
-                                If MoveList.Move(i).AttackOn.onmap = True Then
-                                    ' An attack halves severity, rounded up. Example: 4
-                                    ' becomes 2 and 1 stays 1.
-                                    temp4 = CInt(Math.Ceiling(temp4 / 2))
+                                If MoveList.Move(i).AttackOn.onmap Then
+                                    tempInt4 = CInt(Math.Ceiling(tempInt4 / 2))
                                 End If
 
-                                If temp4 > 0 Then
-                                    ' The sum and count are taken before the pressure
-                                    ' adjustment below, so the average can include moves whose
-                                    ' band contribution is later cut to 0.
-                                    interceptSum += temp4
+                                If tempInt4 > 0 Then
+
+                                    interceptSum += tempInt4
                                     interceptCount += 1
 
-                                    temp = front.units.FindUnrSlot(unitNr)
+                                    tempInt = front.units.FindUnrSlot(tempUnr)
+                                    tempInt2 = ai.game.HandyFunctionsObj.GetLowestAp(tempUnr, False)
 
-                                    temp2 = ai.game.HandyFunctionsObj.GetLowestAp(unitNr, False)
-
-                                    If temp > -1 Then
-                                        temp3 = MoveCostMove(temp).Value(GetMatrixX(unitX), unitY - Top)
-                                        ' temp2 becomes the AP left after the move. It uses
-                                        ' MoveCostMove for front units and MoveCostArtMove for
-                                        ' artillery.
-                                        temp2 -= temp3
+                                    If tempInt > -1 Then
+                                        tempInt3 = MoveCostMove(tempInt).Value(GetMatrixX(posX), posY - Top)
+                                        tempInt2 = tempInt2 - tempInt3
                                     Else
-                                        temp = front.artUnits.FindUnrSlot(unitNr)
-                                        If temp > -1 Then
-                                            temp3 = MoveCostArtMove(temp).Value(GetMatrixX(unitX), unitY - Top)
-                                            temp2 -= temp3
+                                        tempInt = front.artUnits.FindUnrSlot(tempUnr)
+
+                                        If tempInt > -1 Then
+                                            tempInt3 = MoveCostArtMove(tempInt).Value(GetMatrixX(posX), posY - Top)
+                                            tempInt2 = tempInt2 - tempInt3
                                         End If
                                     End If
 
-                                    'Doesn't pass half range or 5 percent of ap
-                                    If enemyPressureFull.Value(GetMatrixX(unitX), unitY - Top) < 5 Then
-                                        temp4 = 0
-                                    ElseIf enemyPressureFull.Value(GetMatrixX(unitX), unitY - Top) < 25 Then
-                                        temp4 = 1
-                                    ElseIf enemyPressureFull.Value(GetMatrixX(unitX), unitY - Top) < 50 Then
-                                        temp4 = CInt(temp4 / 2)
+                                    ' Destination pressure below 5 removes exposure, below 25 sets
+                                    ' it to 1, and below 50 halves it.
+                                    If enemyPressureFull.Value(GetMatrixX(posX), posY - Top) < 5 Then
+                                        tempInt4 = 0
+                                    ElseIf enemyPressureFull.Value(GetMatrixX(posX), posY - Top) < 25 Then
+                                        tempInt4 = 1
+                                    ElseIf enemyPressureFull.Value(GetMatrixX(posX), posY - Top) < 50 Then
+                                        tempInt4 = CInt(tempInt4 / 2)
                                     End If
 
-                                    ' The band follows the remaining AP measured in
-                                    ' RuleVar(428) units. 20 or more is low, 10 or more is
-                                    ' mid, and anything less is high.
-                                    If temp > -1 Then
-                                        If temp2 >= ai.game.Data.RuleVar(428) * 20 Then
-                                            interceptLow += temp4
-                                        ElseIf temp2 >= ai.game.Data.RuleVar(428) * 10 Then
-                                            interceptMid += temp4
+                                    If tempInt > -1 Then
+                                        ' Remaining AP after the move sorts the unit into far, mid
+                                        ' or near bands, in units of RuleVar 428.
+                                        If tempInt2 >= (ai.game.Data.RuleVar(428) * 20) Then
+                                            penaltyFar += tempInt4
+                                        ElseIf tempInt2 >= (ai.game.Data.RuleVar(428) * 10) Then
+                                            penaltyMid += tempInt4
                                         Else
-                                            interceptHigh += temp4
+                                            penaltyNear += tempInt4
                                         End If
                                     End If
 
@@ -1981,952 +2376,932 @@ Partial Public Class AITheater
                     End If
                 Next
 
-                If interceptHigh > 0 Or interceptMid > 0 Or interceptLow > 0 Then
-                    ' Reaching this line means some band is positive, which needs at least one
-                    ' counted move. The division by interceptCount and by the band sum below
-                    ' are therefore never by zero.
+                If penaltyNear > 0 Or penaltyMid > 0 Or penaltyFar > 0 Then
                     interceptSum = CInt(interceptSum / interceptCount)
+                    interceptBase = Math.Max(15.0!, Math.Abs(initialPower / 24.0!))
 
-                    reductor = Math.Max(15.0F, Math.Abs(val2 / 24))
-                    ReducedByAttTaken = 0
-
-                    reductor *= interceptSum
-
+                    pointScoreBonus2 = 0
+                    interceptBase *= interceptSum
                     If front.Stance = DC2Enumerations.FrontStance.Defensive And interceptSum > 3 Then
-                        reductor *= 2
+                        interceptBase = interceptBase * 2
+                    End If
+                    ' Only the nearest non-empty band counts, divided by all banded moves.
+                    ' Example: base 100 times average exposure 3, with 2 near and 1 mid, gives
+                    ' 300*2/3 = 200.
+                    If penaltyNear > 0 Then
+                        pointScoreBonus2 += interceptBase * penaltyNear
+                    ElseIf penaltyMid > 0 Then
+                        pointScoreBonus2 += interceptBase * 0.5! * penaltyMid
+                    ElseIf penaltyFar > 0 Then
+                        pointScoreBonus2 += interceptBase * 0.2! * penaltyFar
                     End If
 
-                    If interceptHigh > 0 Then
-                        ReducedByAttTaken += reductor * interceptHigh
-                    ElseIf interceptMid > 0 Then
-                        ReducedByAttTaken += reductor * 0.5F * interceptMid
-                    ElseIf interceptLow > 0 Then
-                        ReducedByAttTaken += reductor * 0.2F * interceptLow
+                    pointScoreBonus2 /= (penaltyNear + penaltyMid + penaltyFar)
+                    If tempvolume Then
+                        pointScoreBonus2 *= 2
                     End If
-
-                    ' Only the most severe non-empty band is charged, averaged over all band
-                    ' points. Example: reductor 200 (val2 4800) times an average of 3 gives
-                    ' 600. With high 3 and mid 2: 600 * 3 / 5 = 360.
-                    ReducedByAttTaken /= (interceptHigh + interceptMid + interceptLow)
-
-                    If doDefaultScore = True Then ReducedByAttTaken *= 2
-
-                    retParameter = retParameter & " ,InterceptOplostPenalty: -" & ReducedByAttTaken.ToString
-
-                    val2 -= ReducedByAttTaken
+                    Log = Log & " ,InterceptOplostPenalty: -" & pointScoreBonus2.ToString
+                    initialPower -= pointScoreBonus2
                 End If
             End If
         End If
 
-        'Making sure AI does not attack with OWN units in case of (partial) encirclement
-        val2BeforeProtection = val2
-        unitListPass = 1
-        'loop first art then normal units
-        Do
-            If unitListPass = 1 Then baUnitList = front.artUnits
-            If unitListPass = 2 Then baUnitList = front.units
+        ftempInt = initialPower
 
-            For udr = 0 To baUnitList.counter
-                unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(baUnitList.AIid(udr))
-                If unitNr > -1 Then
-                    unitX = ai.game.Data.UnitObj(unitNr).X
-                    unitY = ai.game.Data.UnitObj(unitNr).Y
+        For listPass = 1 To 2
 
-                    If isUnitThatNeedsProtection(unitNr) = True Then
-                        temp = 0
-                        temp4 = 0
+            If listPass = 1 Then unitList = front.artUnits
+            If listPass = 2 Then unitList = front.units
+            For k = 0 To unitList.counter
+                tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(unitList.AIid(k))
+                If tempUnr > -1 AndAlso isUnitThatNeedsProtection(tempUnr) Then
 
-                        For i = 0 To MoveList.Counter
-                            ' The protected unit's position becomes the destination of its
-                            ' move, if it has one.
-                            If MoveList.Move(i).MoveTo.onmap = True AndAlso unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid) Then
-                                unitX = MoveList.Move(i).MoveTo.x
-                                unitY = MoveList.Move(i).MoveTo.y
-                            End If
-                        Next
+                    tempInt = 0
+                    tempInt4 = 0
+                    posX = ai.game.Data.UnitObj(tempUnr).X
+                    posY = ai.game.Data.UnitObj(tempUnr).Y
 
-                        For i = 0 To MoveList.Counter
-                            temp5 = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
-                            If isUnitThatProtects(unitNr, temp5) = True AndAlso MoveList.Move(i).MoveTo.onmap = True Then
-                                temp2 = MoveList.Move(i).MoveTo.x
-                                temp3 = MoveList.Move(i).MoveTo.y
+                    For i = 0 To MoveList.Counter
+                        If MoveList.Move(i).MoveTo.onmap AndAlso tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid) Then
+                            posX = MoveList.Move(i).MoveTo.x
+                            posY = MoveList.Move(i).MoveTo.y
+                        End If
+                    Next
 
-                                If temp2 = unitX And temp3 = unitY Then
-                                    temp += ai.game.Data.UnitObj(temp5).TempUnitPowerAbs
-                                End If
-                            End If
-                        Next
-
-                        For j = 0 To ai.game.Data.MapObj(0).HexObj(unitX, unitY).UnitCounter
-                            temp5 = ai.game.Data.MapObj(0).HexObj(unitX, unitY).UnitList(j)
-                            ' Protectors already on that hex count only if they have no move
-                            ' of their own in this list. Moving protectors were counted in the
-                            ' loop above.
-                            If isUnitThatProtects(unitNr, temp5) = True AndAlso (ai.game.Data.UnitObj(temp5).X = unitX And ai.game.Data.UnitObj(temp5).Y = unitY) Then
-                                For i = 0 To MoveList.Counter
-                                    If MoveList.Move(i).MoveTo.onmap = True AndAlso temp5 = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid) Then
-                                        temp5 = -1
-                                        Exit For
-                                    End If
-                                Next
-                                If temp5 > -1 Then
-                                    temp += ai.game.Data.UnitObj(temp5).TempUnitPowerAbs
-                                End If
-                            End If
-                        Next
-
-                        'If this line is not met, it can be assumed that all units are full protected
-                        needsProtectionScore = 0.33F
-
-                        If (GetMatrixX(unitX) <= Width And GetMatrixX(unitX) >= 0) AndAlso (unitY - Top <= Height And unitY - Top >= 0) Then
-                            If EnemyUnitCounter > -1 And Not IsNothing(EnemyMoveLimit) Then
-                                If enemyDistance.Value(GetMatrixX(unitX), unitY - Top) <= 1 And EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) > 30 Then
-                                    needsProtectionScore = 0.95F
-                                ElseIf enemyDistance.Value(GetMatrixX(unitX), unitY - Top) <= 2 And EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) > 25 Then
-                                    needsProtectionScore = 0.7F
-                                ElseIf enemyDistance.Value(GetMatrixX(unitX), unitY - Top) <= 3 And EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) > 20 Then
-                                    needsProtectionScore = 0.4F
-                                ElseIf enemyDistance.Value(GetMatrixX(unitX), unitY - Top) <= 4 And EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) > 15 Then
-                                    needsProtectionScore = 0.2F
-                                ElseIf enemyDistance.Value(GetMatrixX(unitX), unitY - Top) <= 5 And EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) > 10 Then
-                                    needsProtectionScore = 0.05F
-                                ElseIf enemyDistance.Value(GetMatrixX(unitX), unitY - Top) <= 6 And EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) > 5 Then
-                                    needsProtectionScore = 0.01F
-                                Else
-                                    needsProtectionScore = 0
-                                End If
-                            Else
-                                needsProtectionScore = 0
+                    ' Protection is the power of protecting units moving into the unit's final hex
+                    ' plus protectors already there that do not move.
+                    For i = 0 To MoveList.Counter
+                        tempInt5 = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                        If isUnitThatProtects(tempUnr, tempInt5) AndAlso MoveList.Move(i).MoveTo.onmap Then
+                            tempInt2 = MoveList.Move(i).MoveTo.x
+                            tempInt3 = MoveList.Move(i).MoveTo.y
+                            If tempInt2 = posX And tempInt3 = posY Then
+                                tempInt += ai.game.Data.UnitObj(tempInt5).TempUnitPowerAbs
                             End If
                         End If
-
-                        ' A unit that really needs protection but scores below 0.05 falls to
-                        ' the milder branch below.
-                        If isUnitThatReallyNeedsProtection(unitNr) = True And needsProtectionScore >= 0.05 Then
-
-                            ' Units that really need protection take an eightfold score, cut
-                            ' when EnemyMoveLimit is 30 or less. Example: distance 1 with
-                            ' reach 35 gives 0.95 * 8 = 7.6.
-                            needsProtectionScore *= 8
-
-                            If EnemyUnitCounter > -1 Then
-                                If EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 2 Then
-                                    needsProtectionScore = CSng(needsProtectionScore * 0.33)
-                                ElseIf EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 10 Then
-                                    needsProtectionScore = CSng(needsProtectionScore * 0.5)
-                                ElseIf EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 20 Then
-                                    needsProtectionScore = CSng(needsProtectionScore * 0.66)
-                                ElseIf EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 30 Then
-                                    needsProtectionScore = CSng(needsProtectionScore * 0.8)
+                    Next
+                    For j = 0 To ai.game.Data.MapObj(0).HexObj(posX, posY).UnitCounter
+                        tempInt5 = ai.game.Data.MapObj(0).HexObj(posX, posY).UnitList(j)
+                        If isUnitThatProtects(tempUnr, tempInt5) AndAlso (ai.game.Data.UnitObj(tempInt5).X = posX And ai.game.Data.UnitObj(tempInt5).Y = posY) Then
+                            For i = 0 To MoveList.Counter
+                                If MoveList.Move(i).MoveTo.onmap AndAlso tempInt5 = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid) Then
+                                    tempInt5 = -1
+                                    Exit For
                                 End If
+                            Next
+                            If tempInt5 > -1 Then tempInt += ai.game.Data.UnitObj(tempInt5).TempUnitPowerAbs
+                        End If
+                    Next
+
+                    protWeight = 0.33!
+                    ' The weight defaults to 0.33 when the hex lies outside the matrix. Inside it,
+                    ' the weight comes from enemy distance and reach.
+                    If (GetMatrixX(posX) <= Width And GetMatrixX(posX) >= 0) AndAlso (posY - Top <= Height And posY - Top >= 0) Then
+                        If EnemyUnitCounter > -1 And Not IsNothing(EnemyMoveLimit) Then
+                            If enemyDistance.Value(GetMatrixX(posX), posY - Top) <= 1 And EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) > 3 Then
+                                protWeight = 0.95!
+                            ElseIf enemyDistance.Value(GetMatrixX(posX), posY - Top) <= 2 And EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) > 7 Then
+                                protWeight = 0.7!
+                            ElseIf enemyDistance.Value(GetMatrixX(posX), posY - Top) <= 3 And EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) > 12 Then
+                                protWeight = 0.4!
+                            ElseIf enemyDistance.Value(GetMatrixX(posX), posY - Top) <= 4 And EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) > 17 Then
+                                protWeight = 0.2!
+                            ElseIf enemyDistance.Value(GetMatrixX(posX), posY - Top) <= 5 And EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) > 20 Then
+                                protWeight = 0.05!
+                            ElseIf enemyDistance.Value(GetMatrixX(posX), posY - Top) <= 6 And EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) > 25 Then
+                                protWeight = 0.01!
+                            Else
+                                protWeight = 0
                             End If
                         Else
-                            If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                                needsProtectionScore = CSng(needsProtectionScore * 0.25)
-                            Else
-                                needsProtectionScore = CSng(needsProtectionScore * 0.5)
-                            End If
-                            If EnemyUnitCounter > -1 Then
-                                If EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 2 Then
-                                    needsProtectionScore = 0
-                                ElseIf EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 10 Then
-                                    needsProtectionScore /= 8
-                                ElseIf EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 20 Then
-                                    needsProtectionScore /= 4
-                                ElseIf EnemyMoveLimit.Value(GetMatrixX(unitX), unitY - Top) <= 30 Then
-                                    needsProtectionScore /= 2
-                                End If
+                            protWeight = 0
+                        End If
+                    End If
+
+                    ' When tempInt5 is still non-negative after the scans above, low enemy
+                    ' pressure relative to the unit's power caps the weight.
+                    If tempInt5 > -1 Then
+                        If EnemyPressure.Value(GetMatrixX(posX), posY - Top) < ai.game.Data.UnitObj(tempUnr).TempUnitPowerAbs * 0.66 Then
+                            protWeight = Min(0.15!, protWeight)
+                        ElseIf EnemyPressure.Value(GetMatrixX(posX), posY - Top) < ai.game.Data.UnitObj(tempUnr).TempUnitPowerAbs * 1 Then
+                            protWeight = Min(0.3!, protWeight)
+                        ElseIf EnemyPressure.Value(GetMatrixX(posX), posY - Top) < ai.game.Data.UnitObj(tempUnr).TempUnitPowerAbs * 1.5 Then
+                            protWeight = Min(0.45!, protWeight)
+                        ElseIf EnemyPressure.Value(GetMatrixX(posX), posY - Top) < ai.game.Data.UnitObj(tempUnr).TempUnitPowerAbs * 2 Then
+                            protWeight = Min(0.7!, protWeight)
+                        End If
+                    End If
+
+                    ' Units that really need protection weigh eight times as much, a third of that
+                    ' for absolute top units, and are damped where enemy reach is low. Other units
+                    ' are quartered or halved and can drop to zero.
+                    If isUnitThatReallyNeedsProtection(tempUnr) And protWeight >= 0.05 Then
+
+                        protWeight *= 8
+
+                        If ai.game.Data.UnitObj(tempUnr).TempTopUnitAbsolute Then
+                            protWeight /= 3
+                        End If
+                        If EnemyUnitCounter > -1 Then
+                            If EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 2 Then
+                                protWeight = CSng(protWeight * 0.33)
+                            ElseIf EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 10 Then
+                                protWeight = CSng(protWeight * 0.5)
+                            ElseIf EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 20 Then
+                                protWeight = CSng(protWeight * 0.66)
+                            ElseIf EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 30 Then
+                                protWeight = CSng(protWeight * 0.8)
                             End If
                         End If
+                    Else
 
-                        protectionBase = needsProtectionScore
-
-                        temp2 = ai.game.Data.UnitObj(unitNr).TempUnitPowerAbs
-
-                        needsProtectionScore /= 2
-
-                        If needsProtectionScore > 0 And temp2 > 0 Then
-                            If temp > 0 Then
-                                ' Protection of more than twice the unit's power removes the
-                                ' penalty. Example with no protector, power 500 and score 7.6:
-                                ' 0.1 * 500 * 3.8 + 200 * 7.6 = 1710 off val2.
-                                If temp <= temp2 * 2 Then
-                                    If temp > temp2 * 1 Then
-                                        val2 -= Math.Abs(CSng(0.1 * temp2 * (needsProtectionScore * 0.1)))
-                                        val2 -= 10 * protectionBase
-                                    ElseIf temp > temp2 * 0.25 Then
-                                        val2 -= Math.Abs(CSng(0.1 * temp2 * (needsProtectionScore * 0.35)))
-                                        val2 -= 50 * protectionBase
-                                    Else
-                                        val2 -= Math.Abs(CSng(0.1 * temp2 * (needsProtectionScore * 0.7)))
-                                        val2 -= 100 * protectionBase
-                                    End If
-                                End If
-                            Else
-                                val2 -= Math.Abs(CSng(0.1 * temp2 * (needsProtectionScore * 1)))
-                                val2 -= 200 * protectionBase
+                        If front.Stance = DC2Enumerations.FrontStance.Offensive Then
+                            protWeight = CSng(protWeight * 0.25)
+                        Else
+                            protWeight = CSng(protWeight * 0.5)
+                        End If
+                        If EnemyUnitCounter > -1 Then
+                            If EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 2 Then
+                                protWeight = 0
+                            ElseIf EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 10 Then
+                                protWeight /= 8
+                            ElseIf EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 20 Then
+                                protWeight /= 4
+                            ElseIf EnemyMoveLimit.Value(GetMatrixX(posX), posY - Top) <= 30 Then
+                                protWeight /= 2
                             End If
+                        End If
+                    End If
+
+                    protWeightFull = protWeight
+                    tempInt2 = ai.game.Data.UnitObj(tempUnr).TempUnitPowerAbs
+
+                    protWeight /= 2
+
+                    If protWeight > 0 And tempInt2 > 0 Then
+
+                        If tempInt > 0 Then
+
+                            stackFactor = 1
+                            If ai.VAR_DC5_ALGO_ALLOWED = 1 AndAlso ai.game.Data.UnitObj(tempUnr).TempTopUnitAbsolute Then
+                                stackFactor = 0.5!
+                            End If
+
+                            ' With protectors over twice the unit's power there is no penalty.
+                            ' Example with no protectors, power 600 and full weight 0.4:
+                            ' 0.1*600*0.2 + 200*0.4 = 92.
+                            If tempInt > (tempInt2 * 2 * stackFactor) Then
+
+                            ElseIf tempInt > (tempInt2 * 1 * stackFactor) Then
+                                initialPower -= System.Math.Abs(CSng(0.1 * tempInt2 * (protWeight * 0.1)))
+                                initialPower -= CSng(10 * protWeightFull)
+                            ElseIf tempInt > (tempInt2 * 0.25 * stackFactor) Then
+                                initialPower -= System.Math.Abs(CSng(0.1 * tempInt2 * (protWeight * 0.35)))
+                                initialPower -= CSng(50 * protWeightFull)
+                            Else
+                                initialPower -= System.Math.Abs(CSng(0.1 * tempInt2 * (protWeight * 0.7)))
+                                initialPower -= CSng(100 * protWeightFull)
+                            End If
+
+                        Else
+                            initialPower -= System.Math.Abs(CSng(0.1 * tempInt2 * (protWeight * 1.0!)))
+                            initialPower -= CSng(200 * protWeightFull)
                         End If
                     End If
                 End If
             Next
-            unitListPass += 1
-        Loop Until unitListPass > 2
 
-        If val2 <> val2BeforeProtection Then
-            temp = CInt(val2 - val2BeforeProtection)
-            retParameter = retParameter & " ,Art(+Pz)UnitsProtection: " & temp.ToString
+        Next
+
+        If initialPower <> ftempInt Then
+            tempInt = CInt(CSng(initialPower - ftempInt))
+            Log = Log & " ,Art(+Pz)UnitsProtection: " & tempInt.ToString
         End If
 
         For i = 0 To MoveList.Counter
 
-            moveStep = 1
-            Do
-                unitNr = -1
+            ' Pass 1 scores movement and pass 2 scores attacks. A later entry for the same unit
+            ' resets tempUnr, so only the unit's last move or attack is scored.
+            For scorePass = 1 To 2
+                tempUnr = -1
 
-                If moveStep = 1 And MoveList.Move(i).MoveTo.onmap = True Then
-                    realX2 = GetMatrixX(MoveList.Move(i).MoveTo.x)
-                    realY2 = MoveList.Move(i).MoveTo.y - Top
-                    unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                If scorePass = 1 And MoveList.Move(i).MoveTo.onmap Then
+
+                    tX = GetMatrixX(MoveList.Move(i).MoveTo.x)
+                    tY = MoveList.Move(i).MoveTo.y - Top
+
+                    tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
                     For j = i + 1 To MoveList.Counter
-                        ' A later entry for the same unit supersedes this one, so only the
-                        ' last move and the last attack of each unit are scored. A later move
-                        ' counts here only if it has no attack.
-                        If unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(j).UnitAIid) AndAlso (MoveList.Move(j).MoveTo.onmap = True And MoveList.Move(j).AttackOn.onmap = False) Then
-                            unitNr = -1
+                        If tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(j).UnitAIid) AndAlso (MoveList.Move(j).MoveTo.onmap And Not MoveList.Move(j).AttackOn.onmap) Then
+                            tempUnr = -1
                         End If
                     Next
-                End If
-                If moveStep = 2 And MoveList.Move(i).AttackOn.onmap = True Then
-                    realX2 = GetMatrixX(MoveList.Move(i).AttackOn.x)
-                    realY2 = MoveList.Move(i).AttackOn.y - Top
-                    unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
 
+                End If
+
+                If scorePass = 2 And MoveList.Move(i).AttackOn.onmap Then
+
+                    tX = GetMatrixX(MoveList.Move(i).AttackOn.x)
+                    tY = MoveList.Move(i).AttackOn.y - Top
+
+                    tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
                     For j = i + 1 To MoveList.Counter
-                        If unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(j).UnitAIid) AndAlso MoveList.Move(j).AttackOn.onmap = True Then
-                            unitNr = -1
+                        If tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(j).UnitAIid) AndAlso MoveList.Move(j).AttackOn.onmap Then
+                            tempUnr = -1
                         End If
                     Next
+
                 End If
 
-                If unitNr > -1 Then
+                If tempUnr > -1 Then
 
-                    'Check for Overstacking of hex if unit stays (penalty)
-                    If unitNr > -1 And MoveList.Move(i).AttackOn.onmap = False Then
-
-                        ' Example: stack 150 against regular 100, val2 1000 and counter 3 give
-                        ' 25 + CInt(500 / 1.73) = 314.
-                        temp = ai.game.HandyFunctionsObj.GetHexStackPts(GetRealX(realX2), realY2 + Top, 0) + ai.game.HandyFunctionsObj.GetUnitStackPts(unitNr)
-                        If temp > ai.VAR_HEX_STACK_REGULAR Then
-                            retParameter = retParameter & "*OverStack: -" & (25 + CInt(Math.Abs(val2 * (temp / ai.VAR_HEX_STACK_REGULAR - 1)) / Math.Sqrt(Math.Max(1, front.units.counter)))).ToString
-                            val2 -= 25 + CInt(Math.Abs(val2 * (temp / ai.VAR_HEX_STACK_REGULAR - 1)) / Math.Sqrt(Math.Max(1, front.units.counter)))
-                        End If
-                    End If
-
-                    If unitNr > -1 Then
-                        If front.DefensiveZone > 0 And Not (ai.VAR_MATRIX_ZONES.Value(ai.game.Data.UnitObj(unitNr).X, ai.game.Data.UnitObj(unitNr).Y) + 1000000 = front.FrontID) Then
-                            If ai.VAR_MATRIX_ZONES.Value(GetRealX(realX2), realY2 + Top) + 1000000 = front.FrontID Then
-                                ' Entering the zone from outside earns a flat bonus. Otherwise
-                                ' each hex gained toward the zone's average coordinate earns
-                                ' 400 + 20% of |Score|. Example: 6 hexes to 4 with Score 1000
-                                ' gives +1200. Moving away gives a negative amount.
-                                val2 += 1000 + CInt(Math.Abs(Score) * 0.3)
-                            Else
-                                tempCoord = front.GetAverageFrontCoordinate(front.FrontID - 1000000)
-                                temp = ai.game.HandyFunctionsObj.Distance(realX2 + Left, realY2 + Top, 0, tempCoord.x, tempCoord.y, 0, 9999)
-                                temp2 = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(unitNr).X, ai.game.Data.UnitObj(unitNr).Y, 0, tempCoord.x, tempCoord.y, 0, 9999)
-
-                                val2 += (temp2 - temp) * (400 + CInt(Math.Abs(Score) * 0.2))
-                            End If
-                        End If
-
-                        If front.DefensiveZone > 0 And ai.VAR_MATRIX_ZONES.Value(ai.game.Data.UnitObj(unitNr).X, ai.game.Data.UnitObj(unitNr).Y) + 1000000 = front.FrontID AndAlso ai.VAR_MATRIX_ZONES.Value(GetRealX(realX2), realY2 + Top) + 1000000 <> front.FrontID Then
-                            val2 -= 600 + CInt(Math.Abs(Score) * 0.3)
-                        End If
-                    End If
-
-                    If unitNr > -1 And realX2 <= Width And realY2 <= Height Then
-
-                        origX = GetMatrixX(ai.game.Data.UnitObj(unitNr).X)
-                        origY = ai.game.Data.UnitObj(unitNr).Y - Top
-
-                        temp = retreatBackup.Value(origX, origY)
-                        ' A retreatBackup value of 0 is read as 100 on both ends.
-                        If temp = 0 Then temp = 100
-
-                        temp2 = retreatBackup.Value(realX2, realY2)
-                        If temp2 = 0 Then temp2 = 100
-
-                        'ONLY DEFENSIVE UNITS FLANKS DO GO OUT!
-                        If front.sandUsage = False AndAlso (front.FrontType = 1 And front.Stance = DC2Enumerations.FrontStance.Defensive) AndAlso (FrontArea.Value(origX, origY) = front.FrontID And FrontArea.Value(realX2, realY2) = front.FrontID) Then
-                            If temp <= 50 And temp2 >= 200 Then
-                                retParameter = retParameter & "*MoveFromIdealHoldIntoBIGRetreatProne: -" & (225 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                val2 -= 225 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
-                            ElseIf temp <= 50 And temp2 > temp Then
-                                retParameter = retParameter & "*MoveToMoreRetreatProne: -" & (25 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                val2 -= 25 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
-                            ElseIf temp > temp2 Then
-                                retParameter = retParameter & "*MoveIntoLessRetreatProne: " & (temp - temp2 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                val2 += temp - temp2 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
-                            ElseIf temp = temp2 And temp = 25 And ai.game.Data.MapObj(0).HexObj(GetRealX(origX), origY + Top).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(GetRealX(realX2), realY2 + Top).UnitCounter = -1 Then
-                                retParameter = retParameter & "*MoveFrom25to25: " & (75 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                val2 += 75 + CInt(Math.Abs(val2 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
-                            End If
-                        End If
-
-                        If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).LandscapeType).FuzzyOwnerAssured = True Then
-                            If ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).Regime <> ai.game.Data.Turn Then
-                                'if you move into, menace or capture...
-                                If (Owner.Value(realX2, realY2) = 1 Or moveStep = 2) AndAlso (tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Or moveStep = 2) Then
-                                    ' The hex value is AIVP + 9 + VP. It is divided by 7
-                                    ' (rounded up) when enemy-held, or by 25 when own and
-                                    ' supplied, then square-rooted. Example: AIVP 40 and VP 5
-                                    ' on an enemy hex give ceil(54/7) = 8, rounding to 3, for
-                                    ' +450 plus a share of val2.
-                                    temp3 = ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(realX2 + Left, realY2 + Top) + 9 + ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).VP
-                                    If Owner.Value(realX2, realY2) <> 1 Then
-                                        temp3 = CInt(Math.Ceiling(temp3 / 7))
-                                    ElseIf tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                        temp3 = CInt(Math.Ceiling(temp3 / 25))
-                                    End If
-
-                                    If temp3 > 0 Then
-                                        temp3 = CInt(Math.Sqrt(temp3))
-
-                                        retParameter = retParameter & "*Menace/Capture NonFuzzyHex: +" & (temp3 * 150 + CInt(Math.Abs(val2 * (0.15 * temp3)) / (front.units.counter + 1))).ToString
-                                        val2 += temp3 * 150 + CInt(Math.Abs(val2 * (0.15 * temp3)) / (front.units.counter + 1))
+                    ' Over-stack check for the destination hex. It starts from the hex's present
+                    ' stack points, subtracts every moving unit that stands there now and adds
+                    ' every unit whose move ends there. Each unit is counted once by its last list
+                    ' entry, because the HashSet rejects repeats and the list is scanned from the
+                    ' end. Air and air-transport moves are ignored.
+                    If tempUnr > -1 AndAlso Not MoveList.Move(i).AttackOn.onmap AndAlso Not MoveList.Move(i).IsAir AndAlso Not MoveList.Move(i).IsTransportAir Then
+                        x3 = GetRealX(tX)
+                        y3 = tY + Top
+                        countedUnitIds = New HashSet(Of Integer)
+                        baseIsOutstacked = False
+                        tempInt = ai.game.HandyFunctionsObj.GetHexStackPts(x3, y3, 0)
+                        For k = MoveList.Counter To 0 Step -1
+                            moveObj = MoveList.Move(k)
+                            If moveObj.MoveTo.onmap Then
+                                ' moves by air or air transport are not counted in the unit's hex
+                                If moveObj.IsAir Then Continue For
+                                If moveObj.IsTransportAir Then Continue For
+                                If Not countedUnitIds.Add(moveObj.UnitAIid) Then Continue For
+                                tempUnr2 = ai.game.HandyFunctionsObj.GetUnitByAIid(moveObj.UnitAIid)
+                                If tempUnr2 >= 0 Then
+                                    stackPts = ai.game.HandyFunctionsObj.GetUnitStackPts(tempUnr2)
+                                    If ai.game.Data.UnitObj(tempUnr2).X = x3 AndAlso ai.game.Data.UnitObj(tempUnr2).Y = y3 Then tempInt -= stackPts
+                                    If moveObj.MoveTo.x = x3 AndAlso moveObj.MoveTo.y = y3 Then
+                                        tempInt += stackPts
+                                        ' When a lower-index move without an attack also ends in
+                                        ' this hex, this move is not charged, so a crowded hex is
+                                        ' penalised once by its first mover in list order.
+                                        If k < i AndAlso Not moveObj.AttackOn.onmap Then baseIsOutstacked = True
                                     End If
                                 End If
                             End If
-                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive And moveStep = 2) AndAlso ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(realX2 + Left, realY2 + Top).UnitCounter > -1 Then
-                            'How much can you gain?
-                            temp3 = 1
-                            If ai.game.HandyFunctionsObj.HasHexBridge(realX2 + Left, realY2 + Top, 0) = True Then
-                                temp3 = 16
-                            ElseIf ai.game.HandyFunctionsObj.HasHexBrokenBridge(realX2 + Left, realY2 + Top, 0) = True Then
-                                temp3 = 9
+                        Next
+                        If Not baseIsOutstacked AndAlso ai.VAR_HEX_STACK_REGULAR > 0 AndAlso tempInt > ai.VAR_HEX_STACK_REGULAR Then
+                            ' Example: VAR_HEX_STACK_REGULAR 100, stack 150, initialPower 3000 and
+                            ' units.counter 8 give 25 + 3000*0.5/sqrt(8), about 555.
+                            overStackPenalty = 25 + CInt(Math.Abs(initialPower * ((tempInt / ai.VAR_HEX_STACK_REGULAR) - 1)) / Math.Sqrt(Math.Max(1, front.units.counter)))
+
+                            Log = Log & "*OverStack: -" & overStackPenalty.ToString
+                            initialPower -= overStackPenalty
+                        End If
+                    End If
+
+                    If tempUnr > -1 Then
+                        If front.DefensiveZone > 0 And Not (ai.VAR_MATRIX_ZONES.Value(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y) + 1000000 = front.FrontID) Then
+                            If ai.VAR_MATRIX_ZONES.Value(GetRealX(tX), tY + Top) + 1000000 = front.FrontID Then
+                                ' Entering the zone from outside gains 1000 + 0.3|Score|.
+                                ' Otherwise each hex gained toward the zone's average coordinate
+                                ' adds 400 + 0.2|Score|, and moving away subtracts the same.
+                                initialPower += 1000 + CInt(Math.Abs(Score) * 0.3)
+                            Else
+                                frontCenter = front.GetAverageFrontCoordinate(front.FrontID - 1000000)
+                                tempInt = ai.game.HandyFunctionsObj.Distance(tX + Left, tY + Top, 0, frontCenter.x, frontCenter.y, 0, 9999)
+                                tempInt2 = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y, 0, frontCenter.x, frontCenter.y, 0, 9999)
+                                initialPower += (tempInt2 - tempInt) * (400 + CInt(Math.Abs(Score) * 0.2))
                             End If
-                            If retreatDoOwnCheck = True Then
-                                temp3 *= 10
+                        End If
+
+                        If (front.DefensiveZone > 0 And ai.VAR_MATRIX_ZONES.Value(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y) + 1000000 = front.FrontID) AndAlso ai.VAR_MATRIX_ZONES.Value(GetRealX(tX), tY + Top) + 1000000 <> front.FrontID Then
+                            initialPower += 600 + CInt(Math.Abs(Score) * 0.3)
+                        End If
+                    End If
+
+                    If tempUnr > -1 And tX <= Width And tY <= Height Then
+
+                        fromX = GetMatrixX(ai.game.Data.UnitObj(tempUnr).X)
+                        fromY = ai.game.Data.UnitObj(tempUnr).Y - Top
+                        ' A retreatBackup value of 0 is read as 100.
+                        tempInt = retreatBackup.Value(fromX, fromY)
+                        If tempInt = 0 Then tempInt = 100
+                        tempInt2 = retreatBackup.Value(tX, tY)
+                        If tempInt2 = 0 Then tempInt2 = 100
+
+                        If Not front.sandUsage AndAlso (front.FrontType = 1 And front.Stance = DC2Enumerations.FrontStance.Defensive) AndAlso (FrontArea.Value(fromX, fromY) = front.FrontID And FrontArea.Value(tX, tY) = front.FrontID) Then
+
+                            If tempInt <= 50 And tempInt2 >= 200 Then
+                                Log = Log & "*MoveFromIdealHoldIntoBIGRetreatProne: -" & (225 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                initialPower -= 225 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+
+                            ElseIf tempInt <= 50 And tempInt2 > tempInt Then
+                                Log = Log & "*MoveToMoreRetreatProne: -" & (25 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                initialPower -= 25 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+
+                            ElseIf tempInt > tempInt2 Then
+                                Log = Log & "*MoveIntoLessRetreatProne: " & (tempInt - tempInt2 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                initialPower += tempInt - tempInt2 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+
+                            ElseIf tempInt = tempInt2 And tempInt = 25 And ai.game.Data.MapObj(0).HexObj(GetRealX(fromX), fromY + Top).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(GetRealX(tX), tY + Top).UnitCounter = -1 Then
+                                Log = Log & "*MoveFrom25to25: " & (75 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                initialPower += 75 + CInt(Abs(initialPower * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+
                             End If
-                            If doubleCheck = True Then
-                                temp3 *= 3
+                        End If
+
+                        If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).LandscapeType).FuzzyOwnerAssured Then
+
+                            If ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn Then
+
+                                If (Owner.Value(tX, tY) = 1 Or scorePass = 2) AndAlso (transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Or scorePass = 2) Then
+
+                                    ' Value is AIVP + 9 + 4*VP, divided by 7 for attacks on hexes
+                                    ' not held after the move. Example: AIVP 20 and VP 2 give 37,
+                                    ' a square root of 6, and 5 after the minus one at full
+                                    ' strength stance 3, so 750 plus a share of |initialPower|.
+                                    tempInt3 = ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(tX + Left, tY + Top) + 9 + (4 * ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).VP)
+
+                                    If Owner.Value(tX, tY) <> 1 Then
+                                        tempInt3 = CInt(Math.Ceiling(tempInt3 / 7))
+                                    ElseIf transformedSupply.Value(tX, tY) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                                        tempInt3 = CInt(Math.Ceiling(tempInt3 / 25))
+                                    End If
+
+                                    If tempInt3 > 0 Then
+                                        tempInt3 = CInt(System.Math.Sqrt(tempInt3))
+                                        If front.Stance <> DC2Enumerations.FrontStance.Offensive Then tempInt3 = CInt(tempInt3 / 2)
+                                        If front.AverageStrength <= 3 Then tempInt3 = CInt(tempInt3 / 2)
+                                        If front.AverageStrength <= 2.25 Then tempInt3 = CInt(tempInt3 / 2)
+                                        tempInt3 = tempInt3 - 1
+
+                                        If tempInt3 > 0 Then
+                                            tempInt4 = (tempInt3 * 150) + CInt(Min(2000, Math.Abs(initialPower) * (0.15 * tempInt3)) / (front.units.counter + 1))
+
+                                            Log = Log & "*Menace/Capture NonFuzzyHex: +" & tempInt4.ToString
+                                            initialPower += tempInt4
+                                        End If
+                                    End If
+
+                                End If
+
+                            End If
+
+                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive And scorePass = 2) AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tX + Left, tY + Top).UnitCounter > -1 Then
+
+                            ' Bridges weigh 16 and broken bridges 9. A unit ratio above 1 also
+                            ' passes the 0.75 test, so it multiplies by 6.
+                            tempInt3 = 1
+                            If ai.game.HandyFunctionsObj.HasHexBridge(tX + Left, tY + Top, 0) Then
+                                tempInt3 = 16
+                            ElseIf ai.game.HandyFunctionsObj.HasHexBrokenBridge(tX + Left, tY + Top, 0) Then
+                                tempInt3 = 9
+                            End If
+
+                            If tMoveLimit3 Then
+                                tempInt3 *= 10
+                            End If
+
+                            If tMoveLimit2 Then
+                                tempInt3 *= 3
                             End If
 
                             If front.UnitCountRatio > 1 Then
-                                ' The two unit-count ratio checks stack, so a ratio above 1
-                                ' multiplies by 6. Example: a bridge (16) at ratio 1.2 gives
-                                ' 96. On an enemy hex ceil(96/6) = 16, whose root 4 adds 600.
-                                temp3 *= 3
+                                tempInt3 *= 3
+                            End If
+                            If front.UnitCountRatio > 0.75 Then
+                                tempInt3 *= 2
                             End If
 
-                            If front.UnitCountRatio > 0.75F Then
-                                temp3 *= 2
+                            If Owner.Value(tX, tY) <> 1 Then
+                                tempInt3 = CInt(Math.Ceiling(tempInt3 / 6))
+                            ElseIf transformedSupply.Value(tX, tY) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                                tempInt3 = CInt(Math.Ceiling(tempInt3 / 25))
                             End If
 
-                            If Owner.Value(realX2, realY2) <> 1 Then
-                                temp3 = CInt(Math.Ceiling(temp3 / 6))
-                            ElseIf tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                temp3 = CInt(Math.Ceiling(temp3 / 25))
-                            End If
+                            tempInt3 = CInt(System.Math.Sqrt(tempInt3))
 
-                            temp3 = CInt(Math.Sqrt(temp3))
-                            retParameter = retParameter & "*Defeat/Menace enemy troops: +" & (temp3 * 150 + CInt(Math.Abs(val2 * (0.25 * temp3)) / (front.units.counter + 1))).ToString
-                            val2 += temp3 * 150 + CInt(Math.Abs(val2 * (0.15 * temp3)) / (front.units.counter + 1))
+                            Log = Log & "*Defeat/Menace enemy troops: +" & ((tempInt3 * 150) + CInt(Abs(initialPower * (0.25 * tempInt3)) / (front.units.counter + 1))).ToString
+                            initialPower += (tempInt3 * 150) + CInt(Abs(initialPower * (0.15 * tempInt3)) / (front.units.counter + 1))
+
                         End If
 
-                        ' The block at the later MoveIntoSup check tests the same condition. A
-                        ' move back into supply from a hex out of supply both after the reply
-                        ' and in FriendlySupply earns both bonuses.
-                        If tempMatrix2.Value(origX, origY) > ai.VAR_SUPPLY_MAXIMUM_RANGE And FriendlySupply.Value(origX, origY) > ai.VAR_SUPPLY_MAXIMUM_RANGE Then
-                            If tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                retParameter = retParameter & "*MoveIntoSup: +" & (150 + CInt(Math.Abs(val2 * 0.5) / (front.units.counter + 1))).ToString
-                                val2 += 150 + CInt(Math.Abs(val2 * 0.5) / (front.units.counter + 1))
-                            End If
+                        If (transformedSupply.Value(fromX, fromY) > ai.VAR_SUPPLY_MAXIMUM_RANGE And FriendlySupply.Value(fromX, fromY) > ai.VAR_SUPPLY_MAXIMUM_RANGE) AndAlso transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                            Log = Log & "*MoveIntoSup: +" & (150 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))).ToString
+                            initialPower += 150 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))
                         End If
 
-                        If tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                            For dirIndex = 0 To 5
-                                loc = ai.TempHexNeighbour(realX2 + Left, realY2 + Top, dirIndex)
-                                ' The bonus is added once for each neighbouring encircled hex
-                                ' (front types 11 and 12), so several such neighbours add up.
-                                If loc.onmap = True AndAlso ai.frontMatrix.Value(loc.x, loc.y) <> front.FrontID Then
-                                    front2 = frontList.FindFront(ai.frontMatrix.Value(loc.x, loc.y))
-                                    If Not IsNothing(front2) AndAlso (front2.FrontType = 11 Or front2.FrontType = 12) Then
-                                        If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).UnitCounter > -1 Then
-                                            retParameter = retParameter & "*ContactWithEncircledUnit: +" & (550 + CInt(Math.Abs(val2 * 0.8) / (front.units.counter + 1))).ToString
-                                            val2 += 550 + CInt(Math.Abs(val2 * 0.8) / (front.units.counter + 1))
+                        If transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+
+                            For k = 0 To 5
+                                tCoord1 = ai.TempHexNeighbour(tX + Left, tY + Top, k)
+                                ' Each neighbour in an encircled front, FrontType 11 or 12, pays
+                                ' out separately.
+                                If tCoord1.onmap AndAlso ai.frontMatrix.Value(tCoord1.x, tCoord1.y) <> front.FrontID Then
+                                    neighbourFront = frontList.FindFront(ai.frontMatrix.Value(tCoord1.x, tCoord1.y))
+                                    If Not IsNothing(neighbourFront) AndAlso (neighbourFront.FrontType = 11 Or neighbourFront.FrontType = 12) Then
+
+                                        If ai.game.Data.MapObj(0).HexObj(tCoord1.x, tCoord1.y).UnitCounter > -1 Then
+                                            Log = Log & "*ContactWithEncircledUnit: +" & (550 + CInt(Abs(initialPower * 0.8) / (front.units.counter + 1))).ToString
+                                            initialPower += 550 + CInt(Abs(initialPower * 0.8) / (front.units.counter + 1))
                                         Else
-                                            retParameter = retParameter & "*ContactWithEncircledHex: +" & (350 + CInt(Math.Abs(val2 * 0.5) / (front.units.counter + 1))).ToString
-                                            val2 += 350 + CInt(Math.Abs(val2 * 0.5) / (front.units.counter + 1))
+                                            Log = Log & "*ContactWithEncircledHex: +" & (350 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))).ToString
+                                            initialPower += 350 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))
                                         End If
                                     End If
                                 End If
                             Next
+
                         End If
 
-                        If tempMatrix2.Value(origX, origY) > ai.VAR_SUPPLY_MAXIMUM_RANGE And FriendlySupply.Value(origX, origY) > ai.VAR_SUPPLY_MAXIMUM_RANGE Then
-                            If tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                retParameter = retParameter & "*MoveIntoSup: +" & (200 + CInt(Math.Abs(val2 * 0.5) / (front.units.counter + 1))).ToString
-                                val2 += 200 + CInt(Math.Abs(val2 * 0.5) / (front.units.counter + 1))
-                            End If
+                        ' The test matches the one above, so a qualifying move collects both
+                        ' amounts: 350 plus |initialPower|/(n+1) in total.
+                        If (transformedSupply.Value(fromX, fromY) > ai.VAR_SUPPLY_MAXIMUM_RANGE And FriendlySupply.Value(fromX, fromY) > ai.VAR_SUPPLY_MAXIMUM_RANGE) AndAlso transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                            Log = Log & "*MoveIntoSup: +" & (200 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))).ToString
+                            initialPower += 200 + CInt(Abs(initialPower * 0.5) / (front.units.counter + 1))
                         End If
 
-                        If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And Not (origX = realX2 And origY = realY2) Then
-                            temp4 = 0
-                            temp5 = 0
-                            For udr = 1 To 6
-                                loc = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(origX), origY + Top, 0, udr)
-                                loc2 = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(realX2), realY2 + Top, 0, udr)
-                                If loc.onmap = True Then
-                                    If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).Regime <> ai.game.Data.Turn Then
-                                        If ai.game.Data.MapObj(0).HexObj(loc.x, loc.y).UnitCounter > -1 Then
-                                            temp4 += 1
-                                        End If
-                                    End If
-                                Else
-                                    ' Here an off-map neighbour counts 1, not 2 as in the
-                                    ' intercept check. The bonus applies only when the origin
-                                    ' has 3 or more threats and the destination fewer.
-                                    temp4 += 1
+                        If front.Stance = DC2Enumerations.FrontStance.Defensive And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And Not (posX = tX And posY = tY) Then
+                            tempInt4 = 0
+                            tempInt5 = 0
+                            For k = 1 To 6
+                                tCoord1 = ai.game.HandyFunctionsObj.HexNeighbour(posX + Left, posY + Top, 0, k)
+                                tCoord2 = ai.game.HandyFunctionsObj.HexNeighbour(tX + Left, tY + Top, 0, k)
+                                If tCoord1.onmap AndAlso ai.game.Data.MapObj(0).HexObj(tCoord1.x, tCoord1.y).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tCoord1.x, tCoord1.y).UnitCounter > -1 Then
+                                    tempInt4 += 1
                                 End If
-
-                                If loc2.onmap = True Then
-                                    If ai.game.Data.MapObj(0).HexObj(loc2.x, loc2.y).Regime <> ai.game.Data.Turn Then
-                                        If ai.game.Data.MapObj(0).HexObj(loc2.x, loc2.y).UnitCounter > -1 Then
-                                            temp5 += 1
-                                        End If
-                                    End If
-                                Else
-                                    temp5 += 1
+                                If tCoord2.onmap AndAlso ai.game.Data.MapObj(0).HexObj(tCoord2.x, tCoord2.y).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(tCoord2.x, tCoord2.y).UnitCounter > -1 Then
+                                    tempInt5 += 1
                                 End If
                             Next
 
-                            If temp4 = 3 And temp4 > temp5 Then
-                                retParameter = retParameter & "*Abandon exposed position3: +" & (20 + CInt(Math.Abs(val2 * 0.05) / (front.units.counter + 1))).ToString
-                                val2 += 20 + CInt(Math.Abs(val2 * 0.05) / (front.units.counter + 1))
-                            ElseIf temp4 = 4 And temp4 > temp5 Then
-                                retParameter = retParameter & "*Abandon exposed position4: +" & (100 + CInt(Math.Abs(val2 * 0.2) / (front.units.counter + 1))).ToString
-                                val2 += 100 + CInt(Math.Abs(val2 * 0.2) / (front.units.counter + 1))
-                            ElseIf temp4 >= 5 And temp4 > temp5 Then
-                                retParameter = retParameter & "*Abandon exposed position5: +" & (200 + CInt(Math.Abs(val2 * 0.35) / (front.units.counter + 1))).ToString
-                                val2 += 200 + CInt(Math.Abs(val2 * 0.35) / (front.units.counter + 1))
+                            If tempInt4 = 3 And tempInt4 > tempInt5 Then
+                                Log = Log & "*Abandon exposed position3: +" & (20 + CInt(Math.Abs(initialPower * 0.05) / (front.units.counter + 1))).ToString
+                                initialPower += 20 + CInt(Math.Abs(initialPower * 0.05) / (front.units.counter + 1))
+                            ElseIf tempInt4 = 4 And tempInt4 > tempInt5 Then
+                                Log = Log & "*Abandon exposed position4: +" & (100 + CInt(Math.Abs(initialPower * 0.2) / (front.units.counter + 1))).ToString
+                                initialPower += 100 + CInt(Math.Abs(initialPower * 0.2) / (front.units.counter + 1))
+                            ElseIf tempInt4 >= 5 And tempInt4 > tempInt5 Then
+                                Log = Log & "*Abandon exposed position5: +" & (200 + CInt(Math.Abs(initialPower * 0.35) / (front.units.counter + 1))).ToString
+                                initialPower += 200 + CInt(Math.Abs(initialPower * 0.35) / (front.units.counter + 1))
                             End If
+
                         End If
 
-                        ' The penalty applies when the destination is still own but beyond
-                        ' maximum supply after the reply, and the origin was within 25% range.
-                        If (tempMatrix2.Value(realX2, realY2) > ai.VAR_SUPPLY_MAXIMUM_RANGE And tempMatrix.Value(realX2, realY2) = 1) AndAlso tempMatrix2.Value(origX, origY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                            If Not (ai.GetRegime(ai.map.HexObj(GetRealX(realX2), realY2 + Top).Regime) = ai.GetGameDataTurn()) And front.Stance = DC2Enumerations.FrontStance.Offensive Then
+                        If (transformedSupply.Value(tX, tY) > ai.VAR_SUPPLY_MAXIMUM_RANGE And ownerInitialBeforeAlgo.Value(tX, tY) = 1) AndAlso transformedSupply.Value(fromX, fromY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                            If Not (ai.GetRegime(ai.map.HexObj(GetRealX(tX), tY + Top).Regime) = ai.GetGameDataTurn()) And front.Stance = DC2Enumerations.FrontStance.Offensive Then
                                 If ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
-                                    retParameter = retParameter & "*MoveOutOfSup: -" & (125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                    val2 -= 125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+                                    Log = Log & "*MoveOutOfSup: -" & (125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                    initialPower -= 125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 Else
-                                    retParameter = retParameter & "*MoveOutOfSup: -" & (425 + CInt(Math.Abs(val2 * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                    val2 -= 425 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+                                    Log = Log & "*MoveOutOfSup: -" & (425 + CInt(Abs(initialPower * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                    initialPower -= 425 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 End If
                             ElseIf ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus >= 100 Then
                                 If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                                    retParameter = retParameter & "*MoveOutOfSup: -" & (125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                    val2 -= 125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+                                    Log = Log & "*MoveOutOfSup: -" & (125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                    initialPower -= 125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 Else
-                                    retParameter = retParameter & "*MoveOutOfSup: -" & (125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                    val2 -= 125 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+                                    Log = Log & "*MoveOutOfSup: -" & (125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                    initialPower -= 125 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                                 End If
                             ElseIf front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                                retParameter = retParameter & "*MoveOutOfSup: -" & (425 + CInt(Math.Abs(val2 * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                val2 -= 425 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+                                Log = Log & "*MoveOutOfSup: -" & (425 + CInt(Abs(initialPower * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                initialPower -= 425 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                             Else
-                                retParameter = retParameter & "*MoveOutOfSup: -" & (425 + CInt(Math.Abs(val2 * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
-                                val2 -= 425 + CInt(Math.Abs(val2 * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
+                                Log = Log & "*MoveOutOfSup: -" & (425 + CInt(Abs(initialPower * 0.75) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
+                                initialPower -= 425 + CInt(Abs(initialPower * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                             End If
                         End If
 
-                        If friendlySupplyIdeal.Value(realX2, realY2) >= 999 And tempMatrix.Value(realX2, realY2) = 1 Then
-                            retParameter = retParameter & "*MoveOutOfIDEALSup: -" & (50 + CInt(Math.Abs(val2) / (front.units.counter + 1))).ToString
-                            val2 -= 50 + CInt(Math.Abs(val2) / (front.units.counter + 1))
+                        ' An ideal supply of 999 or more is read as unreachable.
+                        If friendlySupplyIdeal.Value(tX, tY) >= 999 And ownerInitialBeforeAlgo.Value(tX, tY) = 1 Then
+                            Log = Log & "*MoveOutOfIDEALSup: -" & (50 + CInt(CSng(Abs(initialPower) / (front.units.counter + 1)))).ToString
+                            initialPower -= 50 + CInt(CSng(Abs(initialPower) / (front.units.counter + 1)))
                         End If
                     End If
+
                 End If
-                moveStep += 1
-            Loop Until moveStep > 2
-        Next i
+            Next
+        Next
 
-        ' val2 is capped above at 99000 before joining Score. There is no lower cap.
-        If val2 > 99000 Then val2 = 99000
-        Score += CInt(val2)
+        ' Capped at 99000 before conversion and addition.
+        If initialPower > 99000 Then
+            initialPower = 99000
+        End If
 
-        ' A worsening of the own out-of-supply ratio costs a fixed amount by band. Example:
-        ' 0.1 to 0.25 is -0.15, which costs 2000. Changes smaller than 0.01 cost nothing.
+        Score += CInt(initialPower)
+        Score += scoreStackChangeBonus
+
+        ' A fixed penalty applies when the own cut-off share rises. Example: 0.10 to 0.25 costs
+        ' 250.
         If initEncRatio1 - finalEncRatio1 < 0 Then
             If initEncRatio1 - finalEncRatio1 < -0.3 Then
-                Score -= 6000
-            ElseIf initEncRatio1 - finalEncRatio1 < -0.2 Then
-                Score -= 4000
-            ElseIf initEncRatio1 - finalEncRatio1 < -0.1 Then
-                Score -= 2000
-            ElseIf initEncRatio1 - finalEncRatio1 < -0.05 Then
                 Score -= 1000
-            ElseIf initEncRatio1 - finalEncRatio1 < -0.02 Then
+            ElseIf initEncRatio1 - finalEncRatio1 < -0.2 Then
                 Score -= 500
-            ElseIf initEncRatio1 - finalEncRatio1 < -0.01 Then
+            ElseIf initEncRatio1 - finalEncRatio1 < -0.1 Then
                 Score -= 250
+            ElseIf initEncRatio1 - finalEncRatio1 < -0.05 Then
+                Score -= 125
+            ElseIf initEncRatio1 - finalEncRatio1 < -0.02 Then
+                Score -= 50
+            ElseIf initEncRatio1 - finalEncRatio1 < -0.01 Then
+                Score -= 25
             Else
                 Score -= 0
             End If
         End If
+        ' maxScore3 is at least 400 and scales the schwerpunkt and spread bonuses.
+        maxScore3 = Abs(Math.Max(400, Math.Abs(CInt(Score / 10))))
+        If maxScore3 < 200 Then maxScore3 = 200
 
-        ' tempWeight is always at least 400 and otherwise a tenth of |Score|. It scales the
-        ' Schwerpunkt and spread scores.
-        tempWeight = Math.Abs(Math.Max(400, Math.Abs(CInt(Score / 10))))
-        If tempWeight < 200 Then
-            tempWeight = 200
+        pointScoreBonus = 0
+        If schwerpunktPowerAfter > belowSchwerpunktPowerWithoutMod Then
+            ' Example: maxScore3 400 with after 90 and before 60 gives 600. The before value is
+            ' floored at 20.
+            pointScoreBonus = CInt(maxScore3 * (schwerpunktPowerAfter / Math.Max(20, belowSchwerpunktPowerWithoutMod)))
         End If
-
-        'Scoring for schwerpunkt attack!
-        schwerpunktScore = 0
-        If SchwerPuntDefUnits > SchwerPuntAttUnits Then
-            ' Example: tempWeight 500, 60 at destinations and 30 at origins give 500 * 60 / 30
-            ' = 1000. Origins below 20 count as 20.
-            schwerpunktScore = CInt(tempWeight * (SchwerPuntDefUnits / Math.Max(20, SchwerPuntAttUnits)))
-        End If
-
-        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso schwerpunktScore > 0 Then
-            If front.AverageStrength >= 4.7 Or front.UnitCountRatio >= 1.5F Then
-                schwerpunktScore = CInt(schwerpunktScore * 3.5)
-            ElseIf front.AverageStrength >= 4.5 Or front.UnitCountRatio >= 1.5F Then
-                schwerpunktScore = CInt(schwerpunktScore * 2.5)
-            ElseIf front.AverageStrength >= 4.2 Or front.UnitCountRatio >= 1.2F Then
-                schwerpunktScore = CInt(schwerpunktScore * 1.5)
-            ElseIf front.AverageStrength >= 3.9 Or front.UnitCountRatio >= 1 Then
-                schwerpunktScore = CInt(schwerpunktScore * 1.25)
+        If front.Stance = DC2Enumerations.FrontStance.Offensive AndAlso pointScoreBonus > 0 Then
+            If front.AverageStrength >= 4.7 Or front.UnitCountRatio >= 1.5 Then
+                pointScoreBonus = CInt(pointScoreBonus * 3.5)
+            ElseIf front.AverageStrength >= 4.5 Or front.UnitCountRatio >= 1.5 Then
+                pointScoreBonus = CInt(pointScoreBonus * 2.5)
+            ElseIf front.AverageStrength >= 4.2 Or front.UnitCountRatio >= 1.2 Then
+                pointScoreBonus = CInt(pointScoreBonus * 1.5)
+            ElseIf front.AverageStrength >= 3.9 Or front.UnitCountRatio >= 1.0 Then
+                pointScoreBonus = CInt(pointScoreBonus * 1.25)
             End If
         End If
 
-        If schwerpunktScore > 0 And front.sandUsage = True Then
-            ' Example: 1000 becomes about 178 on sand fronts.
-            schwerpunktScore = CInt(schwerpunktScore ^ 0.75)
+        ' Sand usage compresses the bonus to the 0.75 power.
+        If pointScoreBonus > 0 And front.sandUsage Then
+            pointScoreBonus = CInt(pointScoreBonus ^ 0.75)
         End If
 
-        ' The coordinates shown are whatever realX2 and realY2 last held. The amount is logged
-        ' before the stance 2, pocket and zone-type changes below.
-        retParameter = retParameter & "*Schwerpunkt (" & (realX2 + Left).ToString & "," & (realY2 + Top).ToString & "): +" & schwerpunktScore.ToString
+        Log = Log & "*Schwerpunkt (" & (tX + Left).ToString & "," & (tY + Top).ToString & "): +" & pointScoreBonus.ToString
+
         If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-            schwerpunktScore = CInt(schwerpunktScore / 3)
+            pointScoreBonus = CInt(pointScoreBonus / 3)
+        ElseIf front.Stance = 1 OrElse front.Stance = DC2Enumerations.FrontStance.Sandbag Then
+            pointScoreBonus = CInt(pointScoreBonus / 6)
+        ElseIf front.Stance = 4 Then
+            pointScoreBonus = CInt(pointScoreBonus / 20)
         End If
 
-        If front.PocketCleaning = True And schwerpunktScore > 0 Then
-            schwerpunktScore *= 3
+        If front.PocketCleaning And pointScoreBonus > 0 Then
+            pointScoreBonus = pointScoreBonus * 3
         End If
 
         If ai.VAR_ZONES_TYPE = 2 Then
-            schwerpunktScore = CInt(schwerpunktScore / 2)
+            pointScoreBonus = CInt(pointScoreBonus / 2)
         End If
 
-        Score += schwerpunktScore
-
+        Score += pointScoreBonus
         If front.strengthModifier > 0 And front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = DC2Enumerations.FrontStance.Offensive Then
-            ' With zone type 1, stance 3 and a weak front, the Schwerpunkt score is added
-            ' again, scaled up. Example: a modifier of 50 adds it twice more.
-            Score += CInt(schwerpunktScore * 100 / front.strengthModifier)
+            Score += CInt(pointScoreBonus * 100 / front.strengthModifier)
         End If
 
-        If front.sandUsage = True And (ScoreFriendlyAfterMove > 0 Or ScoreFriendlyOutOfArea > 0) Then
-
-            ' sandWeight is at least 6400. With VAR_CONSISTENT_OPPORTUNITY it is at most 800
-            ' instead.
-            sandWeight = Math.Abs(Math.Max(6400, Math.Abs(Score)))
-
-            If ai.VAR_CONSISTENT_OPPORTUNITY = True Then
-                sandWeight = Math.Abs(Math.Min(800, Math.Abs(Score)))
+        If front.sandUsage And (counterE > 0 Or counterF > 0) Then
+            sandBase = Abs(Math.Max(500, Math.Abs(CInt(Score / 3))))
+            If ai.VAR_CONSISTENT_OPPORTUNITY Then
+                sandBase = Abs(Math.Min(800, Math.Abs(CInt(Score / 1))))
             End If
-
-            sandRatio = CSng(ScoreFriendlyOutOfArea / (ScoreFriendlyAfterMove + ScoreFriendlyOutOfArea))
-
-            'DefUnitsOutside take away
-            If sandRatio > 0 Then
+            ' Share of front power ending outside the front and attack areas. Example: sandBase
+            ' 1000 and share 0.2 give 1000 at stances 1, 2 and 4.
+            outsideShare = CSng(counterF / (counterE + counterF))
+            If outsideShare > 0 Then
                 If front.Stance = DC2Enumerations.FrontStance.Defensive Or front.Stance = 1 Or front.Stance = 4 Then
-                    ' Example: 300 power out of area and 700 in gives a ratio of 0.3, which
-                    ' costs 6400 * 5 * 0.3 = 9600 for stance 2.
-                    Score -= CInt(sandWeight * 5 * sandRatio)
-                    retParameter = retParameter & "*SAND_OutOfArea: -" & CInt(sandWeight * sandRatio * 5).ToString
+                    Score -= CInt(CSng(sandBase * 5 * outsideShare))
+                    Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * outsideShare * 5.0!)).ToString
                 Else
-                    Score -= CInt(sandWeight * 3 * sandRatio)
-                    retParameter = retParameter & "*SAND_OutOfArea: -" & CInt(sandWeight * sandRatio * 3).ToString
+                    Score -= CInt(CSng(sandBase * 3 * outsideShare))
+                    Log = Log & "*SAND_OutOfArea: -" & CInt(CSng(sandBase * outsideShare * 3.0!)).ToString
                 End If
             End If
 
-            'Find average size within defending units on the front
-            temp2 = 0
+            tempInt2 = 0
             For i = 0 To front.units.counter
-                temp3 = front.units.unr(i)
-                temp2 += DrawMod.TGame.Data.UnitObj(temp3).TempUnitPowerAbs
+                tempInt3 = front.units.unr(i)
+                tempInt2 += DrawMod.TGame.Data.UnitObj(tempInt3).TempUnitPowerAbs
             Next
+            If tempInt2 > 0 Then tempInt2 = CInt(tempInt2 / (front.units.counter + 1))
 
-            If temp2 > 0 Then
-                temp2 = CInt(temp2 / (front.units.counter + 1))
-            End If
-
-            If front.Stance = DC2Enumerations.FrontStance.Defensive And Not IsNothing(objectiveHexes) And temp2 > 0 Then
-
-                temp = 0
-                sandScore = 0
-
-                For i = 0 To objectiveHexes.counter
-                    temp = 0
-                    If objectiveHexes.coord(i).data1 > 0 Then
-
-                        ' Each objective gets a share by how much power reached it, compared
-                        ' with the average unit. Example: sandWeight 6400, 4 objectives,
-                        ' average 400, weight 500: 1455 from this line, plus 1455 from the
-                        ' band below.
-                        temp += CInt(CInt(sandWeight / (1.1 * (objectiveHexes.counter + 1))) * (Math.Min(Math.Max(1, objectiveHexes.coord(i).data1), temp2) / temp2))
-
-                        If objectiveHexes.coord(i).data1 >= temp2 * 1.5 Then
-                            temp += CInt(sandWeight / (objectiveHexes.counter + 1))
-                        ElseIf objectiveHexes.coord(i).data1 >= temp2 Then
-                            temp += CInt(sandWeight / (1.1 * (objectiveHexes.counter + 1)))
-                        ElseIf objectiveHexes.coord(i).data1 >= temp2 / 2 Then
-                            temp += CInt(sandWeight / (1.2 * (objectiveHexes.counter + 1)))
-                        ElseIf objectiveHexes.coord(i).data1 >= temp2 / 4 Then
-                            temp += CInt(sandWeight / (1.3 * (objectiveHexes.counter + 1)))
-                        ElseIf objectiveHexes.coord(i).data1 >= temp2 / 6 Then
-                            temp += CInt(sandWeight / (1.4 * (objectiveHexes.counter + 1)))
+            If front.Stance = DC2Enumerations.FrontStance.Defensive And Not IsNothing(frontCenterOfMass) And tempInt2 > 0 Then
+                tempInt = 0
+                sandBonus = 0
+                For i = 0 To frontCenterOfMass.counter
+                    tempInt = 0
+                    If frontCenterOfMass.coord(i).data1 > 0 Then
+                        tempInt3 = CInt(Math.Sqrt(Max(1, frontCenterOfMass.coord(i).data1)))
+                        ' Each objective earns a coverage-scaled share plus a tier share. Example:
+                        ' sandBase 1000 over 4 objectives with mass equal to the average gives 227
+                        ' + 227.
+                        tempInt += CInt(CInt(sandBase / (1.1 * (frontCenterOfMass.counter + 1))) * (Min(Max(1, frontCenterOfMass.coord(i).data1), tempInt2) / tempInt2))
+                        If frontCenterOfMass.coord(i).data1 >= tempInt2 * 1.5 Then
+                            tempInt += CInt(sandBase / (frontCenterOfMass.counter + 1))
+                        ElseIf frontCenterOfMass.coord(i).data1 >= tempInt2 Then
+                            tempInt += CInt(sandBase / (1.1 * (frontCenterOfMass.counter + 1)))
+                        ElseIf frontCenterOfMass.coord(i).data1 >= tempInt2 / 2 Then
+                            tempInt += CInt(sandBase / (1.2 * (frontCenterOfMass.counter + 1)))
+                        ElseIf frontCenterOfMass.coord(i).data1 >= tempInt2 / 4 Then
+                            tempInt += CInt(sandBase / (1.3 * (frontCenterOfMass.counter + 1)))
+                        ElseIf frontCenterOfMass.coord(i).data1 >= tempInt2 / 6 Then
+                            tempInt += CInt(sandBase / (1.4 * (frontCenterOfMass.counter + 1)))
                         End If
-
-                        If objectiveHexes.coord(i).data2 = 1 Then
-                            ' An objective with data2 = 1 cuts the sum of the objectives
-                            ' before it to a tenth before its own amount is added.
-                            sandScore = CInt(sandScore / 10)
+                        ' An objective with data2 = 1 first divides the bonus accumulated so far
+                        ' by 10.
+                        If frontCenterOfMass.coord(i).data2 = 1 Then
+                            sandBonus = CInt(sandBonus / 10)
                         End If
-
-                        sandScore += temp
-
+                        sandBonus += tempInt
                     End If
-
                 Next
-                retParameter = retParameter & "*SAND_DefUnitsOnObjectives: +" & sandScore.ToString
-                Score += sandScore
-            End If
 
+                If sandBonus > 0 Then
+                    sandBonus = CInt(sandBonus ^ 0.8)
+                End If
+                Log = Log & "*SAND_DefUnitsOnObjectives: +" & sandBonus.ToString
+
+                Score += sandBonus
+            End If
         End If
 
-        'Important for default moves that there isn't a local point that is dangerous and therefore chosen.
         If front.FrontType = 1 And front.AverageStrength < 4.5 Then
+
             MakeSpreadMatrix()
-
             spreadFull = 0
-            spreadLocal = 0
-            spreadScore = 0
+            spreadPart = 0
+            specSpreadValue = 0
+            For X = 0 To Width
+                For Y = 0 To Height
 
-            For realX = 0 To Width
-                For realY = 0 To Height
-                    If FrontArea.Value(realX, realY) = front.FrontID AndAlso tempMatrix2.Value(realX, realY) < 999 Then
+                    If FrontArea.Value(X, Y) = front.FrontID AndAlso transformedSupply.Value(X, Y) < 999 Then
 
-                        spreadValid = True
-                        If doDefaultScore = True AndAlso (origEnemyDistance.Value(realX, realY) <= 2 And ai.game.Data.MapObj(0).HexObj(realX + Left, realY + Top).Location = -1) Then
-                            spreadValid = False
+                        considerHex = True
+
+                        If tempvolume AndAlso (origEnemyDistance.Value(X, Y) <= 2 And ai.game.Data.MapObj(0).HexObj(X + Left, Y + Top).Location = -1) Then
+                            considerHex = False
                         End If
 
-                        ' Only front hexes within 25% supply range after the reply are
-                        ' counted.
-                        If tempMatrix2.Value(realX, realY) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                            spreadValid = False
+                        If transformedSupply.Value(X, Y) > ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                            considerHex = False
                         End If
 
-                        If spreadValid = True Then
+                        If considerHex Then
 
-                            If tempMatrix2.Value(realX, realY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                                spreadWeight = 20
+                            If transformedSupply.Value(X, Y) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
+                                pointWeight = 20
                             Else
-                                spreadWeight = 10
+                                pointWeight = 10
                             End If
 
                             If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                                If tempMatrix.Value(realX, realY) = 2 Then
-                                    spreadWeight = vpMatrix.Value(realX, realY) + 20
-                                End If
-                            ElseIf tempMatrix.Value(realX, realY) = 1 Then
-                                spreadWeight = vpMatrix.Value(realX, realY) + 20
+                                If ownerInitialBeforeAlgo.Value(X, Y) = 2 Then pointWeight = vpMatrix.Value(X, Y) + 20
+                            ElseIf ownerInitialBeforeAlgo.Value(X, Y) = 1 Then
+                                pointWeight = vpMatrix.Value(X, Y) + 20
                             End If
 
-                            spreadFull = CInt(Math.Sqrt(spreadMatrixEnemyFull.Value(realX, realY)) * spreadWeight)
-                            spreadLocal = CInt(Math.Sqrt(spreadMatrixEnemy.Value(realX, realY)) * spreadWeight)
+                            ' The score grows as friendly presence shrinks the enemy's spread into
+                            ' the hex. Example: full 100 and part 60 give 0.4*maxScore3.
+                            spreadFull = CInt(System.Math.Sqrt(spreadMatrixEnemyFull.Value(X, Y)) * pointWeight)
+                            spreadPart = CInt(System.Math.Sqrt(spreadMatrixEnemy.Value(X, Y)) * pointWeight)
 
-                            If spreadFull > 0 AndAlso spreadLocal < spreadFull Then
+                            If spreadFull > 0 AndAlso spreadPart < spreadFull Then
+
                                 If front.Stance = DC2Enumerations.FrontStance.Offensive Then
-                                    If tempMatrix.Value(realX, realY) = 2 Then
-                                        spreadScore += CInt((spreadFull - spreadLocal) / spreadFull * tempWeight)
+                                    If ownerInitialBeforeAlgo.Value(X, Y) = 2 Then
+                                        specSpreadValue += CInt((spreadFull - spreadPart) / spreadFull * maxScore3)
                                     Else
-                                        spreadScore += CInt((spreadFull - spreadLocal) / spreadFull * tempWeight / 2)
+                                        specSpreadValue += CInt((spreadFull - spreadPart) / spreadFull * maxScore3 / 2)
                                     End If
-                                ElseIf tempMatrix.Value(realX, realY) = 1 Then
-                                    spreadScore += CInt((spreadFull - spreadLocal) / spreadFull * tempWeight)
+                                ElseIf ownerInitialBeforeAlgo.Value(X, Y) = 1 Then
+                                    specSpreadValue += CInt((spreadFull - spreadPart) / spreadFull * maxScore3)
                                 Else
-                                    spreadScore += CInt((spreadFull - spreadLocal) / spreadFull * tempWeight / 2)
+                                    specSpreadValue += CInt((spreadFull - spreadPart) / spreadFull * maxScore3 / 2)
                                 End If
                             End If
+
                         End If
+
                     End If
+
                 Next
             Next
 
-            If spreadScore > 0 Then
+            If specSpreadValue > 0 Then
 
                 If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                     If ai.VAR_ZONES_TYPE = 1 Then
-                        ' Stance 3 compresses hard. Example: 10000 becomes about 40 at ^0.4
-                        ' and 251 at ^0.6, against 1000 at ^0.75 for other stances. The result
-                        ' is then divided by the square root of the move count.
-                        spreadScore = CInt(spreadScore ^ 0.4)
+                        specSpreadValue = CInt(specSpreadValue ^ 0.4)
                     Else
-                        spreadScore = CInt(spreadScore ^ 0.6)
+                        specSpreadValue = CInt(specSpreadValue ^ 0.6)
                     End If
 
                     If front.AverageStrength >= 4.3 Then
-                        spreadScore = CInt(spreadScore / 4)
+                        specSpreadValue = CInt(specSpreadValue / 4)
                     ElseIf front.AverageStrength >= 3.9 Then
-                        spreadScore = CInt(spreadScore / 2)
+                        specSpreadValue = CInt(specSpreadValue / 2)
                     ElseIf front.AverageStrength >= 3.65 Then
-                        spreadScore = CInt(spreadScore / 1.5)
+                        specSpreadValue = CInt(specSpreadValue / 1.5)
                     End If
                 Else
-                    spreadScore = CInt(spreadScore ^ 0.75)
+                    specSpreadValue = CInt(specSpreadValue ^ 0.75)
                 End If
-
-                If MoveList.Counter > 0 Then
-                    spreadScore = CInt(spreadScore / Math.Sqrt(MoveList.Counter + 1))
-                End If
-
-                ' The cap softens in steps of half a tempWeight. Example: tempWeight 400 and a
-                ' raw 1000 give 880, then 768. The result never exceeds 5 * tempWeight.
-                If spreadScore > tempWeight Then
-                    spreadScore = tempWeight + CInt((spreadScore - tempWeight) * 0.8)
-                End If
-
-                If spreadScore > CInt(tempWeight * 1.5) Then
-                    spreadScore = CInt(tempWeight * 1.5) + CInt((spreadScore - tempWeight * 1.5) * 0.6)
-                End If
-                If spreadScore > tempWeight * 2 Then
-                    spreadScore = tempWeight * 2 + CInt((spreadScore - tempWeight * 2) * 0.4)
-                End If
-                If spreadScore > CInt(tempWeight * 2.5) Then
-                    spreadScore = CInt(tempWeight * 2.5) + CInt((spreadScore - tempWeight * 2.5) * 0.2)
-                End If
-                If spreadScore > tempWeight * 3 Then
-                    spreadScore = tempWeight * 3 + CInt((spreadScore - tempWeight * 3) * 0.01)
-                End If
-                If spreadScore > tempWeight * 4 Then
-                    spreadScore = tempWeight * 4 + CInt((spreadScore - tempWeight * 4) * 0.05)
-                End If
-
-                If spreadScore > tempWeight * 5 Then
-                    spreadScore = tempWeight * 5
-                End If
-
-                retParameter = retParameter & "*SpreadScore +" & spreadScore.ToString
-                Score += spreadScore
+                ' Piecewise soft caps up to a hard 5x maxScore3. Example: maxScore3 400 and 1000
+                ' give 880, then 768.
+                If specSpreadValue > maxScore3 Then specSpreadValue = maxScore3 + CInt((specSpreadValue - maxScore3) * 0.8)
+                If specSpreadValue > CInt(maxScore3 * 1.5) Then specSpreadValue = CInt(maxScore3 * 1.5) + CInt((specSpreadValue - maxScore3 * 1.5) * 0.6)
+                If specSpreadValue > maxScore3 * 2 Then specSpreadValue = maxScore3 * 2 + CInt((specSpreadValue - maxScore3 * 2) * 0.4)
+                If specSpreadValue > CInt(maxScore3 * 2.5) Then specSpreadValue = CInt(maxScore3 * 2.5) + CInt((specSpreadValue - maxScore3 * 2.5) * 0.2)
+                If specSpreadValue > maxScore3 * 3 Then specSpreadValue = maxScore3 * 3 + CInt((specSpreadValue - maxScore3 * 3) * 0.01)
+                If specSpreadValue > maxScore3 * 4 Then specSpreadValue = maxScore3 * 4 + CInt((specSpreadValue - maxScore3 * 4) * 0.05)
+                If specSpreadValue > maxScore3 * 5 Then specSpreadValue = maxScore3 * 5
+                Log = Log & "*SpreadScore +" & specSpreadValue.ToString
+                Score += specSpreadValue
             End If
+
         End If
 
-        'Worsen MOVE  CODE!
         If ai.game.Data.RuleVar(399) > 0 Then
+
             For i = 0 To MoveList.Counter
+                If MoveList.Move(i).MoveTo.onmap Or MoveList.Move(i).AttackOn.onmap Then
+                    ' vigorBase is at least 500. Example: Score 20000 gives 20000^0.75, about
+                    ' 1682, and vigor 50 takes 38%, about 640.
+                    vigorBase = Max(300, CInt(Abs(Score) ^ 0.75))
+                    If vigorBase < 500 Then vigorBase = 500
+                    tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                    vigor = ai.game.HandyFunctionsObj.GetAverageVigor(tempUnr)
 
-                If MoveList.Move(i).MoveTo.onmap = True Or MoveList.Move(i).AttackOn.onmap = True Then
-                    ' vigorBase is at least 500. Example: Score 10000 gives 1000, and vigor 50
-                    ' gives 380. From round 9 to 12 with RuleVar(470) set this becomes 1140,
-                    ' doubled to 2280 in stance 3. The charge applies per entry, so a unit
-                    ' with two entries pays twice.
-                    vigorBase = Math.Max(300, CInt(Math.Abs(Score) ^ 0.75))
-                    If vigorBase < 500 Then
-                        vigorBase = 500
-                    End If
-
-                    unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
-                    vigor = ai.game.HandyFunctionsObj.GetAverageVigor(unitNr)
-
-                    temp = 0
-
+                    tempInt = 0
                     If vigor < 33 Then
-                        temp = vigorBase * 1
+                        tempInt = vigorBase * 1
                     ElseIf vigor < 48 Then
-                        temp = CInt(vigorBase * 0.6)
+                        tempInt = CInt(vigorBase * 0.6)
                     ElseIf vigor < 55 Then
-                        temp = CInt(vigorBase * 0.38)
+                        tempInt = CInt(vigorBase * 0.38)
                     ElseIf vigor < 62 Then
-                        temp = CInt(vigorBase * 0.22)
+                        tempInt = CInt(vigorBase * 0.22)
                     ElseIf vigor < 67 Then
-                        temp = CInt(vigorBase * 0.12)
+                        tempInt = CInt(vigorBase * 0.12)
                     ElseIf vigor < 72 Then
-                        temp = CInt(vigorBase * 0.07)
+                        tempInt = CInt(vigorBase * 0.07)
                     ElseIf vigor < 82 Then
-                        temp = CInt(vigorBase * 0.04)
+                        tempInt = CInt(vigorBase * 0.04)
                     ElseIf vigor < 87 Then
-                        temp = CInt(vigorBase * 0.015)
+                        tempInt = CInt(vigorBase * 0.015)
                     End If
 
+                    ' With RuleVar 470 set, the penalty doubles after round 4, triples after round
+                    ' 8 and quadruples after round 12.
                     If ai.game.Data.RuleVar(470) > 0 AndAlso ai.game.Data.Round > 4 Then
                         If ai.game.Data.Round <= 8 Then
-                            temp *= 2
+                            tempInt = tempInt * 2
                         ElseIf ai.game.Data.Round <= 12 Then
-                            temp *= 3
+                            tempInt = tempInt * 3
                         Else
-                            temp *= 4
+                            tempInt = tempInt * 4
                         End If
                     End If
 
                     If front.Stance = DC2Enumerations.FrontStance.Offensive Then
                         If vigor < 66 Then
-                            temp *= 2
+                            tempInt = tempInt * 2
                         Else
-                            temp = CInt(temp * 1.5)
+                            tempInt = CInt(tempInt * 1.5)
                         End If
                     End If
 
-                    If vigor < 90 And temp > 0 Then
-                        retParameter = retParameter & " ,Worsen-Vigor penalty: -" & temp.ToString
-                        Score -= temp
+                    If vigor < 90 And tempInt > 0 Then
+                        Log = Log & " ,Worsen-Vigor penalty: -" & tempInt.ToString
+                        Score -= tempInt
                     End If
                 End If
 
-                'Retreating units lose defense and attacking units lose entrenchment
-                If MoveList.Move(i).MoveTo.onmap = True Or MoveList.Move(i).AttackOn.onmap = True Then
+                If MoveList.Move(i).MoveTo.onmap Or MoveList.Move(i).AttackOn.onmap Then
+                    tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                    tX = ai.game.Data.UnitObj(tempUnr).X - Left
+                    tY = ai.game.Data.UnitObj(tempUnr).Y - Top
 
-                    unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
-                    realX2 = ai.game.Data.UnitObj(unitNr).X - Left
-                    realY2 = ai.game.Data.UnitObj(unitNr).Y - Top
-
-                    ' Entrenchment loss counts only for units whose current hex is within 25%
-                    ' supply range after the reply.
-                    If tempMatrix2.Value(realX2, realY2) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-
+                    ' Lost entrenchment is charged only when the origin is within 25% supply
+                    ' range.
+                    If transformedSupply.Value(tX, tY) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
                         If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-                            If MoveList.Move(i).IsArt = False Or MoveList.Move(i).MoveTo.onmap = True Then
+                            If Not MoveList.Move(i).IsArt Or MoveList.Move(i).MoveTo.onmap Then
 
-                                entrenchBase = Math.Abs(Score)
-                                If entrenchBase < 250 Then
-                                    entrenchBase = 250
-                                End If
+                                entrBase = Abs(Score)
+                                If entrBase < 250 Then entrBase = 250
+                                entrench = ai.game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(tempUnr, -1)
 
-                                entrench = ai.game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(unitNr, -1)
+                                If tempvolume Then
 
-                                'Avoid retreat to be the worst if not needed.
-                                If doDefaultScore = True Then
-                                    If ai.game.Data.Round <= 1 And front.sandUsage = False Then
-                                        temp = CInt(entrenchBase * 1 * entrench / 100)
-                                    ElseIf ai.game.Data.Round <= 3 And front.sandUsage = False Then
-                                        temp = CInt(entrenchBase * 0.8 * entrench / 100)
-                                    ElseIf front.sandUsage = True Then
-
-                                        If enemyDistance.Value(realX2, realY2) <= 1 Then
-                                            temp = CInt(entrenchBase * 0.55 * entrench / 100)
-                                        ElseIf enemyDistance.Value(realX2, realY2) <= 2 Then
-                                            temp = CInt(entrenchBase * 0.45 * entrench / 100)
-                                        ElseIf enemyDistance.Value(realX2, realY2) <= 4 Then
-                                            temp = CInt(entrenchBase * 0.35 * entrench / 100)
+                                    If ai.game.Data.Round <= 1 And Not front.sandUsage Then
+                                        tempInt = CInt(entrBase * 1 * entrench / 100)
+                                    ElseIf ai.game.Data.Round <= 3 And Not front.sandUsage Then
+                                        tempInt = CInt(entrBase * 0.8 * entrench / 100)
+                                    ElseIf front.sandUsage Then
+                                        If enemyDistance.Value(tX, tY) <= 1 Then
+                                            tempInt = CInt(entrBase * 0.55 * entrench / 100)
+                                        ElseIf enemyDistance.Value(tX, tY) <= 2 Then
+                                            tempInt = CInt(entrBase * 0.45 * entrench / 100)
+                                        ElseIf enemyDistance.Value(tX, tY) <= 4 Then
+                                            tempInt = CInt(entrBase * 0.35 * entrench / 100)
                                         Else
-                                            temp = CInt(entrenchBase * 0.25 * entrench / 100)
+                                            tempInt = CInt(entrBase * 0.25 * entrench / 100)
                                         End If
                                     Else
-                                        temp = CInt(entrenchBase * 0.55 * entrench / 100)
+                                        tempInt = CInt(entrBase * 0.55 * entrench / 100)
                                     End If
                                 Else
                                     If front.Stance = DC2Enumerations.FrontStance.Defensive Then
-                                        If enemyDistance.Value(realX2, realY2) <= 1 Then
-                                            temp = CInt(entrenchBase * 0.3 * entrench / 100)
+                                        If enemyDistance.Value(tX, tY) <= 1 Then
+                                            tempInt = CInt(entrBase * 0.3 * entrench / 100)
                                         Else
-                                            temp = CInt(entrenchBase * 0.15 * entrench / 100)
+                                            tempInt = CInt(entrBase * 0.15 * entrench / 100)
                                         End If
-                                    ElseIf enemyDistance.Value(realX2, realY2) <= 1 Then
-                                        temp = CInt(entrenchBase * 0.15 * entrench / 100)
+                                    ElseIf enemyDistance.Value(tX, tY) <= 1 Then
+                                        tempInt = CInt(entrBase * 0.15 * entrench / 100)
                                     Else
-                                        temp = CInt(entrenchBase * 0.05 * entrench / 100)
+                                        tempInt = CInt(entrBase * 0.05 * entrench / 100)
                                     End If
-                                    temp = CInt(entrenchBase * 0.4 * entrench / 100)
+
+                                    tempInt = CInt(entrBase * 0.4 * entrench / 100)
                                 End If
 
-                                If isUnitThatReallyNeedsProtection(unitNr) = True Then
-                                    temp = CInt(entrenchBase * 0.5 * entrench / 100)
+                                If isUnitThatReallyNeedsProtection(tempUnr) Then
+                                    tempInt = CInt(entrBase * 0.5 * entrench / 100)
                                 End If
 
-                                If DrawMod.TGame.Data.MapObj(0).HexObj(ai.game.Data.UnitObj(unitNr).X, ai.game.Data.UnitObj(unitNr).Y).UnitCounter > 0 Then
+                                If DrawMod.TGame.Data.MapObj(0).HexObj(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y).UnitCounter > 0 Then
 
-                                    stackEntrench = 0
-                                    stackPower = 0
-                                    defLineUnits = 0
-                                    temp4 = 0
-                                    For temp2 = 0 To DrawMod.TGame.Data.MapObj(0).HexObj(ai.game.Data.UnitObj(unitNr).X, ai.game.Data.UnitObj(unitNr).Y).UnitCounter
-                                        temp3 = DrawMod.TGame.Data.MapObj(0).HexObj(ai.game.Data.UnitObj(unitNr).X, ai.game.Data.UnitObj(unitNr).Y).UnitList(temp2)
-                                        If temp3 <> unitNr Then
-                                            stackEntrench += ai.game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(temp3, -1)
-                                            stackPower += ai.game.Data.UnitObj(temp3).TempUnitPower
-                                            temp4 += 1
-                                            If ai.game.HandyFunctionsObj.IsDefensiveLineUnit(temp3) = True Then
-                                                defLineUnits += 1
+                                    entrSum = 0
+                                    powerSum = 0
+                                    defLineCount = 0
+                                    tempInt4 = 0
+
+                                    For tempInt2 = 0 To DrawMod.TGame.Data.MapObj(0).HexObj(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y).UnitCounter
+                                        tempInt3 = DrawMod.TGame.Data.MapObj(0).HexObj(ai.game.Data.UnitObj(tempUnr).X, ai.game.Data.UnitObj(tempUnr).Y).UnitList(tempInt2)
+                                        If tempInt3 <> tempUnr Then
+                                            entrSum += ai.game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(tempInt3, -1)
+                                            powerSum += ai.game.Data.UnitObj(tempInt3).TempUnitPower
+                                            tempInt4 += 1
+
+                                            If ai.game.HandyFunctionsObj.IsDefensiveLineUnit(tempInt3) Then
+                                                defLineCount += 1
                                             End If
                                         End If
                                     Next
 
-                                    If defLineUnits > 0 Then
-                                        ' A defensive-line unit staying in the hex cancels the
-                                        ' penalty. Other staying units reduce it by their
-                                        ' average entrenchment, scaled down when their power
-                                        ' is below this unit's.
-                                        temp = 0
+                                    ' A defensive-line unit staying behind removes the penalty.
+                                    ' Stack mates with similar power-weighted entrenchment divide
+                                    ' it by 10, 7 or 3. Example: 80 against mates' 60 divides it
+                                    ' by 7.
+                                    If defLineCount > 0 Then
+                                        tempInt = 0
                                     End If
-
-                                    If temp4 > 0 Then
-                                        stackEntrench = CInt(stackEntrench / temp4)
-                                        If stackPower < ai.game.Data.UnitObj(unitNr).TempUnitPower Then
-                                            stackEntrench = CInt(stackEntrench * stackPower / ai.game.Data.UnitObj(unitNr).TempUnitPower)
+                                    If tempInt4 > 0 Then
+                                        entrSum = CInt(entrSum / tempInt4)
+                                        If powerSum < ai.game.Data.UnitObj(tempUnr).TempUnitPower Then
+                                            entrSum = CInt(entrSum * powerSum / ai.game.Data.UnitObj(tempUnr).TempUnitPower)
                                         End If
 
-                                        ' Example: own entrenchment 80 and stack average 60
-                                        ' pass the 52.8 test but not the 72 test, so the
-                                        ' penalty is divided by 7.
-                                        If stackEntrench > entrench * 0.9 Then
-                                            temp = CInt(temp / 10)
-                                        ElseIf stackEntrench > entrench * 0.66 Then
-                                            temp = CInt(temp / 7)
-                                        ElseIf stackEntrench > entrench * 0.5 Then
-                                            temp = CInt(temp / 3)
+                                        If entrSum > entrench * 0.9 Then
+                                            tempInt = CInt(tempInt / 10)
+                                        ElseIf entrSum > entrench * 0.66 Then
+                                            tempInt = CInt(tempInt / 7)
+                                        ElseIf entrSum > entrench * 0.5 Then
+                                            tempInt = CInt(tempInt / 3)
                                         End If
                                     End If
+
                                 End If
 
-                                retParameter = retParameter & " ,Lose-Entr penalty: -" & temp.ToString
-                                Score -= temp
+                                Log = Log & " ,Lose-Entr penalty: -" & tempInt.ToString
+                                Score -= tempInt
                             End If
-                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = 1 Or front.Stance = DC2Enumerations.FrontStance.Sandbag) AndAlso (MoveList.Move(i).IsArt = False Or MoveList.Move(i).MoveTo.onmap = True) Then
+                        ElseIf (front.Stance = DC2Enumerations.FrontStance.Offensive Or front.Stance = 1 Or front.Stance = DC2Enumerations.FrontStance.Sandbag) AndAlso (Not MoveList.Move(i).IsArt Or MoveList.Move(i).MoveTo.onmap) Then
 
-                            entrenchBaseAtt = Math.Abs(Score)
-                            If entrenchBaseAtt < 200 Then
-                                entrenchBaseAtt = 200
-                            End If
+                            entrBase = Math.Abs(Score)
+                            If entrBase < 200 Then entrBase = 200
+                            entrench = ai.game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(tempUnr, -1)
 
-                            entrenchAtt = ai.game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(unitNr, -1)
-
-                            ' Stronger attack fronts pay less. Example: Score 1000,
-                            ' entrenchment 50 and average strength 4.0 give 1000 * 0.13 * 0.5
-                            ' = 65.
+                            ' Stronger stance 3, 1 and 5 fronts lose less for leaving
+                            ' entrenchment. Example: base 1000 and entrench 80 above 4.6 costs 24.
                             If front.AverageStrength > 4.6 Then
-                                temp = CInt(entrenchBaseAtt * 0.03 * entrenchAtt / 100)
+                                tempInt = CInt(entrBase * 0.03 * entrench / 100)
                             ElseIf front.AverageStrength > 4.2 Then
-                                temp = CInt(entrenchBaseAtt * 0.08 * entrenchAtt / 100)
+                                tempInt = CInt(entrBase * 0.08 * entrench / 100)
                             ElseIf front.AverageStrength > 3.9 Then
-                                temp = CInt(entrenchBaseAtt * 0.13 * entrenchAtt / 100)
+                                tempInt = CInt(entrBase * 0.13 * entrench / 100)
                             ElseIf front.AverageStrength > 3.7 Then
-                                temp = CInt(entrenchBaseAtt * 0.17 * entrenchAtt / 100)
+                                tempInt = CInt(entrBase * 0.17 * entrench / 100)
                             ElseIf front.AverageStrength > 3.4 Then
-                                temp = CInt(entrenchBaseAtt * 0.25 * entrenchAtt / 100)
+                                tempInt = CInt(entrBase * 0.25 * entrench / 100)
                             Else
-                                temp = CInt(entrenchBaseAtt * 0.3 * entrenchAtt / 100)
+                                tempInt = CInt(entrBase * 0.3 * entrench / 100)
                             End If
 
-                            retParameter = retParameter & " ,Lose-Entr penalty: -" & temp.ToString
-                            Score -= temp
-
+                            Log = Log & " ,Lose-Entr penalty: -" & tempInt.ToString
+                            Score -= tempInt
                         End If
                     End If
                 End If
@@ -2934,29 +3309,30 @@ Partial Public Class AITheater
 
         End If
 
-        If ai.VAR_DEBUG_ON = False Then
-            ' Without debug the breakdown is still computed but replaced by "x". The caller
-            ' and logString then get only "x".
-            retParameter = "x"
+        ' Without debug, the returned text and logString are just "x".
+        If Not ai.VAR_DEBUG_ON Then
+            Log = "x"
         End If
 
-        ' The unit list is added to the breakdown only in debug mode and when there are moves.
-        If ai.VAR_DEBUG_ON = True And MoveList.Counter > -1 Then
-            retParameter = retParameter & "..... UNITS: "
+        If ai.VAR_DEBUG_ON And MoveList.Counter > -1 Then
+
+            Log &= "..... UNITS: "
             For i = 0 To MoveList.Counter
-                unitNr = -1
-                ' Only entries with a move destination are named. Attack-only entries are left
-                ' out.
-                If MoveList.Move(i).MoveTo.onmap = True Then
-                    unitNr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
-                    retParameter = retParameter & ai.game.Data.UnitObj(unitNr).Name & ","
+                tempUnr = -1
+                If MoveList.Move(i).MoveTo.onmap Then
+                    tX = GetMatrixX(MoveList.Move(i).MoveTo.x)
+                    tY = MoveList.Move(i).MoveTo.y - Top
+
+                    tempUnr = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(i).UnitAIid)
+                    Log = Log & ai.game.Data.UnitObj(tempUnr).Name & ","
                 End If
             Next
+
         End If
 
-        logString = retParameter
-
-        Return retParameter
+        logString = Log
+        Return Log
 
     End Function
+
 End Class
