@@ -1937,9 +1937,9 @@ Public Class AIWorld
                                                     ' hardest wins.
                                                     If attforce > targetPower Then
 
-                                                        ' attr is set when a road runs across this side in
-                                                        ' both directions. ct2 is the opposite side; for
-                                                        ' example, side 4 gives 7 - 6 = 1.
+                                                        ' roadBoth is set when a road runs across this side in
+                                                        ' both directions; attr takes it for the chosen target.
+                                                        ' ct2 is the opposite side; for example, side 4 gives 7 - 6 = 1.
                                                         roadBoth = False
                                                         If TGame.Data.MapObj(0).HexObj(x, y).RoadType(ct3) > -1 Then
                                                             ct2 = ct3 + 3
