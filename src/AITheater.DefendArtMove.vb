@@ -173,7 +173,7 @@ Partial Public Class AITheater
                         End If
                         ' With a thread number, all free hexes are collected instead of keeping
                         ' the minimum. Thread n then takes the candidate at sorted position n - 1,
-                        ' so parallel threads try different hexes. With fewer candidates than
+                        ' lowest first, so parallel threads try different hexes. With fewer candidates than
                         ' that, the score becomes 999999 and nothing moves.
                         If threadNumber > 0 Then
                             If Not passList.Exists(hexX, hexY, 2) Then
@@ -192,7 +192,7 @@ Partial Public Class AITheater
         Next
 
         If candidates.Counter > -1 And threadNumber > 0 Then
-            candidates.ReverseSortHighSpeed(False)
+            candidates.SortHighSpeed()
             If threadNumber - 1 <= candidates.Counter Then
                 bestScore = candidates.Weight(threadNumber - 1)
                 bestX = candidates.Data1(threadNumber - 1)

@@ -154,4 +154,23 @@ Public Class ComputerPlayerTests
         th.MakeSpreadMatrix()
         Assert.NotNull(th.spreadMatrixFriendly)
     End Sub
+
+    <Fact>
+    Public Sub FirstArtilleryThreadTakesTheBestFiringHex()
+        Dim game As GameClass = ComputerToMove()
+        Dim ai As DC2AIClass = game.DC2AIObj
+        ai.StartTurn()
+        Dim front As AIFront = Nothing
+        For i As Integer = 0 To ai.frontList.Counter
+            If ai.frontList.Front(i).FrontType = 1 And ai.frontList.Front(i).artUnits.counter > -1 Then front = ai.frontList.Front(i)
+        Next
+        Dim th As New AITheater(ai, front, ai.frontList)
+        th.Initialize(1)
+        Dim alone As AITheater = th.Clone
+        alone.SetDefendArtMove(New PassHexList, New PassHexList, New PassHexList, 0, True)
+        Dim thread1 As AITheater = th.Clone
+        thread1.SetDefendArtMove(New PassHexList, New PassHexList, New PassHexList, 0, True, 1)
+        Assert.True(alone.triedX > -1)
+        Assert.Equal({alone.triedX, alone.triedY}, {thread1.triedX, thread1.triedY})
+    End Sub
 End Class
