@@ -1357,10 +1357,10 @@ Public Class MapWindowClass2
                                         r = UdsClickUnit(tempx2, tempy2, tempm, False)
                                         Return r
                                     ElseIf (b = 2) Then
-                                        ' Right click in artillery mode sets the order and target
-                                        ' to the hex and opens the fire popup (22). PopUpRefresh
+                                        ' Right click on a previewed target (below 9999) in artillery
+                                        ' mode sets the order and target to the hex and opens the fire popup (22). PopUpRefresh
                                         ' then starts the battle timer.
-                                        If (game.EditObj.OrderType = 11 AndAlso game.EditObj.TempValue(0).Value(game.SelectX, game.SelectY) > 0) Then
+                                        If (game.EditObj.OrderType = 11 AndAlso game.EditObj.TempValue(0).Value(game.SelectX, game.SelectY) < 9999) Then
                                             game.EditObj.TempUnitList = New UnitList
                                             game.EditObj.TempUnitList.add(game.EditObj.OrderUnit)
                                             game.EditObj.OrderX = game.SelectX

@@ -169,6 +169,31 @@ Public Class CombatTests
         Assert.Equal(rdn, game.EditObj.StartRdn(1))
     End Sub
 
+    <Fact>
+    Public Sub ArtilleryPreviewOpensTheFirePopupOnlyOnATarget()
+        Dim game As GameClass = Sample()
+        game.EditObj.OrderType = 0
+        Dim win As New MapWindowClass2(game, 0, 200)
+        ' The 1st Artillery Regiment (5) at 8,5 previews its targets: 10th Rifle Division at 10,4.
+        game.SelectX = 8
+        game.SelectY = 5
+        game.EditObj.UnitSelected = 5
+        ' Selected in move mode first, as the play screen opens, then in artillery mode.
+        game.EditObj.udsUnitOrderMode = 1
+        win.UdsClickUnit(8, 5, 0, False)
+        game.EditObj.udsUnitOrderMode = 11
+        win.UdsClickUnit(8, 5, 0, False)
+        Assert.Equal(11, game.EditObj.OrderType)
+        game.EditObj.PopupValue = -1
+        ' Hex 7,8 (centre 460, 432) holds no enemy.
+        win.HandleMouseClick(460, 432, 2)
+        Assert.NotEqual(22, game.EditObj.PopupValue)
+        ' Hex 10,4 (centre 640, 216).
+        win.HandleMouseClick(640, 216, 2)
+        Assert.Equal(22, game.EditObj.PopupValue)
+        Assert.Equal({10, 4}, {game.EditObj.TargetX, game.EditObj.TargetY})
+    End Sub
+
     Private Shared Function MakeCommand(ByVal kind As Integer, ByVal value As Integer) As WindowReturnClass
         Dim r As New WindowReturnClass
         r.AddCommand(kind, value)
